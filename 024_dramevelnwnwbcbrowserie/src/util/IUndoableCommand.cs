@@ -1,0 +1,11 @@
+namespace dramevel.nw.nwbc.browser.ie.util
+{
+    /// <summary>
+    /// Command that can be carried out, then reversed by Undo.
+    /// </summary>
+    interface IUndoableCommand
+    {
+        void Do();
+        void Undo();
+    }
+}

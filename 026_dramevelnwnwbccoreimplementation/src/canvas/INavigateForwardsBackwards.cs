@@ -1,0 +1,45 @@
+using System.Collections.Generic;
+
+namespace dramevel.nw.nwbc.core.implementation.Canvas
+{
+    /// <summary>
+    /// Describes controls that used this interface allow to navigate forwards and backwards in its content.
+    /// </summary>
+    public interface INavigateForwardsBackwards
+    {
+        /// <summary>
+        /// Returns true if it is possible to navigate backwards.
+        /// </summary>
+        bool CanGoBack { get; }
+
+        /// <summary>
+        /// Returns true if it is possible to navigate forwards.
+        /// </summary>
+        bool CanGoForward { get; }
+
+        /// <summary>
+        /// Trigger navigate backwards.
+        /// </summary>
+        void GoBack();
+
+        /// <summary>
+        /// Trigger navigate forwards.
+        /// </summary>
+        void GoForward();
+
+        /// <summary>
+        /// To access the backwards history list.
+        /// </summary>
+        List<browser.IHistoryEntry> BackwardsHistoryList { get; }
+
+        /// <summary>
+        /// To access the forwards history list.
+        /// </summary>
+        List<browser.IHistoryEntry> ForwardsHistoryList { get; }
+
+        /// <summary>
+        /// To access the CurrentEntry
+        /// </summary>
+        browser.IHistoryEntry CurrentHistoryEntry { get; }
+    }
+}

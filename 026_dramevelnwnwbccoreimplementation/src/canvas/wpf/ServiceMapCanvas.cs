@@ -1,0 +1,36 @@
+using dramevel.nw.nwbc.util.trace;
+
+namespace dramevel.nw.nwbc.core.implementation.canvas.wpf
+{
+    class ServiceMapCanvas : WpfCanvas
+    {
+        /// <summary>
+        /// Private, so instances come only from CreateCanvasHandler.
+        /// </summary>
+        private ServiceMapCanvas(MainCanvasContainer mainCanvasContainer, ICanvasCallback canvasCallback)
+            : base(mainCanvasContainer, canvasCallback)
+        {
+           
+        }
+
+        /// <summary>
+        /// Creation hook for the service map canvas; it takes a MainCanvasContainer, not the
+        /// generic container used by the WPF factory.
+        /// </summary>
+        internal static Canvas CreateCanvasHandler(MainCanvasContainer mainCanvasContainer, ICanvasCallback canvasCallback)
+        {
+            using (new Footprint())
+            {
+                return new ServiceMapCanvas(mainCanvasContainer, canvasCallback);
+            }
+        }
+
+        public override object Create()
+        {
+            // Stored in _wpfControl so GetContent and Dispose act on this view.
+            _wpfControl = new dramevel.nw.nwbc.core.implementation.canvas.wpf.ServiceMap();
+            return _wpfControl;
+        }
+
+    }
+}

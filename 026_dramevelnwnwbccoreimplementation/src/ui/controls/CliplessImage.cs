@@ -1,0 +1,16 @@
+using System.Windows;
+using System.Windows.Automation.Peers;
+using System.Windows.Controls;
+using System.Windows.Controls.Primitives;
+using System.Windows.Media;
+
+namespace dramevel.nw.nwbc.core.implementation.ui.controls
+{
+    class CliplessImage : Image
+    {
+        protected override Geometry GetLayoutClip(Size layoutSlotSize)
+        {
+            return null;
+        }
+    }
+}

@@ -1,0 +1,64 @@
+using dramevel.nw.nwbc.util;
+using dramevel.nw.nwbc.util.win32.Native;
+using System.Security;
+
+namespace dramevel.nw.nwbc.desktopagent.utils
+{
+    public abstract class EncodingTools
+    {
+        /// <summary>
+        /// String values go through ConvertUtils so XML escaping stays in one place.
+        /// </summary>
+        public static string EncodeForXml(string s)
+        {
+            return ConvertUtils.EncodeForXml(s);
+        }
+
+        public static string EncodeForXml(SecureString s)
+        {
+            return ConvertUtils.EncodeForXml(s);
+        }
+
+        public static string EncodeForXml(HResult val)
+        {
+            return val.ToString();
+        }
+
+        public static string EncodeForXml(long val)
+        {
+            return val.ToString();
+        }
+
+        /// <summary>
+        /// Booleans are written as "1" and "0", not "True" and "False".
+        /// </summary>
+        public static string EncodeForXml(bool val)
+        {
+            return val ? "1" : "0";
+        }
+
+        /// <summary>
+        /// Uses the current culture, so the decimal separator may be a comma, for example 1,5
+        /// instead of 1.5.
+        /// </summary>
+        public static string EncodeForXml(double val)
+        {
+            return val.ToString();
+        }
+
+        public static string EncodeForXml(nint val)
+        {
+            return val.ToString();
+        }
+
+        public static string DecodeUrl(string url)
+        {
+            return ConvertUtils.UrlDecode(url);
+        }
+
+        public static string EncodeUrl(string url)
+        {
+            return ConvertUtils.UrlEncode(url);
+        }
+    }
+}
