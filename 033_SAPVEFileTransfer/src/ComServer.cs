@@ -12,7 +12,6 @@ namespace SAP.VE.FileTransfer
   /// process-wide.
   /// </summary>
   [PartCreationPolicy(CreationPolicy.Shared)]
-  [Export(typeof(IComServer))]
   internal sealed class ComServer : IComServer
   {
     #region Public Methods
@@ -180,7 +179,7 @@ namespace SAP.VE.FileTransfer
       container.ComposeParts(this);
       // Exports this instance so that parts importing IComServer get this object rather than a new
       // one.
-      container.ComposeExportedValue(this);
+      container.ComposeExportedValue<IComServer>(this);
     }
 
     #endregion
