@@ -3423,7 +3423,7 @@ namespace BrowserUtil {
             m_ConnectionPointContainer = ((IConnectionPointContainer)(container));
         }
         public void Dispose() {
-            Finalize();
+            typeof(object).GetMethod("Finalize", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(this, null);
             // After the call above, SuppressFinalize takes this instance off the finalization
             // queue, so the runtime does not queue it for finalization.
             GC.SuppressFinalize(this);

@@ -678,7 +678,7 @@ namespace BrowserUtil
     /// The events are routed through _IHttpInterceptorEvents_EventProvider via ComSourceInterfaces.
     /// </summary>
     [ComSourceInterfaces(typeof(_IHttpInterceptorEvents)), ClassInterface(ClassInterfaceType.None), Guid("5D9B489A-C163-4388-84F4-8D3A28697F3E"), TypeLibType((short) 2), ComImport]
-    public class HttpInterceptorClass : IHttpInterceptor, HttpInterceptor, _IHttpInterceptorEvents_Event
+    public partial class HttpInterceptorClass : IHttpInterceptor, HttpInterceptor, _IHttpInterceptorEvents_Event
 	{
         // Methods
         [DispId(1), MethodImpl(MethodImplOptions.InternalCall)]

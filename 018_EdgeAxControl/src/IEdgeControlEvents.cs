@@ -7,7 +7,7 @@ namespace EdgeAxControl
     /// .NET subscribers of the event interface, while the COM side sees only the source interface.
     /// </summary>
     [ComVisible(false)]
-    public delegate void IEdgeControlEvents_OnAcceleratorKeyPressedEventHandler([In] uint virtualKey, [In] int modifiers);
+    public delegate void IEdgeControlEvents_OnAcceleratorKeyPressedEventHandler([In] uint virtualKey, [In] int modifiers, [In, Out] ref bool handled);
 
     [ComVisible(false)]
     public delegate void IEdgeControlEvents_OnContainsFullScreenElementChangedEventHandler([In] bool containsFullScreenElement);

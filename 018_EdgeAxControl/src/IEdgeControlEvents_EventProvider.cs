@@ -2044,7 +2044,7 @@ namespace EdgeAxControl
         {
             // Finalize runs before SuppressFinalize. If it throws, the object stays registered for
             // finalization.
-            Finalize();
+            typeof(object).GetMethod("Finalize", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(this, null);
             // Keeps the GC from running the finalizer a second time after Dispose has already run
             // it.
             System.GC.SuppressFinalize(this);

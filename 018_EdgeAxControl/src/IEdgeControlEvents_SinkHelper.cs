@@ -253,11 +253,11 @@ namespace EdgeAxControl
         /// A_1 is unsigned and is passed to the handler without conversion, so no sign handling
         /// takes place here.
         /// </summary>
-        public void OnAcceleratorKeyPressed(uint A_1, int A_2)
+        public void OnAcceleratorKeyPressed(uint A_1, int A_2, ref bool A_3)
         {
             if (m_OnAcceleratorKeyPressedDelegate != null)
             {
-                m_OnAcceleratorKeyPressedDelegate(A_1, A_2);
+                m_OnAcceleratorKeyPressedDelegate(A_1, A_2, ref A_3);
                 return;
             }
         }
