@@ -7,7 +7,8 @@ export MONO_IOMAP=all
 dotnet build All.sln -nologo -clp:ErrorsOnly || { echo "0 passed, 1 failed"; exit 1; }
 runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 passed=0; failed=0
-for dll in out/tests/*.Tests.dll; do
+for proj in $(dotnet sln All.sln list | grep "^tests/"); do
+  dll="out/tests/$(basename "${proj%.*}").dll"
   xml="out/tests/$(basename "$dll" .dll).xml"
   rm -f "$xml"
   (cd out/tests && timeout 900 mono "$runner" "$(basename "$dll")" -nologo -noshadow -xml "$(basename "$xml")")

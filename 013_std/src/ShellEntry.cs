@@ -37,6 +37,16 @@ internal class ShellEntry
 		this.MenuEntry = new string(mEntry);
 	}
 
+	public void SetMenuCommand(string mCommand)
+	{
+		this.MenuCommand = mCommand;
+	}
+
+	public void SetMenuEntry(string mEntry)
+	{
+		this.MenuEntry = mEntry;
+	}
+
 	public string GetMenuEntry()
 	{
 		string d;

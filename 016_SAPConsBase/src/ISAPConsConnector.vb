@@ -133,6 +133,9 @@ Public Enum LogonType
     R3 = CInt(1)
     MSAccess = CInt(2)
     File = CInt(3)
+    ' names of the R/3 (LDA) and BW connections in the logon settings
+    ConnLDA = R3
+    ConnBW = CInt(4)
 End Enum
 
 <ComVisible(False)>
@@ -143,6 +146,9 @@ Public Enum LogonSubtype
     Unknown = CInt(0)
     GroupSelection = CInt(1)
     ServerSelection = CInt(2)
+    ' a logon group is picked on the message server, a server is logged on directly
+    MessageServer = GroupSelection
+    ApplicationServer = ServerSelection
 End Enum
 
 ' Type of connection parameter
@@ -198,6 +204,8 @@ Public Enum LazyCompoundType
     HideFlag = &H4
     ' skip warning if the checks fails
     StrangeFlag = &H8
+    ' characteristic is not lazily compounded
+    NoCompounding = None
 End Enum
 
 #Region "Data Transfer"
@@ -262,6 +270,8 @@ Public Enum TextTypes
     MediumText = CInt(2)
     ' Long text
     LongText = CInt(4)
+    ' every text type of the master data
+    MasterData = ShortText Or MediumText Or LongText
 End Enum
 
 #Region "Selection Criterias"
@@ -283,6 +293,10 @@ Public Enum UsageType
     Hierarchy = CInt(1)
     [Set] = CInt(2)
     Attribute = CInt(3)
+    SimpleSelection = SingleValue
+    HierarchySelection = Hierarchy
+    SetSelection = [Set]
+    AttributeSelection = Attribute
 End Enum
 
 #End Region

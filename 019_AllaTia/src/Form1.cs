@@ -87,20 +87,50 @@ namespace AllaTia
             SW_MAX = 11
         }
 
-        [DllImport("shell32.dll")]
-        static extern IntPtr ShellExecute(IntPtr hwnd, string lpOperation,
-        string lpFile, string lpParameters, string lpDirectory, ShowCommands nShowCmd);
+        // shell32/advapi32 are Windows DLLs: these keep the Win32 call shapes over Process and the framework's Registry.
+        static IntPtr ShellExecute(IntPtr hwnd, string lpOperation,
+        string lpFile, string lpParameters, string lpDirectory, ShowCommands nShowCmd)
+        {
+            try
+            {
+                System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo(lpFile, lpParameters) { Verb = lpOperation, WorkingDirectory = lpDirectory, UseShellExecute = true });
+                return new IntPtr(33);
+            }
+            catch (Exception)
+            {
+                return new IntPtr(ERROR_FILE_NOT_FOUND);
+            }
+        }
 
+        private const int ERROR_MORE_DATA = 234;
 
-        [DllImport("Advapi32.dll", EntryPoint = "RegOpenKeyExW", CharSet = global::System.Runtime.InteropServices.CharSet.Unicode)]
+        private static Microsoft.Win32.RegistryKey KeyOf(System.IntPtr hKey)
+        {
+            return hKey == HKEY_CLASSES_ROOT ? Microsoft.Win32.Registry.ClassesRoot : (Microsoft.Win32.RegistryKey)GCHandle.FromIntPtr(hKey).Target;
+        }
 
-        private static extern int RegOpenKeyEx(System.IntPtr hKey, [global::System.Runtime.InteropServices.InAttribute()] string lpSubKey, int ulOptions, int samDesired, out System.IntPtr phkResult);
+        private static int RegOpenKeyEx(System.IntPtr hKey, [global::System.Runtime.InteropServices.InAttribute()] string lpSubKey, int ulOptions, int samDesired, out System.IntPtr phkResult)
+        {
+            Microsoft.Win32.RegistryKey key = KeyOf(hKey).OpenSubKey(lpSubKey);
+            phkResult = key == null ? IntPtr.Zero : GCHandle.ToIntPtr(GCHandle.Alloc(key));
+            return key == null ? ERROR_FILE_NOT_FOUND : ERROR_SUCCESS;
+        }
 
-        [DllImport("Advapi32.dll", EntryPoint = "RegQueryValueExW", CharSet = global::System.Runtime.InteropServices.CharSet.Unicode)]
-        private static extern int RegQueryValueEx(System.IntPtr hKey, [global::System.Runtime.InteropServices.InAttribute()] string lpValueName, System.IntPtr lpReserved, [global::System.Runtime.InteropServices.OutAttribute()] int lpType, [global::System.Runtime.InteropServices.OutAttribute()] byte[] lpData, ref int lpcbData);
+        private static int RegQueryValueEx(System.IntPtr hKey, [global::System.Runtime.InteropServices.InAttribute()] string lpValueName, System.IntPtr lpReserved, [global::System.Runtime.InteropServices.OutAttribute()] int lpType, [global::System.Runtime.InteropServices.OutAttribute()] byte[] lpData, ref int lpcbData)
+        {
+            string value = KeyOf(hKey).GetValue(lpValueName) as string;
+            if (value == null)
+                return ERROR_FILE_NOT_FOUND;
+            byte[] bytes = Encoding.Unicode.GetBytes(value + "\0");
+            int room = lpcbData;
+            lpcbData = bytes.Length;
+            if (bytes.Length > room || bytes.Length > lpData.Length)
+                return ERROR_MORE_DATA;
+            bytes.CopyTo(lpData, 0);
+            return ERROR_SUCCESS;
+        }
 
-        [DllImport("advapi32.dll", EntryPoint="RegQueryInfoKeyW", CharSet=global::System.Runtime.InteropServices.CharSet.Unicode)]
-        private static extern int RegQueryInfoKey(
+        private static int RegQueryInfoKey(
                     System.IntPtr hKey,
                     [global::System.Runtime.InteropServices.OutAttribute()] string lpClass,
                     [global::System.Runtime.InteropServices.InAttribute()] int lpcClass,
@@ -113,10 +143,13 @@ namespace AllaTia
                     [global::System.Runtime.InteropServices.OutAttribute()] int lpcbMaxValueLen,
                     [global::System.Runtime.InteropServices.OutAttribute()] int lpcbSecurityDescriptor,
                     [global::System.Runtime.InteropServices.OutAttribute()] System.IntPtr lpftLastWriteTime
-            );
+            )
+        {
+            lpcSubKeys = KeyOf(hKey).SubKeyCount;
+            return ERROR_SUCCESS;
+        }
 
-        [DllImport("advapi32.dll", EntryPoint="RegEnumKeyEx", CharSet=global::System.Runtime.InteropServices.CharSet.Unicode)]
-        private static extern int RegEnumKeyEx(
+        private static int RegEnumKeyEx(
                 System.IntPtr hKey,
                 int dwIndex,
                 [global::System.Runtime.InteropServices.OutAttribute()] byte[] lpName,
@@ -125,10 +158,32 @@ namespace AllaTia
                 [global::System.Runtime.InteropServices.InAttribute()] string lpClass,
                 [global::System.Runtime.InteropServices.InAttribute()] int lpcClass,
                 [global::System.Runtime.InteropServices.OutAttribute()] System.IntPtr lpftLastWriteTime
-        );
+        )
+        {
+            string[] names = KeyOf(hKey).GetSubKeyNames();
+            if (dwIndex >= names.Length)
+                return 259; // ERROR_NO_MORE_ITEMS
+            byte[] bytes = Encoding.Unicode.GetBytes(names[dwIndex] + "\0");
+            if (bytes.Length > lpName.Length)
+            {
+                lpcName = names[dwIndex].Length + 1;
+                return ERROR_MORE_DATA;
+            }
+            bytes.CopyTo(lpName, 0);
+            lpcName = names[dwIndex].Length;
+            return ERROR_SUCCESS;
+        }
 
-        [DllImport("advapi32.dll", EntryPoint = "RegCloseKey")]
-        private static extern int RegCloseKey(System.IntPtr hKey);
+        private static int RegCloseKey(System.IntPtr hKey)
+        {
+            if (hKey != IntPtr.Zero && hKey != HKEY_CLASSES_ROOT)
+            {
+                GCHandle handle = GCHandle.FromIntPtr(hKey);
+                ((Microsoft.Win32.RegistryKey)handle.Target).Close();
+                handle.Free();
+            }
+            return ERROR_SUCCESS;
+        }
 
 
         public Form1()
@@ -451,9 +506,9 @@ namespace AllaTia
         }
 
         /// <summary>
-        /// Returns the folder of the executing assembly including the trailing backslash. For
+        /// Returns the folder of the executing assembly including the trailing separator. For
         /// example, "C:\Tools\AllaTia.exe" gives "C:\Tools\". It returns "" when the path is empty
-        /// or has no backslash after the first character.
+        /// or has no separator after the first character.
         /// </summary>
         private string GetApplicationPath()
         {
@@ -461,7 +516,7 @@ namespace AllaTia
             string strAssemblyLocation = Assembly.GetExecutingAssembly().Location;
             if (strAssemblyLocation.Length > 0)
             {
-                int found = Assembly.GetExecutingAssembly().Location.LastIndexOf(@"\");
+                int found = Assembly.GetExecutingAssembly().Location.LastIndexOf(Path.DirectorySeparatorChar);
                 if (found > 0)
                 {
                     retVal = strAssemblyLocation.Remove(found + 1);

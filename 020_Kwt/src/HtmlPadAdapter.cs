@@ -30,17 +30,17 @@ namespace Kwt
       try
       {
         hpSrc = new Form1();
-        hpSrc.DocumentClose += new DocumentCloseEventHandler(hpSrc_DocumentClose);
-        // The original opens with no save mode, so only the translation reports saves.
+        hpSrc.DocumentClose += new Form1.DocumentCloseEventHandler(hpSrc_DocumentClose);
+        // The original opens read-only and is never saved; only the translation reports saves.
         hpSrc.OpenDocument(
-          srcPath, true, Form1.SaveMode.saveNone, this.srcLang);
+          srcPath, true, Form1.SaveMode.SAVEMODE_NOSAVE, this.srcLang);
         hpSrc.Visible = true;
 
         hpDst = new Form1();
-        hpDst.DocumentAfterSave += new DocumentAfterSaveEventHandler(hpDst_DocumentAfterSave);
-        hpDst.DocumentClose += new DocumentCloseEventHandler(hpDst_DocumentClose);
+        hpDst.DocumentAfterSave += new Form1.DocumentAfterSaveEventHandler(hpDst_DocumentAfterSave);
+        hpDst.DocumentClose += new Form1.DocumentCloseEventHandler(hpDst_DocumentClose);
         if (hpDst.OpenDocument(
-          dstPath, false, Form1.SaveMode.saveAsHTML, this.dstLang))
+          dstPath, false, Form1.SaveMode.SAVEMODE_SAVE, this.dstLang))
         {
           hpDst.Visible = true;
           this.isOpened = true;
@@ -57,23 +57,26 @@ namespace Kwt
     }
 
     // Event llençat quant es tanca l'editor de l'original
-    private void hpSrc_DocumentClose(Form1 hp)
+    private void hpSrc_DocumentClose(object sender)
     {
+      Form1 hp = sender as Form1;
       // The window title is reported, not a path as in the Office adapters.
       if (hp != null)
         this.listener.HandleCloseEvent(hp.Text);
     }
 
     // Event llençat quant es tanca l'editor del traduït
-    private void hpDst_DocumentClose(Form1 hp)
+    private void hpDst_DocumentClose(object sender)
     {
+      Form1 hp = sender as Form1;
       if (hp != null)
         this.listener.HandleCloseEvent(hp.Text);
     }
 
     // Event llençat quant es desa el document a traduir
-    private void hpDst_DocumentAfterSave(Form1 hp)
+    private void hpDst_DocumentAfterSave(object sender)
     {
+      Form1 hp = sender as Form1;
       if (hp != null)
         this.listener.HandleSaveEvent(hp.Text);
     }

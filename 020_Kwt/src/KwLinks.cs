@@ -22,7 +22,7 @@ namespace Kwt {
         private List<String> components = new List<String>();
         private String title;
         /// <summary>
-        /// Returns false if the COM parser cannot be created or any step throws; lists filled
+        /// Returns false if the parser cannot be created or any step throws; lists filled
         /// before the failure keep their entries and the title may stay null.
         /// </summary>
         public bool Parse(String path) {
@@ -30,9 +30,7 @@ namespace Kwt {
             trace.Path(method, KwtConst.ENTERED);
             bool result = true;
             try {
-                // Creates the parser from its registered CLSID, so Parse fails unless that COM
-                // class is registered on the machine.
-                SAPKWHTMLPARSER.HTMLParser parser = (SAPKWHTMLPARSER.HTMLParser)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("A809FC66-C8FF-11D3-96D5-0004AC964532")));
+                SAPKWHTMLPARSER.HTMLParser parser = new SAPKWHTMLPARSER.HTMLParser();
                 object urlReferences = new object();
                 object componentReferences = new object();
                 ((SAPKWHTMLPARSER.IHTMLParser)parser).getURLReferences(path, ref urlReferences, ref componentReferences, false, true);

@@ -37,6 +37,26 @@ namespace Kwt
 
     #region [--- P U B L I C   M E T H O D S ---]
 
+    // The original opens read-only, the translation editable; both are watched through the application's events.
+    public override bool Open(string srcPath, string dstPath)
+    {
+      try
+      {
+        oPowerPoint = new MsPpt.Application();
+        oPowerPoint.Visible = MsOffice.MsoTriState.msoTrue;
+        oPowerPoint.PresentationClose += new MsPpt.EApplication_PresentationCloseEventHandler(oPowerPoint_PresentationClose);
+        oPowerPoint.PresentationBeforeSave += new MsPpt.EApplication_PresentationBeforeSaveEventHandler(onPowerPoint_PresentationBeforeSave);
+        oP_Press = oPowerPoint.Presentations;
+        oP_Src = oP_Press.Open(srcPath, MsOffice.MsoTriState.msoTrue);
+        oP_Dst = oP_Press.Open(dstPath, MsOffice.MsoTriState.msoFalse);
+        this.src_closed = false;
+        this.dst_closed = false;
+        this.isOpened = true;
+      }
+      catch (Exception e) { trace.TraceThrowable(METH_OPEN, e); }
+      return this.isOpened;
+    }
+
     // shortName: Nom del document. Varia a cada edició en circular, per tant
     // passa des del programa principal
     public override void Close(string dstShortName)

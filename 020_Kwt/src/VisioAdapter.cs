@@ -93,6 +93,27 @@ namespace Kwt
 
     #region [--- P U B L I C   M E T H O D S ---]
 
+    // The original opens read-only, the translation editable; both are watched through their document events.
+    public override bool Open(string srcPath, string dstPath)
+    {
+      try
+      {
+        oVisio = new MsVisio.Application();
+        oVisio.Visible = true;
+        oV_Docs = oVisio.Documents;
+        oV_Src = oV_Docs.OpenEx(srcPath, (short)MsVisio.VisOpenSaveArgs.visOpenRO);
+        oV_Src.BeforeDocumentClose += new MsVisio.EDocument_BeforeDocumentCloseEventHandler(oV_Src_BeforeDocumentClose);
+        oV_Dst = oV_Docs.Open(dstPath);
+        oV_Dst.BeforeDocumentClose += new MsVisio.EDocument_BeforeDocumentCloseEventHandler(oV_Dst_BeforeDocumentClose);
+        oV_Dst.BeforeDocumentSave += new MsVisio.EDocument_BeforeDocumentSaveEventHandler(onVisioDst_BeforeDocumentSave);
+        this.src_closed = false;
+        this.dst_closed = false;
+        this.isOpened = true;
+      }
+      catch (Exception e) { trace.TraceThrowable(METH_OPEN, e); }
+      return this.isOpened;
+    }
+
     // shortName: Nom del document. Varia a cada edició en circular, per tant
     // passa des del programa principal
     public override void Close(string dstShortName)

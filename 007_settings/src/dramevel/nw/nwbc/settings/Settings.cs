@@ -34,6 +34,11 @@ namespace dramevel.nw.nwbc.settings
         /// </summary>
         public static Settings INSTANCE = new Settings(Assembly.GetExecutingAssembly().ManifestModule.Name, string.Empty);
 
+        /// <summary>
+        /// The shared instance under the name some callers use.
+        /// </summary>
+        public static Settings Instance => INSTANCE;
+
         public static string ConnectionUsers = "ConnectionUsers.";
 
         public class WorkCenterItemSortCollection : List<WorkCenterItemSortModel>
@@ -533,6 +538,8 @@ namespace dramevel.nw.nwbc.settings
 
                 try
                 {
+                    // The settings folder may not exist yet on a fresh profile.
+                    Directory.CreateDirectory(_folder);
                     writer = new StreamWriter(new FileStream(this._fileName, FileMode.Create));
 
                     this._xml.Save(writer);

@@ -9,6 +9,12 @@ namespace dramevel.nw.nwbc.remoting.implementation
         /// Not marked serializable, unlike the other enums here.
         /// </summary>
         SapNwbcUrl,
-        SapShortcut
+        SapShortcut,
+
+        /// <summary>
+        /// The names the URL handler uses for the same two values (the number goes over the pipe).
+        /// </summary>
+        ExternalUrl = SapNwbcUrl,
+        SapShortcutFile = SapShortcut
     }
 }

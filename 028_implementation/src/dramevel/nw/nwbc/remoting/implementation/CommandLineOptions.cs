@@ -300,6 +300,12 @@ namespace dramevel.nw.nwbc.remoting.implementation
 		internal static string SncSsoMode =>
 			INSTANCE._sncssoMode;
 
+		/// <summary>
+		/// True when /sncssomode= asks for a logon without single sign-on (SncNoSso, any case).
+		/// </summary>
+		public static bool IgnoreSSO =>
+			string.Equals(INSTANCE._sncssoMode, "SncNoSso", StringComparison.OrdinalIgnoreCase);
+
 		internal static string SapShortcut =>
 			INSTANCE._sapshortcut;
 

@@ -11,6 +11,7 @@ using dramevel.nw.nwbc.sapguiruntime.login;
 using dramevel.nw.nwbc.settings;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
+using ConnectionType = dramevel.nw.nwbc.model.api.runtime.ConnectionType;
 
 namespace dramevel.nw.nwbc.sapguiruntime.core
 {

@@ -9,6 +9,7 @@ using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.remoting.implementation;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
+using ConnectionType = dramevel.nw.nwbc.model.api.runtime.ConnectionType;
 
 namespace dramevel.nw.nwbc.sapguiruntime.core
 {

@@ -1,0 +1,50 @@
+namespace dramevel.nw.nwbc.model.api.runtime
+{
+    /// <summary>The back-end system a session runs on.</summary>
+    public class SystemInfoData
+    {
+        public string SystemId { get; set; }
+
+        public string Client { get; set; }
+
+        public string User { get; set; }
+
+        public string Language { get; set; }
+
+        public string SessionNr { get; set; }
+
+        public override bool Equals(object obj) =>
+            obj is SystemInfoData other && other.SystemId == SystemId && other.Client == Client && other.User == User &&
+            other.Language == Language && other.SessionNr == SessionNr;
+
+        public override int GetHashCode() => (SystemId + "/" + Client + "/" + User + "/" + SessionNr).GetHashCode();
+
+        public override string ToString() => SystemId + "/" + Client + " " + User + " " + Language + " #" + SessionNr;
+    }
+
+    /// <summary>The tag of a field of a GUI screen: where it is (program, screen, script id) and what it shows.</summary>
+    public class SapGuiTagData
+    {
+        public string TagId { get; set; }
+
+        public string ScriptId { get; set; }
+
+        public string ProgramName { get; set; }
+
+        public string ScreenNumber { get; set; }
+
+        public string DataElement { get; set; }
+
+        public string CustomerTag { get; set; }
+
+        public string Lifetime { get; set; }
+    }
+
+    /// <summary>A field value converted by the back end, with the tag of its field.</summary>
+    public class ConvertedFieldData
+    {
+        public string TagId { get; set; }
+
+        public string InternalValue { get; set; }
+    }
+}

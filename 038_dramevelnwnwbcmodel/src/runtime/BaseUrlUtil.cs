@@ -1,0 +1,43 @@
+using System;
+using System.Linq;
+
+namespace dramevel.nw.nwbc.model.runtime
+{
+    public static class BaseUrlUtil
+    {
+        /// <summary>
+        /// Sets a query parameter of a URL: replaces the value of the first parameter of that name, or appends
+        /// the parameter. The fragment stays at the end. The value is taken as given (already encoded).
+        /// </summary>
+        public static void AddOrReplaceUrlParameter(ref string url, string name, string value)
+        {
+            if (url == null)
+            {
+                return;
+            }
+
+            string fragment = "";
+            int hash = url.IndexOf('#');
+            if (hash >= 0)
+            {
+                fragment = url.Substring(hash);
+                url = url.Substring(0, hash);
+            }
+
+            string parameter = name + "=" + value;
+            int question = url.IndexOf('?');
+            if (question < 0)
+            {
+                url = url + "?" + parameter + fragment;
+                return;
+            }
+
+            string[] parameters = url.Substring(question + 1).Split(new[] { '&' }, StringSplitOptions.RemoveEmptyEntries);
+            int index = Array.FindIndex(parameters, p => p.Split('=')[0].Equals(name, StringComparison.OrdinalIgnoreCase));
+            parameters = index >= 0
+                ? parameters.Select((p, i) => i == index ? parameter : p).ToArray()
+                : parameters.Concat(new[] { parameter }).ToArray();
+            url = url.Substring(0, question + 1) + string.Join("&", parameters) + fragment;
+        }
+    }
+}

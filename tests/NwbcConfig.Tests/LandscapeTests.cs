@@ -1,0 +1,135 @@
+using System;
+using System.IO;
+using System.Linq;
+using dramevel.nw.nwbc.config;
+using dramevel.nw.nwbc.config.ServiceLandscape;
+using Xunit;
+
+namespace NwbcConfig.Tests
+{
+    public class LandscapeTests : IDisposable
+    {
+        private readonly string _dir = Path.Combine(Path.GetTempPath(), "nwbccfg-" + Guid.NewGuid().ToString("N"));
+
+        public LandscapeTests() => Directory.CreateDirectory(_dir);
+
+        public void Dispose() => Directory.Delete(_dir, true);
+
+        private string Write(string name, string xml)
+        {
+            string path = Path.Combine(_dir, name);
+            File.WriteAllText(path, xml);
+            return path;
+        }
+
+        private const string LocalXml = @"<Landscape>
+  <Services>
+    <Service type='SAPGUI' GUID='g1' Name='DEV' SYSTEM_ID='DEV' CLIENT='100' MESSAGE_SERVER='m1' SNC_CHOICE='9' />
+    <Service type='SHORTCUT' GUID='s1' Name='DEV SE80' SHORTCUT_COMMAND='SE80' SHORTCUT_LINK_TO='g1' />
+    <Service type='NWBC' GUID='n1' Name='Portal' Url='https://host/nwbc' />
+  </Services>
+  <Workspaces>
+    <Workspace GUID='w1' Name='Local'>
+      <Item GUID='i1' ServiceId='g1' />
+      <Node GUID='f1' Name='Tools' Expanded='true'><Item GUID='i2' ServiceId='s1' /></Node>
+    </Workspace>
+  </Workspaces>
+  <Messageservers>
+    <Messageserver GUID='m1' Name='DEVMS' Host='ms.host' Port='3600' />
+  </Messageservers>
+</Landscape>";
+
+        [Fact]
+        public void LocalLandscapeIsReadAndWrittenWithServicesFoldersAndMessageServers()
+        {
+            string path = Write("Landscape.xml", LocalXml);
+            var local = new LandscapeLocal(path);
+
+            LandscapeServiceSapGui gui = local.GetServices<LandscapeServiceSapGui>().Single();
+            Assert.Equal(("DEV", "100", 9), (gui.SystemID, gui.Client, gui.SncChoice));
+            Assert.Equal("s1", local.GetServices<LandscapeServiceShortcut>().Single().GUID);
+            Assert.Equal("https://host/nwbc", local.GetServiceByName("Portal").Url);
+            Assert.Equal("ms.host", local.GetMessageServerByUuid(gui.MsgServerID).Host);
+            Assert.Equal("f1", local.GetWorkspaceItemByServiceId("s1", out WorkspaceNode folder) != null ? folder.GUID : null);
+
+            var added = new LandscapeServiceSapGui { Name = "QAS", SystemID = "QAS", User = "ME" };
+            local.AddService(added, folder);
+            var temporary = new LandscapeServiceSapGui { Name = "tmp", ToBeSaved = false };
+            local.AddService(temporary);
+            Assert.True(local.DeleteService(local.GetServiceById("g1")));
+            local.Save();
+
+            var reread = new LandscapeLocal(path);
+            Assert.Equal(new[] { "QAS" }, reread.GetServices<LandscapeServiceSapGui>().Select(s => s.Name));
+            Assert.Equal("ME", ((LandscapeServiceSapGui)reread.GetServiceById(added.GUID)).User);
+            Assert.Null(reread.GetWorkspaceItemByServiceId("g1", out _));
+            Assert.Equal("Tools", reread.GetWorkspaceItemByServiceId(added.GUID, out WorkspaceNode node) != null ? node.Name : null);
+            Assert.True(reread.Workspaces.Single().Nodes.Single().Expanded);
+            Assert.Equal("3600", reread.GetMessageServerByName("DEVMS").Port);
+        }
+
+        [Fact]
+        public void EntriesTheGuiToolWritesToTheFileAreTakenOver()
+        {
+            string path = Write("Landscape.xml", LocalXml);
+            var local = new LandscapeLocal(path);
+            File.WriteAllText(path, LocalXml
+                .Replace("<Item GUID='i2' ServiceId='s1' />", "<Item GUID='i2' ServiceId='s1' /><Item GUID='i3' ServiceId='g2' />")
+                .Replace("</Services>", "<Service type='SAPGUI' GUID='g2' Name='QAS' CLIENT='200' MESSAGE_SERVER='m2' /></Services>")
+                .Replace("</Messageservers>", "<Messageserver GUID='m2' Name='QASMS' /></Messageservers>"));
+
+            var created = (LandscapeServiceSapGui)local.GetNewServiceByIdFromXml("g2", "i3");
+            local.UpdateMessageServersByNewlyCreated(created);
+            Assert.Equal("Tools", local.GetWorkspaceItemByServiceId("g2", out WorkspaceNode folder) != null ? folder.Name : null);
+            Assert.Equal("QASMS", local.GetMessageServerByUuid(created.MsgServerID).Name);
+
+            File.WriteAllText(path, File.ReadAllText(path).Replace("CLIENT='200'", "CLIENT='300'"));
+            Assert.Same(created, local.ModifyExistingServiceByIdFromXml("g2"));
+            Assert.Equal("300", created.Client);
+        }
+
+        [Fact]
+        public void GlobalServicesComeFirstAndCannotBeChanged()
+        {
+            var global = new LandscapeGlobal(Write("Global.xml",
+                "<Landscape><Services><Service type='SAPGUI' GUID='a1' Name='PRD' USER='ADMIN' /></Services></Landscape>"));
+            var local = new LandscapeLocal(Write("Landscape.xml", LocalXml));
+            var landscape = new Landscape(() => local, () => global);
+
+            Assert.Equal(new[] { "a1", "g1" }, landscape.GetServices<LandscapeServiceSapGui>().Select(s => s.GUID));
+            var admin = (LandscapeServiceSapGui)landscape.GetServiceById("A1");
+            Assert.True(admin.Final && admin.GetPropertyById(CfgEnums.USER).IsReadOnly);
+            admin.User = "OTHER";
+            Assert.Equal("ADMIN", admin.User);
+            Assert.True(landscape.AreServicesReadOnly(LandscapeServiceType.SAPGUI));
+            Assert.False(landscape.AreServicesReadOnly(LandscapeServiceType.NWBC));
+            Assert.False(global.DeleteService(admin));
+            Assert.Throws<InvalidOperationException>(() => global.Save());
+        }
+
+        [Fact]
+        public void AddedAndDeletedServicesAreAnnouncedByTheConfiguration()
+        {
+            var local = new LandscapeLocal(Path.Combine(_dir, "none.xml"));
+            object added = null, deleted = null;
+            Action<LandscapeService> onAdded = s => added = s;
+            Action<ConfigurationObject> onDeleted = s => deleted = s;
+            NwbcConfiguration.Instance.ServiceAdded += onAdded;
+            NwbcConfiguration.Instance.ServiceDeleted += onDeleted;
+            try
+            {
+                var service = new LandscapeServiceSapGui { Name = "NEW" };
+                local.AddService(service);
+                Assert.Same(service, added);
+                Assert.Equal("Local", local.Workspaces.Single().Name);
+                local.DeleteService(service);
+                Assert.Same(service, deleted);
+            }
+            finally
+            {
+                NwbcConfiguration.Instance.ServiceAdded -= onAdded;
+                NwbcConfiguration.Instance.ServiceDeleted -= onDeleted;
+            }
+        }
+    }
+}

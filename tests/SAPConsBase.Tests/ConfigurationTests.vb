@@ -1,0 +1,39 @@
+Imports System.Configuration
+Imports System.IO
+Imports SAPConsBase.Configuration
+Imports Xunit
+
+Public Class ConfigurationTests
+
+    Friend Shared Function OpenTempConfig(ByVal aContent As String) As System.Configuration.Configuration
+        Dim file As String = Path.GetTempFileName()
+        IO.File.WriteAllText(file, aContent)
+        Return ConfigurationManager.OpenMappedExeConfiguration(New ExeConfigurationFileMap With {.ExeConfigFilename = file}, ConfigurationUserLevel.None)
+    End Function
+
+    <Fact>
+    Public Sub MissingSectionIsCreatedAndKeptInTheFile()
+        Dim config As System.Configuration.Configuration = OpenTempConfig("<configuration/>")
+
+        Dim section As CAccessConfigSection = CAccessConfigSection.GetSection(config)
+        Assert.Equal(String.Empty, section.AccessElement.Database)
+        section.AccessElement.Database = "cons.mdb"
+        config.Save(ConfigurationSaveMode.Minimal)
+
+        Dim reread As CAccessConfigSection = CAccessConfigSection.GetSection(OpenTempConfig(IO.File.ReadAllText(config.FilePath)))
+        Assert.Equal("cons.mdb", reread.AccessElement.Database)
+    End Sub
+
+    <Fact>
+    Public Sub SectionValuesAreReadFromTheFile()
+        Dim config As System.Configuration.Configuration = OpenTempConfig(
+            "<configuration><configSections><section name='accessSection' type='SAPConsBase.Configuration.CAccessConfigSection, SAPConsBase'/></configSections>" &
+            "<accessSection><access database='cons.mdb' user='ALICE'/></accessSection></configuration>")
+
+        Dim section As CAccessConfigSection = CAccessConfigSection.GetSection(config)
+
+        Assert.Equal("cons.mdb", section.AccessElement.Database)
+        Assert.Equal("ALICE", section.AccessElement.User)
+    End Sub
+
+End Class
