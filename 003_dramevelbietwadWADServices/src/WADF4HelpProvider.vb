@@ -1376,7 +1376,7 @@ Public Class WADF4HelpProvider
       Dim lNew As New WADKeyValue
       ' The node references a value the list does not contain, so it is appended as an artificial
       ' entry with sort id 1 and key and text both equal to the value.
-      lNew = New WADKeyValue(1, 1, lValue, iNode.Value, ivol, DateTime.Now, iF4Type, True, ibValueIsKeyValue:=iNode.MDParam.isKeyValue)
+      lNew = New WADKeyValue(1, 1, lValue, iNode.Value, ivol, DateTime.Now, iF4Type, True, iIsKeyValue:=iNode.MDParam.isKeyValue)
       iresdtv.Add(lNew)
       Return iresdtv
     End If

@@ -133,7 +133,7 @@ Public Class WADKeyValueSet
 			If Not enumerator.MoveNext Then
 				Return False
 			End If
-			Dim aItem As dramevel.bi.et.common.BExControls.BExBCTwoColumnDD.IBExCBItemKeyText = CType(enumerator.Current, dramevel.bi.et.common.BExControls.BExBCTwoColumnDD.IBExCBItemKeyText)
+			Dim aItem As dramevel.bi.et.wad.ui.Controls.BExBCTwoColumnDD.IBExCBItemKeyText = CType(enumerator.Current, dramevel.bi.et.wad.ui.Controls.BExBCTwoColumnDD.IBExCBItemKeyText)
 			If aItem.getKey = iTestKey Then
 				Return True
 			End If
@@ -169,14 +169,14 @@ Public Class WADKeyValueSet
 	''' parameter name="iTestKey">key value to retrieve</parameter>
 	''' returns>entry with value "iTestKey" or nothing drop if this key value does not exist.</returns>
 	''' /summary
-	Public Shared Function GetValueKey(ByVal itheList As IList, ByVal iTestKey As String) As dramevel.bi.et.common.BExControls.BExBCTwoColumnDD.IBExCBItemKeyText
+	Public Shared Function GetValueKey(ByVal itheList As IList, ByVal iTestKey As String) As dramevel.bi.et.wad.ui.Controls.BExBCTwoColumnDD.IBExCBItemKeyText
 		' Unlike the shared hasKeyValue, a Nothing list yields Nothing instead of throwing.
 		If itheList Is Nothing Then
 			Return Nothing
 		End If
 		Dim enumerator As IEnumerator = itheList.GetEnumerator
 		While enumerator.MoveNext
-			Dim aItem As dramevel.bi.et.common.BExControls.BExBCTwoColumnDD.IBExCBItemKeyText = CType(enumerator.Current, dramevel.bi.et.common.BExControls.BExBCTwoColumnDD.IBExCBItemKeyText)
+			Dim aItem As dramevel.bi.et.wad.ui.Controls.BExBCTwoColumnDD.IBExCBItemKeyText = CType(enumerator.Current, dramevel.bi.et.wad.ui.Controls.BExBCTwoColumnDD.IBExCBItemKeyText)
 			If aItem.getKey = iTestKey Then
 				Return aItem
 			End If

@@ -18,9 +18,9 @@ Public Class WADsPrepareParameterSet
 
     ''' <summary>
     ''' Indexed by the integer value of EnumParameterSortOrder, so it must keep the enum's
-    ''' declaration order: SortedFull gives "F", Sorted "S", GroupedFull "G", Alphabetic "A".
+    ''' declaration order: SortedFull gives "F", Sorted "S", GroupedFull "G", Alphabetic "A", Grouped "G".
     ''' </summary>
-    Private Shared sPArameterSortOrderCodes() As String = {"F", "S", "G", "A"}
+    Private Shared sPArameterSortOrderCodes() As String = {"F", "S", "G", "A", "G"}
 
 #End Region
 
@@ -43,6 +43,10 @@ Public Class WADsPrepareParameterSet
         ''' Only alphabeic a-z order of the parameters
         ''' </summary>
         Alphabetic
+        ''' <summary>
+        ''' Grouped tree (grouped like GroupedFull)
+        ''' </summary>
+        Grouped
     End Enum
     Friend Shared Function ParameterSortOrderCode(iValue As EnumParameterSortOrder) As String
         Return sPArameterSortOrderCodes(iValue)

@@ -122,9 +122,9 @@ Public Class WADcMDParamContext
         mMainparam.oDescription = mParamEntry.Description
         ''DescriptionText
 
-        mMainparam.oParamCat = PARAMCAT.fromString(mParamEntry.ParamCat)
+        mMainparam.oParamCat = PSParameterSet.PARAMCAT.fromString(mParamEntry.ParamCat)
         ''MainCat
-        mMainparam.oParamType = PARAMTYPE.fromString(mParamEntry.ParamType)
+        mMainparam.oParamType = PSParameterSet.PARAMTYPE.fromString(mParamEntry.ParamType)
         ''ParamType
         mMainparam.oOD_Type = mParamEntry.OD_Type
         mMainparam.oF4TYPE = mParamEntry.F4Type
@@ -188,7 +188,7 @@ Public Class WADcMDParamContext
 
         ' Process the processing related stuff
         ' common for list and choice
-        If mMainparam.ParamCat Is PARAMCAT.CHOICE Or mMainparam.ParamCat Is PARAMCAT.COMPOSITE Or mMainparam.ParamCat Is PARAMCAT.ORDEREDLIST Or mMainparam.ParamCat Is PARAMCAT.UNORDEREDLIST Then
+        If mMainparam.ParamCat Is PSParameterSet.PARAMCAT.CHOICE Or mMainparam.ParamCat Is PSParameterSet.PARAMCAT.COMPOSITE Or mMainparam.ParamCat Is PSParameterSet.PARAMCAT.ORDEREDLIST Or mMainparam.ParamCat Is PSParameterSet.PARAMCAT.UNORDEREDLIST Then
 
             Dim mChildEntries = mParamEntry.Children
 

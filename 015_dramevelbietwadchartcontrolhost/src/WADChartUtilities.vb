@@ -24,7 +24,7 @@ Public Class WADChartUtilities
         Dim bextextkey As String
 
         'create new child node <bi:text>
-        Dim itemTextNode As XmlElement = itemNode.OwnerDocument.CreateElement("bi", "text", "http://xml.vendor.example/2005/01/bi/wad/bisp")
+        Dim itemTextNode As XmlElement = itemNode.OwnerDocument.CreateElement("bi", "text", dramevel.bi.et.wad.wadconst.BINamespaceManager.xmlns_bi)
 
         'check existing localkey or bextextkey or program in XML and add them in new node <bi:text> where they belong to.
         If values(0).Equals("program") Then

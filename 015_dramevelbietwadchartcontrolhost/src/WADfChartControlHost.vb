@@ -11,7 +11,6 @@ Imports dramevel.bi.et.wad.WADServices
 Partial Public Class WADfChartControlHost
 	Inherits dramevel.bi.et.wad.ui.Forms.Form
 	
-	Private Declare Function ConvertINetString Lib "mlang" Alias "ConvertINetString" (ByRef lpdwMode As Integer, ByVal dwSrcEncoding As Integer, ByVal dwDstEncoding As Integer, ByRef lpSrcStr As Byte, ByRef lpnSrcSize As Integer, ByRef lpDstStr As Byte, ByRef lpnDstSize As Integer) As Integer
 
 	''' <summary>
 	''' While DefInstance is creating the form, the new instance becomes the default instance.
@@ -746,9 +745,7 @@ protectedAccess:
     End Sub
 
 	''' <summary>
-	''' The output buffer is twice the input size, because each UTF-8 byte produces at most one
-	''' UTF-16 unit of 2 bytes. For example, 5 input bytes get a 10-byte buffer. An empty array
-	''' fails on src(0).
+	''' The UTF-8 bytes are converted to UTF-16 (UCS-2) with System.Text.Encoding.
 	''' </summary>
 	Private Function UTF8ToString(ByRef src() As Byte) As String
 		Dim srcLen As Integer
@@ -757,7 +754,9 @@ protectedAccess:
 		dstLen = srcLen * 2
 		Dim dst(dstLen - 1) As Byte
         Dim r As Integer
-		r = ConvertINetString(0, CP_UTF8, CP_UCS2LE, src(0), srcLen, dst(0), dstLen)
+		dst = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, System.Text.Encoding.Unicode, src, 0, srcLen)
+		dstLen = dst.Length
+		r = S_OK
 		If r = S_OK Then
 			ReDim Preserve dst(dstLen - 1)
 			UTF8ToString = System.Text.Encoding.Unicode.GetString(dst)
@@ -772,13 +771,14 @@ protectedAccess:
 		Dim srcLen As Integer
 		srcLen = UBound(unicodeData) + 1
 		Dim dstLen As Integer
-		' The output buffer is three bytes per UTF-16 unit, the most UTF-8 needs for one unit. For
-		' example, "abc" gets a 9-byte buffer.
+		' The UTF-16 (UCS-2) bytes are converted to UTF-8 with System.Text.Encoding.
 		dstLen = Len(str_Renamed) * 3
         Dim dst(dstLen - 1) As Byte
         Dim utf8Data() As Byte
         Dim r As Integer
-		r = ConvertINetString(0, CP_UCS2LE, CP_UTF8, unicodeData(0), srcLen, dst(0), dstLen)
+		dst = System.Text.Encoding.Convert(System.Text.Encoding.Unicode, System.Text.Encoding.UTF8, unicodeData, 0, srcLen)
+		dstLen = dst.Length
+		r = S_OK
 		If r = S_OK Then
 			ReDim Preserve dst(dstLen - 1)
 			ReDim utf8Data(dstLen - 1)

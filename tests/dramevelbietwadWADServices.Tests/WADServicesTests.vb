@@ -1,0 +1,172 @@
+Imports System.IO
+Imports System.Xml
+Imports dramevel.bi.et.common
+Imports dramevel.bi.et.common.BExXMLServices
+Imports dramevel.bi.et.Communication
+Imports dramevel.bi.et.wad.WADServices
+Imports dramevel.bi.et.wad.wadconst
+Imports Xunit
+
+Public Class WADServicesTests
+  Private Const cBI As String = "http://xml.sap.com/2005/01/bi/wad/bisp"
+  Private Shared ReadOnly sMD As String = Path.Combine(Path.GetDirectoryName(GetType(WADServicesTests).Assembly.Location), "MD") & Path.DirectorySeparatorChar
+
+  ''' <summary>The metadata folder installed with the programs (out/MD).</summary>
+  Shared Sub New()
+    WADDirectories.SetMetadataURN(sMD)
+    WADcMetadata.Init(Nothing)
+  End Sub
+
+  Private Class Template
+    Implements IWebTemplate
+    Public ReadOnly Property IncludeTemplateSources() As IDictionary Implements IWebTemplate.IncludeTemplateSources
+      Get
+        Return Nothing
+      End Get
+    End Property
+  End Class
+
+  Private Shared Function Item(ByVal iParams As String) As XmlElement
+    Dim lDoc As New BExXMLDoc()
+    lDoc.LoadXml("<bi:item xmlns:bi='" & cBI & "' type='CHART_ITEM' name='C1'>" & iParams & "</bi:item>")
+    Return lDoc.DocumentElement
+  End Function
+
+  Private Shared Function Names(ByVal iNode As XmlElement) As String
+    Dim lNames As New List(Of String)
+    For Each lChild As XmlElement In iNode.ChildNodes
+      lNames.Add(lChild.GetAttribute("name") & "=" & lChild.GetAttribute("value"))
+    Next
+    Return String.Join(",", lNames.ToArray())
+  End Function
+
+  <Fact>
+  Public Sub OverlayTakesEarlierValuesOnlyWhereTargetHasNone()
+    Dim lTarget As XmlElement = Item("<bi:param name='WIDTH' value='%NV%'/><bi:param name='TITLE' value='mine'/>")
+    Dim lEarlier As XmlElement = Item("<bi:param name='WIDTH' value='300'/><bi:param name='TITLE' value='theirs'/><bi:param name='HEIGHT' value='200'/>")
+    WADsParameterOverride.OverlayParameterSet(lTarget, lEarlier)
+    Assert.Equal("HEIGHT=200,WIDTH=300,TITLE=mine", Names(lTarget))
+  End Sub
+
+  <Fact>
+  Public Sub CleanseRemovesOverlayHelpers()
+    Dim lSet As XmlElement = Item("<bi:param name='WIDTH' value='%NV%' prevvalue='300'/>" &
+      "<bi:param name='TITLE' value='x' prevvalue='y' prevvaluedescription='d' sampleline='true'><bi:prevvalue/></bi:param>")
+    WADsPrepareParameterSet.CleanseParameterSet(lSet)
+    Assert.Equal("TITLE=x", Names(lSet))
+    Assert.Equal(2, lSet.FirstChild.Attributes.Count)
+    Assert.False(lSet.FirstChild.HasChildNodes)
+  End Sub
+
+  <Fact>
+  Public Sub ArrangeOrdersParametersLikeTheReference()
+    Dim lSet As XmlElement = Item("<bi:param name='TITLE' value='c'/><bi:param name='HEIGHT' value='2'/><bi:param name='WIDTH' value='1'/>")
+    Dim lReference As XmlElement = Item("<bi:param name='WIDTH'/><bi:param name='HEIGHT'/><bi:param name='TITLE'/>")
+    WADsPrepareParameterSet.ArrangeParameterSet(lSet, WADsPrepareParameterSet.EnumParameterSortOrder.SortedFull, lReference)
+    Assert.Equal("WIDTH=1,HEIGHT=2,TITLE=c", Names(lSet))
+  End Sub
+
+  <Fact>
+  Public Sub ArrangeDocumentOrdersItemParametersByMetadata()
+    Dim lDoc As New BExXMLDoc()
+    lDoc.LoadXml("<bi:bisp xmlns:bi='" & cBI & "'><bi:item type='CHART_ITEM' name='C1'><bi:param name='TITLE' value='t'/>" &
+                 "<bi:param name='WIDTH' value='9'/><bi:param name='DATA_PROVIDER_REF' value='DP_1'/></bi:item></bi:bisp>")
+    WADsPrepareParameterSet.ArrangeDocument(lDoc, New Template())
+    Assert.Equal("DATA_PROVIDER_REF=DP_1,WIDTH=9,TITLE=t", Names(CType(lDoc.DocumentElement.FirstChild, XmlElement)))
+    Assert.False(lDoc.MassUpdateInProgress)
+  End Sub
+
+  <Fact>
+  Public Sub ItemTreesFollowTheSortOrder()
+    Dim lGrouped As XmlElement = WADsMDItemMetaDataParameter.GetMDItemTree("CHART_ITEM", WADsPrepareParameterSet.EnumParameterSortOrder.Grouped)
+    Assert.Equal("PGR_DATA_BINDING", CType(lGrouped.FirstChild, XmlElement).GetAttribute("GROUPNAME"))
+    Assert.Equal("DATA_PROVIDER_REF=", Names(CType(lGrouped.FirstChild, XmlElement)))
+    Dim lFull As XmlElement = WADsMDItemMetaDataParameter.GetMDItemTree("CHART_ITEM", WADsPrepareParameterSet.EnumParameterSortOrder.GroupedFull)
+    Assert.Equal("LEGEND_POSITION=E", Names(CType(lFull.SelectSingleNode("*/*[@name='LEGEND_TYPE']"), XmlElement)))
+    Dim lByName As XmlElement = WADsMDItemMetaDataParameter.GetMDItemTree("CHART_ITEM", WADsPrepareParameterSet.EnumParameterSortOrder.Alphabetic)
+    Assert.Equal("CHART_CUSTOMIZING", CType(lByName.FirstChild, XmlElement).GetAttribute("name"))
+  End Sub
+
+  <Fact>
+  Public Sub MetadataParametersAndItemsAreDescribed()
+    Assert.True(WADcMDParam.isAtomicParameter("WIDTH"))
+    Assert.True(WADcMDParam.isChoiceParameter("LEGEND_TYPE"))
+    Assert.False(WADcMDParam.isCollectionParameter("UNKNOWN"))
+    Assert.Equal(WADcMDParam.ENUMTypeName.INT, WADcMDParam.getMDParam("WIDTH", "CHART_ITEM").DisplayType)
+    Assert.Equal(WADcMDParam.ENUMTypeName.DD, WADcMDParam.getMDParam("DATA_PROVIDER_REF", "CHART_ITEM").DisplayType)
+    Assert.True(WADcMDParam.getMDParam("DATA_PROVIDER_REF", "CHART_ITEM").MANDATORY)
+    Assert.True(WADsMDItemMetaDataParameter.IsDataproviderBoundItem("CHART_ITEM"))
+    Assert.False(WADsMDItemMetaDataParameter.IsDataproviderBoundItem("QUERY_VIEW_DATA_PROVIDER"))
+    Assert.True(WADsMDItemMetaDataParameter.GetMDItem("CHART_ITEM").hasWidth)
+    Assert.Equal("Chart", WADsMDItemMetaDataParameter.MDItemText("CHART_ITEM"))
+  End Sub
+
+  <Fact>
+  Public Sub KeyValuesAreFoundByKeyThroughTheDropDownInterface()
+    Dim lSet As New WADKeyValueSet("F4:X")
+    lSet.Add(1, 1, "F4:X", "A", "Alpha", "Alpha", False, Date.Now, "LI", False)
+    lSet.Add(2, 2, "F4:X", "%NV%", "%NV%", "%NV%", False, Date.Now, "LI", False)
+    Assert.Equal("Alpha", WADKeyValueSet.GetValueKey(lSet, "A").getText())
+    Assert.Equal(dramevel.bi.et.wad.GlobalConst.cNOVALUEFixText, WADKeyValueSet.GetValueKey(lSet, "%NV%").getText())
+    Assert.Null(WADKeyValueSet.GetValueKey(lSet, "B"))
+  End Sub
+
+  <Fact>
+  Public Sub ValueHelpAsksTheServerAndReadsItsRows()
+    Dim lHandler As RRXWS.WEBPUBGETVHHandler =
+      Sub(aux, obj, itemParam, xpath, ByRef mode, ByRef messages, ByRef result, ByRef subrc, ByRef tParams, ByRef tF4, ByRef tHtml, ByRef tMessages, ByRef status)
+        result = "<result><valuehelp key='DP_1' text='Sales " & itemParam.PARAMNAME & "'/><m:value key='DP_2' text='Costs'/></result>"
+        messages = ""
+        subrc = 0
+      End Sub
+    CommunicationFactory.RRXWS.WEBPUBGETVH = lHandler
+    Try
+      Dim lAux As New BExXMLDoc()
+      lAux.LoadXml("<bi:bisp xmlns:bi='" & cBI & "'/>")
+      Dim lObj As New BExXMLDoc()
+      lObj.LoadXml("<bi:item xmlns:bi='" & cBI & "' type='CHART_ITEM'/>")
+      Dim lItemParam As New RRXWS.RSZWMD_X_ITEMPARAM With {.PARAMNAME = "DATA_PROVIDER_REF"}
+      Dim lResult As WADKeyValueSet = WADF4HelpProvider.GetValueHelps(New RRXWS.RSWEBPUB_T_PARAMETER, lItemParam, lAux, lObj, "", New RRXWS.RSWEBPUB_T_ATR_F4, New WADKeyValueSet("F4:DP"))
+      Assert.Equal("Sales DATA_PROVIDER_REF", WADKeyValueSet.GetValueKey(lResult, "DP_1").getText())
+      Assert.Equal("Costs", WADKeyValueSet.GetValueKey(lResult, "DP_2").getText())
+    Finally
+      CommunicationFactory.RRXWS.WEBPUBGETVH = Nothing
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub ServerMessagesAreConvertedForDisplay()
+    Dim lMessages As New RRXWS.BICS_PROV_T_MESSAGE
+    lMessages.Add(New RRXWS.BICS_PROV_MESSAGE With {.MSGTY = "W", .MSGID = "BRAIN", .MSGNO = "007", .TEXT = "Query &1 changed", .MSGV1 = "Q1", .CONTEXT_ID = 4})
+    Dim lConverted = WADRFCMessageDisplay.ConvertRRXWSMessagesToRZX2Messages(lMessages)
+    Assert.Equal(1, lConverted.Count)
+    Assert.Equal("W 007 BRAIN Q1 4", lConverted(0).MSGTY & " " & lConverted(0).MSGNO & " " & lConverted(0).MSGID & " " & lConverted(0).MSGV1 & " " & lConverted(0).CONTEXT_ID)
+    Assert.Equal(0, WADRFCMessageDisplay.processRFCResult(New RZX2.BICS_PROV_T_MESSAGE, 0, "", "X"))
+  End Sub
+
+  <Fact>
+  Public Sub TemplateIsUpdatedByEachVersionRule()
+    Dim lDir As String = Path.Combine(Path.GetTempPath(), "wadmd_" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+    Assert.NotNull(Resources.MDXDOC.DocumentElement)
+    WADDirectories.SetMetadataURN(lDir)
+    Dim lRules As String = BExFileServices.ResolveFilename(WADDirectories.WADMDLANG & "TRANSFORM\RULES\")
+    Directory.CreateDirectory(lRules)
+    For i As Integer = 0 To 1
+      File.WriteAllText(lRules & "TemplateUpdate_" & i & "_" & (i + 1) & ".xsl",
+        "<xsl:stylesheet version='1.0' xmlns:xsl='http://www.w3.org/1999/XSL/Transform'>" &
+        "<xsl:template match='/*'><xsl:copy><xsl:copy-of select='@*|node()'/><step n='" & i & "'/></xsl:copy></xsl:template></xsl:stylesheet>")
+    Next
+    Dim lConnection As New BExSAPConnection With {.ServerVersion = "70012/0000"}
+    lConnection.CustomProperties("WAD_OBJ_VERSION") = "2"
+    CommunicationFactory.Connect(lConnection)
+    Try
+      Dim lDoc As New BExXMLDoc()
+      lDoc.LoadXml("<template/>")
+      Assert.True(WADVersionServices.PerformUpdateTransformationIfNecessary(lDoc, 701203000))
+      Assert.Equal("<template><step n=""0"" /><step n=""1"" /></template>", lDoc.OuterXml)
+    Finally
+      CommunicationFactory.Disconnect()
+      WADDirectories.SetMetadataURN(sMD)
+    End Try
+  End Sub
+End Class
