@@ -88,9 +88,7 @@ namespace dramevel.nw.nwbc.desktopagent.commands
 
             xml += "\t <NwbcDA:params>\n";
             xml += "\t   <NwbcDA:param name=\"IsAccessibilityMode\">";
-            // The value written under IsAccessibilityMode is read from IsBasicAuthentification, so
-            // both params always carry the same value.
-            xml += EncodingTools.EncodeForXml(loginData.IsBasicAuthentification);
+            xml += EncodingTools.EncodeForXml(loginData.IsAccessibilityMode);
             xml += "</NwbcDA:param>\n";
             xml += "\t </NwbcDA:params>\n";
 

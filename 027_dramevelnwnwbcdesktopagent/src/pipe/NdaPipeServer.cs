@@ -24,8 +24,7 @@ namespace dramevel.nw.nwbc.desktopagent.pipe
 	{
 		private NdaPipeHandlerCollection _pipeHandler;
 
-		[DllImport("browserutil.dll", EntryPoint = "CreateNamedPipeMaxInstancesRestrictedW", CharSet = CharSet.Unicode, SetLastError = true, CallingConvention = CallingConvention.StdCall)]
-		private static extern SafeFileHandle CreateNamedPipeMaxInstancesRestrictedW(string lpName);
+		private static SafeFileHandle CreateNamedPipeMaxInstancesRestrictedW(string lpName) => NamedPipeInterop.CreateNamedPipe(lpName, NamedPipeInterop.PIPE_UNLIMITED_INSTANCES);
 
 		public delegate void ShellCmdReceivedHandler(ShellCmd msg);
 		public event ShellCmdReceivedHandler ShellCmdReceived;

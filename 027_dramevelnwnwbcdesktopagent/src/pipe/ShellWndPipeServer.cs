@@ -21,8 +21,7 @@ namespace dramevel.nw.nwbc.desktopagent.pipe
 	{
 		private Thread		_readerThread;
 
-		[DllImport("browserutil.dll", EntryPoint = "CreateNamedPipeRestrictedW", CharSet = CharSet.Unicode, SetLastError = true, CallingConvention = CallingConvention.StdCall)]
-		private static extern SafeFileHandle CreateNamedPipeRestrictedW(string lpName);
+		private static SafeFileHandle CreateNamedPipeRestrictedW(string lpName) => NamedPipeInterop.CreateNamedPipe(lpName, 1);
 
 		public delegate void NdaCmdReceivedHandler(NdaCmd msg);
 		public event NdaCmdReceivedHandler NdaCmdReceived;

@@ -51,6 +51,22 @@ namespace dramevel.nw.nwbc.desktopagent.utils
             return val.ToString();
         }
 
+        /// <summary>
+        /// Other enums (data types, states, configuration ids, trace levels) travel by member name.
+        /// </summary>
+        public static string EncodeForXml(System.Enum val)
+        {
+            return val.ToString();
+        }
+
+        /// <summary>
+        /// A configuration value of any type: booleans as 1/0, anything else as its invariant text.
+        /// </summary>
+        public static string EncodeConfigValueForXml(object value)
+        {
+            return value is bool ? EncodeForXml((bool)value) : EncodeForXml(System.Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+        }
+
         public static string DecodeUrl(string url)
         {
             return ConvertUtils.UrlDecode(url);

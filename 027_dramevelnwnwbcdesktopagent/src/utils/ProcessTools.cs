@@ -1,6 +1,7 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using System.Reflection;
 using dramevel.nw.nwbc.util.trace;
 
@@ -10,12 +11,41 @@ namespace dramevel.nw.nwbc.desktopagent.utils
     {
 
         public const String ProcessName = "NwbcDesktopAgent";
+        public const String DESKTOP_AGENT_NAME = ProcessName;
 
         public static bool CheckIfAProcessIsRunning(String processname)
         {
 	        // Matches by name without the ".exe" extension, for example ProcessName, and counts
 	        // processes in any session.
-	        return Process.GetProcessesByName(processname).Length > 0;
+	        return GetProcessesByName(processname).Length > 0;
+        }
+
+        /// <summary>
+        /// Under Mono a program runs as a mono process, so there it is also found as the mono process whose
+        /// command line runs <c>processname.exe</c>.
+        /// </summary>
+        private static Process[] GetProcessesByName(String processname)
+        {
+            Process[] processes = Process.GetProcessesByName(processname);
+            if (processes.Length > 0 || Type.GetType("Mono.Runtime") == null)
+            {
+                return processes;
+            }
+            return Process.GetProcessesByName("mono-sgen").Concat(Process.GetProcessesByName("mono"))
+                          .Where(p => RunsProgram(p.Id, processname + ".exe")).ToArray();
+        }
+
+        private static bool RunsProgram(int pid, String exeName)
+        {
+            try
+            {
+                String program = File.ReadAllText("/proc/" + pid + "/cmdline").Split('\0').FirstOrDefault(arg => arg.EndsWith(".exe"));
+                return program != null && Path.GetFileName(program) == exeName;
+            }
+            catch (Exception)
+            {
+                return false;
+            }
         }
 
         public static int GetCurrentProcessId()
@@ -27,7 +57,7 @@ namespace dramevel.nw.nwbc.desktopagent.utils
         public static int GetProcessId(String processname)
         {
 	        int pid = -1;
-	        Process[] allProcessesWithDesiredName = Process.GetProcessesByName(processname);
+	        Process[] allProcessesWithDesiredName = GetProcessesByName(processname);
 	        // Returns a PID only when exactly one process matches; none or several both give -1.
 	        if (allProcessesWithDesiredName.Length == 1)
 	        {
@@ -62,10 +92,9 @@ namespace dramevel.nw.nwbc.desktopagent.utils
 	        {
 		        try
 		        {
-			        // Started by bare file name with UseShellExecute off, so it is resolved from
-			        // the application directory, the current directory or PATH rather than from
-			        // GetExePath.
-			        ProcessStartInfo definition = new ProcessStartInfo(ProcessName + ".exe");
+			        // Started from the folder of this assembly (GetExePath), with UseShellExecute
+			        // off: Mono does not look up a bare file name in the application directory.
+			        ProcessStartInfo definition = new ProcessStartInfo(GetExePath());
 			        definition.UseShellExecute = false;
 			        definition.CreateNoWindow = true;
 			        Process nda = Process.Start(definition);

@@ -42,19 +42,7 @@ namespace dramevel.nw.nwbc.urlhandler.Implementation
 
             if (list.Count > 1)
             {
-                var window = new SelectClientWindow(type);
-                window.Closed += (e, h) =>
-                {
-                    if (window.InstallationFolder != null)
-                    {
-                        StartNewClient(argument, window.InstallationFolder);
-                    }
-                };
-
-                var app = new Application();
-
-                window.Show();
-                app.Run(window);
+                ShowSelectionWindow(argument, type);
             }
             else
             {
@@ -62,6 +50,27 @@ namespace dramevel.nw.nwbc.urlhandler.Implementation
                 string directory = Directory.GetParent(path).FullName;
                 StartNewClient(argument, directory);
             }
+        }
+
+        /// <summary>
+        /// The WPF window lives in its own method: a runtime without WPF fails only when this one runs, not the
+        /// other branches of the caller.
+        /// </summary>
+        private static void ShowSelectionWindow(string argument, HandlerType type)
+        {
+            var window = new SelectClientWindow(type);
+            window.Closed += (e, h) =>
+            {
+                if (window.InstallationFolder != null)
+                {
+                    StartNewClient(argument, window.InstallationFolder);
+                }
+            };
+
+            var app = new Application();
+
+            window.Show();
+            app.Run(window);
         }
 
         protected static void StartNewClient(string argument, string folder)

@@ -8,7 +8,7 @@ namespace dramevel.nw.nwbc.util.win32
     /// (user32); where the system lacks them (Mono on Linux) a call throws DllNotFoundException, except for the
     /// wrappers documented as no-ops there.
     /// </summary>
-    public static class Native
+    public static partial class Native
     {
         public const int WM_COPYDATA = 0x004A;
 

@@ -69,7 +69,7 @@ namespace dramevel.nw.nwbc.model.api.runtime
             set => _url = value;
         }
 
-        public virtual string SystemId => GetSysParamValue("SystemId");
+        public virtual string SystemId { get => GetSysParamValue("SystemId"); set => SetSysParamValue("SystemId", value); }
 
         public virtual string CurrentUser => GetSysParamValue("User");
 

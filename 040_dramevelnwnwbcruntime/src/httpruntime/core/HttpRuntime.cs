@@ -1,0 +1,72 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using dramevel.nw.nwbc.config;
+using dramevel.nw.nwbc.config.ServiceLandscape;
+using dramevel.nw.nwbc.model.api.runtime;
+using dramevel.nw.nwbc.nwbcruntime.core;
+using dramevel.nw.nwbc.runtime.api.ui;
+using dramevel.nw.nwbc.util;
+using dramevel.nw.nwbc.util.trace;
+
+namespace dramevel.nw.nwbc.httpruntime.core
+{
+    /// <summary>The runtime of the HTTP systems (ABAP, portal, Fiori) of the landscape.</summary>
+    public class HttpRuntime : Runtime
+    {
+        public static readonly HttpRuntime INSTANCE = new HttpRuntime();
+
+        private List<Connection> _connections;
+
+        /// <summary>Whether menus show the technical names of their entries next to the texts.</summary>
+        public static bool ShowTechnicalNames { get; set; }
+
+        /// <summary>The host's callbacks; a logon asks it for its logon screen.</summary>
+        public IUiCallback UiCallback { get; set; }
+
+        public override string Name => "HttpRuntime";
+
+        public override List<Connection> Connections => _connections ?? (_connections = LoadConnections());
+
+        public override List<Connection> LoadConnections()
+        {
+            using (new Footprint())
+            {
+                var connections = new List<Connection>();
+                foreach (LandscapeService service in Landscape.Instance.Services)
+                {
+                    if (service is LandscapeServiceFiori || (service is LandscapeServiceNwbc && service.ServiceType == LandscapeServiceType.NWBC))
+                    {
+                        connections.Add(new NwbcConnection(this, service));
+                    }
+                }
+
+                Log.Verbose("It was loaded: " + connections.Count + " connections");
+                return connections;
+            }
+        }
+
+        /// <summary>Builds the connections from the landscape again; connections that are logged on stay.</summary>
+        public void Reload()
+        {
+            List<Connection> online = _connections?.Where(c => c.Status.State == ConnectionState.Online).ToList() ?? new List<Connection>();
+            _connections = LoadConnections()
+                .Where(c => online.All(o => o.LandscapeService?.GUID != c.LandscapeService?.GUID))
+                .Concat(online)
+                .ToList();
+        }
+
+        /// <summary>The HTTP connection whose URL the given URL starts with (the longest such URL).</summary>
+        public Connection FindSubConnectionByUrl(string url)
+        {
+            if (!url.IsSet())
+            {
+                return null;
+            }
+
+            return Connections.Where(c => c.Url.IsSet() && url.StartsWith(c.Url.TrimEnd('/'), StringComparison.OrdinalIgnoreCase))
+                .OrderByDescending(c => c.Url.Length)
+                .FirstOrDefault();
+        }
+    }
+}

@@ -1,0 +1,153 @@
+using System;
+using System.Threading.Tasks;
+using dramevel.nw.nwbc.config.ServiceLandscape;
+using dramevel.nw.nwbc.httpruntime.core;
+using dramevel.nw.nwbc.httpruntime.login.api;
+using dramevel.nw.nwbc.httpruntime.login.data;
+using dramevel.nw.nwbc.model.api;
+using dramevel.nw.nwbc.model.api.runtime;
+using dramevel.nw.nwbc.runtime.implementation;
+using dramevel.nw.nwbc.util;
+using dramevel.nw.nwbc.util.trace;
+
+namespace dramevel.nw.nwbc.nwbcruntime.core
+{
+    /// <summary>
+    /// A connection to an HTTP system of the landscape. Connecting checks that the system answers, then runs the
+    /// logon in the host's logon screen and keeps what it found out (<see cref="LoginData"/>).
+    /// </summary>
+    public class NwbcConnection : HttpConnection
+    {
+        public NwbcConnection(HttpRuntime runtime, LandscapeService service) : base(service.Name, runtime, service)
+        {
+            if (service is LandscapeServiceFiori)
+            {
+                Type = ConnectionType.FIORI;
+            }
+        }
+
+        /// <summary>The data of the last successful logon; null before one.</summary>
+        public LoginData LoginData { get; private set; }
+
+        public override async Task Connect(SncSsoLogonMode sncssoMode, CanvasWindowId windowId)
+        {
+            using (new Footprint(null, "connection=", Name))
+            {
+                if (Status.State == ConnectionState.Online)
+                {
+                    return;
+                }
+
+                SncNoSso = sncssoMode == SncSsoLogonMode.SncNoSso;
+                if (!Uri.IsWellFormedUriString(Url, UriKind.Absolute))
+                {
+                    throw new LogonUnsuccessfulException(this, LogonState.ConnectionUnreachable, "Invalid URL: " + Url);
+                }
+
+                SetStatus(ConnectionState.Logon);
+                try
+                {
+                    WebUtil.ResponseData response = await WebUtil.SendHttpRequestAsync(Url, this, timeout: 30000);
+                    if ((int)response.StatusCode >= 500)
+                    {
+                        throw new LogonUnsuccessfulException(this, LogonState.ConnectionUnreachable, Url + ": HTTP " + (int)response.StatusCode);
+                    }
+                }
+                catch (System.Net.WebException e)
+                {
+                    SetStatus(ConnectionState.DISCONNECTED);
+                    throw new LogonUnsuccessfulException(this, LogonState.ConnectionUnreachable, e.Message);
+                }
+                catch (LogonUnsuccessfulException)
+                {
+                    SetStatus(ConnectionState.DISCONNECTED);
+                    throw;
+                }
+
+                Task<bool> logon = Logon();
+                bool success = await logon;
+                FireUICallBackLogonFinished(windowId, logon);
+                if (!success)
+                {
+                    throw new LogonUnsuccessfulException(this, LogonState.Cancelled, "Logon to " + Name + " was cancelled.");
+                }
+            }
+        }
+
+        /// <summary>Runs the logon in the host's logon screen; true when the user got logged on.</summary>
+        private Task<bool> Logon()
+        {
+            ILoginUi loginUi = (Runtime as HttpRuntime)?.UiCallback?.GetLoginUi(this);
+            if (loginUi == null)
+            {
+                SetStatus(ConnectionState.DISCONNECTED);
+                throw new LogonUnsuccessfulException(this, LogonState.Failed, "The program has no logon screen for " + Name);
+            }
+
+            var result = new TaskCompletionSource<bool>();
+            loginUi.CreateBrowser();
+            ILoginControl control = loginUi.GetLoginControl();
+            control.OnLoggedIn += (sender, e) =>
+            {
+                LoginData = control.LoginData as LoginData;
+                if (LoginData != null)
+                {
+                    Client = LoginData.Client ?? Client;
+                    Language = LoginData.LoginLanguage ?? Language;
+                    SetSysParamValue("User", LoginData.LoginUser);
+                }
+
+                SetStatus(ConnectionState.Online);
+                result.TrySetResult(true);
+                loginUi.Close();
+            };
+            loginUi.OnLoginEnded += (sender, e) =>
+            {
+                if (!control.IsLoggedIn)
+                {
+                    SetStatus(ConnectionState.DISCONNECTED);
+                    result.TrySetResult(false);
+                }
+            };
+            control.Logon(new LoginData
+            {
+                Connection = this,
+                ConnectionName = Name,
+                ConnectionUrl = Url,
+                Client = Client,
+                LoginLanguage = Language,
+                LoginUser = CurrentUser,
+            });
+            loginUi.Show();
+            return result.Task;
+        }
+
+        /// <summary>Makes a node's URL absolute against the connection's URL.</summary>
+        public override bool Resolve(ref NavigationContext context)
+        {
+            Node node = context?.Node;
+            if (node == null || !node.Url.IsSet())
+            {
+                return false;
+            }
+
+            if (node is MutableNode mutable && !Uri.IsWellFormedUriString(node.Url, UriKind.Absolute) && Url.IsSet())
+            {
+                mutable.Url = new Uri(new Uri(Url), node.Url).ToString();
+            }
+
+            context.IsResolved = true;
+            return true;
+        }
+
+        public override void ReloadNavigationTree()
+        {
+        }
+
+        public override string RequestTagInfo(string programName, string screenNumber) =>
+            throw new NotSupportedException("The system " + Name + " offers no tag service.");
+
+        public override string RequestExtIntConversion(string queryString, string fieldsXml) =>
+            throw new NotSupportedException("The system " + Name + " offers no conversion service.");
+    }
+}

@@ -1,0 +1,33 @@
+using dramevel.nw.nwbc.httpruntime.login.api;
+using dramevel.nw.nwbc.model.api.runtime;
+using dramevel.nw.nwbc.runtime.implementation;
+
+namespace dramevel.nw.nwbc.runtime.api.ui
+{
+    /// <summary>
+    /// What the runtime asks of the program that hosts it (the shell or the desktop agent): the runtime registers
+    /// itself, and a logon asks for the screen that shows the back end's logon page (null when the host has none).
+    /// </summary>
+    public interface IUiCallback
+    {
+        void SetRuntime(FederatedRuntime federatedRuntime);
+
+        ILoginUi GetLoginUi(Connection connection);
+    }
+}
+
+namespace dramevel.nw.nwbc.runtime.api.ui
+{
+    /// <summary>
+    /// The further callbacks a shell offers (the desktop agent has none of them): the runtime tells it when a
+    /// logon finished, shows the busy cursor while it logs on, and hands the logon data on to the desktop agent.
+    /// </summary>
+    public interface IShellUiCallback : IUiCallback
+    {
+        void StartupFinished(model.api.runtime.Connection connection, string error);
+
+        void SetBusyCursor(bool b);
+
+        void NdaSetLoginData(object loginData);
+    }
+}
