@@ -26,6 +26,9 @@ namespace dramevel.nw.nwbc.model.api.runtime
 
         public ConnectionState State { get; }
 
+        /// <summary>Why the state was reached (for example the reason a logon was cancelled).</summary>
+        public string Details { get; set; }
+
         public static ConnectionStatus Default(ConnectionState state) => new ConnectionStatus(state);
 
         public override string ToString() => State.ToString();

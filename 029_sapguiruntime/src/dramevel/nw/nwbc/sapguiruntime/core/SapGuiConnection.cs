@@ -139,6 +139,8 @@ namespace dramevel.nw.nwbc.sapguiruntime.core
         public string ServiceName =>
             (LandscapeService is LandscapeServiceSapGui serviceSapGui ? serviceSapGui.Name : null);
 
+        public bool SncNoSso => LandscapeService is LandscapeServiceSapGui serviceSapGui && serviceSapGui.SncNoSso;
+
         public ISapGuiLoginData SapGuiLoginData => _loginData;
         
         public override Task Connect(CanvasWindowId windowId)

@@ -161,6 +161,7 @@ namespace dramevel.nw.nwbc.sapguiruntime.core
 
             LandscapeServiceSapGui tempService = new LandscapeServiceSapGui()
             {
+                SystemID = sapShortcut.SystemId,
                 User = sapShortcut.User,
                 Client = sapShortcut.Client,
                 Language = sapShortcut.Language

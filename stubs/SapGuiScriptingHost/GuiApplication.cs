@@ -1,0 +1,265 @@
+// Stand-in for the GUI scripting host (an outside COM server). The GUI wrapper creates it by its ProgId
+// and drives it late-bound, as it would drive the real one. It keeps connections and sessions in memory:
+// a connection is opened from a landscape entry's name or from a connection string, a shortcut file opens
+// a connection and a session at once, and each session has a status bar. There is no back-end: a session
+// shows the transaction it was told to start, and leaving a transaction returns to the empty start screen.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Runtime.InteropServices;
+
+namespace SapGuiScriptingHost
+{
+    [ProgId("Sapgui.ScriptingHost")]
+    [ComVisible(true)]
+    public class GuiApplication
+    {
+        private int _lastConnection;
+
+        public List<GuiConnection> Connections { get; } = new List<GuiConnection>();
+
+        public string Version => "8.0";
+
+        /// <summary>Opens a connection to the landscape entry of that name.</summary>
+        public GuiConnection OpenConnection(string description, bool sync = true)
+        {
+            if (string.IsNullOrEmpty(description))
+            {
+                throw new ArgumentException("No connection entry given", nameof(description));
+            }
+            return AddConnection(description, null);
+        }
+
+        /// <summary>Opens a connection from a connection string such as "/H/host/S/3200".</summary>
+        public GuiConnection OpenConnectionByConnectionString(string connectString, bool sync = true)
+        {
+            if (string.IsNullOrEmpty(connectString) || !connectString.StartsWith("/"))
+            {
+                throw new ArgumentException("Invalid connection string: " + connectString, nameof(connectString));
+            }
+            return AddConnection(null, connectString);
+        }
+
+        /// <summary>
+        /// Starts a shortcut file (an ini file with [System] Name/Client/GuiParm, [User] Name/Language and
+        /// [Function] Command) and returns its session.
+        /// </summary>
+        public GuiSession StartShortcut(string path)
+        {
+            if (!File.Exists(path))
+            {
+                throw new FileNotFoundException("Shortcut not found", path);
+            }
+            var values = ReadIni(path);
+            string Get(string key) => values.TryGetValue(key, out string v) ? v : "";
+            string guiParm = Get("System.GuiParm");
+            GuiConnection connection = guiParm.StartsWith("/") ? AddConnection(Get("System.Description"), guiParm) : AddConnection(Get("System.Description"), null);
+            connection.SystemName = Get("System.Name");
+            GuiSession session = connection.Sessions[0];
+            session.Logon(Get("System.Client"), Get("User.Name"), Get("User.Language"));
+            if (Get("Function.Command").Length > 0)
+            {
+                session.StartTransaction(Get("Function.Command"));
+            }
+            return session;
+        }
+
+        private GuiConnection AddConnection(string description, string connectString)
+        {
+            var connection = new GuiConnection(this, "con[" + _lastConnection++ + "]", description, connectString);
+            Connections.Add(connection);
+            return connection;
+        }
+
+        private static Dictionary<string, string> ReadIni(string path)
+        {
+            var values = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+            string section = "";
+            foreach (string raw in File.ReadAllLines(path))
+            {
+                string line = raw.Trim();
+                if (line.StartsWith("[") && line.EndsWith("]"))
+                {
+                    section = line.Substring(1, line.Length - 2);
+                }
+                else if (line.Contains("="))
+                {
+                    int i = line.IndexOf('=');
+                    values[section + "." + line.Substring(0, i).Trim()] = line.Substring(i + 1).Trim();
+                }
+            }
+            return values;
+        }
+    }
+
+    public class GuiConnection
+    {
+        private readonly GuiApplication _application;
+        private int _lastSession;
+
+        internal GuiConnection(GuiApplication application, string id, string description, string connectString)
+        {
+            _application = application;
+            Id = id;
+            Description = description ?? "";
+            ConnectionString = connectString ?? "";
+            // A new connection comes with its first session, on the logon screen.
+            CreateSession();
+        }
+
+        public string Id { get; }
+
+        public string Description { get; }
+
+        public string ConnectionString { get; }
+
+        public string SystemName { get; set; } = "";
+
+        public List<GuiSession> Sessions { get; } = new List<GuiSession>();
+
+        public GuiSession CreateSession()
+        {
+            var session = new GuiSession(this, Id + "/ses[" + _lastSession++ + "]");
+            Sessions.Add(session);
+            return session;
+        }
+
+        public void CloseConnection()
+        {
+            foreach (GuiSession session in Sessions.ToArray())
+            {
+                session.CloseSession();
+            }
+            _application.Connections.Remove(this);
+        }
+
+        internal void Remove(GuiSession session)
+        {
+            Sessions.Remove(session);
+        }
+    }
+
+    public class GuiSessionInfo
+    {
+        public string SystemName { get; set; } = "";
+        public string Client { get; set; } = "";
+        public string User { get; set; } = "";
+        public string Language { get; set; } = "";
+        public string Transaction { get; set; } = "S000";
+        public string Program { get; set; } = "SAPMSYST";
+        public int ScreenNumber { get; set; } = 40;
+        public int ResponseTime { get; set; }
+        public int InterpretationTime { get; set; }
+        public int RoundTrips { get; set; }
+        public int Flushes { get; set; }
+    }
+
+    public class GuiStatusbar
+    {
+        public string Text { get; internal set; } = "";
+
+        /// <summary>"" (none), "S" success, "W" warning, "E" error.</summary>
+        public string MessageType { get; internal set; } = "";
+    }
+
+    public class GuiSession
+    {
+        private readonly GuiConnection _connection;
+
+        internal GuiSession(GuiConnection connection, string id)
+        {
+            _connection = connection;
+            Id = id;
+            Info.SystemName = connection.SystemName;
+        }
+
+        public string Id { get; }
+
+        public GuiSessionInfo Info { get; } = new GuiSessionInfo();
+
+        public GuiStatusbar Statusbar { get; } = new GuiStatusbar();
+
+        public string Title => Info.Transaction == "S000" ? "Start" : Info.Transaction;
+
+        public bool IsClosed { get; private set; }
+
+        public void Logon(string client, string user, string language)
+        {
+            Info.SystemName = _connection.SystemName;
+            Info.Client = client ?? "";
+            Info.User = user ?? "";
+            Info.Language = language ?? "";
+            Info.Transaction = "SESSION_MANAGER";
+            Info.Program = "SAPLSMTR_NAVIGATION";
+            Info.ScreenNumber = 100;
+            Roundtrip("", "");
+        }
+
+        public void StartTransaction(string transaction)
+        {
+            if (string.IsNullOrEmpty(transaction))
+            {
+                Roundtrip("E", "No transaction given");
+                return;
+            }
+            Info.Transaction = transaction.ToUpperInvariant();
+            Info.Program = "SAPL" + Info.Transaction;
+            Info.ScreenNumber = 1000;
+            Roundtrip("", "");
+        }
+
+        /// <summary>Back to the empty start screen.</summary>
+        public void EndTransaction()
+        {
+            Info.Transaction = "S000";
+            Info.Program = "SAPMSYST";
+            Info.ScreenNumber = 40;
+            Roundtrip("", "");
+        }
+
+        /// <summary>An OK code: "/nXYZ" (or "/oXYZ") starts XYZ, "/n" ends the transaction; anything else is unknown.</summary>
+        public void SendCommand(string command)
+        {
+            string c = command ?? "";
+            if (c.Equals("/n", StringComparison.OrdinalIgnoreCase))
+            {
+                EndTransaction();
+            }
+            else if (c.StartsWith("/n", StringComparison.OrdinalIgnoreCase) || c.StartsWith("/o", StringComparison.OrdinalIgnoreCase))
+            {
+                StartTransaction(c.Substring(2));
+            }
+            else
+            {
+                Roundtrip("E", "Function code " + c + " is not possible");
+            }
+        }
+
+        /// <summary>A function key; 3 (back), 12 (cancel) and 15 (exit) leave the transaction.</summary>
+        public void SendVKey(int key)
+        {
+            if (key == 3 || key == 12 || key == 15)
+            {
+                EndTransaction();
+            }
+            else
+            {
+                Roundtrip("", "");
+            }
+        }
+
+        public void CloseSession()
+        {
+            IsClosed = true;
+            _connection.Remove(this);
+        }
+
+        private void Roundtrip(string type, string text)
+        {
+            Info.RoundTrips++;
+            Info.Flushes++;
+            Statusbar.MessageType = type;
+            Statusbar.Text = text;
+        }
+    }
+}

@@ -1,0 +1,162 @@
+using System;
+using System.IO;
+using System.Windows.Forms;
+using dramevel.nw.nwbc.sapgui_com.api;
+using Xunit;
+
+namespace NwbcSapGuiCom.Tests
+{
+    /// <summary>Each test starts its own environment over the scripting host stand-in and shuts it down.</summary>
+    public class SapguiEnvironmentTests : IDisposable
+    {
+        private const string AbcUrl = "http://host1:8000/sap/bc/gui/sap/its/webgui?sap-client=100&sap-language=EN&sap-system=ABC&~transaction=*SU01%20P1=X";
+
+        public SapguiEnvironmentTests()
+        {
+            SapguiEnvironment.Create(null, SapguiUrl.Theme.Default, 1.0, null, null, null);
+        }
+
+        public void Dispose()
+        {
+            SapguiEnvironment.INSTANCE?.DoShutdown("test end");
+        }
+
+        private static SapguiSession Open(string url, string user = "DEV")
+        {
+            var session = new SapguiSession("");
+            var p = new SapguiEnvironment.CreateSessionParameter { Url = new SapguiUrl(url), User = user, Client = "100", Language = "EN" };
+            SapguiEnvironment.CreateSession(p, session, null);
+            return session;
+        }
+
+        [Fact]
+        public void OpensASessionThroughTheScriptingHost()
+        {
+            Assert.Equal(SapguiEnvironment.WinguiProblem.OK, SapguiEnvironment.INSTANCE.WinguiUsage);
+
+            SapguiSession session = Open(AbcUrl);
+            Assert.True(SapguiEnvironment.NeedToStartTransaction(session.SessionId));
+            SapguiEnvironment.TryToNavigateInNewBackendSession(session.SessionId);
+
+            Assert.True(SapguiEnvironment.IsSapguiRunning);
+            Assert.Equal("SU01", session.CurrentTransaction);
+            Assert.Equal("host1", session.CurrentHost);
+            Assert.Equal("100", session.StatusBarInfo.Client);
+            Assert.Equal("DEV", session.StatusBarInfo.User);
+            Assert.False(SapguiEnvironment.NeedToStartTransaction(session.SessionId));
+
+            SapguiEnvironment.DestroySession(session.SessionId);
+            Assert.Equal(StateT.DESTROYED, session.State);
+            Assert.False(SapguiEnvironment.SendOkCode(session.SessionId, "/nSM50"));
+        }
+
+        /// <summary>The shell's side: host controls are made in the parent control and disposed on request.</summary>
+        private class Shell : ISapguiSessionService
+        {
+            public SapguiWrapper Disposed;
+
+            public SapguiSession GetNewSession(IntPtr hWndMainFrame) => new SapguiSession("");
+            public SapguiSession GetNewWaitingSession() => new SapguiSession("");
+            public void HideWrapper(SapguiWrapper wrapper, IntPtr wrapperHandle) { }
+            public void DisposeWrapper(SapguiWrapper wrapper) => Disposed = wrapper;
+
+            public SapguiWrapper CreateWrapper(Control parent)
+            {
+                var wrapper = new SapguiWrapper();
+                parent.Controls.Add(wrapper);
+                return wrapper;
+            }
+        }
+
+        [Fact]
+        public void ASessionWithAParentIsShownInAHostControl()
+        {
+            SapguiEnvironment.INSTANCE.DoShutdown("restart with a shell");
+            var shell = new Shell();
+            SapguiEnvironment.Create(null, SapguiUrl.Theme.Default, 1.0, shell, null, null);
+            var parent = new Control();
+            var session = new SapguiSession("tab1");
+
+            SapguiEnvironment.CreateSession(new SapguiEnvironment.CreateSessionParameter { Url = new SapguiUrl(AbcUrl), ParentWindow = parent }, session, null);
+            var wrapper = (SapguiWrapper)parent.Controls[0];
+            SapguiEnvironment.DestroySession("tab1");
+
+            Assert.Equal("tab1", wrapper.SessionId);
+            Assert.Equal(wrapper.Handle, session.MainFrameWindowHandle);
+            Assert.Same(wrapper, shell.Disposed);
+        }
+
+        [Fact]
+        public void StartsAShortcutFile()
+        {
+            string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".sap");
+            File.WriteAllText(path, "[System]\nName=XYZ\nClient=300\nGuiParm=/H/host2/S/3200\n[User]\nName=BOB\nLanguage=DE\n[Function]\nCommand=VA01\n");
+            var session = new SapguiSession("s1");
+
+            SapguiEnvironment.StartSapShortcut(path, null, session);
+            File.Delete(path);
+
+            Assert.Equal("VA01", session.CurrentTransaction);
+            Assert.Equal("300", session.CurrentClient);
+            Assert.Equal(1, SapguiEnvironment.INSTANCE.GetSessionCount("XYZ", "300", "BOB", "DE", null));
+        }
+
+        [Fact]
+        public void ParsesGuiUrls()
+        {
+            var url = new SapguiUrl(AbcUrl);
+
+            Assert.Equal("SU01", url.Transaction);
+            Assert.Equal("ABC", url.SystemId);
+            Assert.Equal("100", url.Client);
+            Assert.Equal("EN", url.Language);
+            Assert.Null(url.User);
+            Assert.Null(new SapguiUrl("not a url").Transaction);
+        }
+
+        [Fact]
+        public void CommandsAreReportedAsRoundTrips()
+        {
+            SapguiSession session = Open(AbcUrl);
+
+            Assert.True(SapguiEnvironment.SendOkCode(session.SessionId, "/nSM50"));
+            Assert.Equal("SM50", session.CurrentTransaction);
+            Assert.Null(session.CurrentSessionMessage);
+
+            SapguiEnvironment.SendOkCode(session.SessionId, "XYZ");
+            Assert.Equal("E", session.CurrentSessionMessage.Type);
+
+            SapguiEnvironment.SendBackKeys(session.SessionId);
+            Assert.Equal(StateT.BACK_KEY_PENDING, session.State);
+            Assert.Equal("S000", session.CurrentTransaction);
+            Assert.Equal(0x28, session.CurrentScreenNo);
+        }
+
+        [Fact]
+        public void ASessionThatCannotBeOpenedIsReportedFailed()
+        {
+            SapguiSession session = Open("relative/url");
+
+            Assert.Equal(StateT.DESTROYED, session.State);
+            Assert.Equal("E", session.CurrentSessionMessage.Type);
+            Assert.False(SapguiEnvironment.IsSapguiRunning);
+        }
+
+        [Fact]
+        public void OneSessionPerSystemClientAndUserIsCachedAndReused()
+        {
+            SapguiSession first = Open(AbcUrl);
+            SapguiSession second = Open(AbcUrl);
+            Assert.Equal(2, SapguiEnvironment.INSTANCE.GetSessionCount("ABC", "100", "DEV", "EN", null));
+            Assert.Equal(0, SapguiEnvironment.INSTANCE.GetSessionCount("ABC", "100", "DEV", "EN", new RfcDestinationDetails { Client = "200" }));
+
+            Assert.True(first.AddSessionToCacheIfNecessary());
+            Assert.False(second.AddSessionToCacheIfNecessary());
+            Assert.Equal(1, SapguiEnvironment.INSTANCE.GetSessionCount("ABC", "100", "DEV", "EN", null));
+            Assert.Equal("DEV", SapguiEnvironment.INSTANCE.GetUserForReusableSessions("ABC", "100", "EN"));
+
+            SapguiSession reused = Open(AbcUrl, user: "");
+            Assert.Equal(first.SessionId, reused.SessionId);
+        }
+    }
+}
