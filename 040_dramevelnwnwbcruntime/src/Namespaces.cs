@@ -14,6 +14,13 @@ namespace dramevel.nw.nwbc.runtime.api.pipe
     }
 }
 
+namespace dramevel.nw.nwbc.runtime.api.ui
+{
+    internal static class UiNamespace
+    {
+    }
+}
+
 namespace dramevel.nw.nwbc.httpruntime
 {
     internal static class HttpRuntimeNamespace

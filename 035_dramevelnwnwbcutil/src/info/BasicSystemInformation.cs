@@ -6,7 +6,7 @@ namespace dramevel.nw.nwbc.util.info
     /// <summary>
     /// Facts about the running program and machine. The shell extends it with its own facts.
     /// </summary>
-    public class BasicSystemInformation
+    public partial class BasicSystemInformation
     {
         protected BasicSystemInformation()
         {

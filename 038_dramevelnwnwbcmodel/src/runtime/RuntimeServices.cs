@@ -43,7 +43,7 @@ namespace dramevel.nw.nwbc.model.runtime
     /// The services of the runtime layer the shell's views use. The runtime sets them when it starts; until
     /// then they are null.
     /// </summary>
-    public static class RuntimeServices
+    public static partial class RuntimeServices
     {
         public static IConnectionsService Connections { get; set; }
 

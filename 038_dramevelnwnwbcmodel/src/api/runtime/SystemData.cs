@@ -23,7 +23,7 @@ namespace dramevel.nw.nwbc.model.api.runtime
     }
 
     /// <summary>The tag of a field of a GUI screen: where it is (program, screen, script id) and what it shows.</summary>
-    public class SapGuiTagData
+    public partial class SapGuiTagData
     {
         public string TagId { get; set; }
 

@@ -5,7 +5,7 @@ using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.config.ServiceLandscape;
 using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.nwbcruntime.core;
-using dramevel.nw.nwbc.runtime.api.ui;
+using dramevel.nw.nwbc.runtime.implementation;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
 

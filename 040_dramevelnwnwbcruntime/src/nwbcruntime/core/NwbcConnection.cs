@@ -47,10 +47,13 @@ namespace dramevel.nw.nwbc.nwbcruntime.core
                 SetStatus(ConnectionState.Logon);
                 try
                 {
-                    WebUtil.ResponseData response = await WebUtil.SendHttpRequestAsync(Url, this, timeout: 30000);
-                    if ((int)response.StatusCode >= 500)
+                    // Checked on the calling thread, so the logon screen below is made on it too (the host's UI thread).
+                    using (WebUtil.ResponseData response = WebUtil.SendHttpRequest(Url, this, timeout: 30000))
                     {
-                        throw new LogonUnsuccessfulException(this, LogonState.ConnectionUnreachable, Url + ": HTTP " + (int)response.StatusCode);
+                        if ((int)response.StatusCode >= 500)
+                        {
+                            throw new LogonUnsuccessfulException(this, LogonState.ConnectionUnreachable, Url + ": HTTP " + (int)response.StatusCode);
+                        }
                     }
                 }
                 catch (System.Net.WebException e)
@@ -65,7 +68,8 @@ namespace dramevel.nw.nwbc.nwbcruntime.core
                 }
 
                 Task<bool> logon = Logon();
-                bool success = await logon;
+                // Not resumed on the calling thread: a caller may block it waiting for the logon.
+                bool success = await logon.ConfigureAwait(false);
                 FireUICallBackLogonFinished(windowId, logon);
                 if (!success)
                 {

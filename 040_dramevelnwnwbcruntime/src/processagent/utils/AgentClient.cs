@@ -55,7 +55,6 @@ namespace dramevel.nw.nwbc.processagent.utils
     /// </summary>
     public class AgentClient : PipeBase
     {
-        private const string NS = "NwbcPA";
         private readonly IClientListener _listener;
         private readonly object _writeLock = new object();
 
@@ -64,11 +63,11 @@ namespace dramevel.nw.nwbc.processagent.utils
             _listener = listener;
         }
 
-        public event EventHandler CommuncationChannelReady;
+        public event Action CommuncationChannelReady;
 
-        public event EventHandler CommunicationChannelClosed;
+        public event Action CommunicationChannelClosed;
 
-        public event EventHandler CommunicationChannelFaulted;
+        public event Action CommunicationChannelFaulted;
 
         /// <summary>Connects to the agent of the process; false when it has no pipe (yet).</summary>
         public bool OpenChannel(int processId)
@@ -83,7 +82,7 @@ namespace dramevel.nw.nwbc.processagent.utils
             int mode = NamedPipeInterop.PIPE_READMODE_MESSAGE;
             NamedPipeInterop.SetNamedPipeHandleState(_hPipe, ref mode, IntPtr.Zero, IntPtr.Zero);
             new Thread(ReadLoop) { IsBackground = true, Name = "ProcessAgentClient" }.Start();
-            CommuncationChannelReady?.Invoke(this, EventArgs.Empty);
+            CommuncationChannelReady?.Invoke();
             return true;
         }
 
@@ -92,7 +91,7 @@ namespace dramevel.nw.nwbc.processagent.utils
             if (IsPipeOpen())
             {
                 ClosePipe();
-                CommunicationChannelClosed?.Invoke(this, EventArgs.Empty);
+                CommunicationChannelClosed?.Invoke();
             }
         }
 
@@ -121,18 +120,21 @@ namespace dramevel.nw.nwbc.processagent.utils
 
         public void ClearFilesOnExit(DataSource dataSource) => Send("ClearFilesOnExit", "dataSource", dataSource.ToString());
 
+        /// <summary>A command with its parameters, its elements prefixed with the program's pipe namespace prefix.</summary>
         private static string BuildMessage(string command, params string[] nameValues)
         {
+            string p = Config.XML_NS.IsSet() ? Config.XML_NS + ":" : "";
+            string ns = p.Length > 0 ? " xmlns:" + Config.XML_NS + "=\"http://www.w3.org/2001/XMLSchema\"" : "";
             var xml = new StringBuilder();
-            xml.Append("<?xml version=\"1.0\" encoding=\"UTF-16\" ?>\n<").Append(NS).Append(":Command name=\"").Append(ConvertUtils.EncodeForXml(command))
-                .Append("\" xmlns:").Append(NS).Append("=\"http://www.w3.org/2001/XMLSchema\"><").Append(NS).Append(":params>");
+            xml.Append("<?xml version=\"1.0\" encoding=\"UTF-16\" ?>\n<").Append(p).Append("Command name=\"").Append(ConvertUtils.EncodeForXml(command))
+                .Append('"').Append(ns).Append("><").Append(p).Append("params>");
             for (int i = 0; i + 1 < nameValues.Length; i += 2)
             {
-                xml.Append('<').Append(NS).Append(":param name=\"").Append(ConvertUtils.EncodeForXml(nameValues[i])).Append("\">")
-                    .Append(ConvertUtils.EncodeForXml(nameValues[i + 1] ?? "")).Append("</").Append(NS).Append(":param>");
+                xml.Append('<').Append(p).Append("param name=\"").Append(ConvertUtils.EncodeForXml(nameValues[i])).Append("\">")
+                    .Append(ConvertUtils.EncodeForXml(nameValues[i + 1] ?? "")).Append("</").Append(p).Append("param>");
             }
 
-            return xml.Append("</").Append(NS).Append(":params></").Append(NS).Append(":Command>").ToString();
+            return xml.Append("</").Append(p).Append("params></").Append(p).Append("Command>").ToString();
         }
 
         private void Send(string command, params string[] nameValues)
@@ -156,7 +158,7 @@ namespace dramevel.nw.nwbc.processagent.utils
             {
                 Log.LogException(e, "Process agent channel failed on " + command);
                 ClosePipe();
-                CommunicationChannelFaulted?.Invoke(this, EventArgs.Empty);
+                CommunicationChannelFaulted?.Invoke();
             }
         }
 
@@ -176,7 +178,7 @@ namespace dramevel.nw.nwbc.processagent.utils
             catch (Exception e) when (e is Win32Exception || e is IOException || e is ObjectDisposedException)
             {
                 Log.Debug("Process agent channel closed: " + e.Message);
-                CommunicationChannelClosed?.Invoke(this, EventArgs.Empty);
+                CommunicationChannelClosed?.Invoke();
             }
         }
 

@@ -13,7 +13,6 @@ using dramevel.nw.nwbc.nwbcruntime.core;
 using dramevel.nw.nwbc.remoting.implementation;
 using ConnectionType = dramevel.nw.nwbc.model.api.runtime.ConnectionType;
 using dramevel.nw.nwbc.runtime.implementation.history;
-using dramevel.nw.nwbc.runtime.api.ui;
 using dramevel.nw.nwbc.sapguiruntime.core;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
@@ -25,7 +24,7 @@ namespace dramevel.nw.nwbc.runtime.implementation
     /// answers for all their connections, built from the landscape. It activates (logs on to) a connection and
     /// keeps the one the program works with.
     /// </summary>
-    public class FederatedRuntime : IConnectionsService, INodesService
+    public class FederatedRuntime : IConnectionsService, INodesService, IRuntimeContentService
     {
         public static FederatedRuntime INSTANCE;
 
@@ -40,6 +39,7 @@ namespace dramevel.nw.nwbc.runtime.implementation
             _runtimes = new List<Runtime> { HttpRuntime.INSTANCE, SapGuiRuntime.Instance };
             RuntimeServices.Connections = this;
             RuntimeServices.Nodes = this;
+            RuntimeServices.RuntimeContent = this;
             uiCallback?.SetRuntime(this);
         }
 
@@ -107,6 +107,10 @@ namespace dramevel.nw.nwbc.runtime.implementation
         Node INodesService.EasyAccessPageNode => null;
 
         Task<Node> INodesService.FindNodeById(string id) => Task.FromResult(GetNavigationNode(id, true));
+
+        IList<object> IRuntimeContentService.GetRecentsLru() => RecentsManager.GetRecentsLru().Cast<object>().ToList();
+
+        IList<object> IRuntimeContentService.GetRecentsMfu() => RecentsManager.GetRecentsMfu().Cast<object>().ToList();
 
         /// <summary>The connections that are logged on.</summary>
         public List<Connection> ActiveConnections => Connections.Where(IsOnline).ToList();
@@ -208,8 +212,8 @@ namespace dramevel.nw.nwbc.runtime.implementation
         }
 
         /// <summary>
-        /// The node a sap-nwbc:// link opens on the connection: a transaction node for a transaction, an object-based
-        /// navigation node for OBN, else a node of the path on the link's server. A link for an application window opens
+        /// The node a sap-nwbc:// link opens on the connection: a transaction node (on the link's system) for a
+        /// transaction, an object-based navigation node for OBN, else a node of the path on the link's server. A link for an application window opens
         /// in a new window.
         /// </summary>
         public Node ResolveNavigationUrl(Connection connection, SapNwbcUrl sapNwbcUrl)
@@ -220,7 +224,7 @@ namespace dramevel.nw.nwbc.runtime.implementation
             switch (sapNwbcUrl.TargetType)
             {
                 case TargetType.Transaction:
-                    node = new httpruntime.navigation.core.AbapTransactionNode(connection, sapNwbcUrl.R3Transaction, url);
+                    node = new httpruntime.navigation.core.AbapTransactionNode(connection, sapNwbcUrl.R3Transaction, server?.ToString());
                     break;
                 case TargetType.OBN:
                     node = new httpruntime.navigation.core.ObnNode(connection, sapNwbcUrl.ServerRelativePath, "OBN:" + sapNwbcUrl.ServerRelativePath, url);
@@ -234,6 +238,13 @@ namespace dramevel.nw.nwbc.runtime.implementation
             node.Change.NavigationMode = sapNwbcUrl.OpenAppWindow ? LsapiNavMode.NewWindow : LsapiNavMode.Standard;
             return node;
         }
+
+        /// <summary>Reads the description of a search provider a page announced, in the background.</summary>
+        public Task ResolveDynamicOpenSearchServicesInBackground(httpruntime.services.OpenSearchProvider provider) =>
+            httpruntime.services.DynamicOpenSearchProvider.ResolveInBackground(provider);
+
+        /// <summary>Forgets the search providers pages announced.</summary>
+        public void ResetSearchProviders() => httpruntime.services.DynamicOpenSearchProvider.Reset();
 
         public Connection FindOrCreateConnectionForSapShortcut(SapGuiRuntime runtime, SapShortcut shortcut) =>
             runtime.FindOrCreateTemporaryConnection(shortcut).GetAwaiter().GetResult();

@@ -1,8 +1,7 @@
 using dramevel.nw.nwbc.httpruntime.login.api;
 using dramevel.nw.nwbc.model.api.runtime;
-using dramevel.nw.nwbc.runtime.implementation;
 
-namespace dramevel.nw.nwbc.runtime.api.ui
+namespace dramevel.nw.nwbc.runtime.implementation
 {
     /// <summary>
     /// What the runtime asks of the program that hosts it (the shell or the desktop agent): the runtime registers
@@ -16,7 +15,7 @@ namespace dramevel.nw.nwbc.runtime.api.ui
     }
 }
 
-namespace dramevel.nw.nwbc.runtime.api.ui
+namespace dramevel.nw.nwbc.runtime.implementation
 {
     /// <summary>
     /// The further callbacks a shell offers (the desktop agent has none of them): the runtime tells it when a

@@ -120,6 +120,9 @@ namespace dramevel.nw.nwbc.runtime.implementation
             UnusableReason = reason;
         }
 
+        /// <summary>The session (canvas) whose page reaches this object.</summary>
+        public uiutil.api.Session Session { get; set; }
+
         /// <summary>The console object the page's script writes to.</summary>
         public object console { get; protected set; }
 

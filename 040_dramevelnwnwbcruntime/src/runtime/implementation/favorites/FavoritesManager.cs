@@ -13,7 +13,7 @@ namespace dramevel.nw.nwbc.runtime.implementation.favorites
     /// The user's favourites: a tree of folders under one root, with a folder for favourites of the systems'
     /// menus and one for web pages, kept in an XML file.
     /// </summary>
-    public class FavoritesManager
+    public partial class FavoritesManager
     {
         private static FavoritesManager _instance;
 
