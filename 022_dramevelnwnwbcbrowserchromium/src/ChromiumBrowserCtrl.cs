@@ -167,7 +167,7 @@ namespace dramevel.nw.nwbc.browser.chromium
             // Default security settings; CreateNewBrowserControl replaces them with the ones a
             // target URL requires.
             SecuritySettings.Instance.InitBrowserSettings(_browserCef.BrowserSettings);
-            _accessibilityState = Settings.ForceRendererAccessibility;
+            _accessibilityState = (CefState)Settings.ForceRendererAccessibility;
 
         }
 
@@ -246,15 +246,10 @@ namespace dramevel.nw.nwbc.browser.chromium
             _requestHandler.CertificateError += CertificateError;
             _requestHandler.RendererTerminated += OnRendererTerminated;
             _browserCef.RequestHandler = _requestHandler;
-            _keyboardHandler = new KeyboardHandler();
-            _keyboardHandler.InternalShowDevTools += InternalShowDevTools;
-            _keyboardHandler.UserZoomLevelChange += OnUserZoomLevelChange;
-            _keyboardHandler.UserRefresh += OnUserRefresh;
-            _keyboardHandler.UserNewWindow += OnUserNewWindow;
-            _keyboardHandler.OnKeyGesture += OnKeyGesture;
-            _keyboardHandler.UserSysKeyUp += OnUserSysKeyUp;
-            _keyboardHandler.KeyEvent += OnKeyEvent;
-            _browserCef.KeyboardHandler = _keyboardHandler;
+            if (WpfInputAvailable)
+            {
+                RegisterKeyboardHandler();
+            }
             _downloadHandler = new DownloadHandler();
             _downloadHandler.BeforeDownload += BeforeDownload;
             _downloadHandler.DownloadUpdated += DownloadUpdated;
@@ -307,14 +302,10 @@ namespace dramevel.nw.nwbc.browser.chromium
             _requestHandler.CertificateError -= CertificateError;
             _requestHandler.RendererTerminated -= OnRendererTerminated;
             _browserCef.RequestHandler = null;
-            _keyboardHandler.InternalShowDevTools -= InternalShowDevTools;
-            _keyboardHandler.UserZoomLevelChange -= OnUserZoomLevelChange;
-            _keyboardHandler.UserRefresh -= OnUserRefresh;
-            _keyboardHandler.UserNewWindow -= OnUserNewWindow;
-            _keyboardHandler.OnKeyGesture -= OnKeyGesture;
-            _keyboardHandler.UserSysKeyUp -= OnUserSysKeyUp;
-            _keyboardHandler.KeyEvent -= OnKeyEvent;
-            _browserCef.KeyboardHandler = null;
+            if (WpfInputAvailable)
+            {
+                UnregisterKeyboardHandler();
+            }
             _downloadHandler.BeforeDownload -= BeforeDownload;
             _downloadHandler.DownloadUpdated -= DownloadUpdated;
             _browserCef.DownloadHandler = null;
@@ -332,6 +323,37 @@ namespace dramevel.nw.nwbc.browser.chromium
             _browserCef.IsBrowserInitializedChanged -= BrowserCefOnIsBrowserInitializedChanged;
 
             _browserCef.HandleCreated -= OnBrowserHandleCreated;
+        }
+
+        /// <summary>
+        /// The keyboard handler works with WPF's input types (PresentationCore); where they are missing (Mono) the
+        /// browser runs without it, so the methods naming them are never compiled there.
+        /// </summary>
+        private static readonly bool WpfInputAvailable = Type.GetType("System.Windows.Input.KeyGesture, PresentationCore, Version=4.0.0.0, Culture=neutral, PublicKeyToken=31bf3856ad364e35") != null;
+
+        private void RegisterKeyboardHandler()
+        {
+            _keyboardHandler = new KeyboardHandler();
+            _keyboardHandler.InternalShowDevTools += InternalShowDevTools;
+            _keyboardHandler.UserZoomLevelChange += OnUserZoomLevelChange;
+            _keyboardHandler.UserRefresh += OnUserRefresh;
+            _keyboardHandler.UserNewWindow += OnUserNewWindow;
+            _keyboardHandler.OnKeyGesture += OnKeyGesture;
+            _keyboardHandler.UserSysKeyUp += OnUserSysKeyUp;
+            _keyboardHandler.KeyEvent += OnKeyEvent;
+            _browserCef.KeyboardHandler = _keyboardHandler;
+        }
+
+        private void UnregisterKeyboardHandler()
+        {
+            _keyboardHandler.InternalShowDevTools -= InternalShowDevTools;
+            _keyboardHandler.UserZoomLevelChange -= OnUserZoomLevelChange;
+            _keyboardHandler.UserRefresh -= OnUserRefresh;
+            _keyboardHandler.UserNewWindow -= OnUserNewWindow;
+            _keyboardHandler.OnKeyGesture -= OnKeyGesture;
+            _keyboardHandler.UserSysKeyUp -= OnUserSysKeyUp;
+            _keyboardHandler.KeyEvent -= OnKeyEvent;
+            _browserCef.KeyboardHandler = null;
         }
 
         #endregion // Event Handler Registration
@@ -1528,7 +1550,7 @@ namespace dramevel.nw.nwbc.browser.chromium
                                                     var zDelta = Native.Hiword(message.WParam.ToInt64());
                                                     // A positive wheel delta zooms in; any other value
                                                     // zooms out.
-                                                    var direction = zDelta > 0 ? ZoomDirection.ZoomIn : ZoomDirection.ZoomOut;
+                                                    var direction = zDelta > 0 ? ZoomDirection.Up : ZoomDirection.Down;
                                                     if (_zoomHandler.GetZoomLevel(direction, out var zoomLevel))
                                                     {
                                                         OpticalZoom = zoomLevel;

@@ -4,7 +4,6 @@ using System.Windows.Data;
 
 using dramevel.nw.nwbc.runtime.implementation;
 using dramevel.nw.nwbc.uiutil.implementation;
-using dramevel.nw.nwbc.model.api.navigation;
 using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.core.implementation.TabbedBrowsing;
 using dramevel.nw.nwbc.config;

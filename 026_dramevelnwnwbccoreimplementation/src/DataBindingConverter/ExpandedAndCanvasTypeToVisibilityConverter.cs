@@ -4,7 +4,6 @@ using System.Windows.Data;
 
 using dramevel.nw.nwbc;
 using dramevel.nw.nwbc.model.api.runtime;
-using dramevel.nw.nwbc.model.api.navigation;
 
 namespace dramevel.nw.nwbc.core.implementation.DataBindingConverter
 {

@@ -3,7 +3,7 @@ using System.Windows.Controls;
 using System.Windows.Documents;
 using System.Windows.Media;
 
-namespace dramevel.nw.nwbc.core.implementation.Focushandling
+namespace dramevel.nw.nwbc.core.implementation.FocusHandling
 {
   /// <summary>
   /// Adorner that draws a focus visual with the given style over an element. It is not hit-testable

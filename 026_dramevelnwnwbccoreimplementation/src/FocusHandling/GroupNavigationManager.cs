@@ -10,7 +10,7 @@ using dramevel.nw.nwbc.core.implementation.TabbedBrowsing;
 using dramevel.nw.nwbc.core.implementation.canvas;
 using dramevel.nw.nwbc.browser.external;
 using dramevel.nw.nwbc.core.implementation.FocusHandling;
-namespace dramevel.nw.nwbc.core.implementation.Focushandling
+namespace dramevel.nw.nwbc.core.implementation.FocusHandling
 {
   /// <summary>
   /// Keeps an ordered ring of navigation groups and moves keyboard focus between them, wrapping at

@@ -1,6 +1,4 @@
 using dramevel.nw.nwbc.core.implementation.MVVM;
-using dramevel.nw.nwbc.html_provider.implementation.util;
-using dramevel.nw.nwbc.translation.api.namedparameter;
 using System;
 using System.Windows;
 using System.Windows.Automation.Peers;

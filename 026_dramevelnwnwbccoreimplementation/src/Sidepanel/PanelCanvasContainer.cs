@@ -13,13 +13,11 @@ using dramevel.nw.nwbc.uiutil.implementation;
 using dramevel.nw.nwbc.core.implementation.canvas;
 using dramevel.nw.nwbc.core.implementation.canvas.browser;
 using dramevel.nw.nwbc.core.implementation.ui;
-using dramevel.nw.nwbc.core.implementation.modelmanager.navigation;
 using dramevel.nw.nwbc.model.api.windowexternal.implementation;
 using dramevel.nw.nwbc.httpruntime.session;
 using dramevel.nw.nwbc.httpruntime.windowexternal.implementation;
 using dramevel.nw.nwbc.httpruntime.windowexternal;
 using dramevel.nw.nwbc.model.api.datacontext;
-using dramevel.nw.nwbc.core.implementation.datacontext;
 
 namespace dramevel.nw.nwbc.core.implementation.Sidepanel
 {

@@ -12,7 +12,6 @@ using dramevel.nw.nwbc.config.ServiceLandscape;
 using dramevel.nw.nwbc.core.implementation.canvas;
 using dramevel.nw.nwbc.core.implementation.DataStructures;
 using dramevel.nw.nwbc.core.implementation.MVVM;
-using dramevel.nw.nwbc.core.implementation.settings;
 using dramevel.nw.nwbc.core.implementation.ui.dialogs;
 using dramevel.nw.nwbc.core.implementation.ui.windows;
 using dramevel.nw.nwbc.core.implementation.util;

@@ -2,33 +2,24 @@ using dramevel.nw.nwbc.config;
 
 using dramevel.nw.nwbc.config.ServiceLandscape;
 
-using dramevel.nw.nwbc.core.implementation.config;
 
 using dramevel.nw.nwbc.config.Web;
 
 using dramevel.nw.nwbc.core.implementation.canvas;
 
-using dramevel.nw.nwbc.core.implementation.ContentControl;
 
-using dramevel.nw.nwbc.core.implementation.HistoryNavigation;
 
-using dramevel.nw.nwbc.core.implementation.HistoryNavigation.HistoryFragment;
 
 using dramevel.nw.nwbc.core.implementation.MVVM;
 
-using dramevel.nw.nwbc.core.implementation.policies;
 
-using dramevel.nw.nwbc.core.implementation.PopUp;
 
-using dramevel.nw.nwbc.core.implementation.ProgressIndicator;
 
-using dramevel.nw.nwbc.core.implementation.Resources;
 
 using dramevel.nw.nwbc.core.implementation.SettingsDialog;
 
 using dramevel.nw.nwbc.core.implementation.ui;
 
-using dramevel.nw.nwbc.core.implementation.ui.Navigation;
 
 using dramevel.nw.nwbc.core.implementation.ui.windows;
 

@@ -2,7 +2,6 @@ using System.Windows;
 
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
-using dramevel.nw.nwbc.model.api.io;
 using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.uiutil.api;
 using dramevel.nw.nwbc.core.implementation.canvas;
@@ -25,6 +24,15 @@ namespace dramevel.nw.nwbc.core.implementation.Sidepanel
         {
             this.IsSidePanel = true;
             return base.AsyncNavigate(navigationContext);
+        }
+
+        // Work-area personalization and help are offered by GUI canvases only, which panels do not hold.
+        public override void PersonalizeWorkArea()
+        {
+        }
+
+        public override void Help()
+        {
         }
 
     }

@@ -1,5 +1,4 @@
 using System;
-using dramevel.nw.nwbc.core.implementation.ContentControl;
 using dramevel.nw.nwbc.core.implementation.MVVM;
 
 namespace dramevel.nw.nwbc.core.implementation.Sidepanel

@@ -21,7 +21,7 @@ using dramevel.nw.nwbc.util.win32;
 
 namespace dramevel.nw.nwbc.core.implementation.Taskbar
 {
-    public class NwbcTaskbar
+    public partial class NwbcTaskbar
     {
         //Stores enabled state of tab preview.
         private static bool _tabPreviewEnabled;

@@ -1,6 +1,6 @@
 using System.Collections.Generic;
 
-namespace dramevel.nw.nwbc.core.implementation.Canvas
+namespace dramevel.nw.nwbc.core.implementation.canvas
 {
     /// <summary>
     /// Describes controls that used this interface allow to navigate forwards and backwards in its content.
@@ -30,16 +30,16 @@ namespace dramevel.nw.nwbc.core.implementation.Canvas
         /// <summary>
         /// To access the backwards history list.
         /// </summary>
-        List<browser.IHistoryEntry> BackwardsHistoryList { get; }
+        List<nwbc.browser.IHistoryEntry> BackwardsHistoryList { get; }
 
         /// <summary>
         /// To access the forwards history list.
         /// </summary>
-        List<browser.IHistoryEntry> ForwardsHistoryList { get; }
+        List<nwbc.browser.IHistoryEntry> ForwardsHistoryList { get; }
 
         /// <summary>
         /// To access the CurrentEntry
         /// </summary>
-        browser.IHistoryEntry CurrentHistoryEntry { get; }
+        nwbc.browser.IHistoryEntry CurrentHistoryEntry { get; }
     }
 }

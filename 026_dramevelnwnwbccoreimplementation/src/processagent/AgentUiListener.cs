@@ -9,7 +9,6 @@ using dramevel.nw.nwbc.core.implementation.TabbedBrowsing;
 using dramevel.nw.nwbc.core.implementation.Taskbar;
 using dramevel.nw.nwbc.core.implementation.ui.windows;
 using dramevel.nw.nwbc.core.implementation.util;
-using dramevel.nw.nwbc.core.implementation.util.extensions;
 using dramevel.nw.nwbc.httpruntime.windowexternal.implementation;
 using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.processagent.contract;
@@ -31,6 +30,7 @@ using Footprint = dramevel.nw.nwbc.util.trace.Footprint;
 using LsapiNavMode = dramevel.nw.nwbc.model.api.runtime.LsapiNavMode;
 using Node = dramevel.nw.nwbc.model.api.runtime.Node;
 using StartupType = dramevel.nw.nwbc.remoting.implementation.StartupType;
+using Task = System.Threading.Tasks.Task;
 
 namespace dramevel.nw.nwbc.core.implementation.processagent;
 

@@ -369,6 +369,33 @@ namespace dramevel.nw.nwbc.core.implementation.runtime
 		}
 
 
+		/// <summary>
+		/// Resolves a launchpad intent (e.g. "#SalesOrder-display") given at startup: the launchpad in the first locked
+		/// (pinned) tab navigates to it, and the launchpad opens the target application.
+		/// </summary>
+		public void ResolveStartupIntent(string intent)
+		{
+			using (new Footprint<Ambits.Runtime>(null, "intent=", intent))
+			{
+				UI.Thread.RunOrBeginRun((a, b) =>
+				{
+					foreach (var canvasWindow in CanvasWindow.OPEN_CanvasWindows)
+					{
+						ShellWindow window = canvasWindow as ShellWindow;
+						TabModel lockedTab = window?.TabbedContainer.ViewModel.Tabs.FirstOrDefault(p => p.TabType == TabType.Locked);
+						Canvas canvas = lockedTab?.FetchCanvasContainer()?.Canvas;
+						if (canvas != null)
+						{
+							string hash = intent.StartsWith("#") ? intent : "#" + intent;
+							canvas.ExecScript("window.location.hash = " + hash.ToJSString() + ";");
+							return;
+						}
+					}
+					Log.Warn("No locked launchpad tab to resolve the intent ", intent);
+				});
+			}
+		}
+
 		internal void StartResponseSecurityCheck()
 		{
 			HttpInterceptor.Instance.HttpInterceptorResponse += OnHttpResponse;

@@ -1,6 +1,5 @@
 using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.config.ServiceLandscape;
-using dramevel.nw.nwbc.core.implementation.session;
 using dramevel.nw.nwbc.fioriruntime.core;
 using dramevel.nw.nwbc.model.landscape;
 using dramevel.nw.nwbc.model.runtime;
@@ -49,11 +48,11 @@ namespace dramevel.nw.nwbc.core.implementation.sapgui
         /// The connection argument decides the branch, while conn is always the currently active
         /// connection; the Fiori checks look at conn, not at the connection passed in.
         /// </summary>
-        internal async Task<ISapGuiSessionParameters> GetSessionParameters(SapguiUrl url, Connection connection, object tag, RfcDestinationDetails rfcDetails, AccSettings pSettings = null)
+        internal async Task<ISapGuiSessionParameters> GetSessionParameters(SapguiUrl url, Connection connection, object tag, RfcDestinationDetails rfcDetails, AccSettings? pSettings = null)
         {
             SapGuiSessionParameters sessionParams = new SapGuiSessionParameters();
             Connection conn = RuntimeServices.Connections.ActiveConnection;
-            AccSettings settings = pSettings == null ? SapguiEnvironment.CurrentAccSettings() : pSettings;
+            AccSettings settings = pSettings == null ? SapguiEnvironment.CurrentAccSettings() : pSettings.Value;
             string language = "";
             string client = "";
             string user = "";

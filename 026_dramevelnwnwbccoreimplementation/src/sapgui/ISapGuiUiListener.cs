@@ -1,4 +1,5 @@
 using dramevel.nw.nwbc.config;
+using ServiceLandscape = dramevel.nw.nwbc.config.ServiceLandscape;
 
 namespace dramevel.nw.nwbc.core.implementation.sapgui
 {

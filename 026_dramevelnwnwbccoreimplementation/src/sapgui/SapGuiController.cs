@@ -9,7 +9,6 @@ using System.Threading;
 using System.Windows;
 using System.Windows.Forms;
 using System.Windows.Interop;
-using Microsoft.Practices.CompositeUI.EventBroker;
 using dramevel.nw.nwbc;
 using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.config.ServiceLandscape;

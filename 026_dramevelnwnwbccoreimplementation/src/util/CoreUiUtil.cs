@@ -22,7 +22,6 @@ using dramevel.nw.nwbc.util.win32;
 using dramevel.nw.nwbc.util.info;
 using DebugContext = dramevel.nw.nwbc.util.DebugContext;
 using dramevel.nw.nwbc.core.implementation;
-using dramevel.nw.nwbc.core.implementation.ui.GroupHeader;
 using dramevel.nw.nwbc.core.implementation.TabbedBrowsing;
 using dramevel.nw.nwbc.runtime.implementation;
 using dramevel.nw.nwbc.translation.api;

@@ -2,7 +2,7 @@ using System.Windows;
 using System.Windows.Automation;
 
 using dramevel.nw.nwbc.util;
-using dramevel.nw.nwbc.util.win32.Native;
+using static dramevel.nw.nwbc.util.win32.Native;
 
 
 namespace dramevel.nw.nwbc.core.implementation.util

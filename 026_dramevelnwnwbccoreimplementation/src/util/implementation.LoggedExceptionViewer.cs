@@ -4,7 +4,7 @@ using System.Windows.Forms;
 using dramevel.nw.nwbc.uiutil.implementation;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
-using dramevel.nw.nwbc.util.win32.Native;
+using static dramevel.nw.nwbc.util.win32.Native;
 
 namespace dramevel.nw.nwbc.core.implementation.util
 {

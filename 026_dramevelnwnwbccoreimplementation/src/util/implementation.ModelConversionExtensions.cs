@@ -1,11 +1,10 @@
 using System.Linq;
 using System.Windows;
 using dramevel.nw.nwbc.core.implementation.canvas;
-using dramevel.nw.nwbc.core.implementation.CanvasToolbar;
-using dramevel.nw.nwbc.core.implementation.model;
 using dramevel.nw.nwbc.core.implementation.Sidepanel;
 using dramevel.nw.nwbc.core.implementation.TabbedBrowsing;
 using dramevel.nw.nwbc.core.implementation.ui.windows;
+using dramevel.nw.nwbc.core.implementation.model;
 using dramevel.nw.nwbc.httpruntime.navigation.core;
 using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.runtime.implementation;

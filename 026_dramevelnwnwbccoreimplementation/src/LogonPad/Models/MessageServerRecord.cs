@@ -2,15 +2,10 @@ using System;
 using System.Linq;
 using System.Windows.Input;
 using dramevel.nw.nwbc.config;
-using dramevel.nw.nwbc.core.api;
-using dramevel.nw.nwbc.core.api.LogonPadLayout;
 using dramevel.nw.nwbc.core.implementation.LogonPad.ViewModels;
-using dramevel.nw.nwbc.core.implementation.Main.ViewModels;
 using dramevel.nw.nwbc.core.implementation.MVVM;
 using dramevel.nw.nwbc.translation.api;
-using dramevel.nw.nwbc.model.api.service;
 using dramevel.nw.nwbc.config.ServiceLandscape;
-using dramevel.nw.nwbc.core.implementation.Common;
 using dramevel.nw.nwbc.core.implementation.LogonPad;
 
 namespace dramevel.nw.nwbc.core.implementation.LogonPad.Models

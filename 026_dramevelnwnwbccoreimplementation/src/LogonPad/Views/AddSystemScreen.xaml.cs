@@ -21,9 +21,6 @@ using dramevel.nw.nwbc.util.trace;
 using dramevel.nw.nwbc.uiutil.api;
 using dramevel.nw.nwbc.util.win32;
 using System.Windows.Interop;
-using dramevel.nw.nwbc.core.implementation.core.settings;
-using FrameworkSettingsID = dramevel.nw.nwbc.core.implementation.core.settings.FrameworkSettingsID;
-using dramevel.nw.nwbc.core.implementation.ui.supplemental;
 using dramevel.nw.nwbc.core.implementation.LogonPad.Models;
 using dramevel.nw.nwbc.core.implementation.canvas;
 

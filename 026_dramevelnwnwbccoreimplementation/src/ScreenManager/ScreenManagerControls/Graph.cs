@@ -5,7 +5,7 @@ using System.Windows.Controls;
 using System.Windows.Media;
 using System.Windows.Media.Animation;
 using dramevel.nw.nwbc.util.trace;
-using dramevel.nw.nwbc.core.implementation.Ambits;
+using static dramevel.nw.nwbc.core.implementation.Ambits;
 using dramevel.nw.nwbc.core.implementation.ScreenManager.ScreenmanagerLogic;
 using dramevel.nw.nwbc.core.implementation.ScreenManager.ScreenManagerData;
 using System.Windows.Threading;

@@ -3,7 +3,6 @@ using System.Windows.Media.Imaging;
 using System.ComponentModel;
 using dramevel.nw.nwbc.core.implementation.util;
 using dramevel.nw.nwbc.uiutil.api;
-using dramevel.nw.nwbc.uiutil.api.util;
 
 namespace dramevel.nw.nwbc.core.implementation.ScreenManager.ScreenManagerData
 {

@@ -1,7 +1,6 @@
 using System.ComponentModel;
 using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.config.ServiceLandscape;
-using dramevel.nw.nwbc.core.boxed;
 using dramevel.nw.nwbc.core.implementation.LogonPad.ViewModels;
 using dramevel.nw.nwbc.core.implementation.SettingsDialog.ValidationRules;
 using dramevel.nw.nwbc.core.implementation.SettingsDialog.Views;

@@ -2,7 +2,6 @@ using System;
 using System.ComponentModel;
 using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.config.ServiceLandscape;
-using dramevel.nw.nwbc.core.boxed;
 using dramevel.nw.nwbc.core.implementation.LogonPad.ViewModels;
 using dramevel.nw.nwbc.core.implementation.SettingsDialog.ValidationRules;
 using dramevel.nw.nwbc.core.implementation.SettingsDialog.Views;

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.config.ServiceLandscape;
-using dramevel.nw.nwbc.core.api;
 using dramevel.nw.nwbc.core.implementation.MVVM;
 using dramevel.nw.nwbc.core.implementation.SettingsDialog.ValidationRules;
 using dramevel.nw.nwbc.core.implementation.ui.controls.speedbar;

@@ -13,7 +13,6 @@ using System.Windows.Threading;
 using System.Windows.Input;
 using dramevel.nw.nwbc.core.implementation;
 using dramevel.nw.nwbc.util.trace;
-using dramevel.nw.nwbc.uiutil.api.ui.utility;
 using dramevel.nw.nwbc.core.implementation.ui.windows;
 using dramevel.nw.nwbc.core.implementation.ui.dialogs;
 using dramevel.nw.nwbc.translation.api;

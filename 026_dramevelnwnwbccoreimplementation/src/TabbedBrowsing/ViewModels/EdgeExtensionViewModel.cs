@@ -5,7 +5,7 @@ using System.Windows;
 using System.Windows.Input;
 using System.Windows.Media.Imaging;
 using dramevel.nw.nwbc.browser;
-using dramevel.nw.nwbc.core.implementation.Canvas.browser;
+using dramevel.nw.nwbc.core.implementation.canvas.browser;
 using dramevel.nw.nwbc.core.implementation.MVVM;
 using dramevel.nw.nwbc.core.implementation.ui.dialogs;
 using dramevel.nw.nwbc.core.implementation.ui.windows;

@@ -1,5 +1,5 @@
 using dramevel.nw.nwbc.browser;
-using dramevel.nw.nwbc.core.implementation.Canvas.browser;
+using dramevel.nw.nwbc.core.implementation.canvas.browser;
 using dramevel.nw.nwbc.core.implementation.MVVM;
 using dramevel.nw.nwbc.translation.api;
 using dramevel.nw.nwbc.uiutil.api;

@@ -4,9 +4,6 @@ using System.Windows;
 using System.Windows.Data;
 using System.Windows.Media;
 using System.Windows.Media.Effects;
-using dramevel.nw.nwbc.core.implementation.Utilities;
-using dramevel.nw.nwbc.core.implementation.View;
-using dramevel.nw.nwbc.core.implementation.View.FrontEnd.SAPGUI;
 using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.uiutil.implementation;
 

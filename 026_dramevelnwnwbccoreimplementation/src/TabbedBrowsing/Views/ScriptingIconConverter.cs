@@ -3,7 +3,6 @@ using System.Globalization;
 using System.Windows;
 using System.Windows.Data;
 using System.Windows.Media.Effects;
-using dramevel.nw.nwbc.core.implementation.Utilities;
 using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.uiutil.implementation;
 

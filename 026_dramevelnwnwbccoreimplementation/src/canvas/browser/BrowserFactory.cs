@@ -7,7 +7,7 @@ using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.util.trace;
 
 
-namespace dramevel.nw.nwbc.core.implementation.Canvas.browser
+namespace dramevel.nw.nwbc.core.implementation.canvas.browser
 {
     /// <summary>
     /// Creates browser controls by looking up IWebBrowserCtrl implementations by lowercase type

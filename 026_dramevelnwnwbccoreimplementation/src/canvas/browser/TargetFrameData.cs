@@ -3,7 +3,6 @@ using System.Windows;
 using dramevel.nw.nwbc.browser;
 using dramevel.nw.nwbc.browser.events;
 using dramevel.nw.nwbc.core.implementation.util;
-using dramevel.nw.nwbc.plugin.api;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
 using Ambits = dramevel.nw.nwbc.util.trace.Ambits;

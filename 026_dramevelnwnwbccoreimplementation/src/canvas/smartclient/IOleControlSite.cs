@@ -1,6 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
-using dramevel.nw.nwbc.util.win32.Native;
+using static dramevel.nw.nwbc.util.win32.Native;
 using System.Windows.Interop;
 
 namespace dramevel.nw.nwbc.core.implementation.canvas.smartclient

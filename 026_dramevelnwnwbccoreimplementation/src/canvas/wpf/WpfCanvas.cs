@@ -125,6 +125,21 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.wpf
             return null;
         }
 
+        // A WPF page has no ActiveX control and no script engine.
+        public override object ActiveX
+        {
+            get { return null; }
+        }
+
+        public override void ExecScript(string script)
+        {
+        }
+
+        public override object ExecScript(object callbackObj, string callbackMethod, object[] args)
+        {
+            return null;
+        }
+
         public class WpfCanvasFactory : CanvasFactory
         {
             /// <summary>

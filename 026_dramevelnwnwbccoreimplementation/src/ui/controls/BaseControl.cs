@@ -5,8 +5,6 @@ using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
 using System.Windows.Input;
 
-using dramevel.nw.nwbc.core.implementation.application;
-using dramevel.nw.nwbc.core.implementation.global;
 using dramevel.nw.nwbc.core.implementation.util;
 using dramevel.nw.nwbc.util;
 

@@ -1,4 +1,3 @@
-using dramevel.nw.nwbc.core.implementation.ui.menu;
 using System.Windows;
 using System.Windows.Automation.Peers;
 using System.Windows.Controls;

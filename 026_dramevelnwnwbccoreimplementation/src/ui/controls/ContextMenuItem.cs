@@ -4,7 +4,6 @@ using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
 
 using dramevel.nw.nwbc.core.implementation.SettingsDialog.ValidationRules;
-using dramevel.nw.nwbc.sapguicom.api.Enumerations;
 using dramevel.nw.nwbc.translation.api;
 
 namespace dramevel.nw.nwbc.core.implementation.ui.controls

@@ -2,7 +2,7 @@ using System.Linq;
 using System.Windows;
 using dramevel.nw.nwbc.core.implementation.ui.controls;
 using dramevel.nw.nwbc.core.implementation.ui.windows;
-using dramevel.nw.nwbc.util.win32.Native;
+using static dramevel.nw.nwbc.util.win32.Native;
 
 namespace dramevel.nw.nwbc.core.implementation.ui.controls
 {

@@ -1,10 +1,8 @@
 using System.Windows;
 using System.Windows.Controls;
-using dramevel.nw.nwbc.core.implementation.app;
-using dramevel.nw.nwbc.util.api.win32;
 using dramevel.nw.nwbc.core.implementation.ui.windows;
 using dramevel.nw.nwbc.util.win32;
-using dramevel.nw.nwbc.util.win32.Native;
+using static dramevel.nw.nwbc.util.win32.Native;
 
 namespace dramevel.nw.nwbc.core.implementation.ui.controls
 {

@@ -1,5 +1,5 @@
 using dramevel.nw.nwbc.browser;
-using dramevel.nw.nwbc.core.implementation.Canvas.browser;
+using dramevel.nw.nwbc.core.implementation.canvas.browser;
 using dramevel.nw.nwbc.core.implementation.canvas;
 using dramevel.nw.nwbc.core.implementation.canvas.browser;
 using dramevel.nw.nwbc.core.implementation.ui.dialogs;

@@ -2,7 +2,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Documents;
 using System.Windows.Input;
-using dramevel.nw.nwbc.core.implementation.ui.behaviors;
 using dramevel.nw.nwbc.uiutil.implementation;
 
 namespace dramevel.nw.nwbc.core.implementation.ui.controls

@@ -1,4 +1,4 @@
-using System;
+﻿using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Diagnostics.CodeAnalysis;
@@ -31,7 +31,6 @@ using dramevel.nw.nwbc.core.implementation.ui.controls.attachedbehaviors;
 using dramevel.nw.nwbc.core.implementation.ui.dialogs;
 using dramevel.nw.nwbc.core.implementation.ui.windows;
 using dramevel.nw.nwbc.core.implementation.util;
-using dramevel.nw.nwbc.core.implementation.util.supportability;
 using dramevel.nw.nwbc.httpruntime.core;
 using dramevel.nw.nwbc.model.api;
 using dramevel.nw.nwbc.model.api.runtime;
@@ -52,6 +51,7 @@ using dramevel.nw.nwbc.util.trace;
 using dramevel.nw.nwbc.util.trace.ambit;
 using dramevel.nw.nwbc.util.win32;
 using Microsoft.Win32;
+using SidePanelViewModel = dramevel.nw.nwbc.core.implementation.Sidepanel.SidePanelViewModel;
 
 namespace dramevel.nw.nwbc.core.implementation.ui.controls
 {

@@ -4,7 +4,6 @@ using System.Windows.Automation.Peers;
 using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
 using System.Windows.Input;
-using dramevel.nw.nwbc.core.implementation.automation;
 
 namespace dramevel.nw.nwbc.core.implementation.ui.controls
 {

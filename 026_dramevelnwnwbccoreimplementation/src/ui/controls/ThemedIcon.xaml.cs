@@ -2,7 +2,6 @@ using System;
 using System.Windows;
 using System.Windows.Controls;
 using dramevel.nw.nwbc.uiutil.implementation;
-using dramevel.nw.nwbc.util.Icon;
 
 namespace dramevel.nw.nwbc.core.implementation.ui.controls
 {

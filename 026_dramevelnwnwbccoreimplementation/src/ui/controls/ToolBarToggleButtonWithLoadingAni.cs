@@ -1,4 +1,3 @@
-using dramevel.nw.nwbc.core.implementation.CDMA;
 using System.Windows;
 using System.Windows.Controls;
 

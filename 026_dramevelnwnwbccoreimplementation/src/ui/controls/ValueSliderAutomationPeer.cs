@@ -1,7 +1,6 @@
 using System;
 using System.Windows;
 using System.Windows.Automation.Peers;
-using dramevel.nw.nwbc.core.implementation.ui.utils;
 using dramevel.nw.nwbc.util.trace;
 
 namespace dramevel.nw.nwbc.core.implementation.ui.controls

@@ -3,7 +3,7 @@ using System.Windows.Controls;
 using System.Windows.Media;
 
 using dramevel.nw.nwbc.core.implementation.ui.windows;
-using dramevel.nw.nwbc.util.win32.Native;
+using static dramevel.nw.nwbc.util.win32.Native;
 
 
 namespace dramevel.nw.nwbc.core.implementation.ui.controls

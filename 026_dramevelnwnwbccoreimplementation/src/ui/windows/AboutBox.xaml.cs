@@ -8,7 +8,6 @@ using dramevel.nw.nwbc.core.implementation.ui.controls;
 using dramevel.nw.nwbc.core.implementation.util;
 using dramevel.nw.nwbc.httpruntime.util;
 using dramevel.nw.nwbc.model.api.runtime;
-using dramevel.nw.nwbc.panelsandtoolbars;
 using dramevel.nw.nwbc.translation.api;
 using dramevel.nw.nwbc.uiutil.api;
 using dramevel.nw.nwbc.uiutil.implementation;

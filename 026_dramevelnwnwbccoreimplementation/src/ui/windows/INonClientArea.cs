@@ -1,7 +1,7 @@
 using System.Windows;
 using System.Windows.Interop;
 
-using dramevel.nw.nwbc.util.win32.Native;
+using static dramevel.nw.nwbc.util.win32.Native;
 
 
 namespace dramevel.nw.nwbc.core.implementation.ui.windows

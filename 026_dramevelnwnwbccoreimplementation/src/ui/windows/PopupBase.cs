@@ -1,5 +1,4 @@
 using dramevel.nw.nwbc.core.implementation.util;
-using dramevel.nw.nwbc.model.settings;
 using System;
 using System.Collections.Generic;
 using System.Windows;

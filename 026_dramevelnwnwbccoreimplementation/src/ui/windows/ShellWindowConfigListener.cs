@@ -1,7 +1,5 @@
-using dramevel.nw.nwbc.core.implementation.ui.canvas;
 using dramevel.nw.nwbc.core.implementation.Taskbar;
 using dramevel.nw.nwbc.config;
-using dramevel.nw.nwbc.util.wall;
 using dramevel.nw.nwbc.uiutil.api;
 
 namespace dramevel.nw.nwbc.core.implementation.ui.windows

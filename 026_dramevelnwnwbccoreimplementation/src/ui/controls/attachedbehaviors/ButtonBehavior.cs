@@ -1,7 +1,7 @@
 using System.Windows.Controls;
 using System.Windows;
 using System.Windows.Automation.Peers;
-using dramevel.nw.nwbc.util.win32.Native;
+using static dramevel.nw.nwbc.util.win32.Native;
 using dramevel.nw.nwbc.uiutil.implementation;
 
 namespace dramevel.nw.nwbc.core.implementation.ui.controls.attachedbehaviors

@@ -40,13 +40,13 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls.attachedbehaviors
             });
             // Size follows the rendered size, so the mask keeps matching the border after a
             // resize.
-            border.SetBinding(HeightProperty, new Binding
+            border.SetBinding(FrameworkElement.HeightProperty, new Binding
             {
                 Mode = BindingMode.OneWay, 
                 Path = new PropertyPath("ActualHeight"), 
                 Source = AssociatedObject
             });
-            border.SetBinding(WidthProperty, new Binding
+            border.SetBinding(FrameworkElement.WidthProperty, new Binding
             {
                 Mode = BindingMode.OneWay, 
                 Path = new PropertyPath("ActualWidth"), 

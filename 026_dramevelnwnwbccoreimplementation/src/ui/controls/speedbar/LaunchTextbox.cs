@@ -1,9 +1,7 @@
 using System;
-using dramevel.nw.nwbc.uiutil.controls;
 using dramevel.nw.nwbc.uiutil.implementation;
 using System.Windows;
 using System.Windows.Media;
-using dramevel.nw.nwbc.core.ui.utils;
 using System.Windows.Controls;
 
 namespace dramevel.nw.nwbc.core.implementation.ui.controls.speedbar
