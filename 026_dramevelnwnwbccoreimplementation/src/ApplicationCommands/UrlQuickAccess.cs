@@ -5,7 +5,7 @@ using dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels;
 using dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels;
 using dramevel.nw.nwbc.core.implementation.util;
 using dramevel.nw.nwbc.fioriruntime.core;
-using dramevel.nw.nwbc.model.node;
+using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.model.runtime;
 using dramevel.nw.nwbc.nwbcruntime.core;
 using dramevel.nw.nwbc.sapguiruntime.core;

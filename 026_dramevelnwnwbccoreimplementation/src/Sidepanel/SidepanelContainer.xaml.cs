@@ -3,7 +3,6 @@ using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.config.ServiceLandscape;
 
 
-using dramevel.nw.nwbc.config.Web;
 
 using dramevel.nw.nwbc.core.implementation.canvas;
 
@@ -33,7 +32,6 @@ using dramevel.nw.nwbc.model.api.windowexternal;
 
 using dramevel.nw.nwbc.runtime.implementation;
 
-using dramevel.nw.nwbc.settings.api;
 
 using dramevel.nw.nwbc.translation;
 

@@ -1,7 +1,8 @@
 using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.config.ServiceLandscape;
 using dramevel.nw.nwbc.fioriruntime.core;
-using dramevel.nw.nwbc.model.landscape;
+using dramevel.nw.nwbc.model.api;
+using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.model.runtime;
 using dramevel.nw.nwbc.nwbcruntime.core;
 using dramevel.nw.nwbc.remoting.implementation;

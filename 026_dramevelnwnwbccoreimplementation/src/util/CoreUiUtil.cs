@@ -25,7 +25,6 @@ using dramevel.nw.nwbc.core.implementation;
 using dramevel.nw.nwbc.core.implementation.TabbedBrowsing;
 using dramevel.nw.nwbc.runtime.implementation;
 using dramevel.nw.nwbc.translation.api;
-using dramevel.nw.nwbc.util.license;
 
 namespace dramevel.nw.nwbc.core.implementation.util {
   public class CoreUiUtil {

@@ -4,7 +4,7 @@ using dramevel.nw.nwbc.desktopagent.utils;
 using dramevel.nw.nwbc.pipelib.NamedPipes;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
-using dramevel.nw.nwbc.util.win32.Native;
+using static dramevel.nw.nwbc.util.win32.Native;
 
 namespace dramevel.nw.nwbc.desktopagent.commands
 {

@@ -3,7 +3,7 @@ using System.Text;
 using System.Collections.Generic;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
-using dramevel.nw.nwbc.util.win32.Native;
+using static dramevel.nw.nwbc.util.win32.Native;
 using dramevel.nw.nwbc.pipelib.NamedPipes;
 using dramevel.nw.nwbc.desktopagent.utils;
 

@@ -1,7 +1,7 @@
 using System;
 using System.Text;
 using dramevel.nw.nwbc.pipelib.NamedPipes;
-using dramevel.nw.nwbc.util.win32.Native;
+using static dramevel.nw.nwbc.util.win32.Native;
 using dramevel.nw.nwbc.desktopagent.utils;
 
 

@@ -1,5 +1,5 @@
 using System.Collections.Generic;
-using dramevel.nw.nwbc.util.win32.Native;
+using static dramevel.nw.nwbc.util.win32.Native;
 
 namespace dramevel.nw.nwbc.desktopagent.commands
 {

@@ -1,6 +1,6 @@
 using System.Text;
 using dramevel.nw.nwbc.pipelib.NamedPipes;
-using dramevel.nw.nwbc.util.win32.Native;
+using static dramevel.nw.nwbc.util.win32.Native;
 using dramevel.nw.nwbc.desktopagent.utils;
 using System.Collections.Generic;
 

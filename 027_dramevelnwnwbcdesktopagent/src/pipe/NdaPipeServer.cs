@@ -10,7 +10,7 @@ using dramevel.nw.nwbc.desktopagent.shell;
 using dramevel.nw.nwbc.pipelib.NamedPipes;
 using dramevel.nw.nwbc.pipelib.NamedPipes.Utils;
 using dramevel.nw.nwbc.util.trace;
-using dramevel.nw.nwbc.util.win32.Native;
+using static dramevel.nw.nwbc.util.win32.Native;
 using Microsoft.Win32.SafeHandles;
 
 namespace dramevel.nw.nwbc.desktopagent.pipe

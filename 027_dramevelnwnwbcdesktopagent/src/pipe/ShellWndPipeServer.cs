@@ -3,7 +3,7 @@ using System.ComponentModel;
 using System.Runtime.InteropServices;
 using System.Threading;
 using dramevel.nw.nwbc.desktopagent.commands;
-using dramevel.nw.nwbc.util.win32.Native;
+using static dramevel.nw.nwbc.util.win32.Native;
 using dramevel.nw.nwbc.pipelib.NamedPipes;
 using Microsoft.Win32.SafeHandles;
 using System.Diagnostics;

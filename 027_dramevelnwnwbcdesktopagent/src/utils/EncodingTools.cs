@@ -1,5 +1,5 @@
 using dramevel.nw.nwbc.util;
-using dramevel.nw.nwbc.util.win32.Native;
+using static dramevel.nw.nwbc.util.win32.Native;
 using System.Security;
 
 namespace dramevel.nw.nwbc.desktopagent.utils

@@ -28,6 +28,16 @@ namespace dramevel.nw.nwbc.util.cookiestore
         }
 
         /// <summary>
+        /// The domain of the url's host made of its last <paramref name="labels"/> labels ("www.shop.example.com", 2:
+        /// "example.com"); empty when the host has fewer labels.
+        /// </summary>
+        public static string GetCoverDomain(Uri url, int labels)
+        {
+            string[] parts = url.Host.Split('.');
+            return parts.Length < labels ? "" : string.Join(".", parts, parts.Length - labels, labels);
+        }
+
+        /// <summary>
         /// Parses one Set-Cookie header value ("name=value; Path=/; Domain=.x; Expires=..; Max-Age=..; Secure; HttpOnly")
         /// sent by <paramref name="url"/>. Domain and path default to the url's host and path.
         /// </summary>

@@ -8,7 +8,7 @@ namespace dramevel.nw.nwbc.util.cookiestore
     /// An in-memory cookie store of one connection. A cookie is identified by name, domain and path; its domain
     /// defaults to the host that set it. Changed is raised after every add or removal.
     /// </summary>
-    public class CookieStore : ICookieStore, ICookieStoreInternal
+    public partial class CookieStore : ICookieStore, ICookieStoreInternal
     {
         private readonly List<CookieData> _cookies = new List<CookieData>();
 

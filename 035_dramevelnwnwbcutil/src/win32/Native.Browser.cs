@@ -2,7 +2,6 @@ namespace dramevel.nw.nwbc.util.win32
 {
     using System;
     using System.IO;
-    using System.Reflection;
     using System.Runtime.InteropServices;
 
     /// <summary>
@@ -103,49 +102,30 @@ namespace dramevel.nw.nwbc.util.win32
         [DllImport("kernel32.dll", SetLastError = true)]
         private static extern bool FreeLibrary(IntPtr hModule);
 
-        /// <summary>
-        /// The bytes of a resource of the given module (a file in the program's folder). Where the system has no module
-        /// resources (Mono on Linux) a managed resource of that name in the module serves. Throws when there is none.
-        /// </summary>
+        /// <summary>The bytes of a resource of the given module (a file in the program's folder); throws when there is none.</summary>
         public static byte[] FindResource(string moduleName, string resourceName, Win32ResourceType type)
         {
             string path = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, moduleName);
+            const uint LOAD_LIBRARY_AS_DATAFILE = 0x2;
+            IntPtr module = LoadLibraryEx(path, IntPtr.Zero, LOAD_LIBRARY_AS_DATAFILE);
+            if (module == IntPtr.Zero)
+            {
+                throw new FileNotFoundException("Cannot load module", path);
+            }
             try
             {
-                const uint LOAD_LIBRARY_AS_DATAFILE = 0x2;
-                IntPtr module = LoadLibraryEx(path, IntPtr.Zero, LOAD_LIBRARY_AS_DATAFILE);
-                if (module == IntPtr.Zero)
+                IntPtr info = FindResourceW(module, resourceName, (IntPtr)(int)type);
+                if (info == IntPtr.Zero)
                 {
-                    throw new FileNotFoundException("Cannot load module", path);
+                    throw new FileNotFoundException("No resource " + resourceName + " in " + moduleName);
                 }
-                try
-                {
-                    IntPtr info = FindResourceW(module, resourceName, (IntPtr)(int)type);
-                    if (info == IntPtr.Zero)
-                    {
-                        throw new FileNotFoundException("No resource " + resourceName + " in " + moduleName);
-                    }
-                    var bytes = new byte[SizeofResource(module, info)];
-                    Marshal.Copy(LockResource(LoadResource(module, info)), bytes, 0, bytes.Length);
-                    return bytes;
-                }
-                finally
-                {
-                    FreeLibrary(module);
-                }
+                var bytes = new byte[SizeofResource(module, info)];
+                Marshal.Copy(LockResource(LoadResource(module, info)), bytes, 0, bytes.Length);
+                return bytes;
             }
-            catch (DllNotFoundException)
+            finally
             {
-                using (var stream = Assembly.LoadFile(path).GetManifestResourceStream(resourceName))
-                {
-                    if (stream == null)
-                    {
-                        throw new FileNotFoundException("No resource " + resourceName + " in " + moduleName);
-                    }
-                    var bytes = new byte[stream.Length];
-                    stream.Read(bytes, 0, bytes.Length);
-                    return bytes;
-                }
+                FreeLibrary(module);
             }
         }
     }

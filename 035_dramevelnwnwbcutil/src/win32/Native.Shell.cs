@@ -55,6 +55,8 @@ namespace dramevel.nw.nwbc.util.win32
         [Flags]
         public enum WS : uint
         {
+            CHILD = 0x40000000,
+            CLIPCHILDREN = 0x02000000
         }
 
         [Flags]
@@ -376,7 +378,7 @@ namespace dramevel.nw.nwbc.util.win32
         public static extern bool GetIconInfo(IntPtr icon, out ICONINFO_Unmanaged info);
 
         [DllImport("user32.dll")]
-        public static extern IconHandle CreateIconIndirect(ref ICONINFO info);
+        public static extern IconHandle CreateIconIndirect([In] ref ICONINFO info);
 
         [DllImport("user32.dll")]
         public static extern bool DestroyIcon(IntPtr icon);

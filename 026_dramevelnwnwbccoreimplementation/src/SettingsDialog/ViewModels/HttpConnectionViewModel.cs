@@ -7,9 +7,6 @@ using dramevel.nw.nwbc.core.implementation.SettingsDialog.ValidationRules;
 using dramevel.nw.nwbc.core.implementation.SettingsDialog.Views;
 using dramevel.nw.nwbc.runtime.implementation;
 using dramevel.nw.nwbc.util;
-using dramevel.nw.nwbc.util.collections;
-using dramevel.nw.nwbc.util.http;
-using dramevel.nw.nwbc.util.logon;
 using dramevel.nw.nwbc.util.trace;
 
 namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels

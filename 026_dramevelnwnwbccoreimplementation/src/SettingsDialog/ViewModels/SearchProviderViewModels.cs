@@ -8,7 +8,6 @@ using dramevel.nw.nwbc.core.implementation.SettingsDialog.ValidationRules;
 using dramevel.nw.nwbc.core.implementation.ui.controls.speedbar;
 using dramevel.nw.nwbc.core.implementation.ui.windows;
 using dramevel.nw.nwbc.model.api.runtime;
-using dramevel.nw.nwbc.remoting.api;
 using dramevel.nw.nwbc.runtime.implementation;
 using dramevel.nw.nwbc.settings;
 using dramevel.nw.nwbc.translation.api;

@@ -3,6 +3,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.Models
     using dramevel.nw.nwbc.browser.external;
 
     using MVVM;
+    using dramevel.nw.nwbc.model.api.runtime;
     using dramevel.nw.nwbc.model.runtime;
     using ViewModels;
 

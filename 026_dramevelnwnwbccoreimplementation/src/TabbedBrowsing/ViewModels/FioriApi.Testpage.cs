@@ -13,7 +13,7 @@ using dramevel.nw.nwbc.core.implementation.ui.windows;
 using dramevel.nw.nwbc.core.implementation.util;
 using dramevel.nw.nwbc.fioriruntime.session;
 using dramevel.nw.nwbc.fioriruntime.windowexternal;
-using dramevel.nw.nwbc.model.node;
+using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.model.runtime;
 using dramevel.nw.nwbc.uiutil.api;
 using dramevel.nw.nwbc.util;

@@ -6,10 +6,8 @@ using dramevel.nw.nwbc.core.implementation.MVVM;
 using dramevel.nw.nwbc.translation.api;
 using dramevel.nw.nwbc.core.implementation.TabbedBrowsing.Views;
 using dramevel.nw.nwbc.config;
-using dramevel.nw.nwbc.util.api.runtime;
 using dramevel.nw.nwbc.runtime.implementation;
 using dramevel.nw.nwbc.httpruntime.core;
-using dramevel.nw.nwbc.model.api.menu;
 using dramevel.nw.nwbc.runtime.implementation.favorites;
 using dramevel.nw.nwbc.model.api.runtime;
 

@@ -7,7 +7,7 @@ using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Threading;
 using dramevel.nw.nwbc.config;
-using dramevel.nw.nwbc.model.node;
+using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.model.runtime;
 using dramevel.nw.nwbc.runtime.implementation;
 using dramevel.nw.nwbc.translation.api;

@@ -2,7 +2,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
 {
     using dramevel.nw.nwbc.browser.external;
     using dramevel.nw.nwbc.core.implementation.util;
-    using dramevel.nw.nwbc.model.node;
+    using dramevel.nw.nwbc.model.api.runtime;
     using dramevel.nw.nwbc.model.runtime;
     using dramevel.nw.nwbc.nwbcruntime.util;
     using dramevel.nw.nwbc.runtime.implementation.history;

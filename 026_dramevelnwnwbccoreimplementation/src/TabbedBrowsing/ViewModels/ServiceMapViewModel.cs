@@ -1,6 +1,6 @@
 namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
 {
-    using dramevel.nw.nwbc.model.node;
+    using dramevel.nw.nwbc.model.api.runtime;
     using dramevel.nw.nwbc.model.runtime;
     using dramevel.nw.nwbc.util;
     using dramevel.nw.nwbc.util.trace;

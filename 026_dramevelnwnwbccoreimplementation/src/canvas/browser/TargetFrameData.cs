@@ -1,7 +1,6 @@
 using System;
 using System.Windows;
 using dramevel.nw.nwbc.browser;
-using dramevel.nw.nwbc.browser.events;
 using dramevel.nw.nwbc.core.implementation.util;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;

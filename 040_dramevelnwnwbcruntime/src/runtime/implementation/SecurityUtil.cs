@@ -108,7 +108,7 @@ namespace dramevel.nw.nwbc.runtime.implementation
     /// The base of the objects a page's script reaches as window.external. Once a page outside the white list was
     /// shown, the API is made unusable for the rest of the run.
     /// </summary>
-    public abstract class WindowExternalAbstract
+    public abstract partial class WindowExternalAbstract
     {
         public static bool Unusable { get; private set; }
 

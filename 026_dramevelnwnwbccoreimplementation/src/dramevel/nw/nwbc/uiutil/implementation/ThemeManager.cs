@@ -15,6 +15,7 @@ namespace dramevel.nw.nwbc.uiutil.implementation
     using dramevel.nw.nwbc.config;
     using dramevel.nw.nwbc.core.implementation.ui.theme;
     using dramevel.nw.nwbc.core.implementation.ui.windows.CustomChrome;
+    using dramevel.nw.nwbc.model.api.runtime;
     using dramevel.nw.nwbc.model.runtime;
     using dramevel.nw.nwbc.nwbcruntime.core;
     using dramevel.nw.nwbc.nwbcruntime.util;

@@ -1,0 +1,103 @@
+using System.Collections.Generic;
+using System.Linq;
+using System.Windows;
+using System.Windows.Input;
+using dramevel.nw.nwbc.translation.api;
+
+namespace dramevel.nw.nwbc.core.implementation
+{
+    /// <summary>
+    /// The shell's commands with their shortcuts. Every command is bound for all windows, so its shortcut works in each
+    /// shell window; keys caught by hosted controls (GUI sessions, ActiveX) are looked up with FindAndExecuteCommand.
+    /// </summary>
+    public static class NWBCCommands
+    {
+        public static readonly RoutedNwbcUiCommand RefreshCommand =
+            new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_REFRESH), "RefreshCommand", new KeyGesture(Key.F5));
+
+        public static readonly RoutedNwbcUiCommand NewWindowCommand =
+            new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_OPEN_NEW_WINDOW), "NewWindowCommand", new KeyGesture(Key.N, ModifierKeys.Control));
+
+        public static readonly RoutedNwbcUiCommand OpenHistoryCommand =
+            new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_HISTORY_TITLE), "OpenHistoryCommand", new KeyGesture(Key.H, ModifierKeys.Control));
+
+        public static readonly RoutedNwbcUiCommand StrecthScreenCommand =
+            new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_STRETCH_SCREEN), "StrecthScreenCommand", new KeyGesture(Key.S, ModifierKeys.Control | ModifierKeys.Shift));
+
+        public static readonly RoutedNwbcUiCommand OpenBrowserDevToolsCommand =
+            new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_SHOW_DEV_TOOLS), "OpenBrowserDevToolsCommand", new KeyGesture(Key.F12, ModifierKeys.Control | ModifierKeys.Shift));
+
+        public static readonly RoutedNwbcUiCommand ManageEdgeExtensionsCommand =
+            new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_MANAGE_EDGE_EXTENSIONS_TITLE), "ManageEdgeExtensionsCommand", new KeyGesture(Key.E, ModifierKeys.Control | ModifierKeys.Shift));
+
+        public static readonly RoutedNwbcUiCommand DOMExplorerCommand =
+            new RoutedNwbcUiCommand("DOM Explorer", "DOMExplorerCommand", new KeyGesture(Key.D, ModifierKeys.Control | ModifierKeys.Shift | ModifierKeys.Alt)) { IsHidden = true };
+
+        public static readonly RoutedNwbcUiCommand DatabaseSupportViewCommand =
+            new RoutedNwbcUiCommand("Database", "DatabaseSupportViewCommand", new KeyGesture(Key.B, ModifierKeys.Control | ModifierKeys.Shift | ModifierKeys.Alt)) { IsHidden = true };
+
+        public static readonly List<RoutedNwbcUiCommand> RegisteredCommands = new List<RoutedNwbcUiCommand>
+        {
+            RefreshCommand, NewWindowCommand, OpenHistoryCommand, StrecthScreenCommand, OpenBrowserDevToolsCommand,
+            ManageEdgeExtensionsCommand, DOMExplorerCommand, DatabaseSupportViewCommand
+        };
+
+        static NWBCCommands()
+        {
+            foreach (RoutedNwbcUiCommand command in RegisteredCommands)
+            {
+                RoutedNwbcUiCommand cmd = command;
+                CommandManager.RegisterClassCommandBinding(typeof(Window), new CommandBinding(cmd,
+                    (sender, e) => cmd.ExecuteExt(e.Parameter, sender as IInputElement),
+                    (sender, e) => e.CanExecute = cmd.HasHandlers));
+            }
+        }
+
+        /// <summary>
+        /// The commands a GUI session passes on to the shell: those whose shortcut has Ctrl or Alt
+        /// (plain function keys belong to the GUI session itself).
+        /// </summary>
+        public static List<RoutedNwbcUiCommand> SAPGuiFilteredRegisteredCommands
+        {
+            get
+            {
+                return RegisteredCommands.Where(c => c.InputGestures.Count > 0 && c.InputGestures[0] is KeyGesture
+                    && (((KeyGesture)c.InputGestures[0]).Modifiers & (ModifierKeys.Control | ModifierKeys.Alt)) != 0).ToList();
+            }
+        }
+
+        /// <summary>The command whose shortcut matches the gesture, or null.</summary>
+        public static RoutedNwbcUiCommand FindCommand(InputGesture gesture)
+        {
+            KeyGesture key = gesture as KeyGesture;
+            if (key == null)
+            {
+                return null;
+            }
+            foreach (RoutedNwbcUiCommand command in RegisteredCommands)
+            {
+                foreach (InputGesture candidate in command.InputGestures)
+                {
+                    KeyGesture candidateKey = candidate as KeyGesture;
+                    if (candidateKey != null && candidateKey.Key == key.Key && candidateKey.Modifiers == key.Modifiers)
+                    {
+                        return command;
+                    }
+                }
+            }
+            return null;
+        }
+
+        /// <summary>Executes the command whose shortcut matches the gesture; false if none matches or nobody handles it.</summary>
+        public static bool FindAndExecuteCommand(KeyGesture gesture)
+        {
+            RoutedNwbcUiCommand command = FindCommand(gesture);
+            if (command == null || !command.HasHandlers)
+            {
+                return false;
+            }
+            command.ExecuteExt(null, null);
+            return true;
+        }
+    }
+}
