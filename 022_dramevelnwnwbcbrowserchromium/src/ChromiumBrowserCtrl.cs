@@ -14,6 +14,7 @@ using dramevel.nw.nwbc.browser.chromium.util;
 using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.httpruntime.windowexternal.chrome;
 using dramevel.nw.nwbc.model.api.runtime;
+using WindowExternalAbstract = dramevel.nw.nwbc.runtime.implementation.WindowExternalAbstract;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
 using dramevel.nw.nwbc.util.trace.ambit;

@@ -9,7 +9,7 @@ namespace dramevel.nw.nwbc.util
     /// <summary>
     /// String extensions used across the NWBC parts (hashing, escaping, secure strings, truncation).
     /// </summary>
-    public static class StringExtensions
+    public static partial class StringExtensions
     {
         /// <summary>True when <paramref name="other"/> is not set, or when it equals the value.</summary>
         public static bool IsEqualOnlyIfSet(this string value, string other)

@@ -7,6 +7,7 @@ using CefSharp.Enums;
 using dramevel.nw.nwbc.browser.chromium.Filters;
 using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.model.api.runtime;
+using WindowExternalAbstract = dramevel.nw.nwbc.runtime.implementation.WindowExternalAbstract;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
 using dramevel.nw.nwbc.util.trace.ambit;
