@@ -263,7 +263,7 @@ namespace dramevel.nw.nwbc.browser.externalhost
         /// </summary>
         protected override bool TranslateAcceleratorCore(ref MSG pMsg, ModifierKeys modifiers)
         {
-            if (pMsg.message == Native.WM.KEYDOWN)
+            if (pMsg.message == (int)Native.WM.KEYDOWN)
             {
                 try
                 {

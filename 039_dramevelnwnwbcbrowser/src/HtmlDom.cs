@@ -13,6 +13,8 @@ namespace dramevel.nw.nwbc.browser
         IHtmlElement SelectedElement { get; set; }
         /// <summary>Whether selecting an element in the tree marks it in the page.</summary>
         bool SyncSelectedElement { get; set; }
+        /// <summary>A script error of the page, for the tools' console.</summary>
+        void OnScriptError(string errorMessage);
     }
 
     /// <summary>A node of the debug tools' element tree.</summary>

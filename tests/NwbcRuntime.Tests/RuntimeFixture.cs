@@ -162,6 +162,10 @@ namespace NwbcRuntime.Tests
                 }
             }
 
+            public void ShowDialog() => Show();
+
+            public event EventHandler Closed;
+
             public void Close() => OnLoginEnded?.Invoke(this, new LoginEventArgs(LoginData.Connection.Status));
         }
     }

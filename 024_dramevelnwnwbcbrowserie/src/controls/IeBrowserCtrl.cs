@@ -18,7 +18,6 @@ using System.Threading.Tasks;
 using System.Windows.Forms;
 using System.Windows.Interop;
 using mshtml;
-using Win32IPC = dramevel.nw.nwbc.util.win32.IPC;
 
 namespace dramevel.nw.nwbc.browser.ie.controls
 {
@@ -26,7 +25,7 @@ namespace dramevel.nw.nwbc.browser.ie.controls
     /// Wraps the native browser control. One static set of interceptor handlers serves every
     /// instance, and those handlers act only on the currently active control.
     /// </summary>
-    public class IeBrowserCtrl : SapBrowser, IRemotableWebBrowserCtrl, IEmulationModeHandler, IPopupResizeHandler, IWindowStub
+    public partial class IeBrowserCtrl : SapBrowser, IRemotableWebBrowserCtrl, IEmulationModeHandler, IPopupResizeHandler, IWindowStub
     {
         /// <summary>
         /// Manages the eventjob to trigger the mshtml dispatcher for handling databinding events in WPF context running in IE.

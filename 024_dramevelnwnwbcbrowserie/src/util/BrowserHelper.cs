@@ -12,7 +12,7 @@ namespace dramevel.nw.nwbc.browser.ie.util
     /// <summary>
     /// Browser Helper Functions
     /// </summary>
-    public sealed class BrowserHelper
+    public sealed partial class BrowserHelper
     {
 
         /// <summary>

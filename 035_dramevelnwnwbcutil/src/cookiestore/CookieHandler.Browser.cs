@@ -32,6 +32,7 @@ namespace dramevel.nw.nwbc.util.cookiestore
             foreach (var header in cookieHeaders.Split(new[] { '\r', '\n' }, StringSplitOptions.RemoveEmptyEntries))
             {
                 store.Add(uri, ParseCookie(uri, header), header);
+                OnCookieAdded(url, header);
             }
         }
 

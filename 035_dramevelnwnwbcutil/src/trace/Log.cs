@@ -94,7 +94,7 @@ namespace dramevel.nw.nwbc.util.trace
     }
 
     /// <summary>
-    /// The trace of one code ambit (a nested class of <see cref="ambit.Ambits"/> or a part's own Ambits): the same
+    /// The trace of one code ambit (a class of the util.trace.ambit.Ambits namespace or a part's own Ambits): the same
     /// as <see cref="Log"/>, with the ambit named in each line, and silent while the ambit is switched off
     /// (<see cref="ambit.AmbitManager"/>).
     /// </summary>

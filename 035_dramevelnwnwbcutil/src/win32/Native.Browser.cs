@@ -14,6 +14,7 @@ namespace dramevel.nw.nwbc.util.win32
         public enum WM
         {
             DESTROY = 0x0002,
+            KEYDOWN = 0x0100,
             GETOBJECT = 0x003D,
             MOUSEACTIVATE = 0x0021,
             NCLBUTTONDOWN = 0x00A1,

@@ -1,6 +1,7 @@
 namespace dramevel.nw.nwbc.browser_com.implementation.cookies
 {
     using System;
+    using dramevel.nw.nwbc.util.cookiestore;
     using dramevel.nw.nwbc.util.trace;
 
     /// <summary>
@@ -19,6 +20,9 @@ namespace dramevel.nw.nwbc.browser_com.implementation.cookies
         public event EventHandler<HttpInterceptorResponseArgs> HttpInterceptorResponse;
         public event EventHandler<HttpInterceptorEmulationModeMissingArgs> HttpInterceptorEmulationModeMissing;
         public event EventHandler<HttpInterceptorSecurityIssueArgs> HttpInterceptorSecurityIssue;
+
+        /// <summary>A response set cookies: the url and its Set-Cookie headers (one per line).</summary>
+        public event Action<string, string> CookiesSet;
 
         public bool IsStarted { get; private set; }
 
@@ -46,6 +50,7 @@ namespace dramevel.nw.nwbc.browser_com.implementation.cookies
                     native.OnResponse += OnResponse;
                     native.OnEmulationModeMissing += OnEmulationModeMissing;
                     native.OnSecurityIssue += OnSecurityIssue;
+                    native.OnCookiesSet += OnCookiesSet;
                     native.OnTraceMessage += message => Log.Verbose("HttpInterceptor: ", message);
                     _native = native;
                 }
@@ -89,6 +94,16 @@ namespace dramevel.nw.nwbc.browser_com.implementation.cookies
             var args = new HttpInterceptorSecurityIssueArgs { Url = url, Cancel = cancel };
             HttpInterceptorSecurityIssue?.Invoke(this, args);
             cancel = args.Cancel;
+        }
+
+        /// <summary>The cookies go into the program's store once the cookie handler takes them (its interception started).</summary>
+        internal void OnCookiesSet(string url, string cookieHeaders)
+        {
+            if (CookieHandler.Instance.IsHttpInterceptionStarted)
+            {
+                CookieHandler.Instance.OnExternalResponse(CookieHandler.Instance.GetInternalCookieStore().ID, url, cookieHeaders);
+            }
+            CookiesSet?.Invoke(url, cookieHeaders);
         }
 
         public class HttpInterceptorRequestArgs : EventArgs

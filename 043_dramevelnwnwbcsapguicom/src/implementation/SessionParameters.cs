@@ -4,6 +4,7 @@ using System.Threading.Tasks;
 using dramevel.nw.nwbc.config.ServiceLandscape;
 using dramevel.nw.nwbc.model.api;
 using dramevel.nw.nwbc.model.api.runtime;
+using dramevel.nw.nwbc.httpruntime.core;
 using dramevel.nw.nwbc.sapgui_com.api;
 using dramevel.nw.nwbc.settings;
 

@@ -1,28 +1,25 @@
-namespace dramevel.nw.nwbc.util.trace.ambit
+namespace dramevel.nw.nwbc.util.trace.ambit.Ambits
 {
-    /// <summary>
-    /// The code ambits shared by the NWBC libraries and browser parts.
-    /// </summary>
-    public class Ambits
+    // The code ambits shared by the NWBC libraries and browser parts. Ambits is a namespace here (files alias it as
+    // util.trace.ambit.Ambits); util.trace.Ambits is the class of the same name that files importing util.trace see.
+
+    /// <summary>Web browser controls.</summary>
+    public class Browser : Ambit
     {
-        /// <summary>Web browser controls.</summary>
-        public class Browser : Ambit
-        {
-        }
+    }
 
-        /// <summary>The Chromium browser control.</summary>
-        public class Chrome : Browser
-        {
-        }
+    /// <summary>The Chromium browser control.</summary>
+    public class Chrome : Browser
+    {
+    }
 
-        /// <summary>The runtime (connections, navigation).</summary>
-        public class Runtime : Ambit
-        {
-        }
+    /// <summary>The runtime (connections, navigation).</summary>
+    public class Runtime : Ambit
+    {
+    }
 
-        /// <summary>The process agent client.</summary>
-        public class ProcessAgent : Ambit
-        {
-        }
+    /// <summary>The process agent client.</summary>
+    public class ProcessAgent : Ambit
+    {
     }
 }

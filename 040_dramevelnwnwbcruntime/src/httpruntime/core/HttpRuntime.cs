@@ -37,7 +37,7 @@ namespace dramevel.nw.nwbc.httpruntime.core
                 {
                     if (service is LandscapeServiceFiori || (service is LandscapeServiceNwbc && service.ServiceType == LandscapeServiceType.NWBC))
                     {
-                        connections.Add(new NwbcConnection(this, service));
+                        connections.Add(NwbcConnection.Create(this, service));
                     }
                 }
 

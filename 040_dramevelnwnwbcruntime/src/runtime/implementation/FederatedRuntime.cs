@@ -201,12 +201,10 @@ namespace dramevel.nw.nwbc.runtime.implementation
             service.ToBeSaved = false;
             service.Name = new Uri(url).Authority;
             service.Url = url;
-            var temporary = new NwbcConnection(HttpRuntime.INSTANCE, service)
-            {
-                IsTemporaryConnection = true,
-                Client = sapNwbcUrl?.AbapClient,
-                Language = sapNwbcUrl?.Language,
-            };
+            var temporary = NwbcConnection.Create(HttpRuntime.INSTANCE, service);
+            temporary.IsTemporaryConnection = true;
+            temporary.Client = sapNwbcUrl?.AbapClient;
+            temporary.Language = sapNwbcUrl?.Language;
             HttpRuntime.INSTANCE.Connections.Add(temporary);
             return temporary;
         }

@@ -78,6 +78,11 @@ namespace dramevel.nw.nwbc.httpruntime.login.api
 
         void Show();
 
+        /// <summary>Shows the window modally (returns when it closed).</summary>
+        void ShowDialog();
+
         void Close();
+
+        event EventHandler Closed;
     }
 }

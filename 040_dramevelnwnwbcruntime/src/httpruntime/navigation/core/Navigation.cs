@@ -1,6 +1,7 @@
 using System;
 using System.Linq;
 using dramevel.nw.nwbc.model.api.runtime;
+using dramevel.nw.nwbc.httpruntime.core;
 using dramevel.nw.nwbc.runtime.implementation;
 using dramevel.nw.nwbc.util;
 
@@ -94,7 +95,7 @@ namespace dramevel.nw.nwbc.httpruntime.navigation.core
 
         string CustomTitle { get; set; }
 
-        bool IsCustomTitle { get; }
+        bool IsCustomTitle { get; set; }
 
         string Url { get; set; }
 
@@ -119,7 +120,7 @@ namespace dramevel.nw.nwbc.httpruntime.navigation.core
 
         public string CustomTitle { get; set; }
 
-        public bool IsCustomTitle => CustomTitle.IsSet();
+        public bool IsCustomTitle { get; set; }
 
         public string Url { get; set; }
 

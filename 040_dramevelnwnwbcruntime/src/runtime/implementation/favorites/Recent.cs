@@ -2,7 +2,7 @@ using System;
 using System.Threading.Tasks;
 using dramevel.nw.nwbc.model.api.runtime;
 
-namespace dramevel.nw.nwbc.runtime.implementation.favorites
+namespace dramevel.nw.nwbc.runtime.implementation
 {
     /// <summary>A recently opened node: enough to open it again, with how often and when it was used.</summary>
     public class Recent

@@ -1,4 +1,4 @@
-namespace dramevel.nw.nwbc.browser.ie.util
+namespace dramevel.nw.nwbc.browser.util
 {
     using System;
     using System.Threading;

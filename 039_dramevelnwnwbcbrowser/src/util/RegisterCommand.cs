@@ -1,4 +1,4 @@
-namespace dramevel.nw.nwbc.browser.ie.util
+namespace dramevel.nw.nwbc.browser.util
 {
   using System.Runtime.CompilerServices;
 
@@ -115,4 +115,4 @@ namespace dramevel.nw.nwbc.browser.ie.util
       _eventHandler = default(T);
     }
   } // RegisterCommand
-} // namespace dramevel.nw.nwbc.browser.ie.util
+} // namespace dramevel.nw.nwbc.browser.util

@@ -1,4 +1,4 @@
-namespace dramevel.nw.nwbc.browser.ie.util
+namespace dramevel.nw.nwbc.browser.util
 {
     /// <summary>
     /// Command that can be carried out, then reversed by Undo.

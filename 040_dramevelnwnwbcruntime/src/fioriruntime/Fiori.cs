@@ -1,0 +1,84 @@
+using System.Threading.Tasks;
+using dramevel.nw.nwbc.config.ServiceLandscape;
+using dramevel.nw.nwbc.fioriruntime.windowexternal;
+using dramevel.nw.nwbc.httpruntime.core;
+using dramevel.nw.nwbc.httpruntime.session;
+using dramevel.nw.nwbc.httpruntime.windowexternal;
+using dramevel.nw.nwbc.httpruntime.windowexternal.implementation;
+using dramevel.nw.nwbc.model.api.runtime;
+using dramevel.nw.nwbc.model.api.windowexternal;
+using dramevel.nw.nwbc.model.api.windowexternal.implementation;
+
+namespace dramevel.nw.nwbc.fioriruntime.core
+{
+    /// <summary>A connection to a Fiori launchpad.</summary>
+    public class FioriConnection : nwbcruntime.core.NwbcConnection
+    {
+        public FioriConnection(HttpRuntime runtime, LandscapeService service) : base(runtime, service)
+        {
+            Type = ConnectionType.FIORI;
+        }
+    }
+}
+
+namespace dramevel.nw.nwbc.fioriruntime.session
+{
+    /// <summary>The session of a launchpad page: its window.external carries the launchpad's EPCM.</summary>
+    public class SapFioriSession : HttpSession
+    {
+        public SapFioriSession(Node node) : base(node)
+        {
+        }
+
+        protected override IWindowExternal CreateWindowExternal() =>
+            new FioriRuntimeWindowExternal(new FioriEpcmApi(EpcmApi.Features.GetSet, CallScript), new LShapeApi());
+    }
+}
+
+namespace dramevel.nw.nwbc.fioriruntime.windowexternal
+{
+    /// <summary>window.external of a launchpad page.</summary>
+    [System.Runtime.InteropServices.ComVisible(true)]
+    public class FioriRuntimeWindowExternal : WindowExternal
+    {
+        public FioriRuntimeWindowExternal(FioriEpcmApi epcm, ILShapeApi lsapi) : base(epcm, lsapi)
+        {
+        }
+    }
+
+    /// <summary>
+    /// The EPCM of a launchpad page, with what the shell asks the launchpad of itself: whether it is a work zone
+    /// site, its session timeout, whether an application keeps its session alive.
+    /// </summary>
+    [System.Runtime.InteropServices.ComVisible(true)]
+    public class FioriEpcmApi : MainEpcmApi
+    {
+        private readonly ScriptExecutor _scriptExecutor;
+
+        public FioriEpcmApi(Features features, ScriptExecutor scriptExecutor) : base(features, scriptExecutor)
+        {
+            _scriptExecutor = scriptExecutor;
+        }
+
+        /// <summary>Set by the launchpad page when it runs in a work zone site.</summary>
+        public static bool IsWorkZone { get; set; }
+
+        /// <summary>The next application the launchpad opens goes into a tab next to the current one.</summary>
+        public bool ShowNextToCurrentTab { get; set; }
+
+        /// <summary>The launchpad page reports whether it runs in a work zone site (called by its script).</summary>
+        public void setIsWorkZone(bool isWorkZone)
+        {
+            IsWorkZone = isWorkZone;
+        }
+
+        /// <summary>The session timeout the launchpad page's script reports.</summary>
+        public Task<object> GetSessionTimeOut() => AskPage("getSessionTimeOut");
+
+        /// <summary>Whether an application of the launchpad keeps its session alive, as the page's script reports.</summary>
+        public Task<object> IsAnyAppKeptAlive() => AskPage("isAnyAppKeptAlive");
+
+        private Task<object> AskPage(string function) =>
+            Task.Run(() => _scriptExecutor?.Invoke(null, function, new object[0]));
+    }
+}
