@@ -7,7 +7,7 @@ namespace dramevel.nw.nwbc.util
     /// Reads values below one registry root (HKLM, HKCU, ...) by key path. A missing key or value, or a registry
     /// that cannot be read, gives an empty result instead of an exception.
     /// </summary>
-    public class Registry
+    public partial class Registry
     {
         private readonly RegistryKey _root;
         private readonly bool _writable;

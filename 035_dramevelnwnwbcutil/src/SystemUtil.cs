@@ -10,7 +10,7 @@ namespace dramevel.nw.nwbc.util
     /// <summary>
     /// Process, thread and assembly helpers.
     /// </summary>
-    public static class SystemUtil
+    public static partial class SystemUtil
     {
         /// <summary>The assembly of the running program (the entry assembly, else this one).</summary>
         public static Assembly GetMainAssembly()

@@ -39,5 +39,27 @@ namespace dramevel.nw.nwbc.model.runtime
                 : parameters.Concat(new[] { parameter }).ToArray();
             url = url.Substring(0, question + 1) + string.Join("&", parameters) + fragment;
         }
+
+        /// <summary>
+        /// The (still encoded) value of the first query parameter of that name, in the query or in a query of the
+        /// fragment; null when the URL has none.
+        /// </summary>
+        public static string GetUrlParameterValue(string url, string name)
+        {
+            if (url == null)
+            {
+                return null;
+            }
+
+            foreach (string parameter in url.Split('?', '&', '#').Skip(1))
+            {
+                int eq = parameter.IndexOf('=');
+                if (eq > 0 && parameter.Substring(0, eq).Equals(name, StringComparison.OrdinalIgnoreCase))
+                {
+                    return parameter.Substring(eq + 1);
+                }
+            }
+            return null;
+        }
     }
 }

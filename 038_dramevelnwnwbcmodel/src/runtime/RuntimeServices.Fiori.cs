@@ -49,3 +49,22 @@ namespace dramevel.nw.nwbc.model.runtime
         public static IFioriService Fiori { get; set; }
     }
 }
+
+namespace dramevel.nw.nwbc.model.runtime
+{
+    using System.Threading.Tasks;
+    using dramevel.nw.nwbc.model.api.runtime;
+
+    /// <summary>What the runtime asks of the shell's UI.</summary>
+    public interface IUiCallbacksService
+    {
+        /// <summary>Opens the navigation target in the shell (a tab or window as the context's mode says).</summary>
+        Task NavigateInUi(NavigationContext context);
+    }
+
+    public static partial class RuntimeServices
+    {
+        /// <summary>Set by the shell.</summary>
+        public static IUiCallbacksService UiCallbacks { get; set; }
+    }
+}

@@ -11,7 +11,18 @@ using dramevel.nw.nwbc.model.api.windowexternal.implementation;
 
 namespace dramevel.nw.nwbc.fioriruntime.core
 {
-    /// <summary>A connection to a Fiori launchpad.</summary>
+    /// <summary>What the launchpad pages reported of the launchpad (its version).</summary>
+    public class FioriService : model.runtime.IFioriService
+    {
+        public static readonly FioriService INSTANCE = new FioriService();
+
+        public model.runtime.FlpVersion CurrentFlpVersion { get; internal set; }
+    }
+}
+
+namespace dramevel.nw.nwbc.model.api.runtime
+{
+    /// <summary>A connection to a Fiori launchpad (its callers take it from the namespace of the connections).</summary>
     public class FioriConnection : nwbcruntime.core.NwbcConnection
     {
         public FioriConnection(HttpRuntime runtime, LandscapeService service) : base(runtime, service)
@@ -70,6 +81,12 @@ namespace dramevel.nw.nwbc.fioriruntime.windowexternal
         public void setIsWorkZone(bool isWorkZone)
         {
             IsWorkZone = isWorkZone;
+        }
+
+        /// <summary>The launchpad page reports its version (called by its script).</summary>
+        public void setFlpVersion(string version)
+        {
+            core.FioriService.INSTANCE.CurrentFlpVersion = new model.runtime.FlpVersion(version);
         }
 
         /// <summary>The session timeout the launchpad page's script reports.</summary>

@@ -41,6 +41,12 @@ namespace dramevel.nw.nwbc.uiutil.api
             ScriptHandler = scriptHandler;
         }
 
+        /// <summary>Set by the session's page (through window.external) while it holds unsaved changes.</summary>
+        public bool Dirty { get; set; }
+
+        /// <summary>Whether the page holds unsaved changes (asked before navigating away).</summary>
+        public virtual bool IsDirty() => Dirty;
+
         public void AddRelatedSessionId(SessionId sessionId)
         {
             if (!_relatedSessionIds.Contains(sessionId))

@@ -1,10 +1,9 @@
 using System.Windows;
 using System.Windows.Documents;
-using dramevel.nw.nwbc.model.api.runtime.search;
 
-namespace dramevel.nw.nwbc.search.implementation.ui
+namespace dramevel.nw.nwbc.model.api.runtime.search
 {
-    /// <summary>Shows the pieces of a search hit: the matched ones bold.</summary>
+    /// <summary>Shows the pieces of a search hit (Match, Text of the model) in WPF: the matched ones bold.</summary>
     public static class TextUI
     {
         /// <summary>One piece of a hit as a run (the highlighting is the same for back-end and local hits).</summary>

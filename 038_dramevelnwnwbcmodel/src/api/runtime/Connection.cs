@@ -38,7 +38,7 @@ namespace dramevel.nw.nwbc.model.api.runtime
     /// A connection to a back-end system, made from a landscape service. Its logon details fall back to the
     /// service's; a runtime's subclass connects it.
     /// </summary>
-    public abstract class Connection
+    public abstract partial class Connection
     {
         private string _name;
         private string _url;

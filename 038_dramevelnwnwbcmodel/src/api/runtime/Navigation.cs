@@ -5,7 +5,7 @@ using System.Threading;
 namespace dramevel.nw.nwbc.model.api.runtime
 {
     /// <summary>One navigation request: the node to open, how to open it and what to send.</summary>
-    public class NavigationContext
+    public partial class NavigationContext
     {
         public NavigationContext(Node node)
         {

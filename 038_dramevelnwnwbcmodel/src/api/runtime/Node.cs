@@ -9,7 +9,7 @@ namespace dramevel.nw.nwbc.model.api.runtime
     /// A navigation node of a connection: an entry of its menus, favourites or history that opens an
     /// application (its URL, shown by the canvas its <see cref="CanvAppType"/> names).
     /// </summary>
-    public class Node
+    public partial class Node
     {
         protected readonly List<Node> _children = new List<Node>();
 

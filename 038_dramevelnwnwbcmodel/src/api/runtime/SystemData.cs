@@ -25,6 +25,27 @@ namespace dramevel.nw.nwbc.model.api.runtime
     /// <summary>The tag of a field of a GUI screen: where it is (program, screen, script id) and what it shows.</summary>
     public partial class SapGuiTagData
     {
+        /// <summary>How long a tag holds: for the current screen only, or for good.</summary>
+        public enum LifetimeT
+        {
+            TEMPORARY,
+            STATIC,
+        }
+
+        public SapGuiTagData()
+        {
+        }
+
+        public SapGuiTagData(string programName, string screenNumber, string tagId, string scriptId, bool customerTag, LifetimeT lifetime)
+        {
+            ProgramName = programName;
+            ScreenNumber = screenNumber;
+            TagId = tagId;
+            ScriptId = scriptId;
+            CustomerTag = customerTag;
+            Lifetime = lifetime;
+        }
+
         public string TagId { get; set; }
 
         public string ScriptId { get; set; }
@@ -35,9 +56,10 @@ namespace dramevel.nw.nwbc.model.api.runtime
 
         public string DataElement { get; set; }
 
-        public string CustomerTag { get; set; }
+        /// <summary>True for a tag the customer defined (not one of the back end's own).</summary>
+        public bool CustomerTag { get; set; }
 
-        public string Lifetime { get; set; }
+        public LifetimeT Lifetime { get; set; }
     }
 
     /// <summary>A field value converted by the back end, with the tag of its field.</summary>

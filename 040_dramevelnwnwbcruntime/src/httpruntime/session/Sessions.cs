@@ -6,6 +6,7 @@ using dramevel.nw.nwbc.httpruntime.windowexternal.implementation;
 using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.model.api.windowexternal;
 using dramevel.nw.nwbc.model.api.windowexternal.implementation;
+using dramevel.nw.nwbc.runtime.implementation;
 using dramevel.nw.nwbc.uiutil.api;
 
 namespace dramevel.nw.nwbc.httpruntime.session
@@ -19,6 +20,7 @@ namespace dramevel.nw.nwbc.httpruntime.session
         public HttpSession(Node node) : base(node, null)
         {
             WindowExternal = CreateWindowExternal();
+            ((WindowExternalAbstract)WindowExternal).Session = this;
         }
 
         protected virtual IWindowExternal CreateWindowExternal() =>
@@ -33,6 +35,7 @@ namespace dramevel.nw.nwbc.httpruntime.session
     {
         public SidePanelSession(Node node, IEpcmApi epcm, ILShapeApi lsapi) : base(node, new WindowExternal(epcm, lsapi))
         {
+            ((WindowExternalAbstract)WindowExternal).Session = this;
         }
     }
 

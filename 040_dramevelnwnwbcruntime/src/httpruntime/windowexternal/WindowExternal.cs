@@ -21,18 +21,31 @@ namespace dramevel.nw.nwbc.httpruntime.windowexternal.implementation
     [System.Runtime.InteropServices.ComVisible(true)]
     public class WindowExternal : WindowExternalAbstract, IWindowExternal
     {
+        private readonly IEpcmApi _epcm;
+        private readonly ILShapeApi _lsapi;
+
         public WindowExternal(IEpcmApi epcm, ILShapeApi lsapi)
         {
-            this.epcm = epcm;
-            this.lsapi = lsapi;
+            _epcm = epcm;
+            _lsapi = lsapi;
         }
 
-        public IEpcmApi epcm { get; }
+        /// <summary>The page's EPCM; null once the API was switched off (<see cref="WindowExternalAbstract.MakeUnusable"/>).</summary>
+        public IEpcmApi epcm => IsEnabled() ? _epcm : null;
 
-        public ILShapeApi lsapi { get; }
+        public ILShapeApi lsapi => IsEnabled() ? _lsapi : null;
 
         /// <summary>The EPCM object as the page's private API sees it.</summary>
         public virtual object getPrivateEpcm() => epcm;
+
+        /// <summary>The page tells whether it holds unsaved changes.</summary>
+        public void setDirty(bool dirty)
+        {
+            if (Session != null)
+            {
+                Session.Dirty = dirty;
+            }
+        }
     }
 
     /// <summary>The navigation API of a side panel page.</summary>

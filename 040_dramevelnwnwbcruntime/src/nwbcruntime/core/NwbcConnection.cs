@@ -20,7 +20,7 @@ namespace dramevel.nw.nwbc.nwbcruntime.core
     {
         /// <summary>The connection of a service: a Fiori connection for a launchpad service.</summary>
         public static NwbcConnection Create(HttpRuntime runtime, LandscapeService service) =>
-            service is LandscapeServiceFiori ? new fioriruntime.core.FioriConnection(runtime, service) : new NwbcConnection(runtime, service);
+            service is LandscapeServiceFiori ? new FioriConnection(runtime, service) : new NwbcConnection(runtime, service);
 
         public NwbcConnection(HttpRuntime runtime, LandscapeService service) : base(service.Name, runtime, service)
         {

@@ -40,6 +40,7 @@ namespace dramevel.nw.nwbc.runtime.implementation
             RuntimeServices.Connections = this;
             RuntimeServices.Nodes = this;
             RuntimeServices.RuntimeContent = this;
+            RuntimeServices.Fiori = fioriruntime.core.FioriService.INSTANCE;
             uiCallback?.SetRuntime(this);
         }
 

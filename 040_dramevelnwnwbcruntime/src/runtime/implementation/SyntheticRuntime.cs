@@ -15,6 +15,9 @@ namespace dramevel.nw.nwbc.runtime.implementation
 
         public static readonly Connection TEMP_CONNECTION = new SyntheticConnection("TEMP_CONNECTION", INSTANCE);
 
+        /// <summary>The connection of web pages and local side panels that belong to no back end.</summary>
+        public static readonly Connection WEB_CONNECTION = new SyntheticConnection("WEB_CONNECTION", INSTANCE);
+
         private readonly List<Connection> _connections = new List<Connection>();
 
         public override string Name => "SyntheticRuntime";

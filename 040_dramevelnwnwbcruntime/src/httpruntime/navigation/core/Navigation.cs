@@ -7,23 +7,6 @@ using dramevel.nw.nwbc.util;
 
 namespace dramevel.nw.nwbc.httpruntime.navigation.core
 {
-    /// <summary>Identifies a browser window (tab) of a back-end application; unset until the back end names it.</summary>
-    public class WindowId
-    {
-        public string _id;
-
-        public WindowId(string id = null)
-        {
-            _id = id;
-        }
-
-        public override bool Equals(object obj) => obj is WindowId other && other._id == _id;
-
-        public override int GetHashCode() => (_id ?? "").GetHashCode();
-
-        public override string ToString() => _id;
-    }
-
     /// <summary>Where a node of the navigation tree comes from.</summary>
     public enum NavigationNodeType
     {
@@ -67,7 +50,7 @@ namespace dramevel.nw.nwbc.httpruntime.navigation.core
     /// <summary>What a search for the applications associated with a node looks for.</summary>
     public class SearchParams
     {
-        public HttpConnection Connection { get; set; }
+        public Connection Connection { get; set; }
 
         public string Service { get; set; }
 
