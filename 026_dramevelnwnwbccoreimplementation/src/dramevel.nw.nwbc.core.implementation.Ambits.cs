@@ -10,7 +10,7 @@ namespace dramevel.nw.nwbc.core.implementation
     /// 
     /// \endcond INTERNAL_DOC
 
-    public class Ambits
+    public partial class Ambits
     {
  		/// \cond INTERNAL_DOC
 

@@ -34,7 +34,7 @@ namespace dramevel.nw.nwbc.core.implementation.DataBindingConverter
                 }
 
                 var streamingpara = (CanvasAppType)value;
-                var type = model.api.Enums.ToCanvasType(streamingpara);
+                var type = nwbc.model.api.Enums.ToCanvasType(streamingpara);
                 if (type == _canvasType)
                 {
                     return true;

@@ -37,7 +37,7 @@ namespace dramevel.nw.nwbc.core.implementation.DataBindingConverter
 
                 // Unlike the single-value converter, a value of the wrong type throws here.
                 var streamingpara = (CanvasAppType)values[i];
-                var type = model.api.Enums.ToCanvasType(streamingpara);
+                var type = nwbc.model.api.Enums.ToCanvasType(streamingpara);
                 if (type == _canvasType)
                 {
                     return true;

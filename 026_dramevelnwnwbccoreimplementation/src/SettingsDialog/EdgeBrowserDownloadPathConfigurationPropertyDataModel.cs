@@ -11,7 +11,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog
     {
         public EdgeBrowserDownloadPathConfigurationPropertyDataModel(CfgEnums propertyId, ValidationRule rule) : base(propertyId, rule, false)
         {
-            Init(Canvas.browser.BrowserFactory.Instance.DefaultDownloadpath);
+            Init(canvas.browser.BrowserFactory.Instance.DefaultDownloadpath);
         }
 
         /// <summary>

@@ -7,6 +7,10 @@ namespace dramevel.nw.nwbc.core.implementation.Sidepanel
     {
         Open,
         Collapsed,
-        Closed
+        Closed,
+        // Other names of the open state in the shell's files.
+        Opened = Open,
+        Loaded = Open,
+        Visible = Open
     }
 }    

@@ -36,7 +36,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
     /// <summary>
     /// Model for a tab in browser area
     /// </summary>
-    public class TabModel : DataModel, ISortIndex
+    public partial class TabModel : DataModel, ISortIndex
     {
         #region Cache
 

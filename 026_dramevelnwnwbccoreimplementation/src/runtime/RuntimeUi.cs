@@ -55,13 +55,13 @@ using dramevel.nw.nwbc.translation.api;
 
 using dramevel.nw.nwbc.uiutil.api;
 using dramevel.nw.nwbc.uiutil.implementation;
+using NwbcThemes;
 
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.info;
 using dramevel.nw.nwbc.util.trace;
 using dramevel.nw.nwbc.util.trace.ambit;
 using dramevel.nw.nwbc.util.win32;
-using dramevel.nw.nwbc.uiutil.implementation.management;
 
 using ToolTipIcon = System.Windows.Forms.ToolTipIcon;
 using ConnectionType = dramevel.nw.nwbc.model.api.runtime.ConnectionType;

@@ -18,6 +18,7 @@ using dramevel.nw.nwbc.uiutil.implementation;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
 using dramevel.nw.nwbc.util.win32;
+using dramevel.nw.nwbc.pipelib.NamedPipes.Utils;
 using ISessionListener = dramevel.nw.nwbc.sapgui_com.api.ISessionListener;
 using SapguiSession = dramevel.nw.nwbc.sapgui_com.api.SapguiSession;
 

@@ -12,7 +12,7 @@ namespace dramevel.nw.nwbc.core.implementation.sapgui
 	/// During BICSSO use case, we want to avoid the 'regular' SAP shortcut-dialog asking to select a user.
 	/// Upon return from SSO (new GUI window opened), use this and do not use a real shortcut to complete login.
 	/// </summary>
-	internal class SapGuiShortcutSession : SapGuiSessionEx
+	internal partial class SapGuiShortcutSession : SapGuiSessionEx
 	{
 		/// <summary>
 		/// Starts in READ_AVAIL because no login request runs through this session; the shortcut

@@ -476,7 +476,7 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.ViewModels
 
                 if (viewTreeItemModel != null)
                 {
-                    _viewModel.CreateNewNwbcConnection(model.api.runtime.ConnectionType.HTTP);
+                    _viewModel.CreateNewNwbcConnection(nwbc.model.api.runtime.ConnectionType.HTTP);
                 }
             }
         }
@@ -662,7 +662,7 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.ViewModels
                 if (viewTreeItemModel != null)
                 {
                     // This shares the HTTP connection type with the new entry command.
-                    _viewModel.CreateNewNwbcConnection(model.api.runtime.ConnectionType.HTTP);
+                    _viewModel.CreateNewNwbcConnection(nwbc.model.api.runtime.ConnectionType.HTTP);
                 }
             }
         }
@@ -684,7 +684,7 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.ViewModels
 
                 if (viewTreeItemModel != null)
                 {
-                    _viewModel.CreateNewNwbcConnection(model.api.runtime.ConnectionType.Fiori);
+                    _viewModel.CreateNewNwbcConnection(nwbc.model.api.runtime.ConnectionType.FIORI);
                 }
             }
         }

@@ -1,5 +1,6 @@
 using System.Collections;
 using System.Collections.Generic;
+using dramevel.nw.nwbc.core.implementation.ScreenManager.ScreenmanagerLogic;
 
 namespace dramevel.nw.nwbc.core.implementation.ScreenManager.ScreenManagerData
 {

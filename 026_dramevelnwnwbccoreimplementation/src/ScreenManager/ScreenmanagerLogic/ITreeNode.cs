@@ -1,3 +1,5 @@
+using dramevel.nw.nwbc.core.implementation.ScreenManager.ScreenManagerData;
+
 namespace dramevel.nw.nwbc.core.implementation.ScreenManager.ScreenmanagerLogic
 {
     /// <summary>

@@ -4,7 +4,6 @@ using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.config.ServiceLandscape;
 using dramevel.nw.nwbc.core.implementation.LogonPad.ViewModels;
 using dramevel.nw.nwbc.core.implementation.SettingsDialog.ValidationRules;
-using dramevel.nw.nwbc.core.implementation.SettingsDialog.Views;
 using dramevel.nw.nwbc.runtime.implementation;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;

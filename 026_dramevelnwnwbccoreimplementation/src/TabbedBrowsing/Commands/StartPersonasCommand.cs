@@ -31,8 +31,8 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.Commands
     {
       // Enabled only while active and while Personas is ACTIVE or NOT_ACTIVE; NOT_AVAILABLE
       // disables it. Setting Handled stops the query from routing further.
-      e.CanExecute = IsActive && _viewModel != null && (_viewModel.IsPersonasEnabled.Equals(model.api.runtime.SapGuiScreenPersonasStates.ACTIVE)
-          || _viewModel.IsPersonasEnabled.Equals(model.api.runtime.SapGuiScreenPersonasStates.NOT_ACTIVE));
+      e.CanExecute = IsActive && _viewModel != null && (_viewModel.IsPersonasEnabled.Equals(nwbc.model.api.runtime.SapGuiScreenPersonasStates.ACTIVE)
+          || _viewModel.IsPersonasEnabled.Equals(nwbc.model.api.runtime.SapGuiScreenPersonasStates.NOT_ACTIVE));
       e.Handled = true;
     }
     

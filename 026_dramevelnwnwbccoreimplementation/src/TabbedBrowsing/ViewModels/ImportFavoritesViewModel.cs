@@ -18,7 +18,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
     /// bookmark file, the target folder name and a status message whose ProcessState string drives
     /// the text colour in the view.
     /// </summary>
-    public class ImportFavoritesViewModel : ViewModel
+    public partial class ManageFavoritesViewModel : ViewModel
     {
         #region Private fields
 
@@ -43,13 +43,19 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
             Clear,
             Error,
             Success,
-            InvalidPath
+            InvalidPath,
+            // The import and export commands report through these; they show the error and
+            // success messages.
+            ImportError = Error,
+            ImportSuccess = Success,
+            ExportError = Error,
+            ExportSuccess = Success
         };
 
         /// <summary>
         /// Constuctor, setting up data defaults
         /// </summary>
-        public ImportFavoritesViewModel()
+        public ManageFavoritesViewModel()
         {
             //The paths for the sources
             this._sourcePathsDict = new Dictionary<ImportType, string>();

@@ -17,7 +17,6 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
     using System;
     using System.Collections.Generic;
     using System.Collections.ObjectModel;
-    using UserControls;
     using System.Threading.Tasks;
     using System.Windows.Threading;
     using TabbedBrowsing.Models;

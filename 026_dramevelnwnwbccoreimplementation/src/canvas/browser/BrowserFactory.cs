@@ -14,7 +14,7 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
     /// name. A lookup tries the in-memory cache first, then the "TypeName|Assembly" value stored in
     /// settings, then a single scan of the known browser assemblies.
     /// </summary>
-    public class BrowserFactory
+    public partial class BrowserFactory
     {
         private const string SETTINGS_SECTION = "BrowserPlugins";
         private static BrowserFactory _instance;

@@ -6,13 +6,13 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
     /// Accessor names Get/SetColumSortDirection must match the registered name "ColumSortDirection"
     /// for XAML to resolve the attached property.
     /// </summary>
-    internal class GridViewColumnHelper
+    internal static class GridViewColumnHelper
     {
 
         /// <summary>
         /// Gets the column sort direction.
         /// </summary>
-        public static SortDirection GetColumSortDirection(DependencyObject obj)
+        public static SortDirection GetColumSortDirection(this DependencyObject obj)
         {
             // Returns Unsorted when the value was never set on obj, from the registered default.
             return (SortDirection)obj.GetValue(ColumSortDirectionProperty);
@@ -20,7 +20,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
         /// <summary>
         /// Sets the column sort direction.
         /// </summary>
-        public static void SetColumSortDirection(DependencyObject obj, SortDirection value)
+        public static void SetColumSortDirection(this DependencyObject obj, SortDirection value)
         {
             obj.SetValue(ColumSortDirectionProperty, value);
         }

@@ -9,7 +9,6 @@ using dramevel.nw.nwbc.core.implementation.ui.windows;
 using dramevel.nw.nwbc.translation.api;
 using dramevel.nw.nwbc.uiutil.implementation;
 using dramevel.nw.nwbc.util.trace;
-using NwbcUiUtil.interfaces;
 
 namespace dramevel.nw.nwbc.core.implementation.ui.dialogs
 {

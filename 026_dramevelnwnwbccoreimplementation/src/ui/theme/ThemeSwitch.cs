@@ -14,6 +14,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.theme
     using dramevel.nw.nwbc.translation.api;
     using dramevel.nw.nwbc.uiutil.api;
     using dramevel.nw.nwbc.uiutil.implementation;
+    using NwbcThemes;
     using System;
     using System.Collections.Generic;
     using System.Windows;

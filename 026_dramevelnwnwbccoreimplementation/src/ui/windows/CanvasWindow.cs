@@ -15,7 +15,6 @@ using dramevel.nw.nwbc.core.implementation.ui.dialogs;
 using dramevel.nw.nwbc.core.implementation.ui.controls;
 using dramevel.nw.nwbc.core.implementation.ui.windows.CustomChrome;
 using dramevel.nw.nwbc.logic.api;
-using dramevel.nw.nwbc.model.constant;
 using Forms = System.Windows.Forms;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.config;
@@ -1204,9 +1203,9 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
             List<IScreenshotWindow> sapGuiNativeWindowsThatMightQuit = new List<IScreenshotWindow>();
             if (meantToCloseLastWcWindow)
             {
-                foreach(ScreenManagerData.Screen screen in ScreenManager.ScreenManager.AllScreens)
+                foreach(ScreenManager.ScreenManagerData.Screen screen in ScreenManager.ScreenManager.AllScreens)
                 {
-                    if(screen.State != ScreenManagerData.Screen.ScreenState.Dead 
+                    if(screen.State != ScreenManager.ScreenManagerData.Screen.ScreenState.Dead 
                         && screen.CorrespondingWindow.IsStandaloneWindow
                         && !windowsToClose.Contains(screen.CorrespondingWindow))
                     {

@@ -179,7 +179,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
 
             // If height/width values were provided via configuration parameters
             // overwrite the default ones.
-            object cfgvalue = runtime.implementation.NwbcConfig.INSTANCE.GetSinglePropertyValue(config.CfgEnums.XMLDL_WIN_WIDTH, false);
+            object cfgvalue = nwbc.config.NwbcConfig.INSTANCE.GetSinglePropertyValue(config.CfgEnums.XMLDL_WIN_WIDTH, false);
             // Width stays at its default when the configured value cannot be converted. The same
             // applies to Height below.
             try
@@ -191,7 +191,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
                 // do not care in case of error, use default value
             }
 
-            cfgvalue = runtime.implementation.NwbcConfig.INSTANCE.GetSinglePropertyValue(config.CfgEnums.XMLDL_WIN_HEIGHT, false);
+            cfgvalue = nwbc.config.NwbcConfig.INSTANCE.GetSinglePropertyValue(config.CfgEnums.XMLDL_WIN_HEIGHT, false);
             try
             {
                 this.Height = Convert.ToDouble(cfgvalue);

@@ -15,7 +15,6 @@ using dramevel.nw.nwbc.util.trace;
 using System.Collections.Generic;
 using dramevel.nw.nwbc.core.implementation.FocusHandling;
 using dramevel.nw.nwbc.core.implementation.sapgui;
-using dramevel.nw.nwbc.uiutil.implementation.controls;
 using RoutedEventArgs=System.Windows.RoutedEventArgs;
 using RoutedEventHandler = System.Windows.RoutedEventHandler;
 using dramevel.nw.nwbc.httpruntime.core;

@@ -36,7 +36,7 @@ namespace dramevel.nw.nwbc.uiutil.implementation
     using NwbcThemes.Helpers;
     using CssAttribute = dramevel.nw.nwbc.util.CSSParser.Attribute;
 
-    internal class ThemeManager : IThemeManager
+    internal partial class ThemeManager : IThemeManager
     {
         internal enum UseThemes
         {
