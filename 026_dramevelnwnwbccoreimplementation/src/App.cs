@@ -216,7 +216,9 @@ namespace dramevel.nw.nwbc.core.implementation
             {
                 base.OnStartup(e);
                 UiStatus.Handler = new CanvasWindow.UiStatusHandler();
+                SystemUtil.ErrorDialog = new util.ConfigurationMessageDialog();
                 RuntimeUI = new RuntimeUi();
+                dramevel.nw.nwbc.model.runtime.RuntimeServices.UiCallbacks = RuntimeUI;
                 new FederatedRuntime(RuntimeUI);
                 RuntimeUI.StartRuntimeInBackground();
             }
@@ -282,6 +284,12 @@ namespace dramevel.nw.nwbc.core.implementation
         public static void SendMsgSpyComment(string comment, IntPtr hwnd, EventInOut direction = EventInOut.IN)
         {
             Log.Verbose("MsgSpy ", direction, " hwnd=", hwnd, ": ", comment);
+        }
+
+        /// <summary>The direction as a number (0 in, 1 out).</summary>
+        public static void SendMsgSpyComment(string comment, IntPtr hwnd, int direction)
+        {
+            SendMsgSpyComment(comment, hwnd, (EventInOut)direction);
         }
 
         /// <summary>Closes the start screen once the first window shows (the shell has no splash image: nothing to close).</summary>

@@ -13,7 +13,7 @@ namespace dramevel.nw.nwbc.config
     /// One configuration property of a <see cref="ConfigurationObject"/>: its id, typed value and whether it
     /// may be changed (a value from the admin configuration or the global landscape may not).
     /// </summary>
-    public class CfgProperty
+    public partial class CfgProperty
     {
         private object _value;
 

@@ -140,9 +140,10 @@ namespace dramevel.nw.nwbc.config
             }
         }
 
-        /// <summary>Writes the values the user set to the user configuration file.</summary>
+        /// <summary>Writes the values the user set to the user configuration file (InvalidFileAccessException when it cannot be written).</summary>
         public void Save()
         {
+            if (!IsConfigFileAccessible(out string error)) throw new InvalidFileAccessException(error);
             List<XElement> properties = Properties
                 .Where(p => p.IsSet && !p.IsReadOnly && p.Value != null)
                 .Select(p => new XElement("Property", new XAttribute("id", CfgProperty.NameOf(p.PropertyId)), p.ValueAsString))

@@ -7,5 +7,7 @@ namespace dramevel.nw.nwbc.browser
         string Url { get; }
         /// <summary>The page's icon as base64 image data (null when there is none).</summary>
         string FavIconBase64 { get; }
+        /// <summary>The file the page's icon is kept in (null when there is none).</summary>
+        string FavIconPath { get; }
     }
 }

@@ -8,7 +8,7 @@ namespace NwbcThemes
     /// A theme of the shell: its id (the folder of its resources in this assembly), the canvas style and the values
     /// passed on to web pages and the GUI as URL parameters. Two themes are equal when their ids are.
     /// </summary>
-    public abstract class Theme
+    public abstract partial class Theme
     {
         private readonly NwbcTextID _displayNameId;
         private readonly Dictionary<string, string> _values = new Dictionary<string, string>();
@@ -156,7 +156,7 @@ namespace NwbcThemes
     /// A theme served by a backend (theme root URL with its CSS or JSON variables), drawn on top of the built-in base theme
     /// it names.
     /// </summary>
-    public class BackendTheme : Theme
+    public partial class BackendTheme : Theme
     {
         public BackendTheme(string themeId, string name, string themeRootUrl)
             : base(null, themeId, null, name)
@@ -164,7 +164,7 @@ namespace NwbcThemes
             ThemeRootUrl = themeRootUrl;
         }
 
-        public NwbcBuiltInTheme BaseTheme { get; set; }
+        public new NwbcBuiltInTheme BaseTheme { get; set; }
 
         public BrandingImageData BrandingImage { get; set; }
 

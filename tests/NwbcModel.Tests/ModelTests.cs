@@ -96,7 +96,7 @@ namespace NwbcModel.Tests
         public void PostbodyIsReadBackAsDecodedQuery()
         {
             var body = new Postbody("");
-            Assert.False(body.IsSet);
+            Assert.False(body.IsSet());
             body.Append("a=1+2&b=%C3%A4");
             Assert.Equal("a=1 2&b=ä", body.AsStringQuery);
             Assert.Equal("a=1+2&b=%C3%A4", body.ToString());

@@ -106,7 +106,7 @@ namespace NwbcRuntime.Tests
             string file = Path.Combine(Path.GetTempPath(), "PinnedTabs-" + System.Guid.NewGuid() + ".json");
             var manager = new TabManager(file);
             manager.Reload().Wait();
-            manager.UpdateTab(new Tab { TabId = "t1", Title = "Orders", IsPinned = true, Type = CanvasAppType.HTML }, true);
+            manager.UpdateTab(new Tab { TabId = "t1", Title = "Orders", IsPinned = true, Type = dramevel.nw.nwbc.util.TabType.NORMAL, CanvasType = CanvasAppType.HTML }, true);
 
             var next = new TabManager(file);
             next.Reload().Wait();

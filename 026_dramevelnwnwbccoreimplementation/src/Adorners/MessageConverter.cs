@@ -34,7 +34,7 @@ namespace dramevel.nw.nwbc.core.implementation.Adorners
                     VerticalAlignment = VerticalAlignment.Center,
                     Width = 16,
                     Height = 16,
-                    StretchDirection = StretchDirection.Both,
+                    StretchDirection = System.Windows.Controls.StretchDirection.Both,
                     HorizontalAlignment = HorizontalAlignment.Center,
                     Stretch = Stretch.None,
                     Margin = new Thickness(0, 0, 3, 2)

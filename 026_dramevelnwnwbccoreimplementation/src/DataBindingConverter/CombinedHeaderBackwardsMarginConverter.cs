@@ -23,13 +23,13 @@ namespace dramevel.nw.nwbc.core.implementation.DataBindingConverter
                 var bigSystemIdInUse = (bool)values[0];
                 var showTransaction = (bool)values[1];
 
-                if (ThemeManager.IsQuartzTheCurrentTheme())
+                if (ThemeManager.CurrentInstance.IsQuartzTheCurrentTheme())
                 {
                     // Quartz and Belize push the header down, by 10 with a big system ID and by 7
                     // otherwise; Quartz also indents it by 8.
                     return_value = bigSystemIdInUse ? new Thickness(8, 10, 0, 0) : new Thickness(8, 7, 0, 0);
                 }
-                else if (ThemeManager.IsBelizeTheCurrentTheme())
+                else if (ThemeManager.CurrentInstance.IsBelizeTheCurrentTheme())
                 {
                     return_value = bigSystemIdInUse ? new Thickness(0, 10, 0, 0) : new Thickness(0, 7, 0, 0);
                 }

@@ -38,7 +38,7 @@ namespace dramevel.nw.nwbc.core.implementation.DataBindingConverter
                 var mainWindowWidth = (double)values[8];
 
                 // The shell button width only counts under the Belize and Quartz themes.
-                if (!ThemeManager.IsBelizeTheCurrentTheme() && !ThemeManager.IsQuartzTheCurrentTheme())
+                if (!ThemeManager.CurrentInstance.IsBelizeTheCurrentTheme() && !ThemeManager.CurrentInstance.IsQuartzTheCurrentTheme())
                 {
                     shellButtonWidth = 0.0;
                 }

@@ -10,6 +10,9 @@ namespace dramevel.nw.nwbc.core.implementation.DataBindingConverter
   /// </summary>
   public class WindowStateConverter : ValueConverter<int, WindowState>
   {
+    private const string Error_InvalidWin32State = "The value is no Win32 window state (1 normal, 2 minimized, 3 maximized).";
+    private const string Error_InvalidWPFState = "The value is no WPF window state.";
+
     /// <see cref="ValueConverter.Convert(object, object, System.Globalization.CultureInfo)" />
     protected override WindowState Convert(int state, object parameter, CultureInfo culture)
     {

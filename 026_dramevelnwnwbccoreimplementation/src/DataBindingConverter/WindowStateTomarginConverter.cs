@@ -11,7 +11,7 @@ namespace dramevel.nw.nwbc.core.implementation.DataBindingConverter
         /// <summary>
         /// Read once at type load; a later change of the system border width is not picked up.
         /// </summary>
-        private static Thickness _resizeBorderThickness = UiUtil.IsOSVistaOrNewer?SystemParameters2.Current.WindowResizeBorderThickness: new Thickness();
+        private static Thickness _resizeBorderThickness = UiUtil.IsOSVistaOrNewer?SystemParameters.WindowResizeBorderThickness: new Thickness();
 
         public object Convert(object values, Type targetType, object parameter, System.Globalization.CultureInfo culture)
         {

@@ -335,7 +335,7 @@ namespace dramevel.nw.nwbc.core.implementation.FocusHandling
 
         else if (__currentFocusedGroup is ui.controls.ShellMenu)
         {
-            NWBCFocusManager.Focus(((ui.controls.ShellMenu)__currentFocusedGroup).MenuRoot);
+            NWBCFocusManager.Focus(((ui.controls.ShellMenu)__currentFocusedGroup)._menu);
         }
         // focus the last focused child if we have it
         else

@@ -5,7 +5,6 @@ using System.Linq;
 
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
-using dramevel.nw.nwbc.model.api.io;
 using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.model.api.windowexternal;
 using dramevel.nw.nwbc.uiutil.api;
@@ -17,7 +16,6 @@ using dramevel.nw.nwbc.model.api.windowexternal.implementation;
 using dramevel.nw.nwbc.httpruntime.session;
 using dramevel.nw.nwbc.httpruntime.windowexternal.implementation;
 using dramevel.nw.nwbc.httpruntime.windowexternal;
-using dramevel.nw.nwbc.model.api.datacontext;
 
 namespace dramevel.nw.nwbc.core.implementation.Sidepanel
 {

@@ -598,7 +598,7 @@ namespace dramevel.nw.nwbc.core.implementation.Sidepanel
 							localPanelNode.Change.Url = model.PanelUrl;
 							node = localPanelNode;
 						}
-						INavigationResult result = pcc.AsyncNavigate(node);
+						ICanvasContainer result = pcc.AsyncNavigate(node);
 						if (result == null)
 						{
 							model.PanelState = PanelState.NONE;

@@ -48,7 +48,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
                 {
                     if (child is LinkTreeViewModel)
                     {
-                        ((child as LinkTreeViewModel).LoadMyChildren());
+                        (child as LinkTreeViewModel).LoadMyChildren();
                     }
                 }
             }

@@ -20,7 +20,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
         #region context class
 
         private readonly Node _navNode;
-        private bool _childrenLoaded = false;
+        internal bool _childrenLoaded = false;
         #endregion
 
         #region API Methods
@@ -66,7 +66,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
             LoadMyChildren();
         }
 
-        private void LoadMyChildren()
+        internal void LoadMyChildren()
         {
             // The flag is set only after a load, so a node without children is checked again on
             // every expansion.

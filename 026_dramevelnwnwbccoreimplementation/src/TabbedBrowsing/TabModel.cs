@@ -494,6 +494,9 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
             }
         }
 
+        /// <summary>The session that runs in the tab's canvas container (null while the tab has none).</summary>
+        public dramevel.nw.nwbc.uiutil.api.Session Session => this.FetchCanvasContainer()?.SessionInfo?.Session;
+
         /// <summary>
         /// The unique ID of this tab model.
         /// </summary>

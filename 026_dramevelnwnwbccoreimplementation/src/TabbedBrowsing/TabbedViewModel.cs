@@ -90,6 +90,19 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
         }
 
         /// <summary>Moves a dropped tab (from this or another window) to an index of the strip.</summary>
+        /// <summary>Reads the favourites again (another process changed them); the trees follow the manager's change event.</summary>
+        internal Task RefreshFavoritesTree() => App.Current.FavoritesManager.Reload(true);
+
+        /// <summary>Reads the pinned tabs again (another process changed them).</summary>
+        internal Task RefreshPinnedTabs() => App.Current.TabManager.Reload();
+
+        /// <summary>Lets the new tab pages read the history again (another process changed it).</summary>
+        internal Task RefreshNewTabPages()
+        {
+            dramevel.nw.nwbc.util.sqlite.Internals.HistoryManager.HistoryChanged?.Invoke(dramevel.nw.nwbc.util.sqlite.Internals.TransactionType.Immediate);
+            return Task.CompletedTask;
+        }
+
         internal void InsertTabOnDrop(TabModel tab, int index)
         {
             int old = Tabs.IndexOf(tab);

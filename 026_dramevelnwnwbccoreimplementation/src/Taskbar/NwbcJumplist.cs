@@ -241,7 +241,7 @@ namespace dramevel.nw.nwbc.core.implementation.Taskbar
         /// The argument is compared with "newwindow" or with a Recent.NodeId, so it must be only
         /// the payload part of the link arguments.
         /// </summary>
-        public static void ExecuteJumpListCommand(JumplistCommand cmd, String argument)
+        public static async void ExecuteJumpListCommand(JumplistCommand cmd, String argument)
         {
             using (new Footprint<Ambits.Taskbar>("NwbcJumplist.ExecuteJumpListCommand: " + "cmd = " + Enum.GetName(typeof(JumplistCommand), cmd)
                 + "; argument = " + argument))
@@ -295,7 +295,7 @@ namespace dramevel.nw.nwbc.core.implementation.Taskbar
                         // Ordinal string comparison, and the first matching recent wins.
                         if (r.NodeId == argument)
                         {
-                            n = r.CreateNode();
+                            n = await r.CreateNode();
                             break;
                         }
                     }

@@ -150,6 +150,12 @@ public abstract class Canvas
     /// </summary>
     private string _canvasId = "canvas#" + __nextFreeCount++;
 
+    /// <summary>The container the canvas lives in.</summary>
+    public ICanvasContainer GetCanvasContainer()
+    {
+        return _canvasContainer;
+    }
+
     protected Canvas(ICanvasContainer canvasContainer, ICanvasCallback canvasCallback)
     {
         if (canvasContainer == null)

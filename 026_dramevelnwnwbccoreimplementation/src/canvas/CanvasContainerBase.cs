@@ -540,7 +540,7 @@ if (_currentControlType == CanvasControlType.WinForms && _winHost is WindowsForm
         /// </summary>
         void OnCanvasScreenComplete(object sender, EventArgs e)
         {
-            var wnd = this.VisualAncestor<CanvasWindow>() ?? this.GetParentWindow();
+            var wnd = this.VisualAncestor<CanvasWindow>() ?? CoreUiUtil.GetParentWindow(this);
             if (wnd != null)
             {
                 if (_canvas is ISapBrowserCanvas && this is PanelCanvasContainer)
@@ -633,7 +633,7 @@ if (_currentControlType == CanvasControlType.WinForms && _winHost is WindowsForm
         {
             get
             {
-                var window = this.VisualAncestor<CanvasWindow>() ?? this.GetParentWindow();
+                var window = this.VisualAncestor<CanvasWindow>() ?? CoreUiUtil.GetParentWindow(this);
                 return window as ShellWindow;
             }
         }
@@ -944,7 +944,7 @@ if (_currentControlType == CanvasControlType.WinForms && _winHost is WindowsForm
         /// </summary>
         public bool IsDirty()
         {
-            var wnd = this.VisualAncestor<CanvasWindow>() ?? this.GetParentWindow();
+            var wnd = this.VisualAncestor<CanvasWindow>() ?? CoreUiUtil.GetParentWindow(this);
             using (var footprint = new Footprint(null, wnd))
             {
                 bool isDirty = false;
@@ -1029,7 +1029,7 @@ if (_currentControlType == CanvasControlType.WinForms && _winHost is WindowsForm
             // MODE_2 routes the target elsewhere, because this container cannot switch canvas
             // types until its teardown finishes.
             context.NavigationMode = LsapiNavMode.MODE_2;
-            var canvas = App.Current.NavigationController.Navigate(context);
+            var canvas = App.Current.NavigationController.NavigateNow(context);
             AsyncDisposeCurrent();
             return canvas;
         }
@@ -1307,7 +1307,7 @@ if (_currentControlType == CanvasControlType.WinForms && _winHost is WindowsForm
         {
             get
             {
-                var parentWnd = this.VisualAncestor<CanvasWindow>() ?? this.GetParentWindow();
+                var parentWnd = this.VisualAncestor<CanvasWindow>() ?? CoreUiUtil.GetParentWindow(this);
                 IContainSidePanel sidepanelWindow = null;
                 if (parentWnd is IContainSidePanel)
                 {
@@ -1456,7 +1456,7 @@ if (_currentControlType == CanvasControlType.WinForms && _winHost is WindowsForm
                     {
                         if (viewModel != null)
                         {
-                            viewModel.UpdatePanelsVisibility((ICanvasContainer)this);
+                            viewModel.UpdatePanelsVisibility(this);
 
                             if (viewModel.HasVisiblePanels)
                             {
@@ -1536,7 +1536,7 @@ if (_currentControlType == CanvasControlType.WinForms && _winHost is WindowsForm
                 using (new SuspendSelection(SPC._suspendableSelection, viewModel))
                 {
                     // Add/replace newNodePanels or keep oldNodePanels
-                    viewModel.AddNodePanels(sidePanels, node, (ICanvasContainer)this);
+                    viewModel.AddNodePanels(sidePanels, node, this);
 
                     foreach (SidePanelModel panel in viewModel.LocalPanels)
                     {
@@ -1596,13 +1596,13 @@ if (_currentControlType == CanvasControlType.WinForms && _winHost is WindowsForm
             }
             else
             {
-                viewModel.UpdatePanelsVisibility((ICanvasContainer)this);
+                viewModel.UpdatePanelsVisibility(this);
                 // No panels available send to last know visibility statistic and the user selection
                 if (viewModel.HasVisiblePanels)
                 {
                     using (new SuspendSelection(SPC._suspendableSelection, viewModel))
                     {
-                        viewModel.RemoveNodePanelsOnTabClosing((ICanvasContainer)this);
+                        viewModel.RemoveNodePanelsOnTabClosing(this);
 
                         // In case of newTab and startpage is not necessarily to hide the sidepanel so we have check currentpanel exists.
                         foreach (SidePanelModel localPanel in viewModel.LocalPanels)
@@ -2044,7 +2044,7 @@ if (_currentControlType == CanvasControlType.WinForms && _winHost is WindowsForm
         {
             get
             {
-                return this.VisualAncestor<CanvasWindow>() ?? this.GetParentWindow();
+                return this.VisualAncestor<CanvasWindow>() ?? CoreUiUtil.GetParentWindow(this);
             }
         }
 
@@ -2544,7 +2544,7 @@ if (_currentControlType == CanvasControlType.WinForms && _winHost is WindowsForm
             return title;
         }
 
-        public void SetTabAppClosed(bool value)
+        public void SetTabAppClosed(bool value = true)
         {
             var tab = (this as MainCanvasContainer).FetchTab();
             if (tab != null)

@@ -12,14 +12,10 @@ using dramevel.nw.nwbc.uiutil.api;
 using dramevel.nw.nwbc.httpruntime.session;
 using dramevel.nw.nwbc.extension_api.datacontext;
 using dramevel.nw.nwbc.httpruntime.windowexternal.implementation;
-using dramevel.nw.nwbc.model.api.datacontext;
 using dramevel.nw.nwbc.runtime.implementation.datacontext.core;
 using dramevel.nw.nwbc.runtime.implementation.datacontext.com_facade;
-using dramevel.nw.nwbc.runtime.implementation.datacontext.util;
 using dramevel.nw.nwbc.translation.api;
-using dramevel.nw.nwbc.browser.api;
 using dramevel.nw.nwbc.model.api.windowexternal.implementation;
-using dramevel.nw.nwbc.runtime.implementation.datacontext.com_facade.cache;
 using dramevel.nw.nwbc.extension_api.plugins;
 using dramevel.nw.nwbc.plugin_api;
 using dramevel.nw.nwbc.core.implementation.ui.windows;
@@ -847,7 +843,7 @@ namespace dramevel.nw.nwbc.core.implementation.canvas
 							ILateWorker worker = UI.Thread.GetLateWorker("UpdateDCviaPlugin", 300);
 							worker.DoLater(
 								UpdateDataContextTask(dataContext, contextUser),
-								contextUser.ExtensionInfo.ImplementationType);
+								contextUser.ExtensionInfo.ImplementationType?.FullName);
 						}
 					}
 				}

@@ -1,5 +1,6 @@
 using System;
 using dramevel.nw.nwbc.core.implementation.ui.windows;
+using dramevel.nw.nwbc.config.ServiceLandscape;
 using dramevel.nw.nwbc.desktopagent.commands;
 using dramevel.nw.nwbc.desktopagent.utils;
 using dramevel.nw.nwbc.httpruntime.core;

@@ -73,7 +73,13 @@ namespace dramevel.nw.nwbc.core.implementation.model
             return done.Task;
         }
 
-        private void NavigateInternal(NavigationContext context)
+        /// <summary>Navigates at once (on the UI thread); returns the container that renders the target.</summary>
+        internal ICanvasContainer NavigateNow(NavigationContext context)
+        {
+            return NavigateInternal(context);
+        }
+
+        private ICanvasContainer NavigateInternal(NavigationContext context)
         {
             using (new Footprint(null, "node=", context.Node, " mode=", context.NavigationMode))
             {
@@ -81,16 +87,16 @@ namespace dramevel.nw.nwbc.core.implementation.model
                 if (window == null || OpensNewWindow(context.NavigationMode))
                 {
                     // The new window's tab container starts with this navigation.
-                    ShellWindow.Create(context);
-                    return;
+                    return ShellWindow.Create(context)._tabbedContainer.GetCanvasContainer();
                 }
                 if (OpensNewTab(context.NavigationMode) || window._tabbedContainer.ViewModel.CurrentTab == null)
                 {
                     var tab = new TabModel { TabType = TabType.NORMAL, NavigationContext = context };
                     window._tabbedContainer.ViewModel.AddTab(tab, window._tabbedContainer.ViewModel.CurrentTab);
                 }
-                window._tabbedContainer.GetCanvasContainer()?.AsyncNavigate(context);
+                ICanvasContainer container = window._tabbedContainer.GetCanvasContainer()?.AsyncNavigate(context);
                 window.Activate();
+                return container;
             }
         }
 

@@ -9,6 +9,7 @@ using dramevel.nw.nwbc.core.implementation.TabbedBrowsing;
 using dramevel.nw.nwbc.core.implementation.Taskbar;
 using dramevel.nw.nwbc.core.implementation.ui.windows;
 using dramevel.nw.nwbc.core.implementation.util;
+using dramevel.nw.nwbc.fioriruntime.windowexternal;
 using dramevel.nw.nwbc.httpruntime.windowexternal.implementation;
 using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.processagent.contract;
@@ -367,7 +368,7 @@ public class AgentUiListener : IClientListener
             {
                 Node node = null;
                 // Assumes the resolution returns a node. A null node would throw on the next line.
-                node = await FederatedRuntime.INSTANCE.ResolveNavigationUrl(
+                node = FederatedRuntime.INSTANCE.ResolveNavigationUrl(
                     FederatedRuntime.INSTANCE.ActivePrimaryConnection, sapNwbcUrl);
                 // The result opens in a new window unless the resolution returned NoOp or
                 // CanvasView.

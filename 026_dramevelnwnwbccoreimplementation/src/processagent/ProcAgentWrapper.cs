@@ -299,7 +299,7 @@ namespace dramevel.nw.nwbc.core.implementation.processagent
                     if (!sysId.IsSet() && connection is httpruntime.core.HttpConnection)
                     {
                         httpruntime.core.HttpConnection httpConnection = connection as httpruntime.core.HttpConnection;
-                        sysId = httpConnection.GetSysParamValue(nwbc.model.api.SystemInfoParamT.SapSystemName);
+                        sysId = httpConnection.GetSysParamValue(nwbc.util.SystemInfoParamT.SapSystemName);
                     }
 
                     var service = connection.LandscapeService;

@@ -69,7 +69,7 @@ using RemotingConnectionType = dramevel.nw.nwbc.remoting.implementation.Connecti
 
 namespace dramevel.nw.nwbc.core.implementation.runtime
 {
-	public class RuntimeUi : IUiCallback
+	public class RuntimeUi : IShellUiCallback, dramevel.nw.nwbc.model.runtime.IUiCallbacksService
 	{
 		internal static readonly StaThread Thread = new StaThread("Runtime");
 		private bool _startedExplicitely;
@@ -1514,6 +1514,12 @@ namespace dramevel.nw.nwbc.core.implementation.runtime
 			{
 				App.Current.NavigationController.Navigate(context);
 			});
+		}
+
+		System.Threading.Tasks.Task dramevel.nw.nwbc.model.runtime.IUiCallbacksService.NavigateInUi(NavigationContext context)
+		{
+			NavigateInUi(context);
+			return System.Threading.Tasks.Task.CompletedTask;
 		}
 
 		public string ShowWarning(string title, string message, string defaultButton, params string[] buttons)

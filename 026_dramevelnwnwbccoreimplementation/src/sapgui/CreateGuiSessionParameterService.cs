@@ -9,6 +9,7 @@ using dramevel.nw.nwbc.remoting.implementation;
 using dramevel.nw.nwbc.runtime.implementation;
 using dramevel.nw.nwbc.sapgui_com.api;
 using dramevel.nw.nwbc.sapgui_com.implementation;
+using TriStateMode = dramevel.nw.nwbc.sapgui_com.api.SapguiAppearance.TriStateMode;
 using dramevel.nw.nwbc.sapguiruntime.core;
 using dramevel.nw.nwbc.settings;
 using dramevel.nw.nwbc.util;

@@ -31,6 +31,7 @@ using dramevel.nw.nwbc.uiutil.api;
 using dramevel.nw.nwbc.uiutil.implementation;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
+using ambit = dramevel.nw.nwbc.util.trace.ambit;
 using dramevel.nw.nwbc.util.win32;
 using winformsUI = System.Windows.Forms;
 using dramevel.nw.nwbc.core.implementation.ui.controls;

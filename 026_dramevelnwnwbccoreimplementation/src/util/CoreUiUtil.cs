@@ -20,7 +20,6 @@ using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
 using dramevel.nw.nwbc.util.win32;
 using dramevel.nw.nwbc.util.info;
-using DebugContext = dramevel.nw.nwbc.util.DebugContext;
 using dramevel.nw.nwbc.core.implementation;
 using dramevel.nw.nwbc.core.implementation.TabbedBrowsing;
 using dramevel.nw.nwbc.runtime.implementation;
@@ -113,9 +112,9 @@ namespace dramevel.nw.nwbc.core.implementation.util {
           Int32Rect sidepanelCanvasSnapshotArea = new Int32Rect();
           Vector sidepanelCanvasOffset = new Vector();
           IntPtr sidepanelCanvasHWND = IntPtr.Zero;
-          // The side panel canvas is captured only when its state is COLLAPSE. In any other state
+          // The side panel canvas is captured only when its state is Collapsed. In any other state
           // only the main canvas is merged.
-          if (target is IContainSidePanel && (target as IContainSidePanel).SidePanelState == SidePanelState.COLLAPSE) {
+          if (target is IContainSidePanel && (target as IContainSidePanel).SidePanelState == SidePanelVisualState.Collapsed) {
             CanvasWindow canvasWindow = target as CanvasWindow;
             if (canvasWindow != null) {
               IContainSidePanel thisSP = target as IContainSidePanel;
@@ -281,6 +280,34 @@ namespace dramevel.nw.nwbc.core.implementation.util {
       }
     }
 
+    /// <summary>The small icon the shell shows for files of that name (by its extension; the file need not exist).</summary>
+    public static System.Drawing.Icon GetFileIcon(string fileName) {
+      var info = new SHFILEINFO();
+      IntPtr result = SHGetFileInfo(fileName ?? "", 0x80 /* FILE_ATTRIBUTE_NORMAL */, ref info, (uint)System.Runtime.InteropServices.Marshal.SizeOf(info),
+        0x100 | 0x1 | 0x10 /* SHGFI_ICON | SHGFI_SMALLICON | SHGFI_USEFILEATTRIBUTES */);
+      if (result == IntPtr.Zero || info.hIcon == IntPtr.Zero) {
+        return System.Drawing.SystemIcons.Application;
+      }
+      var icon = (System.Drawing.Icon)System.Drawing.Icon.FromHandle(info.hIcon).Clone();
+      DestroyIcon(info.hIcon);
+      return icon;
+    }
+
+    [System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential, CharSet = System.Runtime.InteropServices.CharSet.Unicode)]
+    private struct SHFILEINFO {
+      public IntPtr hIcon;
+      public int iIcon;
+      public uint dwAttributes;
+      [System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst = 260)] public string szDisplayName;
+      [System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst = 80)] public string szTypeName;
+    }
+
+    [System.Runtime.InteropServices.DllImport("shell32.dll", CharSet = System.Runtime.InteropServices.CharSet.Unicode)]
+    private static extern IntPtr SHGetFileInfo(string pszPath, uint dwFileAttributes, ref SHFILEINFO psfi, uint cbFileInfo, uint uFlags);
+
+    [System.Runtime.InteropServices.DllImport("user32.dll")]
+    private static extern bool DestroyIcon(IntPtr hIcon);
+
     public static CanvasWindow GetParentWindow(FrameworkElement element) {
       FrameworkElement current = element;
       // The walk follows logical Parent only and stops at the first Window. If that Window is not
@@ -379,6 +406,20 @@ namespace dramevel.nw.nwbc.core.implementation.util {
             return "folderfile16x16";
           }
           return "application16x16";
+      }
+    }
+
+    /// <summary>The default icon of a tab type (without a tab, so no work center icon).</summary>
+    public static String GetDefaultIconName(TabType type) {
+      switch (type) {
+        case TabType.INDEX:
+          return "index16x16";
+        case TabType.HOME:
+          return "newtab16x16";
+        case TabType.FILE:
+          return "folderfile16x16";
+        default:
+          return GetDefaultIconName();
       }
     }
 

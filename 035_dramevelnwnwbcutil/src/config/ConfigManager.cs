@@ -9,7 +9,7 @@ namespace dramevel.nw.nwbc.util.config
     /// Reads configuration values from the registry: the value named after the entry in <c>Software\NWBC\Config</c>,
     /// first of the current user, then of the machine; the entry's default when neither holds it.
     /// </summary>
-    public class ConfigManager
+    public partial class ConfigManager
     {
         public const string CONFIG_KEY = @"Software\NWBC\Config";
 

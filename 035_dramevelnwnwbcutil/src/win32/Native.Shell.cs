@@ -99,7 +99,7 @@ namespace dramevel.nw.nwbc.util.win32
         }
 
         [StructLayout(LayoutKind.Sequential)]
-        public struct RECT
+        public partial struct RECT
         {
             public int Left;
             public int Top;

@@ -62,7 +62,7 @@ namespace dramevel.nw.nwbc.fioriruntime.windowexternal
     /// site, its session timeout, whether an application keeps its session alive.
     /// </summary>
     [System.Runtime.InteropServices.ComVisible(true)]
-    public class FioriEpcmApi : MainEpcmApi
+    public partial class FioriEpcmApi : MainEpcmApi
     {
         private readonly ScriptExecutor _scriptExecutor;
 

@@ -10,7 +10,7 @@ namespace dramevel.nw.nwbc.uiutil.implementation
     /// The shell's icon in the notification area, used for balloon messages; a click on a balloon runs the callback given
     /// with it. The icon lives on the UI thread.
     /// </summary>
-    public sealed class NwbcTrayIcon : IDisposable
+    public sealed partial class NwbcTrayIcon : IDisposable
     {
         public static readonly NwbcTrayIcon INSTANCE = new NwbcTrayIcon();
 

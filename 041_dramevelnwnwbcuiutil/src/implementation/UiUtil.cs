@@ -12,7 +12,7 @@ namespace dramevel.nw.nwbc.uiutil.implementation
     /// Helpers of the WPF screens: tree walks (also as extensions), device pixel conversion, window and mouse positions,
     /// snapshots of windows and visuals, pack URIs.
     /// </summary>
-    public static class UiUtil
+    public static partial class UiUtil
     {
         private static bool? _isRunningInRemoteAppMode;
 

@@ -3,7 +3,7 @@ using System.Windows.Forms;
 namespace dramevel.nw.nwbc.sapgui_com.api
 {
     /// <summary>The WinForms control a GUI session's main window is placed in.</summary>
-    public class SapguiWrapper : Control
+    public partial class SapguiWrapper : Control
     {
         public SapguiWrapper()
         {

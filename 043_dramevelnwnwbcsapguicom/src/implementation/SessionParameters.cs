@@ -39,7 +39,7 @@ namespace dramevel.nw.nwbc.sapgui_com.implementation
     }
 
     /// <summary>The logon pad entry (id and name) a session is opened with.</summary>
-    public class SapLogonDescription
+    public partial class SapLogonDescription
     {
         public SapLogonDescription(string uuid, string name)
         {

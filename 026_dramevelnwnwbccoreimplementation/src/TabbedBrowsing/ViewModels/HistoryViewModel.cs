@@ -194,7 +194,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
         // activated in GetHistoryData.
         foreach (var item in HistoryItems)
         {
-          item.Deactivate();
+          item.DeactivateCommands();
         }
 
         List<HistoryItemModel> historyViewModels = await GetHistoryData(query);
@@ -508,7 +508,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
         HistoryManager.HistoryChanged -= HistoryChanged;
         IsActive = false;
         _delayTimer.Elapsed -= _delayTimer_Elapsed;
-        ThemeManager.ThemeChanged -= ThemeManager_ThemeChanged;
+        ThemeManager.CurrentInstance.ThemeChanged -= ThemeManager_ThemeChanged;
       }
     }
 
@@ -520,7 +520,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
         Translation.Refilled += TranslateTexts;
         IsActive = true;
         HistoryManager.HistoryChanged += HistoryChanged;
-        ThemeManager.ThemeChanged += ThemeManager_ThemeChanged;
+        ThemeManager.CurrentInstance.ThemeChanged += ThemeManager_ThemeChanged;
       }
     }
 
@@ -636,7 +636,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
             }  
           
             HistoryItemModel model = new HistoryItemModel(this, item, resultType);
-            model.Activate();
+            model.ActivateCommands();
             viewModels.Add(model);
           }
 

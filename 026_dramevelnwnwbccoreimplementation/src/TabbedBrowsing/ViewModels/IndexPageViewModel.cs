@@ -108,7 +108,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
             {
                 Node rootNode = RuntimeServices.Nodes.FederatedVirtualRoot;
                 // With no children the existing list is left untouched rather than cleared.
-                bool hasChildren = await rootNode.HasChildren();
+                bool hasChildren = rootNode.HasChildren;
 
                 // Make sure there are children, then keep favorites and work centers.
                 if (hasChildren)
@@ -116,7 +116,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
                     List<NaviTreeViewModel> navTreeChildren = new List<NaviTreeViewModel>();
 
                     IList<Node> nodeChildren =
-                        await rootNode.FilterChildren(FilterFlags.ShowFavorites | FilterFlags.ShowWorkcenters);
+                        rootNode.FilterChildren(FilterFlags.ShowFavorites | FilterFlags.ShowWorkcenters);
 
                     foreach (Node childNode in nodeChildren)
                     {
@@ -166,7 +166,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
         {
             // The quick-link flag is refreshed from configuration before the tree reloads on
             // content change.
-            _enableWcQuickLinks = CfgSingleProperty.Get<bool>(CfgEnums.FavoritesAreWorkcenters);
+            _enableWcQuickLinks = (bool)NwbcConfig.INSTANCE.GetSinglePropertyValue(CfgEnums.FavoritesAreWorkcenters, false);
             Task.Run(async () => { await LoadNavTreeChildrenForNode(); });
         }
 
@@ -356,10 +356,10 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
         
         public override String ToString()
         {
-            return this.Title + "\n" + this.Description;
+            return this.Title + "\n" + this.NavNode?.Description;
         }
         
-        public IndexPageWorkcenterViewModel(Node navNode, bool isOnIndexPage) : base(navNode, isOnIndexPage)
+        public IndexPageWorkcenterViewModel(Node navNode, bool isOnIndexPage) : base(navNode)
         {
             //clear out default commands for the model
             AllCommands.Clear();
@@ -404,7 +404,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
                 // The loaded flag stops a childless node from being queried again on each expand.
                 if (naviItem.HasChildren == false && naviItem._childrenLoaded == false)
                 {
-                    await naviItem.LoadMyChildren();
+                    naviItem.LoadMyChildren();
                     if (naviItem.HasChildren)
                     {
                         // Handlers are attached only to nodes that turned out to have children,
@@ -456,7 +456,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
         public static async Task<NaviTreeViewModel> Create(Node navNode, Boolean isOnIndexPage = false)
         {
             var result = new IndexPageWorkcenterViewModel(navNode, isOnIndexPage);
-            await result.LoadMyChildren();
+            result.LoadMyChildren();
             await result.InitNextLevel(result);
             return result;
         }

@@ -5,6 +5,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
     using dramevel.nw.nwbc.model.api.runtime;
     using dramevel.nw.nwbc.model.runtime;
     using dramevel.nw.nwbc.nwbcruntime.util;
+    using dramevel.nw.nwbc.runtime.implementation;
     using dramevel.nw.nwbc.runtime.implementation.history;
     using dramevel.nw.nwbc.settings;
     using dramevel.nw.nwbc.translation.api;
@@ -305,7 +306,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
             {
                 var rootNode = RuntimeServices.Nodes.FederatedVirtualRoot;
                 recentsList = new List<NavigateItemModel>();
-                var result = await rootNode.FilterChildren(FilterFlags.NODE_ON_END | FilterFlags.NODE_ON_WORK_CENTERS | FilterFlags.NODE_ON_DEF_MENU);
+                var result = rootNode.FilterChildren(FilterFlags.NODE_ON_END | FilterFlags.NODE_ON_WORK_CENTERS | FilterFlags.NODE_ON_DEF_MENU);
                 foreach (var entry in result)
                 {
                     var navCtx = new NavigationContext(entry);
@@ -400,7 +401,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
             }
 
             // check if there is an icon in our settings…
-            string icon = Settings.Fetch(url, string.Empty, RuntimeServices.Connections.ActiveConnectionSettingsScope);
+            string icon = App.SETTINGS.Fetch(url, string.Empty, RuntimeServices.Connections.ActiveConnectionSettingsScope);
             // …and whether the node already has it
             bool alreadySet = node.IconUris.ContainsIconUrisThisUrl(
                 NodeIconType.ONLINE, icon);

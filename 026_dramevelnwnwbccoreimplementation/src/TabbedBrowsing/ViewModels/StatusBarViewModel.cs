@@ -22,7 +22,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
   public class StatusBarViewModel : ViewModel
   {
     private bool _isSncEnabled;
-    private SapGuiScriptingState _sapGuiScripting = null;
+    private SapGuiScriptingState _sapGuiScripting = SapGuiScriptingState.OFF;
     private string _screenPersonasToolTip = null;
     private bool _isPersonasActiveFontBrush;
     private SapGuiStatusBarInfo _statusBarInfo = null;

@@ -5,6 +5,7 @@ using System.Windows.Data;
 using System.Windows.Media.Effects;
 using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.uiutil.implementation;
+using FontIcons = dramevel.nw.nwbc.uiutil.implementation.FontIcons;
 
 namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.Views
 {

@@ -218,6 +218,7 @@ namespace dramevel.nw.nwbc.core.implementation.Taskbar.api
         public string Title
         {
             get { return Thumbnail.Title; }
+            set { Thumbnail.Title = value; }
         }
 
         public void RegisterShellWndResizeEvent()

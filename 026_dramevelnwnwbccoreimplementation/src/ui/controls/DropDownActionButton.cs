@@ -509,7 +509,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
             }
         }
 
-        protected virtual void OnClick()
+        protected internal virtual void OnClick()
         {
             RaiseRoutedEvent(ClickEvent);
             RaiseCommand();

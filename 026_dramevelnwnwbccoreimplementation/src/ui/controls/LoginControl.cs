@@ -16,6 +16,7 @@ using dramevel.nw.nwbc.uiutil.implementation;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.cookiestore;
 using dramevel.nw.nwbc.util.trace;
+using ConnectionType = dramevel.nw.nwbc.model.api.runtime.ConnectionType;
 using System;
 using System.Drawing;
 using System.Net;

@@ -415,7 +415,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                             {
                                 if (spModel.IsVisible)
                                 {
-                                    MainCanvasContainer panelContainer = spModel.FetchPanelCanvasContainer();
+                                    PanelCanvasContainer panelContainer = spModel.FetchPanelCanvasContainer();
                                     if (panelContainer != null)
                                     {
                                         ISapBrowserCanvas browserCanvas = panelContainer.Canvas as ISapBrowserCanvas;
@@ -456,7 +456,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                 MenuItem item = CreateCommonMenuitem(false, spModel.Title);
                 item.IsCheckable = true;
                 // Only the panel currently shown in an expanded side panel starts checked.
-                if (sPViewModel.CurrentPanel == spModel && window.SidePanelState == SideMargin.PanelState.EXPANDED)
+                if (sPViewModel.CurrentPanel == spModel && window.SidePanelState == SidePanelVisualState.Open)
                 {
                     item.IsChecked = true;
                 }
@@ -467,7 +467,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                     if (item.IsChecked)
                     {
                         sPViewModel.CurrentPanel = spModel;
-                        if (window.SidePanelState != SideMargin.PanelState.EXPANDED)
+                        if (window.SidePanelState != SidePanelVisualState.Open)
                         {
                             window.ExpandSidePanel(false);
                         }
@@ -1715,7 +1715,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                 viewerPanel.PanelUrl = url;
                 panels.AddPanel(viewerPanel, true);
 
-                if (sidepanelWindow.SidePanelState != SideMargin.PanelState.EXPANDED)
+                if (sidepanelWindow.SidePanelState != SidePanelVisualState.Open)
                 {
                     sidepanelWindow.ExpandSidePanel(false);
                 }
@@ -2219,7 +2219,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
         {
             foreach (CanvasWindow window in CanvasWindow.OPEN_CanvasWindows)
             {
-                MainCanvasContainer container = window.CanvasContainer;
+                ICanvasContainer container = window.CanvasContainer;
                 if (container != null && container.Canvas is ISapBrowserCanvas)
                 {
                     ISapBrowserCanvas browserCanvas = (ISapBrowserCanvas)container.Canvas;
@@ -2494,7 +2494,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                             {
                                 foreach (SidePanelModel spModel in sidePanelCanvases)
                                 {
-                                    MainCanvasContainer panelContainer = spModel.FetchPanelCanvasContainer();
+                                    PanelCanvasContainer panelContainer = spModel.FetchPanelCanvasContainer();
                                     if (panelContainer != null)
                                     {
                                         ISapBrowserCanvas browserCanvas = panelContainer.Canvas as ISapBrowserCanvas;
@@ -2594,7 +2594,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                     {
                         foreach (SidePanelModel spModel in sidePanelCanvases)
                         {
-                            MainCanvasContainer panelContainer = spModel.FetchPanelCanvasContainer();
+                            PanelCanvasContainer panelContainer = spModel.FetchPanelCanvasContainer();
                             if (panelContainer != null)
                             {
                                 ISapBrowserCanvas browserCanvas = panelContainer.Canvas as ISapBrowserCanvas;
@@ -2631,7 +2631,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                 {
                     foreach (SidePanelModel spModel in sidePanelCanvases)
                     {
-                        MainCanvasContainer panelContainer = spModel.FetchPanelCanvasContainer();
+                        PanelCanvasContainer panelContainer = spModel.FetchPanelCanvasContainer();
                         if (panelContainer != null)
                         {
                             ISapBrowserCanvas panelBrowserCanvas = panelContainer.Canvas as ISapBrowserCanvas;

@@ -45,7 +45,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.theme
         /// byConfig true skips the semantic tint update. The canvas is refreshed only when the
         /// canvas style differs between the old and new theme.
         /// </summary>
-        internal static void SwitchTheme(Theme newTheme, bool byConfig)
+        internal static void SwitchTheme(Theme newTheme, bool byConfig = false)
         {
             if (!byConfig)
             {
@@ -131,9 +131,9 @@ namespace dramevel.nw.nwbc.core.implementation.ui.theme
                             {
                                 // abap die: need to explicitly switch SAP backend color theme
                                 SapGuiController.ThemeSwitchResult switchResult = SapGuiController.SwitchToTheme(canvasTheme.SapGuiUrlParameterValue);
-                                // The flag is set only on success, so a failed switch shows no
-                                // dialog.
-                                if (switchResult == SapGuiController.ThemeSwitchResult.Success)
+                                // The flag is set only when the running GUI must be restarted for the
+                                // theme; otherwise no dialog is shown.
+                                if (switchResult == SapGuiController.ThemeSwitchResult.RestartNeeded)
                                 {
                                     // The dialog is queued as a task rather than shown inside the
                                     // tab loop.

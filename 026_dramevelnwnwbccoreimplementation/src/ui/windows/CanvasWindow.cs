@@ -699,7 +699,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
                         if (this is IContainSidePanel)
                         {
                             var container = (this as IContainSidePanel);
-                            if (container.SidePanelState == SidePanelState.Docked)
+                            if (container.SidePanelState == SidePanelVisualState.Open)
                             {
                                SidepanelContainer spc = container.GetSidePanelContainer();
                                PanelCanvasContainer cc = spc.GetCanvasContainer();
@@ -730,7 +730,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
                         if (this is IContainSidePanel)
                         {
                               var container = (this as IContainSidePanel);
-                            if (container.SidePanelState == SidePanelState.Docked)
+                            if (container.SidePanelState == SidePanelVisualState.Open)
                             {
                                 SidepanelContainer spc = container.GetSidePanelContainer();
                                 PanelCanvasContainer cc = spc.GetCanvasContainer();
@@ -1073,7 +1073,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
         /// The confirmation flag is stored before the queued Close so the Closing handler skips the
         /// dirty check; errors from Close are only logged.
         /// </summary>
-        internal void JustClose(bool dirtyAlreadyConfirmed)
+        internal void JustClose(bool dirtyAlreadyConfirmed = false)
         {
             using(new Footprint<Ambits.Shell>(null, "[", this.GetType().Name, ": ", _titleCopy, "]"))
             {
@@ -1323,10 +1323,10 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
             
             MessageDialog.Form msgForm = isPinned ?
                 new MessageDialog.Form(nwbcTitle, question, MessageDialogCanvas.Icon.Information,
-                    buttonDefault: buttonCloseAllTabs,
+                    optionalDefaultButton: buttonCloseAllTabs,
                     buttons: new string[]{buttonCloseAllTabs, buttonCancel}) :
                 new MessageDialog.Form(nwbcTitle, question, MessageDialogCanvas.Icon.Information,
-                    buttonDefault: buttonCloseAllTabs,
+                    optionalDefaultButton: buttonCloseAllTabs,
                     buttons: new string[]{buttonCloseAllTabs, buttonCloseCurrentTab, buttonCancel});
             msgForm.ChoiceId = isPinned ? "CloseTabWindowCurrentPinned" : "CloseTabWindow";
             // The choice is stored permanently under the choice id, so a later call may return the
@@ -1448,7 +1448,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
 
             MessageDialog.Form msgForm = 
                 new MessageDialog.Form(nwbcTitle, nwbcContent, MessageDialogCanvas.Icon.Warning,
-                    buttonDefault: buttonCancel,
+                    optionalDefaultButton: buttonCancel,
                     buttons: new string[]{buttonClose, buttonCancel});
                 msgForm.Owner = optionalOwner;
                 string pressedButton = MessageDialog.Show(msgForm);
@@ -1732,6 +1732,21 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
             Log.Verbose(string.Format("ActiveWindow: {0:x4} {1} - {2}", fgWindow, Native.GetWindowClassName((IntPtr)fgWindow), Native.GetWindowTitle((IntPtr)fgWindow)));
 
             return fgWindow == 0;
+        }
+
+        /// <summary>The screen that holds the (larger part of the) window.</summary>
+        internal Forms.Screen GetCurrentScreen()
+        {
+            return this.GetScreen();
+        }
+
+        /// <summary>Lets a running screen reader read the text out (a live region change of the window).</summary>
+        internal void AnnounceTextToScreenReader(string text)
+        {
+            System.Windows.Automation.AutomationProperties.SetLiveSetting(this, System.Windows.Automation.AutomationLiveSetting.Assertive);
+            System.Windows.Automation.AutomationProperties.SetName(this, text);
+            var peer = System.Windows.Automation.Peers.UIElementAutomationPeer.CreatePeerForElement(this);
+            peer?.RaiseAutomationEvent(System.Windows.Automation.Peers.AutomationEvents.LiveRegionChanged);
         }
 
         protected override void OnGotFocus(RoutedEventArgs e)

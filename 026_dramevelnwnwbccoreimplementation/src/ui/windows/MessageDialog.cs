@@ -10,6 +10,7 @@ using dramevel.nw.nwbc.translation.api;
 using dramevel.nw.nwbc.uiutil.api;
 using dramevel.nw.nwbc.uiutil.implementation;
 using dramevel.nw.nwbc.util;
+using dramevel.nw.nwbc.util.logging;
 using dramevel.nw.nwbc.util.trace;
 using dramevel.nw.nwbc.util.win32;
 using System;
@@ -83,6 +84,20 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows {
       }
 
       public Form() {
+      }
+
+      /// <summary>A dialog that shows a back-end system message (the lines of each message).</summary>
+      public Form(String title, SystemMessage message, MessageDialogCanvas.Icon icon, String optionalDefaultButton, params string[] buttons)
+        : this(title, new List<SystemMessage> { message }, icon, optionalDefaultButton, buttons) {
+      }
+
+      public Form(String title, List<SystemMessage> messages, MessageDialogCanvas.Icon icon, String optionalDefaultButton, params string[] buttons)
+        : this(title, String.Join(Environment.NewLine, messages.Where(m => m != null)), icon, optionalDefaultButton, buttons) {
+      }
+
+      /// <summary>Set when closing the dialog must not end the program, also when it is the only window left.</summary>
+      public Boolean PreventShutDownOnClosing {
+        get; set;
       }
 
       public String Title {
@@ -172,6 +187,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows {
     private readonly PopupWindow _popupWindow;
 
     private String _buttonPressed = null;
+    private Boolean _preventShutDownOnClosing;
 
     private MessageDialogCanvas _messageDialogCanvas;
 
@@ -220,6 +236,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows {
       // text"; Success leaves an empty prefix, so two spaces remain.
       AutomationProperties.SetName(this._popupWindow, form.Title + " " + preMessageInformation + " " + form.Message);
       this._messageDialogCanvas.SetMessage(form.Message);
+      this._preventShutDownOnClosing = form.PreventShutDownOnClosing;
 
       // Closing without a button records WIN_CLOSE; a button that has already been pressed is
       // kept, because this handler also runs when the button handler closes the window.
@@ -292,13 +309,29 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows {
       // If no owner has been set yet, the foreground canvas window is adopted, except the system
       // selection screen.
       if (this._popupWindow.Owner == null) {
-        CanvasWindow foregroundWindow = CanvasWindow.TryGetOpenCanvasWindow(Native.GetForegroundWindow());
+        CanvasWindow foregroundWindow = CanvasWindow.TryGetOpenCanvasWindow(new IntPtr(Native.GetForegroundWindow()));
         if (foregroundWindow != null && !(foregroundWindow is LogonPad.Views.SystemSelectionScreen)) { // never set it if foreground wondow is a system window
           this._popupWindow.Owner = foregroundWindow;
         }
       }
-      this._popupWindow.ShowDialog();
+      Application application = Application.Current;
+      ShutdownMode shutdownMode = application != null ? application.ShutdownMode : ShutdownMode.OnLastWindowClose;
+      if (this._preventShutDownOnClosing && application != null) {
+        application.ShutdownMode = ShutdownMode.OnExplicitShutdown;
+      }
+      try {
+        this._popupWindow.ShowDialog();
+      } finally {
+        if (this._preventShutDownOnClosing && application != null) {
+          application.ShutdownMode = shutdownMode;
+        }
+      }
       return this._buttonPressed;
+    }
+
+    /// <summary>Shows a back-end system message; which button closed it does not matter.</summary>
+    public static void ShowSystemMessage(Form form) {
+      Show(form);
     }
 
     /// <summary>

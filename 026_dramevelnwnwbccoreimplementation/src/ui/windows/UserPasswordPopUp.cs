@@ -31,10 +31,10 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
             set => _userPass._userInputfield.Text = value ?? "";
         }
 
-        public string Password
+        public System.Security.SecureString Password
         {
-            get => _userPass._passwordInputfield.Password;
-            set => _userPass._passwordInputfield.Password = value ?? "";
+            get => _userPass._passwordInputfield.SecurePassword;
+            set => _userPass._passwordInputfield.Password = value == null ? "" : new System.Net.NetworkCredential("", value).Password;
         }
 
         private void Close(bool confirmed)

@@ -72,7 +72,6 @@ namespace dramevel.nw.nwbc.model.api.runtime
             _body = new StringBuilder(body ?? "");
         }
 
-        public bool IsSet => _body.Length > 0;
 
         public void Append(string text) => _body.Append(text);
 

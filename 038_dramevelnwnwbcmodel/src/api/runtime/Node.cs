@@ -79,7 +79,7 @@ namespace dramevel.nw.nwbc.model.api.runtime
     }
 
     /// <summary>A node the program makes or changes itself (for a start URL, a side panel, a copy of another node).</summary>
-    public class MutableNode : Node
+    public partial class MutableNode : Node
     {
         public MutableNode(Connection connection, string displayName, string id, string url, CanvasAppType canvAppType)
             : base(connection, displayName, id, url, canvAppType)
@@ -155,16 +155,17 @@ namespace dramevel.nw.nwbc.model.api.runtime
     {
         public NodeIconUri(string uri, NodeIconType type)
         {
-            Uri = uri;
+            Uri = System.Uri.TryCreate(uri, UriKind.RelativeOrAbsolute, out Uri parsed) ? parsed : null;
             Type = type;
         }
 
-        public string Uri { get; }
+        /// <summary>The icon's URI (an icon name is a relative one); null for none.</summary>
+        public Uri Uri { get; }
 
         public NodeIconType Type { get; }
 
         /// <summary>The name of the icon: the last part of its URI.</summary>
-        public string IconName => Uri?.Substring(Uri.LastIndexOfAny(new[] { '/', '\\' }) + 1);
+        public string IconName => Uri?.OriginalString.Substring(Uri.OriginalString.LastIndexOfAny(new[] { '/', '\\' }) + 1);
 
         /// <summary>False once loading the icon failed.</summary>
         public bool IsValid { get; internal set; } = true;
@@ -173,13 +174,13 @@ namespace dramevel.nw.nwbc.model.api.runtime
     }
 
     /// <summary>The icons of a node, one per kind; the best one is the valid one of the most preferred kind.</summary>
-    public class NodeIconUris : SortedDictionary<NodeIconType, NodeIconUri>
+    public class NodeIconUris : Dictionary<NodeIconType, NodeIconUri>
     {
         public void AddOrReplaceIconUri(NodeIconUri iconUri) => this[iconUri.Type] = iconUri;
 
         public NodeIconUri GetIconUriByType(NodeIconType type) => TryGetValue(type, out NodeIconUri iconUri) ? iconUri : null;
 
-        public bool ContainsIconUrisThisUrl(NodeIconType type, string url) => GetIconUriByType(type)?.Uri == url;
+        public bool ContainsIconUrisThisUrl(NodeIconType type, string url) => GetIconUriByType(type)?.Uri?.OriginalString == url;
 
         public void InvalidateIconUri(NodeIconType type)
         {
@@ -189,8 +190,17 @@ namespace dramevel.nw.nwbc.model.api.runtime
             }
         }
 
-        public NodeIconUri BestValidIconUri => Values.FirstOrDefault(i => i.IsValid && !string.IsNullOrEmpty(i.Uri));
+        /// <summary>Marks the icons of that URL as failed to load.</summary>
+        public void InvalidateIconUri(string url)
+        {
+            foreach (NodeIconUri iconUri in Values.Where(i => i.Uri != null && (i.Uri.OriginalString == url || (i.Uri.IsAbsoluteUri && i.Uri.AbsoluteUri == url))))
+            {
+                iconUri.IsValid = false;
+            }
+        }
 
-        public string BestValidIconUrl => BestValidIconUri?.Uri;
+        public NodeIconUri BestValidIconUri => Values.OrderBy(i => i.Type).FirstOrDefault(i => i.IsValid && !string.IsNullOrEmpty(i.Uri?.OriginalString));
+
+        public string BestValidIconUrl => BestValidIconUri?.Uri?.OriginalString;
     }
 }

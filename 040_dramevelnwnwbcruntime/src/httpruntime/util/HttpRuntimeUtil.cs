@@ -8,7 +8,7 @@ using dramevel.nw.nwbc.util;
 namespace dramevel.nw.nwbc.httpruntime.util
 {
     /// <summary>Texts about the system of a connection for titles and the about box.</summary>
-    public static class HttpRuntimeUtil
+    public static partial class HttpRuntimeUtil
     {
         [Flags]
         public enum SystemInfoString

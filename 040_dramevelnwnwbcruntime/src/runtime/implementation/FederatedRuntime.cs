@@ -24,7 +24,7 @@ namespace dramevel.nw.nwbc.runtime.implementation
     /// answers for all their connections, built from the landscape. It activates (logs on to) a connection and
     /// keeps the one the program works with.
     /// </summary>
-    public class FederatedRuntime : IConnectionsService, INodesService, IRuntimeContentService
+    public partial class FederatedRuntime : IConnectionsService, INodesService, IRuntimeContentService
     {
         public static FederatedRuntime INSTANCE;
 
@@ -41,6 +41,7 @@ namespace dramevel.nw.nwbc.runtime.implementation
             RuntimeServices.Nodes = this;
             RuntimeServices.RuntimeContent = this;
             RuntimeServices.Fiori = fioriruntime.core.FioriService.INSTANCE;
+            RuntimeServices.FioriTestPage = fioriruntime.core.FioriTestPageService.INSTANCE;
             uiCallback?.SetRuntime(this);
         }
 
@@ -138,10 +139,10 @@ namespace dramevel.nw.nwbc.runtime.implementation
         private Node _newTabPageNode;
 
         public Node GetIndexPageNode() =>
-            _indexPageNode ?? (_indexPageNode = new MutableNode(null, "Index", "INDEX_PAGE", "sapbc://index", CanvasAppType.SAP_NWBC_TAB_TYPE_INDEXPAGE));
+            _indexPageNode ?? (_indexPageNode = new MutableNode(null, "Index", ContentNodeEnum.GetString(ContentNode.INDEX_PAGE), "sapbc://index", CanvasAppType.SAP_NWBC_TAB_TYPE_INDEXPAGE));
 
         public Node GetNewTabPageNode() =>
-            _newTabPageNode ?? (_newTabPageNode = new MutableNode(null, "New Tab", "NEW_TAB_PAGE", "sapbc://newtab", CanvasAppType.SAP_NWBC_TAB_TYPE_NEWTABPAGE));
+            _newTabPageNode ?? (_newTabPageNode = new MutableNode(null, "New Tab", ContentNodeEnum.GetString(ContentNode.NEW_TAB_PAGE), "sapbc://newtab", CanvasAppType.SAP_NWBC_TAB_TYPE_NEWTABPAGE));
 
         /// <summary>A node of the navigation content (or a start page) by its id; with <paramref name="deep"/> the whole tree is searched.</summary>
         public Node GetNavigationNode(string nodeId, bool deep)
@@ -252,7 +253,7 @@ namespace dramevel.nw.nwbc.runtime.implementation
             connection.Status.State == ConnectionState.Online || connection.Status.State == ConnectionState.CONNECTED;
 
         /// <summary>True when the connection (the active one for null) is logged on.</summary>
-        public bool IsLoggedIn(Connection connection)
+        public bool IsLoggedIn(Connection connection = null)
         {
             connection = connection ?? ActivePrimaryConnection;
             return connection != null && IsOnline(connection);

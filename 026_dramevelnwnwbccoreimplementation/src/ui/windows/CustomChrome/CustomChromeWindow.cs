@@ -34,6 +34,9 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows.CustomChrome
         /// <summary>The custom chrome window that was activated last.</summary>
         public static Window LastActiveWindow { get; private set; }
 
+        /// <summary>The theme this window shows when it differs from the program's theme; null: the program's theme.</summary>
+        public NwbcThemes.Theme WindowTheme { get; set; }
+
         /// <summary>Device pixels per WPF unit of this window.</summary>
         public double DpiScaleFactor
         {

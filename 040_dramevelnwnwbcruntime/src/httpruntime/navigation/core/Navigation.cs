@@ -88,9 +88,9 @@ namespace dramevel.nw.nwbc.httpruntime.navigation.core
 
         int SortIndex { get; set; }
 
-        CanvasAppType Type { get; set; }
+        TabType Type { get; set; }
 
-        CanvasType CanvasType { get; set; }
+        CanvasAppType CanvasType { get; set; }
     }
 
     public class Tab : ITab
@@ -113,8 +113,8 @@ namespace dramevel.nw.nwbc.httpruntime.navigation.core
 
         public int SortIndex { get; set; }
 
-        public CanvasAppType Type { get; set; }
+        public TabType Type { get; set; }
 
-        public CanvasType CanvasType { get; set; }
+        public CanvasAppType CanvasType { get; set; }
     }
 }

@@ -661,7 +661,7 @@ namespace dramevel.nw.nwbc.uiutil.implementation
             || (CurrentTheme.IsBackendTheme() && (CurrentTheme as BackendTheme).BaseTheme != null && (CurrentTheme as BackendTheme).BaseTheme.ThemeId.Equals(ThemeEveningHorizon))
             || (CurrentTheme is WindowsOSTheme && (CurrentTheme as WindowsOSTheme).MatchedTheme is NwbcBuiltInTheme && (((CurrentTheme as WindowsOSTheme).MatchedTheme as NwbcBuiltInTheme).ThemeId.Equals(ThemeEveningHorizon) || ((CurrentTheme as WindowsOSTheme).MatchedTheme as NwbcBuiltInTheme).ThemeId.Equals(ThemeMorningHorizon)));
 
-        private bool RunsQuartzTheme =>
+        internal bool RunsQuartzTheme =>
             CurrentTheme.ThemeId.Equals(ThemeQuartzLight)
             || CurrentTheme.ThemeId.Equals(ThemeQuartzDark)
             || (CurrentTheme.IsBackendTheme() && (CurrentTheme as BackendTheme).BaseTheme != null && (CurrentTheme as BackendTheme).BaseTheme.ThemeId.Equals(ThemeQuartzLight))
@@ -1389,7 +1389,7 @@ namespace dramevel.nw.nwbc.uiutil.implementation
         /// Both overloads parse an SVG and rasterise it to a PNG-backed BitmapImage at its view box
         /// or declared size.
         /// </summary>
-        private static BitmapImage GetBitmapImageFromSVG(System.IO.MemoryStream stream) {
+        private static BitmapImage GetBitmapImageFromSVG(System.IO.Stream stream) {
             SVGRender svgRenderer = new SVGRender();
             var drawing = svgRenderer.LoadDrawing(stream);
 
