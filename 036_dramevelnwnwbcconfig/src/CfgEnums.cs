@@ -148,7 +148,7 @@ namespace dramevel.nw.nwbc.config
         SHORTCUT_COMMAND,
         SHORTCUT_COMMAND_TYPE,
         SHORTCUT_LINK_TO,
-        SHORTCUT_WINDOW_SIZE,
+        [DefaultValue(false)] SHORTCUT_WINDOW_SIZE,
         SHORTCUT_WORK_DIRECTORY,
         [DefaultValue(false)] SHOW_CLOSE_TAB_ICON_ALWAYS,
         [DefaultValue(true)] SHOW_CLOSE_TAB_ICON_MOUSE_HOVER,

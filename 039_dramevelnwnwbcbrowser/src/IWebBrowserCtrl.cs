@@ -37,7 +37,7 @@ namespace dramevel.nw.nwbc.browser
         void Stop();
         void ExecuteScript(string script);
         IJavascriptResponse EvaluateScript(string name, object[] parameters);
-        Task<IJavascriptResponse> EvaluateScriptAsync(string name, object[] parameters);
+        Task<IJavascriptResponse> EvaluateScriptAsync(string name, params object[] parameters);
         IJavascriptResponse InvokeJsObjectMethod(object jsObject, string methodName, object[] methodParams);
         Task<string> GetDocumentTextAsync();
         void SetExternal(object windowExternal);

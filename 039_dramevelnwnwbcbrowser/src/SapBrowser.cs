@@ -139,7 +139,7 @@ namespace dramevel.nw.nwbc.browser
         public abstract void Stop();
         public abstract void ExecuteScript(string script);
         public abstract IJavascriptResponse EvaluateScript(string name, object[] parameters);
-        public abstract Task<IJavascriptResponse> EvaluateScriptAsync(string name, object[] parameters);
+        public abstract Task<IJavascriptResponse> EvaluateScriptAsync(string name, params object[] parameters);
         public abstract IJavascriptResponse InvokeJsObjectMethod(object jsObject, string methodName, object[] methodParams);
         public abstract Task<string> GetDocumentTextAsync();
         public abstract void SetExternal(object windowExternal);

@@ -5,6 +5,7 @@ using System.Windows.Media.Imaging;
 using NwbcThemes;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
+using dramevel.nw.nwbc.uiutil.implementation;
 
 namespace dramevel.nw.nwbc.core.implementation.DataBindingConverter
 {

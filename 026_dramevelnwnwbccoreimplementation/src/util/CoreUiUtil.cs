@@ -330,7 +330,7 @@ namespace dramevel.nw.nwbc.core.implementation.util {
 
       // The window is made fully visible first, since a covered area would be captured as it
       // appears on screen.
-      UiUtil.EnsureCompletelyVisible(hwnd);
+      hwnd.EnsureCompletelyVisible();
 
       //We are getting an empty screenshot (no error) in case the browser
       //has not yet been fully initialized and/or painted

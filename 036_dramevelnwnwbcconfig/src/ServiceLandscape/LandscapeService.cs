@@ -275,7 +275,8 @@ namespace dramevel.nw.nwbc.config.ServiceLandscape
         /// <summary>The GUID of the system entry the shortcut starts on.</summary>
         public string LinkTo { get => GetString(CfgEnums.SHORTCUT_LINK_TO); set => SetPropertyValue(CfgEnums.SHORTCUT_LINK_TO, value); }
 
-        public string WindowSize { get => GetString(CfgEnums.SHORTCUT_WINDOW_SIZE); set => SetPropertyValue(CfgEnums.SHORTCUT_WINDOW_SIZE, value); }
+        /// <summary>True when the shortcut opens its window maximized.</summary>
+        public bool WindowSize { get => GetBool(CfgEnums.SHORTCUT_WINDOW_SIZE); set => SetPropertyValue(CfgEnums.SHORTCUT_WINDOW_SIZE, value); }
 
         public string WorkDirectory { get => GetString(CfgEnums.SHORTCUT_WORK_DIRECTORY); set => SetPropertyValue(CfgEnums.SHORTCUT_WORK_DIRECTORY, value); }
 

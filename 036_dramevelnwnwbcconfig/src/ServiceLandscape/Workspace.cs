@@ -21,7 +21,7 @@ namespace dramevel.nw.nwbc.config.ServiceLandscape
     }
 
     /// <summary>A folder of a landscape: the services it lists (items) and its sub-folders (nodes).</summary>
-    public class WorkspaceNode
+    public partial class WorkspaceNode
     {
         private readonly List<WorkspaceNode> _nodes = new List<WorkspaceNode>();
 

@@ -12,7 +12,7 @@ namespace dramevel.nw.nwbc.uiutil.api
     /// background thread, so it never keeps the process alive. Without a display (Mono without X) the thread
     /// runs its queue without a message loop.
     /// </summary>
-    public class StaThread
+    public partial class StaThread
     {
         [ThreadStatic] private static StaThread _current;
         private static readonly Dictionary<string, StaThread> _named = new Dictionary<string, StaThread>();

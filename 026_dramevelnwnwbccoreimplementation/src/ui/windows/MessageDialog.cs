@@ -260,8 +260,8 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows {
 
       // Under Belize, or a custom theme based on Belize, severity is shown by window coloring and
       // the canvas icon is hidden.
-      if (ThemeManager.CurrentInstance.CurrentTheme.ThemeId == NwbcThemeID.BELIZE
-            || (ThemeManager.CurrentInstance.IsCustomThemeTheCurrentTheme && ThemeManager.CurrentInstance.CustomTheme.BaseTheme != null && ThemeManager.CurrentInstance.CustomTheme.BaseTheme.ThemeId == NwbcThemeID.BELIZE)) {
+      if (ThemeManager.CurrentInstance.CurrentTheme.ThemeId == ThemeManager.ThemeBelize
+            || (ThemeManager.CurrentInstance.IsCustomThemeTheCurrentTheme && ThemeManager.CurrentInstance.CustomTheme.BaseTheme != null && ThemeManager.CurrentInstance.CustomTheme.BaseTheme.ThemeId == ThemeManager.ThemeBelize)) {
         this._popupWindow.SetMessageBelizeColoring(form.Icon);
         this._messageDialogCanvas.SetIcon(MessageDialogCanvas.Icon.None);
       } else {

@@ -20,6 +20,7 @@ using dramevel.nw.nwbc.core.implementation.TabbedBrowsing.Views;
 using dramevel.nw.nwbc.core.implementation.Taskbar;
 using dramevel.nw.nwbc.core.implementation.ui.controls;
 using dramevel.nw.nwbc.core.implementation.util;
+using dramevel.nw.nwbc.core.implementation.canvas.browser;
 using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.runtime.implementation;
 using dramevel.nw.nwbc.settings;

@@ -89,7 +89,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
                 info.Width = Convert.ToInt32(items[2]);
                 info.Height = Convert.ToInt32(items[3]);
 
-                string stored_state = Settings.Fetch<string>(persistenceIdentifier + WINDOW_STATE, "", "");
+                string stored_state = Settings.INSTANCE.Fetch(persistenceIdentifier + WINDOW_STATE, "", "");
                 int state_val = (int)WindowState.Normal;
                 // An empty stored state keeps Normal. A state that cannot be converted is logged
                 // and also falls back to Normal.

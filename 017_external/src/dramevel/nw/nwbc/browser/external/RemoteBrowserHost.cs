@@ -22,6 +22,25 @@ namespace dramevel.nw.nwbc.browser.external
       HasRemoteInstancesInUiThread = hasRemoteInstancesInUiThread;
     }
 
+    /// <summary>The host whose remote browser has the focus, if any.</summary>
+    private static RemoteBrowserHost _focusedHost;
+
+    /// <summary>The shell window the host is shown in.</summary>
+    public System.Windows.Window ParentWindow { get; set; }
+
+    /// <summary>Whether the remote browser has the keyboard focus.</summary>
+    public bool FocusWithinHost { get; private set; }
+
+    /// <summary>Forgets the remote browser's focus, before a canvas that is no remote browser takes it.</summary>
+    public static void ClearFocus()
+    {
+      if (_focusedHost != null)
+      {
+        _focusedHost.FocusWithinHost = false;
+        _focusedHost = null;
+      }
+    }
+
     /// <summary>Whether the host process has shown browsers in this UI thread before (it is a pooled one).</summary>
     public bool HasRemoteInstancesInUiThread { get; }
 
@@ -60,6 +79,9 @@ namespace dramevel.nw.nwbc.browser.external
     /// <summary>The remote browser got the focus: WPF's focus moves onto the host.</summary>
     public void OnFocusReceived()
     {
+      ClearFocus();
+      FocusWithinHost = true;
+      _focusedHost = this;
       if (!IsKeyboardFocusWithin)
       {
         Focus();
@@ -69,6 +91,10 @@ namespace dramevel.nw.nwbc.browser.external
     /// <summary>The remote browser lost the focus to <paramref name="newOwner"/>: WPF lets go of it unless the new owner lies in the remote window.</summary>
     public void OnFocusLost(IntPtr newOwner)
     {
+      if (_focusedHost == this)
+      {
+        ClearFocus();
+      }
       if (IsKeyboardFocusWithin && newOwner != _remoteWindow && !Native.IsChild(_remoteWindow, newOwner))
       {
         Keyboard.ClearFocus();

@@ -6,8 +6,8 @@ namespace dramevel.nw.nwbc.uiutil.implementation
     using dramevel.nw.nwbc.util.win32;
     using Screen = System.Windows.Forms.Screen;
 
-    /// <summary>Placement of top-level windows (by handle) on the screens' working areas, in device pixels.</summary>
-    public static class WindowPlacement
+    // Placement of top-level windows (by handle) on the screens' working areas, in device pixels.
+    public static partial class UiUtil
     {
         /// <summary>True when the whole window lies within the working area of one screen.</summary>
         public static bool CheckIfCompletelyVisible(this IntPtr hwnd)

@@ -1,0 +1,72 @@
+using System;
+using System.Linq;
+using dramevel.nw.nwbc.model.api.runtime;
+using dramevel.nw.nwbc.model.runtime;
+using dramevel.nw.nwbc.nwbcruntime.util;
+using dramevel.nw.nwbc.uiutil.implementation;
+
+namespace dramevel.nw.nwbc.core.implementation.canvas.browser
+{
+    /// <summary>How the shell prepares the URL of an application before a canvas opens it.</summary>
+    public static class URLTools
+    {
+        /// <summary>Parameters that tie a URL to one server session.</summary>
+        private static readonly string[] SessionParams = { "sap-contextid", "sap-sessioncmd", "sap-wd-cltwndid" };
+
+        public static bool ContainsSessionParams(string url) =>
+            url != null && SessionParams.Any(p => BaseUrlUtil.GetUrlParameterValue(url, p) != null);
+
+        /// <summary>Drops the session parameters, so the URL opens a new session.</summary>
+        public static void RemoveSessionParams(ref string url)
+        {
+            foreach (string name in SessionParams)
+            {
+                UrlTools.RemoveURLParamater(ref url, name);
+            }
+        }
+
+        /// <summary>
+        /// Completes a URL of a connection: a relative URL is taken relative to the connection's URL, and a URL of
+        /// the connection's server gets the connection's client when it names none.
+        /// </summary>
+        public static void PimpSapUrl(ref string url, CanvasAppType canvasAppType, Connection connection)
+        {
+            if (url == null || connection == null || !Uri.TryCreate(connection.Url, UriKind.Absolute, out Uri baseUri))
+            {
+                return;
+            }
+            if (!Uri.TryCreate(url, UriKind.Absolute, out Uri uri))
+            {
+                if (!Uri.TryCreate(baseUri, url, out uri))
+                {
+                    return;
+                }
+                url = uri.AbsoluteUri;
+            }
+            if (uri.Scheme == baseUri.Scheme && uri.Port == baseUri.Port && string.Equals(uri.Host, baseUri.Host, StringComparison.OrdinalIgnoreCase)
+                && connection.Client.IsSet() && BaseUrlUtil.GetUrlParameterValue(url, "sap-client") == null)
+            {
+                BaseUrlUtil.AddOrReplaceUrlParameter(ref url, "sap-client", connection.Client);
+            }
+        }
+
+        /// <summary>The theme, right-to-left and accessibility parameters of the shell's settings (ThemeManager.PrepareUrlForAcc).</summary>
+        public static string PrepareUrlForAcc(string url, CanvasAppType canvasAppType, Connection connection, bool isIndexOrNewTabPage = false) =>
+            ThemeManager.PrepareUrlForAcc(url, canvasAppType, connection, isIndexOrNewTabPage);
+
+        /// <summary>Adds the logon language (the given one, else the connection's) to an HTTP URL that names none.</summary>
+        public static string AddLanguageToUrl(string url, CanvasAppType canvasAppType, Connection connection, string language)
+        {
+            if (!language.IsSet())
+            {
+                language = connection?.Language;
+            }
+            if (language.IsSet() && url != null && url.StartsWith("http", StringComparison.OrdinalIgnoreCase)
+                && BaseUrlUtil.GetUrlParameterValue(url, "sap-language") == null)
+            {
+                BaseUrlUtil.AddOrReplaceUrlParameter(ref url, "sap-language", Uri.EscapeDataString(language));
+            }
+            return url;
+        }
+    }
+}
