@@ -56,11 +56,12 @@ namespace dramevel.nw.nwbc.config
         /// <summary>The number of an enum value; 0 for other values.</summary>
         public int ValueId => _value is Enum ? Convert.ToInt32(_value) : 0;
 
-        /// <summary>The values an enum property can take; empty for other properties.</summary>
-        public IList SelectableValues => ValueType.IsEnum ? Enum.GetValues(ValueType) : new object[0];
+        /// <summary>The values an enum property can take, by name; empty for other properties.</summary>
+        public List<string> SelectableValues => ValueType.IsEnum ? Enum.GetNames(ValueType).ToList() : new List<string>();
 
-        public int GetSelectableValueId(object selectableValue) =>
-            selectableValue is string name ? Convert.ToInt32(Enum.Parse(ValueType, name, true)) : Convert.ToInt32(selectableValue);
+        /// <summary>The enum member name of a selectable value.</summary>
+        public string GetSelectableValueId(string selectableValue) =>
+            Enum.GetName(ValueType, Enum.Parse(ValueType, selectableValue, true));
 
         /// <summary>The value as the text it is stored with in a file.</summary>
         public string ValueAsString => Format(_value);

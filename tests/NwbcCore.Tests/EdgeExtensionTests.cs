@@ -9,6 +9,11 @@ namespace NwbcCore.Tests
     {
         private readonly string _folder = Path.Combine(Path.GetTempPath(), "nwbc-ext-" + Guid.NewGuid().ToString("N"));
 
+        public EdgeExtensionTests()
+        {
+            Directory.CreateDirectory(_folder);
+        }
+
         public void Dispose()
         {
             Directory.Delete(_folder, true);
@@ -39,7 +44,6 @@ namespace NwbcCore.Tests
         [Fact]
         public void AnUnreadableManifestGivesNoExtension()
         {
-            Directory.CreateDirectory(_folder);
             string manifest = Path.Combine(_folder, "manifest.json");
             File.WriteAllText(manifest, "{ not json");
 

@@ -2,6 +2,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Windows;
 using System.Windows.Input;
+using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.translation.api;
 
 namespace dramevel.nw.nwbc.core.implementation
@@ -64,6 +65,13 @@ namespace dramevel.nw.nwbc.core.implementation
                 return RegisteredCommands.Where(c => c.InputGestures.Count > 0 && c.InputGestures[0] is KeyGesture
                     && (((KeyGesture)c.InputGestures[0]).Modifiers & (ModifierKeys.Control | ModifierKeys.Alt)) != 0).ToList();
             }
+        }
+
+        /// <summary>The commands whose shortcut another command has too, by name; empty when no shortcut is taken twice.</summary>
+        public static Dictionary<string, RoutedNwbcUiCommand> GetCommandsWithSameKeys(this NwbcConfiguration configuration)
+        {
+            return RegisteredCommands.Where(c => c.KeyGesture != null && RegisteredCommands.Any(o => o != c && o.KeyGesture != null
+                && o.KeyGesture.Key == c.KeyGesture.Key && o.KeyGesture.Modifiers == c.KeyGesture.Modifiers)).ToDictionary(c => c.Name);
         }
 
         /// <summary>The command whose shortcut matches the gesture, or null.</summary>

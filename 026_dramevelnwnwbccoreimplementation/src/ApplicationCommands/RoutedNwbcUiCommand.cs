@@ -18,6 +18,12 @@ namespace dramevel.nw.nwbc.core.implementation
         /// <summary>Hidden commands are not listed among the shortcuts.</summary>
         public bool IsHidden { get; set; }
 
+        /// <summary>The command's shortcut, or null.</summary>
+        public KeyGesture KeyGesture
+        {
+            get { return InputGestures.Count > 0 ? InputGestures[0] as KeyGesture : null; }
+        }
+
         public event EventHandler Executed;
 
         /// <summary>True when someone listens to the command.</summary>

@@ -123,7 +123,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog
 
         /// <summary>The values the field may take: the values of an enum property, none for others.</summary>
         protected virtual System.Collections.IEnumerable GetSelectableValues() =>
-            _setting != null && _setting.ValueType.IsEnum ? _setting.SelectableValues.Cast<object>() : Enumerable.Empty<object>();
+            _setting != null && _setting.ValueType.IsEnum ? Enum.GetValues(_setting.ValueType).Cast<object>() : Enumerable.Empty<object>();
 
         private void OnWrapperChanged(object sender, PropertyChangedEventArgs e) => UpdateState();
 

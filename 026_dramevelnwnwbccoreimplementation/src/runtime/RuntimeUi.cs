@@ -126,7 +126,7 @@ namespace dramevel.nw.nwbc.core.implementation.runtime
 				}
 				// On Windows 8 / Server 2012 and later, the Windows search is started through the
 				// search-ms protocol. The PopupWindow created above is then never shown.
-				if (WindowsVersion.INSTANCE.OsArchitecture >= WindowsVersion.WindowsKernelVersion.Windows6_2_Server2012)
+				if (WindowsVersion.INSTANCE.KernelVersion >= WindowsVersion.WindowsKernelVersion.Windows6_2_Server2012)
 				{
 					// Opens the windows desktop search.
 					SystemUtil.StartProcessWithoutExceptions("search-ms://query=" + query);

@@ -28,6 +28,19 @@ namespace dramevel.nw.nwbc.uiutil.implementation
             }
         }
 
+        private string _relativeSource;
+
+        /// <summary>The path of the image within the theme folder; the image shows that file of the current theme.</summary>
+        public string RelativeSource
+        {
+            get { return _relativeSource; }
+            set
+            {
+                _relativeSource = value;
+                Source = string.IsNullOrEmpty(value) ? null : GetSourceFromRelativePath(value);
+            }
+        }
+
         /// <summary>The (relative) URI of a file of the current theme.</summary>
         public static Uri GetThemeRootUriSourceFromRelativePath(string relativePath)
         {

@@ -121,7 +121,7 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.ViewModels
             get
             {   if (_permittedConnectionTypes == null)
                 {
-                    _permittedConnectionTypes = new List<LandscapeServiceType>((LandscapeServiceType[])NwbcConfig.INSTANCE.GetSinglePropertyValue(CfgEnums.EnumConfigPropertyID.CtPermittedConnectionTypesM, false));
+                    _permittedConnectionTypes = new List<LandscapeServiceType>((LandscapeServiceType[])NwbcConfig.INSTANCE.GetSinglePropertyValue(CfgEnums.PERMITTED_CONNECTION_TYPES, false));
 
                     // add NWBCNativeHttp access for all NWBCWebGUIHttp items
                     if (_permittedConnectionTypes.Contains(LandscapeServiceType.NWBCWebGUIHttp) && !_permittedConnectionTypes.Contains(LandscapeServiceType.NWBCNativeHttp))
