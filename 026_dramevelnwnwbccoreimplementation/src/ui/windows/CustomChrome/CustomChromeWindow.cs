@@ -1,9 +1,9 @@
 using System;
-using System.Runtime.InteropServices;
 using System.Windows;
 using System.Windows.Input;
 using System.Windows.Interop;
 using System.Windows.Media;
+using dramevel.nw.nwbc.util.win32;
 
 namespace dramevel.nw.nwbc.core.implementation.ui.windows.CustomChrome
 {
@@ -28,8 +28,6 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows.CustomChrome
             SouthEast = 8
         }
 
-        [DllImport("user32.dll")]
-        private static extern IntPtr SendMessage(IntPtr hWnd, int msg, IntPtr wParam, IntPtr lParam);
 
         /// <summary>The custom chrome window that was activated last.</summary>
         public static Window LastActiveWindow { get; private set; }
@@ -94,7 +92,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows.CustomChrome
             if (source != null)
             {
                 Mouse.Capture(null);
-                SendMessage(source.Handle, WM_SYSCOMMAND, (IntPtr)(SC_SIZE + (int)direction), IntPtr.Zero);
+                Native.SendMessage(source.Handle, WM_SYSCOMMAND, (IntPtr)(SC_SIZE + (int)direction), IntPtr.Zero);
                 e.Handled = true;
             }
         }
