@@ -368,7 +368,7 @@ Partial Public Class WADfChartControlHost
         End If
 
 		' InitDialog acutally should be called on prelaod. But some procedure require On to exist
-		If onceInit Then
+		If Not onceInit Then
 			Log.Push("ChartFormN pre init Dialog")
 			BExGlobal.InitDialog(Me, Nothing, True, True, False, False)
 			Log.Push("ChartFormN post init Dialog")

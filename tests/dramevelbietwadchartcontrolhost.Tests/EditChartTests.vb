@@ -50,7 +50,7 @@ Public Class EditChartTests
     Dim lSteps As New List(Of String)
     Dim lRc As IWADHostedForm.EnumMaintainItemRc = Maintain(lItems,
       Sub(d)
-        lSteps.Add(d.ocxChartControl.GetProperty("GlobalSettings", "ChartType") & " " & d.ocxChartControl.GetProperty("Legend", "Position") & " " & d.cmdBack.Enabled)
+        lSteps.Add(d.ocxChartControl.GetProperty("GlobalSettings", "ChartType") & " " & d.ocxChartControl.GetProperty("Legend", "Position") & " " & d.cmdBack.Enabled & " " & d.MaximizeBox)
         d.cmdNext.PerformClick()
         d.cmdNext.PerformClick()
         lSteps.Add("back " & d.cmdBack.Enabled)
@@ -63,7 +63,7 @@ Public Class EditChartTests
         d.ocxChartControl.SetProperty("Title", "Caption", "Revenue")
         d.cmdFinish.PerformClick()
       End Sub)
-    Assert.Equal(New String() {"Pie Right False", "back True", "back False", "Wizard False"}, lSteps.ToArray())
+    Assert.Equal(New String() {"Pie Right False False", "back True", "back False", "Wizard False"}, lSteps.ToArray())
     Assert.Equal(IWADHostedForm.EnumMaintainItemRc.EnumMaintainItemRcNewLayout, lRc)
     Assert.Equal("BARS", Param(lItems(0), "CHART_TYPE").GetAttribute("value"))
     Assert.Equal("Revenue", Param(lItems(0), "TITLE").GetAttribute("value"))
