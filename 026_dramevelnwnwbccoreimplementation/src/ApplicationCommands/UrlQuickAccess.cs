@@ -207,12 +207,12 @@ namespace dramevel.nw.nwbc.core.implementation.ApplicationCommands
             AddUrlQuickAccessEntry(sExtensions, edgeExtensionsEntry);
 
             // Initialize : sapbc://settings
-            Type cmdHandlerTypeSettings = typeof(SettingsViewModel);
+            Type cmdHandlerTypeSettings = typeof(PersonalizePageViewModel);
             var title = Translation.Get(NwbcTextID.SH_CONFIG_PERSONALIZE_TAB);
 
             // The settings node is bound to the connection active during this build, which is one
             // reason a connection-type change forces a rebuild.
-            MutableNode node = new MutableNode(RuntimeServices.Connections.ActiveConnection, title, "WPF:Settings_Dialog", cmdHandlerTypeSettings.FullName);
+            MutableNode node = new MutableNode(RuntimeServices.Connections.ActiveConnection, title, "WPF:Settings_Dialog", cmdHandlerTypeSettings.FullName, CanvasAppType.None);
             NavigationContext navSettings = new NavigationContext(node)
             {
                 NavigationMode = LsapiNavMode.asnCreateInPlace,
@@ -263,7 +263,7 @@ namespace dramevel.nw.nwbc.core.implementation.ApplicationCommands
         /// </summary>
         private static string GetIconPath(string url, TabType tabType = TabType.TT_TOOL)
         {
-            string iconName = Settings.Fetch<string>(url, "", RuntimeServices.Connections.ActiveConnectionSettingsScope);
+            string iconName = Settings.INSTANCE.Fetch(url, "", RuntimeServices.Connections.ActiveConnectionSettingsScope);
             if (!iconName.IsSet())
             {
                 iconName = CoreUiUtil.GetDefaultIconName(tabType);

@@ -15,7 +15,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
     /// This is a class to hold the view related information that is separate from the Node
     /// object.
     /// </summary>
-    public class NaviTreeViewModel : NavigateTreeViewItemViewModel
+    public partial class NaviTreeViewModel : NavigateTreeViewItemViewModel
     {
         #region context class
 

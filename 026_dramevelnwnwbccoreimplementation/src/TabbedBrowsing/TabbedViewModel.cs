@@ -89,7 +89,6 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
             }
         }
 
-        /// <summary>Moves a dropped tab (from this or another window) to an index of the strip.</summary>
         /// <summary>Reads the favourites again (another process changed them); the trees follow the manager's change event.</summary>
         internal Task RefreshFavoritesTree() => App.Current.FavoritesManager.Reload(true);
 
@@ -103,6 +102,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
             return Task.CompletedTask;
         }
 
+        /// <summary>Moves a dropped tab (from this or another window) to an index of the strip.</summary>
         internal void InsertTabOnDrop(TabModel tab, int index)
         {
             int old = Tabs.IndexOf(tab);

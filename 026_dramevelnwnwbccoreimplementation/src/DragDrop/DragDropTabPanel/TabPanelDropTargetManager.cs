@@ -134,7 +134,7 @@ namespace dramevel.nw.nwbc.core.implementation.DragDrop.DragDropTabPanel
                             SidePanelModel prevSidePanelSelection = obj.GetData("CurrentSp") as SidePanelModel;
                             if (prevSidePanelSelection != null)
                             {
-                                if (prevSidePanelSelection.Type == SidePanelType.LocalPanel)
+                                if (prevSidePanelSelection.Type == PanelType.Local)
                                 {
                                     var id = prevSidePanelSelection.Id;
                                     prevSidePanelSelection =
@@ -149,10 +149,10 @@ namespace dramevel.nw.nwbc.core.implementation.DragDrop.DragDropTabPanel
                             foreach (SidePanelModel sptemp in sidePanels)
                             {
                                 PanelCanvasContainer panelCanvasContainer = null;
-                                // Panels asleep because of a tab switch get no container fetch or
+                                // Stopped panels (their container was unloaded) get no container fetch or
                                 // caching, and they are not re-parented later. They are still
                                 // moved to the target by the loop below.
-                                if (sptemp.PanelState != PanelStates.SleepDueToTabSwitch)
+                                if (sptemp.PanelState != PanelState.STOPPED)
                                 {
                                     panelCanvasContainer = sptemp.FetchPanelCanvasContainer();
                                     // Caches the container so the panel's content survives its

@@ -13,9 +13,9 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ValidationRules
     /// </summary>
     internal class EdgeDownloadPathRule : System.Windows.Controls.ValidationRule
     {
-        private SettingsViewModel _viewModel;
+        private PersonalizePageViewModel _viewModel;
 
-        public EdgeDownloadPathRule(SettingsViewModel viewModel)
+        public EdgeDownloadPathRule(PersonalizePageViewModel viewModel)
         {
             _viewModel = viewModel;
         }

@@ -21,7 +21,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
     /// registered with the base class, which owns dirty tracking, validation and persisting. The
     /// OK, Cancel and Apply commands act on that registered set.
     /// </summary>
-    internal class PersonalizePageViewModel : OptionsDialogViewModel
+    internal partial class PersonalizePageViewModel : OptionsDialogViewModel
     {
         /// <summary>
         /// These initializers give the caption fields a value as soon as the instance exists. The

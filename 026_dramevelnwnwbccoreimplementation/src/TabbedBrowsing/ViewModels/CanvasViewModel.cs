@@ -22,10 +22,18 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
         }
 
         /// <summary>The page is shown.</summary>
-        internal virtual void Activate() => ActivateCommands();
+        internal virtual void Activate()
+        {
+            IsActive = true;
+            ActivateCommands();
+        }
 
         /// <summary>The page is hidden.</summary>
-        internal virtual void Deactivate() => DeactivateCommands();
+        internal virtual void Deactivate()
+        {
+            IsActive = false;
+            DeactivateCommands();
+        }
 
         /// <summary>The tab of the page closes.</summary>
         internal virtual void UnloadViewModel() => DeactivateCommands();

@@ -76,10 +76,10 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
                 var realnode = await RuntimeServices.Nodes.FindNodeById(parentNode.Id);
                 // When the node is missing or has no children, the list is left unchanged and is
                 // not cleared.
-                if (realnode != null && await realnode.HasChildren())
+                if (realnode != null && realnode.HasChildren)
                 {
                     navTreeChildren = new List<NaviTreeViewModel>();
-                    foreach (var node in await realnode.FilterChildren(FilterFlags.NODE_ON_END | FilterFlags.NODE_ON_WORK_CENTERS | FilterFlags.NODE_ON_DEF_MENU))
+                    foreach (var node in realnode.FilterChildren(FilterFlags.NODE_ON_END | FilterFlags.NODE_ON_WORK_CENTERS | FilterFlags.NODE_ON_DEF_MENU))
                     {
                         NewTabPageViewModel.SetIcon(node, TabType.None);
                         var treeItem = await NaviTreeViewModel.Create(node, false);

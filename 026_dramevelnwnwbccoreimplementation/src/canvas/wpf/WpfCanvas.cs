@@ -143,12 +143,17 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.wpf
         public class WpfCanvasFactory : CanvasFactory
         {
             /// <summary>
-            /// The requested CanvasType is ignored; every request gets a plain WpfCanvas.
+            /// The requested CanvasType is ignored; a service map in a tab gets its canvas, every other request a plain WpfCanvas.
             /// </summary>
             public override Canvas Create(CanvasContainerBase canvasContainer, CanvasType type, ICanvasCallback canvasCallback)
             {
                 using (new Footprint<Ambits.Canvas>())
                 {
+                    if (canvasContainer is MainCanvasContainer mainCanvasContainer && canvasContainer.CanvasAppType == CanvasAppType.SERVICE_MAP)
+                    {
+                        return ServiceMapCanvas.CreateCanvasHandler(mainCanvasContainer, canvasCallback);
+                    }
+
                     return new WpfCanvas(canvasContainer, canvasCallback);
                 }
             }
