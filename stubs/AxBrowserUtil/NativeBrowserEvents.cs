@@ -152,6 +152,27 @@ namespace AxBrowserUtil
         }
     }
 
+    public class INativeBrowserEvents_PrivacyImpactedStateChangeEvent
+    {
+        public bool bImpacted;
+
+        public INativeBrowserEvents_PrivacyImpactedStateChangeEvent(bool bImpacted)
+        {
+            this.bImpacted = bImpacted;
+        }
+    }
+
+    /// <summary>The data of the document events (OnDocumentKeyup, OnDocumentMouseup, OnDocumentClick): the event object.</summary>
+    public class INativeBrowserEvents_OnDocumentEvent
+    {
+        public object pEvtObj;
+
+        public INativeBrowserEvents_OnDocumentEvent(object pEvtObj)
+        {
+            this.pEvtObj = pEvtObj;
+        }
+    }
+
     public delegate void INativeBrowserEvents_BeforeNavigate2EventHandler(object sender, INativeBrowserEvents_BeforeNavigate2Event e);
     public delegate void INativeBrowserEvents_NavigateComplete2EventHandler(object sender, INativeBrowserEvents_NavigateComplete2Event e);
     public delegate void INativeBrowserEvents_DocumentCompleteEventHandler(object sender, INativeBrowserEvents_DocumentCompleteEvent e);
@@ -163,4 +184,6 @@ namespace AxBrowserUtil
     public delegate void INativeBrowserEvents_WindowClosingEventHandler(object sender, INativeBrowserEvents_WindowClosingEvent e);
     public delegate void INativeBrowserEvents_OnScriptErrorEventHandler(object sender, INativeBrowserEvents_OnScriptErrorEvent e);
     public delegate void INativeBrowserEvents_CommandStateChangeEventHandler(object sender, INativeBrowserEvents_CommandStateChangeEvent e);
+    public delegate void INativeBrowserEvents_PrivacyImpactedStateChangeEventHandler(object sender, INativeBrowserEvents_PrivacyImpactedStateChangeEvent e);
+    public delegate void INativeBrowserEvents_OnDocumentEventHandler(object sender, INativeBrowserEvents_OnDocumentEvent e);
 }

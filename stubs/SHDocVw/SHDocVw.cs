@@ -42,6 +42,18 @@ namespace SHDocVw
         OLECMDF_ENABLED = 2
     }
 
+    /// <summary>The encryption the page's connection has, as the lock icon shows it.</summary>
+    public enum SecureLockIconConstants
+    {
+        secureLockIconUnsecure = 0,
+        secureLockIconMixed = 1,
+        secureLockIconSecureUnknownBits = 2,
+        secureLockIconSecure40Bit = 3,
+        secureLockIconSecure56Bit = 4,
+        secureLockIconSecureFortezza = 5,
+        secureLockIconSecure128Bit = 6
+    }
+
     public enum tagREADYSTATE
     {
         READYSTATE_UNINITIALIZED = 0,

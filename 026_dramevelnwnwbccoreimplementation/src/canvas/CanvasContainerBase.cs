@@ -2293,7 +2293,7 @@ if (_currentControlType == CanvasControlType.WinForms && _winHost is WindowsForm
             public readonly bool _isInitialized;
 
             public LastNavigationParameters(Node node, SessionId pcallingSessionId, Postbody ppostBody, Boolean psuspend
-                , string pterminationAttrKey)
+                , string pterminationAttrKey = null)
             {
                 _node = node;
                 _callingSessionId = pcallingSessionId;

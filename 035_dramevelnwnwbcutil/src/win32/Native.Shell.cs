@@ -85,7 +85,7 @@ namespace dramevel.nw.nwbc.util.win32
 
         public enum OLECMDID
         {
-            OLECMDID_ZOOM = 63
+            OLECMDID_ZOOM = 19
         }
 
         public enum OLECMDEXECOPT

@@ -163,7 +163,7 @@ namespace dramevel.nw.nwbc.uiutil.implementation
         }
 
         /// <summary>Moves the window into the working area of its screen where it sticks out.</summary>
-        public static void EnsureCompletelyVisible(Window window)
+        public static void EnsureCompletelyVisible(this Window window)
         {
             if (window == null || window.WindowState != WindowState.Normal)
             {

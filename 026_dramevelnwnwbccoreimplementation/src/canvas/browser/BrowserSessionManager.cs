@@ -4,7 +4,7 @@ using System.Windows.Forms;
 using dramevel.nw.nwbc.browser;
 using dramevel.nw.nwbc.browser.events;
 using dramevel.nw.nwbc.core.implementation.util;
-using dramevel.nw.nwbc.plugin.api;
+using dramevel.nw.nwbc.plugin_api;
 using dramevel.nw.nwbc.runtime.implementation;
 using dramevel.nw.nwbc.uiutil.api;
 using dramevel.nw.nwbc.util;

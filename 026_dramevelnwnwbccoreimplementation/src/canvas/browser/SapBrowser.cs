@@ -18,11 +18,13 @@ using MessageDialog = dramevel.nw.nwbc.core.implementation.ui.windows.MessageDia
 
 using dramevel.nw.nwbc.browser;
 using dramevel.nw.nwbc.browser.api;
+using IWebBrowserCtrl = dramevel.nw.nwbc.browser.api.IWebBrowserCtrl;
 using dramevel.nw.nwbc.browser.util;
 using dramevel.nw.nwbc.browser.html;
 using dramevel.nw.nwbc.browser.events;
 using dramevel.nw.nwbc.browser_com.api;
 using dramevel.nw.nwbc.browser_com.implementation;
+using dramevel.nw.nwbc.browser.ie.util;
 
 // this namespace contains *the* Browser control implementation!!! (alternatively we could use a WPF wrapper)
 namespace dramevel.nw.nwbc.core.implementation.canvas.browser
@@ -584,7 +586,7 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
 							//trace errors in root cause, i.e. calling asyncDoHttpRequest -> too generic -> do not trace here
 							Log.Error("Error occured while finishing with logoff url: " + responseString);
 						}
-						else if ((LogInfrastructure.TraceLevel >= TraceLevel.INFORMATIONS) &&
+						else if ((LogInfrastructure.TraceLevel >= System.Diagnostics.TraceLevel.Info) &&
 								 urlCaller.Query.IsSet() && responseString.IsSet() &&
 								 urlCaller.Query.IndexOf("USR_LOGOFF", StringComparison.Ordinal) >= 0 &&
 								 responseString.IndexOf("application has closed", StringComparison.Ordinal) < 0 && 

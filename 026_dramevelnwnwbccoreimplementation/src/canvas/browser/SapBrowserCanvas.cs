@@ -27,6 +27,9 @@ using dramevel.nw.nwbc.uiutil.implementation;
 using dramevel.nw.nwbc.browser_com.implementation.cookies;
 using dramevel.nw.nwbc.fioriruntime.session;
 using dramevel.nw.nwbc.httpruntime.windowexternal.implementation;
+using dramevel.nw.nwbc.model.api.windowexternal;
+using dramevel.nw.nwbc.browser.ie.util;
+using mshtml;
 
 namespace dramevel.nw.nwbc.core.implementation.canvas.browser
 {

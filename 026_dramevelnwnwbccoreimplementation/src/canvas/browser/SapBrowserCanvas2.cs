@@ -83,7 +83,7 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
         public string CanvasDescription => CurrentTitle + " - " + CurrentUrl;
 
         /// <summary>Whether the control supports find in page.</summary>
-        public bool DisplaySearchBar => (_browser as SapBrowser)?.DisplaySearchBar ?? _browser is ISearchUiHandler;
+        public bool DisplaySearchBar => (_browser as dramevel.nw.nwbc.browser.SapBrowser)?.DisplaySearchBar ?? _browser is ISearchUiHandler;
 
         public void Find(string searchText, List<MatchOptions> matchOptions, bool forward, bool findNext) =>
             (_browser as ISearchUiHandler)?.Find(searchText, matchOptions, forward, findNext);

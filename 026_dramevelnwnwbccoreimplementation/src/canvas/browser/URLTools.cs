@@ -50,6 +50,45 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
             }
         }
 
+        /// <summary>
+        /// Completes a URL of a connection known by its type and web path: a relative URL is taken relative to the web
+        /// path, and a URL of an ABAP connection gets the theme of the web UI (the WUI mangling value) when it names none.
+        /// </summary>
+        public static void PimpSapUrl(ref string url, CanvasAppType canvasAppType, ConnectionType type, string webPath, string wuiMangling)
+        {
+            if (url == null)
+            {
+                return;
+            }
+            if (!Uri.TryCreate(url, UriKind.Absolute, out _) && Uri.TryCreate(webPath, UriKind.Absolute, out Uri baseUri)
+                && Uri.TryCreate(baseUri, url, out Uri uri))
+            {
+                url = uri.AbsoluteUri;
+            }
+            if (type == ConnectionType.ABAP && wuiMangling.IsSet() && BaseUrlUtil.GetUrlParameterValue(url, "sap-theme") == null)
+            {
+                BaseUrlUtil.AddOrReplaceUrlParameter(ref url, "sap-theme", Uri.EscapeDataString(wuiMangling));
+            }
+        }
+
+        /// <summary>Whether the URL is a javascript: URL that closes its window (window.close()).</summary>
+        public static bool IsJavascriptWndClosingUrl(string url) =>
+            url != null && url.StartsWith("javascript:", StringComparison.OrdinalIgnoreCase) && url.IndexOf("close(", StringComparison.OrdinalIgnoreCase) >= 0;
+
+        /// <summary>
+        /// Gives the time stamps in a URL's parameters (values of 13 digits: milliseconds since 1970) the current time,
+        /// so a URL sent again is not answered from a cache.
+        /// </summary>
+        public static void UpdateTimestamps(ref string url)
+        {
+            if (url == null)
+            {
+                return;
+            }
+            string now = ((long)(DateTime.UtcNow - new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalMilliseconds).ToString();
+            url = System.Text.RegularExpressions.Regex.Replace(url, @"(?<=[?&;][^=&#]+=)\d{13}(?=[&;#]|$)", now);
+        }
+
         /// <summary>The theme, right-to-left and accessibility parameters of the shell's settings (ThemeManager.PrepareUrlForAcc).</summary>
         public static string PrepareUrlForAcc(string url, CanvasAppType canvasAppType, Connection connection, bool isIndexOrNewTabPage = false) =>
             ThemeManager.PrepareUrlForAcc(url, canvasAppType, connection, isIndexOrNewTabPage);

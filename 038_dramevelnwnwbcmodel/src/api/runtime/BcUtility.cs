@@ -3,7 +3,7 @@ using System;
 namespace dramevel.nw.nwbc.model.api.runtime
 {
     /// <summary>Small text helpers of the back-end communication.</summary>
-    public static class BcUtility
+    public static partial class BcUtility
     {
         /// <summary>The text up to the first NUL character (native strings keep their buffer's rest after it).</summary>
         public static string FromZeroTerminatedString(string text)

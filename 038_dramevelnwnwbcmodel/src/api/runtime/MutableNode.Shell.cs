@@ -4,6 +4,11 @@ namespace dramevel.nw.nwbc.model.api.runtime
 {
     public partial class MutableNode
     {
+        /// <summary>A node of a connection that is not known by id (its texts and URL are set later).</summary>
+        public MutableNode(Connection connection) : this(connection, (string)null)
+        {
+        }
+
         /// <summary>A node known by its id only (its texts and URL are set later).</summary>
         public MutableNode(Connection connection, string id) : this(connection, null, id, null, CanvasAppType.None)
         {

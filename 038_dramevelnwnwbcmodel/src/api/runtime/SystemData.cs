@@ -3,6 +3,19 @@ namespace dramevel.nw.nwbc.model.api.runtime
     /// <summary>The back-end system a session runs on.</summary>
     public class SystemInfoData
     {
+        public SystemInfoData()
+        {
+        }
+
+        public SystemInfoData(string client, string systemId, string language, string user, string sessionNr)
+        {
+            Client = client;
+            SystemId = systemId;
+            Language = language;
+            User = user;
+            SessionNr = sessionNr;
+        }
+
         public string SystemId { get; set; }
 
         public string Client { get; set; }

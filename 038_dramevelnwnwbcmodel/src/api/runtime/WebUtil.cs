@@ -17,7 +17,7 @@ namespace dramevel.nw.nwbc.model.api.runtime
             Task<string> DownloadXml(string url);
         }
 
-        public delegate void AsyncDelegate(ResponseData responseData);
+        public delegate object AsyncDelegate(ResponseData responseData);
 
         /// <summary>Called with a connection a navigation was found to lead to.</summary>
         public delegate object AsyncDelegateSubConnection(Connection subConnection);

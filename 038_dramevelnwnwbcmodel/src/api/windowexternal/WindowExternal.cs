@@ -64,6 +64,9 @@ namespace dramevel.nw.nwbc.model.api.windowexternal
         /// last subscriber's answer. Returns whether any subscriber got it.
         /// </summary>
         bool raiseEvent(string nameSpace, string eventName, object dataObject, object sourceId, object defaultProcessed, ref object returnResult);
+
+        /// <summary>The page's session manager (DSM) with the attribute key it terminates the session with.</summary>
+        Dsm dsm { get; }
     }
 
     /// <summary>The page-side navigation API (L-shape: navigation and shell services around the canvas).</summary>
@@ -86,12 +89,17 @@ namespace dramevel.nw.nwbc.model.api.windowexternal
     {
         string StartURL { get; set; }
 
+        /// <summary>The start URL when it carries the session parameters of a server session (else not set).</summary>
+        string StartURLWithEsid { get; set; }
+
         Node Node { get; set; }
     }
 
     public class StartupInfo : IStartupInfo
     {
         public string StartURL { get; set; }
+
+        public string StartURLWithEsid { get; set; }
 
         public Node Node { get; set; }
 

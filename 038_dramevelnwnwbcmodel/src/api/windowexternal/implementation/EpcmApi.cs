@@ -34,6 +34,8 @@ namespace dramevel.nw.nwbc.model.api.windowexternal.implementation
 
         public Features EnabledFeatures { get; }
 
+        public Dsm dsm { get; } = new Dsm();
+
         private static string Key(string nameSpace, string eventName) => nameSpace + "::" + eventName;
 
         public void subscribeEvent(string nameSpace, string eventName, object callbackObj, string callbackMethod)
