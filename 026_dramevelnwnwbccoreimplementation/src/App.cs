@@ -220,7 +220,9 @@ namespace dramevel.nw.nwbc.core.implementation
                 RuntimeUI = new RuntimeUi();
                 dramevel.nw.nwbc.model.runtime.RuntimeServices.UiCallbacks = RuntimeUI;
                 new FederatedRuntime(RuntimeUI);
+                ui.theme.ThemeSwitch.RestoreTheme();
                 RuntimeUI.StartRuntimeInBackground();
+                Task.Run(() => processagent.ProcAgentWrapper.Instance.OpenConnection());
             }
         }
 

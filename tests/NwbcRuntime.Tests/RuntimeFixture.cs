@@ -113,6 +113,14 @@ namespace NwbcRuntime.Tests
 
         public void NdaSetLoginData(object loginData) => LoginDataSent = loginData;
 
+        public int ShellWindowsCreated;
+
+        public dramevel.nw.nwbc.model.api.CanvasWindowId CreateNewShellWindow()
+        {
+            ShellWindowsCreated++;
+            return null;
+        }
+
         private class Screen : ILoginUi, ILoginControl
         {
             private readonly TestShell _shell;

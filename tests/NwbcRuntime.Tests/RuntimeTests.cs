@@ -32,6 +32,7 @@ namespace NwbcRuntime.Tests
             Assert.Same(connection, runtime.ActivePrimaryConnection);
             Assert.True(runtime.IsLoggedIn(null));
             Assert.Equal("DEV", shell.StartupFinishedFor);
+            Assert.Equal(1, shell.ShellWindowsCreated);
             Assert.Equal("DEV", runtime.RecentSystemsManager.GetRecentSystems(5).First().ServiceName);
             Assert.Same(connection, runtime.LastUsedConnection);
 

@@ -8,8 +8,9 @@ using dramevel.nw.nwbc.translation.api;
 namespace dramevel.nw.nwbc.core.implementation
 {
     /// <summary>
-    /// The shell's commands with their shortcuts. Every command is bound for all windows, so its shortcut works in each
-    /// shell window; keys caught by hosted controls (GUI sessions, ActiveX) are looked up with FindAndExecuteCommand.
+    /// The shell's commands with their shortcuts (F5 refresh, Ctrl+N new window; the others get theirs in the shortcuts
+    /// dialog). Every command is bound for all windows, so its shortcut works in each shell window; keys caught by hosted
+    /// controls (GUI sessions, ActiveX) are looked up with FindAndExecuteCommand.
     /// </summary>
     public static class NWBCCommands
     {
@@ -20,22 +21,22 @@ namespace dramevel.nw.nwbc.core.implementation
             new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_OPEN_NEW_WINDOW), "NewWindowCommand", new KeyGesture(Key.N, ModifierKeys.Control));
 
         public static readonly RoutedNwbcUiCommand OpenHistoryCommand =
-            new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_HISTORY_TITLE), "OpenHistoryCommand", new KeyGesture(Key.H, ModifierKeys.Control));
+            new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_HISTORY_TITLE), "OpenHistoryCommand");
 
         public static readonly RoutedNwbcUiCommand StrecthScreenCommand =
-            new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_STRETCH_SCREEN), "StrecthScreenCommand", new KeyGesture(Key.S, ModifierKeys.Control | ModifierKeys.Shift));
+            new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_STRETCH_SCREEN), "StrecthScreenCommand");
 
         public static readonly RoutedNwbcUiCommand OpenBrowserDevToolsCommand =
-            new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_SHOW_DEV_TOOLS), "OpenBrowserDevToolsCommand", new KeyGesture(Key.F12, ModifierKeys.Control | ModifierKeys.Shift));
+            new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_SHOW_DEV_TOOLS), "OpenBrowserDevToolsCommand");
 
         public static readonly RoutedNwbcUiCommand ManageEdgeExtensionsCommand =
-            new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_MANAGE_EDGE_EXTENSIONS_TITLE), "ManageEdgeExtensionsCommand", new KeyGesture(Key.E, ModifierKeys.Control | ModifierKeys.Shift));
+            new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_MANAGE_EDGE_EXTENSIONS_TITLE), "ManageEdgeExtensionsCommand");
 
         public static readonly RoutedNwbcUiCommand DOMExplorerCommand =
-            new RoutedNwbcUiCommand("DOM Explorer", "DOMExplorerCommand", new KeyGesture(Key.D, ModifierKeys.Control | ModifierKeys.Shift | ModifierKeys.Alt)) { IsHidden = true };
+            new RoutedNwbcUiCommand("DOM Explorer", "DOMExplorerCommand") { IsHidden = true };
 
         public static readonly RoutedNwbcUiCommand DatabaseSupportViewCommand =
-            new RoutedNwbcUiCommand("Database", "DatabaseSupportViewCommand", new KeyGesture(Key.B, ModifierKeys.Control | ModifierKeys.Shift | ModifierKeys.Alt)) { IsHidden = true };
+            new RoutedNwbcUiCommand("Database", "DatabaseSupportViewCommand") { IsHidden = true };
 
         public static readonly List<RoutedNwbcUiCommand> RegisteredCommands = new List<RoutedNwbcUiCommand>
         {

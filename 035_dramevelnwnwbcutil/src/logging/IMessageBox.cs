@@ -24,5 +24,9 @@ namespace dramevel.nw.nwbc.util.logging
     /// <summary>A message of a back-end system, shown through <see cref="IMessageBox.ShowSystemMessage(string, SystemMessage, bool, string, string[])"/>.</summary>
     public class SystemMessage
     {
+        /// <summary>The message's text; the dialog shows it as a line of its message.</summary>
+        public string Text { get; set; }
+
+        public override string ToString() => Text;
     }
 }

@@ -325,6 +325,11 @@ namespace dramevel.nw.nwbc.runtime.implementation
                         shell.NdaSetLoginData(nwbcConnection.LoginData);
                     }
 
+                    if (windowId == null)
+                    {
+                        shell.CreateNewShellWindow();
+                    }
+
                     shell.StartupFinished(connection, null);
                 }
 

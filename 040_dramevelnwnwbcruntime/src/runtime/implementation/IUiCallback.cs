@@ -19,10 +19,13 @@ namespace dramevel.nw.nwbc.runtime.implementation
 {
     /// <summary>
     /// The further callbacks a shell offers (the desktop agent has none of them): the runtime tells it when a
-    /// logon finished, shows the busy cursor while it logs on, and hands the logon data on to the desktop agent.
+    /// logon finished, shows the busy cursor while it logs on, hands the logon data on to the desktop agent and opens
+    /// a shell window for a logon that has none.
     /// </summary>
     public interface IShellUiCallback : IUiCallback
     {
+        model.api.CanvasWindowId CreateNewShellWindow();
+
         void StartupFinished(model.api.runtime.Connection connection, string error);
 
         void SetBusyCursor(bool b);
