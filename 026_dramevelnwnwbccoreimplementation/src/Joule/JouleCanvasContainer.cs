@@ -2,25 +2,23 @@ using System;
 using System.Threading.Tasks;
 using System.Windows;
 using dramevel.nw.nwbc.browser.external;
-using dramevel.nw.nwbc.browser.internals;
+using dramevel.nw.nwbc.browser;
 using dramevel.nw.nwbc.core.implementation.canvas;
 using dramevel.nw.nwbc.core.implementation.canvas.browser;
-using dramevel.nw.nwbc.core.implementation.Joule.templates;
 using dramevel.nw.nwbc.core.implementation.Sidepanel;
 using dramevel.nw.nwbc.core.implementation.ui.dialogs;
 using dramevel.nw.nwbc.core.implementation.ui.windows;
 using dramevel.nw.nwbc.model.api.windowexternal;
 using dramevel.nw.nwbc.model.api.windowexternal.implementation;
-using dramevel.nw.nwbc.model.node;
+using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.model.runtime;
-using dramevel.nw.nwbc.model.windowexternal.implementation;
+using dramevel.nw.nwbc.httpruntime.windowexternal.implementation;
 using dramevel.nw.nwbc.nwbcruntime.session;
 using dramevel.nw.nwbc.nwbcruntime.windowexternal;
 using dramevel.nw.nwbc.translation.api;
 using dramevel.nw.nwbc.uiutil.api;
 using dramevel.nw.nwbc.util.trace;
 using System.Windows.Controls;
-using WebBrowser = dramevel.nw.nwbc.browser.internals.WebBrowser;
 
 namespace dramevel.nw.nwbc.core.implementation.Joule
 {
@@ -94,17 +92,17 @@ namespace dramevel.nw.nwbc.core.implementation.Joule
         /// <summary>
         /// Returns at once, so this container never opens a side panel of its own.
         /// </summary>
-        protected internal override System.Threading.Tasks.Task CheckForSidePanel(Node node)
+        protected internal override void CheckForSidePanel(Node node)
         {
-            return System.Threading.Tasks.Task.CompletedTask;
+            return;
         }
 
-        private Task<object> ScriptExecutor(object callbackObj, string callbackMethod, object[] args, Action onInvalidContext)
+        private object ScriptExecutor(object callbackObj, string callbackMethod, object[] args)
         {
-            return CurrentCanvasDescriptor.Canvas.ExecScript(callbackObj, callbackMethod, args, onInvalidContext);
+            return CurrentCanvasDescriptor.Canvas.ExecScript(callbackObj, callbackMethod, args);
         }
 
-        public override void CreateSessionContext(Node jouleNode, SessionId callingSessionId, string url, bool allowPortalUrlsInNonPortalConnection = false)
+        public override void CreateSessionContext(Node jouleNode, SessionId callingSessionId, string url)
         {
             using (new Footprint())
             {
@@ -210,7 +208,7 @@ namespace dramevel.nw.nwbc.core.implementation.Joule
                     {
                         // send data context to joule app
                         IDataContextInternal dci = session.DataContextInternal;
-                        string dciXml = dci.ToXml(Author.ForCanvas(ci.Session)); // refresh uses current context
+                        string dciXml = dci.ToXml(Author.ForCanvas(ci.Session.Node)); // refresh uses current context
                         await jouleEpcm.RaiseEventInJouleWindow(DataContextEvtNamespace, DataContextChangedWithXmlEventName, dciXml, null);
                         // The context is sent before the refresh notice, so the app already has
                         // new data when it is told to refresh.
@@ -265,7 +263,7 @@ namespace dramevel.nw.nwbc.core.implementation.Joule
                 // applied to a node that has since changed.
                 if (currentAuthor == expectedRecipient)
                 {
-                    CurrentCanvasDescriptor.Canvas.ExecScript(callbackObj, callbackMethod);
+                    CurrentCanvasDescriptor.Canvas.ExecScript(callbackObj, callbackMethod, null);
                 }
                 else
                 {
@@ -278,7 +276,7 @@ namespace dramevel.nw.nwbc.core.implementation.Joule
             }
         }
 
-        public override void RefreshDataContext()
+        public void RefreshDataContext()
         {
             using (new Footprint())
             {

@@ -1,12 +1,12 @@
 using dramevel.nw.nwbc.browser.external;
 using dramevel.nw.nwbc.core.implementation.canvas;
-using dramevel.nw.nwbc.core.implementation.MVVM.DataModel;
+using dramevel.nw.nwbc.core.implementation.MVVM;
 using dramevel.nw.nwbc.core.implementation.Sidepanel;
 using dramevel.nw.nwbc.core.implementation.TabbedBrowsing;
 using dramevel.nw.nwbc.core.implementation.ui.controls;
 using dramevel.nw.nwbc.core.implementation.ui.windows;
 using dramevel.nw.nwbc.core.implementation.util;
-using dramevel.nw.nwbc.model.node;
+using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.model.runtime;
 using dramevel.nw.nwbc.translation.api;
 using dramevel.nw.nwbc.uiutil.implementation;
@@ -21,7 +21,7 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Media;
 
-using SystemColors = dramevel.nw.nwbc.themes.SystemColors;
+using dramevel.nw.nwbc.model.api.windowexternal;
 using SettingsNS = dramevel.nw.nwbc.settings;
 using UI = dramevel.nw.nwbc.uiutil.api.UI;
 using TaskState = dramevel.nw.nwbc.uiutil.api.TaskState;
@@ -288,7 +288,7 @@ namespace dramevel.nw.nwbc.core.implementation.Joule
         {
           if (null != PersistenceIdentifier)
           {
-            SettingsNS.Settings.Store(PersistenceIdentifier, WindowInfo.ToString(), "");
+            App.SETTINGS.StoreWindowSettings(this, PersistenceIdentifier);
           }
           HideWindow();
         }
@@ -332,11 +332,11 @@ namespace dramevel.nw.nwbc.core.implementation.Joule
       return base.HwndSourceHook(hWnd, msg, wParam, lParam, ref handled);
     }
 
-    internal override async Task JustClose(bool dirtyAlreadyConfirmed)
+    internal override void JustClose(bool dirtyAlreadyConfirmed)
     {
       using (new Footprint(new object[] { null, "[", GetType().Name, ": ", _titleCopy, "]" }))
       {
-        // Guards against a second close. _isClosed is set before the await, so a concurrent call
+        // Guards against a second close. _isClosed is set before the dispose, so a concurrent call
         // returns early.
         if (_isClosed)
         {
@@ -345,7 +345,7 @@ namespace dramevel.nw.nwbc.core.implementation.Joule
         _dirtyAlreadyConfirmed = dirtyAlreadyConfirmed;
 
         _isClosed = true;
-        if (await CanvasContainer.Canvas.AsyncDispose())
+        if (CanvasContainer.Canvas.AsyncDispose())
         {
           // The dispose must succeed before Close is queued on the UI thread. Exceptions from
           // Close are only logged.
@@ -364,7 +364,7 @@ namespace dramevel.nw.nwbc.core.implementation.Joule
       }
     }
 
-    internal override Grid DocumentRoot
+    internal override Grid _documentRoot
     {
       get { return _contentArea; }
     }

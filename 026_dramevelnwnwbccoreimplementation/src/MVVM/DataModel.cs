@@ -9,6 +9,9 @@ namespace dramevel.nw.nwbc.core.implementation.MVVM
     {
         public event PropertyChangedEventHandler PropertyChanged;
 
+        /// <summary>Whether the model's content is loaded, being fetched or could not be loaded.</summary>
+        public ModelState State { get; set; }
+
         protected internal void SendPropertyChanged(string propertyName)
         {
             SendPropertyChanged(new PropertyChangedEventArgs(propertyName));
@@ -18,5 +21,12 @@ namespace dramevel.nw.nwbc.core.implementation.MVVM
         {
             PropertyChanged?.Invoke(this, args);
         }
+    }
+
+    public enum ModelState
+    {
+        Valid,
+        Fetching,
+        Invalid,
     }
 }

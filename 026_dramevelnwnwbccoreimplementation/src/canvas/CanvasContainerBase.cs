@@ -42,7 +42,7 @@ using System.Windows.Interop;
 
 namespace dramevel.nw.nwbc.core.implementation.canvas
 {
-    public abstract class CanvasContainerBase : System.Windows.Controls.Grid, ICanvasContainer, ICanvasCallback
+    public abstract partial class CanvasContainerBase : System.Windows.Controls.Grid, ICanvasContainer, ICanvasCallback
     {
         #region *** WoodStox ***
 
@@ -752,7 +752,7 @@ if (_currentControlType == CanvasControlType.WinForms && _winHost is WindowsForm
         {
             using (new Footprint())
             {
-                DisposeSessionContext(false);
+                DisposeSessionContext(false, CurrentCanvasDescriptor);
 
                 if (_currentType == CanvasAppType.CanvasNone)
                     return; // Never created anything => ignore
@@ -1177,7 +1177,7 @@ if (_currentControlType == CanvasControlType.WinForms && _winHost is WindowsForm
                         callingSessionId = null;
                     // The old session is taken down (and pushed onto the suspended stack if asked)
                     // before EnsureType and CreateSessionContext build the new one.
-                    DisposeSessionContext(suspendCurrentSession);
+                    DisposeSessionContext(suspendCurrentSession, CurrentCanvasDescriptor);
                     URLTools.PimpSapUrl(ref url, canvasAppType, connection);
                     EnsureType(canvasAppType);
                     CreateSessionContext(node, callingSessionId, url);

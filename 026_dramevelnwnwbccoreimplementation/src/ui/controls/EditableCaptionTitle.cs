@@ -45,6 +45,9 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
        }
 
 
+       /// <summary>Whether a double-click on the title puts it into edit mode.</summary>
+       public bool EditableByMouseClick { get; set; } = true;
+
        // INonClientArea interface implementation
        #region INonClientArea Members
 

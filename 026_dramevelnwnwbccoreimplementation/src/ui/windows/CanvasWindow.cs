@@ -76,7 +76,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
         protected FrameworkElement lt;
         private Native.RECT _oldRect;
         private bool _inStateChange;
-        private bool _dirtyAlreadyConfirmed;
+        internal bool _dirtyAlreadyConfirmed;
 
         protected CanvasWindow()
         {
@@ -1073,7 +1073,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
         /// The confirmation flag is stored before the queued Close so the Closing handler skips the
         /// dirty check; errors from Close are only logged.
         /// </summary>
-        internal void JustClose(bool dirtyAlreadyConfirmed = false)
+        internal virtual void JustClose(bool dirtyAlreadyConfirmed = false)
         {
             using(new Footprint<Ambits.Shell>(null, "[", this.GetType().Name, ": ", _titleCopy, "]"))
             {
@@ -1266,7 +1266,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
         /// <summary>
         /// Ctrl held on a shell window's close button restarts the client instead of closing it.
         /// </summary>
-        internal void OnCloseClicked(object sender, RoutedEventArgs e)
+        internal virtual void OnCloseClicked(object sender, RoutedEventArgs e)
         {
             using(new Footprint<Ambits.Shell>())
             {

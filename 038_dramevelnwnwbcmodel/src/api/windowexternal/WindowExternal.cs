@@ -25,6 +25,7 @@ namespace dramevel.nw.nwbc.model.api.windowexternal
             Canvas,
             Sidepanel,
             Plugin,
+            Joule,
         }
 
         private Author(Kind kind, string id)
@@ -40,6 +41,8 @@ namespace dramevel.nw.nwbc.model.api.windowexternal
         public static Author ForCanvas(Node node) => new Author(Kind.Canvas, node?.Id);
 
         public static Author ForSidepanel(Node node) => new Author(Kind.Sidepanel, node?.Id);
+
+        public static Author ForJoule(Node node) => new Author(Kind.Joule, node?.Id);
 
         public static Author ForPlugin(ExtensionInfo extension) => new Author(Kind.Plugin, extension?.ImplementationType?.FullName);
 

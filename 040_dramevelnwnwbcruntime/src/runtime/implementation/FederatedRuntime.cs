@@ -42,6 +42,7 @@ namespace dramevel.nw.nwbc.runtime.implementation
             RuntimeServices.RuntimeContent = this;
             RuntimeServices.Fiori = fioriruntime.core.FioriService.INSTANCE;
             RuntimeServices.FioriTestPage = fioriruntime.core.FioriTestPageService.INSTANCE;
+            RuntimeServices.Joule = fioriruntime.core.JouleService.INSTANCE;
             uiCallback?.SetRuntime(this);
         }
 

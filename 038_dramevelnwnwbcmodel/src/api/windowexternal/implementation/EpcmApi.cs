@@ -21,6 +21,7 @@ namespace dramevel.nw.nwbc.model.api.windowexternal.implementation
             Get = 1,
             Set = 2,
             GetSet = Get | Set,
+            DEFAULT = GetSet,
         }
 
         private readonly Dictionary<string, List<KeyValuePair<object, string>>> _subscriptions = new Dictionary<string, List<KeyValuePair<object, string>>>();
