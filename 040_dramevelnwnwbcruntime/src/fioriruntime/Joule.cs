@@ -47,8 +47,8 @@ namespace dramevel.nw.nwbc.nwbcruntime.windowexternal
 namespace dramevel.nw.nwbc.fioriruntime.core
 {
     /// <summary>
-    /// The assistant (Joule) of the launchpad: available once a launchpad page reported where its web client
-    /// bridge is (<see cref="windowexternal.FioriEpcmApi.setJouleBootstrapInfo"/>).
+    /// The assistant (Joule) of the launchpad: available once the URL of its web client bridge is known; nothing of
+    /// this version reports it, so the assistant stays unavailable.
     /// </summary>
     public class JouleService : model.runtime.IJouleService
     {
@@ -57,17 +57,5 @@ namespace dramevel.nw.nwbc.fioriruntime.core
         public bool IsJouleBootstrapInfoAvailable => WebClientBridgeUrl.IsSet();
 
         public string WebClientBridgeUrl { get; internal set; }
-    }
-}
-
-namespace dramevel.nw.nwbc.fioriruntime.windowexternal
-{
-    public partial class FioriEpcmApi
-    {
-        /// <summary>The launchpad page reports the URL of its assistant's web client bridge (called by its script).</summary>
-        public void setJouleBootstrapInfo(string webClientBridgeUrl)
-        {
-            core.JouleService.INSTANCE.WebClientBridgeUrl = webClientBridgeUrl;
-        }
     }
 }
