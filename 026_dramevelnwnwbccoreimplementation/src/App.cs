@@ -220,6 +220,9 @@ namespace dramevel.nw.nwbc.core.implementation
                 RuntimeUI = new RuntimeUi();
                 dramevel.nw.nwbc.model.runtime.RuntimeServices.UiCallbacks = RuntimeUI;
                 new FederatedRuntime(RuntimeUI);
+                httpruntime.core.HttpRuntime.INSTANCE.XmlDownloader = XmlDownloadScreen.Downloader;
+                ScreenManager.ScreenManager.IsActive = NwbcConfig.INSTANCE.GetSinglePropertyValue<bool>(CfgEnums.ENABLE_WINDOW_MANAGER, false);
+                ScreenManager.ScreenManager.IsWindowManagerActive.Value = ScreenManager.ScreenManager.IsActive;
                 ui.theme.ThemeSwitch.RestoreTheme();
                 RuntimeUI.StartRuntimeInBackground();
                 Task.Run(() => processagent.ProcAgentWrapper.Instance.OpenConnection());

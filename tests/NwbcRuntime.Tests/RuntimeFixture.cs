@@ -5,6 +5,7 @@ using System.Net.Sockets;
 using System.Threading;
 using dramevel.nw.nwbc.httpruntime.login.api;
 using dramevel.nw.nwbc.httpruntime.login.backend;
+using dramevel.nw.nwbc.httpruntime.login.data;
 using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.runtime.api.ui;
 using dramevel.nw.nwbc.runtime.implementation;
@@ -74,7 +75,7 @@ namespace NwbcRuntime.Tests
 
                 Interlocked.Increment(ref Requests);
                 string path = context.Request.Url.AbsolutePath;
-                context.Response.StatusCode = path.StartsWith("/broken") ? 500 : 200;
+                context.Response.StatusCode = path.StartsWith("/broken") ? 500 : path.StartsWith("/proxy") ? 407 : 200;
                 if (path == "/opensearch.xml")
                 {
                     byte[] body = System.Text.Encoding.UTF8.GetBytes(
@@ -114,6 +115,36 @@ namespace NwbcRuntime.Tests
         public void NdaSetLoginData(object loginData) => LoginDataSent = loginData;
 
         public int ShellWindowsCreated;
+
+        public SessionId ClosedCanvas;
+        public string Preloading = "";
+        public ConnectionState OtherShellState = ConnectionState.DISCONNECTED;
+        public LoginData OtherShellLogin;
+        public string CookiesAskedFor;
+        public bool ProxyUserAsked;
+
+        public void CloseCanvas(SessionId sessionId) => ClosedCanvas = sessionId;
+
+        public void ShowPreloadingWindow(string loadingData) => Preloading += "show " + loadingData + ";";
+
+        public void HidePreloadingWindow() => Preloading += "hide;";
+
+        public ConnectionState NdaGetConnectionState(string name) => OtherShellState;
+
+        public object NdaGetLoginData(string connectionName) => OtherShellLogin;
+
+        public bool NdaGetCookiesForUrl(string connectionName, string url)
+        {
+            CookiesAskedFor = url;
+            return true;
+        }
+
+        public void UserPasswordNeeded(ref string user, ref System.Security.SecureString password, out bool dataConfirmed)
+        {
+            ProxyUserAsked = true;
+            user = "PROXYUSER";
+            dataConfirmed = true;
+        }
 
         public dramevel.nw.nwbc.model.api.CanvasWindowId CreateNewShellWindow()
         {

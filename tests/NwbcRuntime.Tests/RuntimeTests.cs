@@ -33,6 +33,7 @@ namespace NwbcRuntime.Tests
             Assert.True(runtime.IsLoggedIn(null));
             Assert.Equal("DEV", shell.StartupFinishedFor);
             Assert.Equal(1, shell.ShellWindowsCreated);
+            Assert.Equal("show DEV;hide;", shell.Preloading);
             Assert.Equal("DEV", runtime.RecentSystemsManager.GetRecentSystems(5).First().ServiceName);
             Assert.Same(connection, runtime.LastUsedConnection);
 
@@ -57,6 +58,73 @@ namespace NwbcRuntime.Tests
             Assert.Equal(serviceGuid, e.Connection.LandscapeService.GUID);
             Assert.Equal(ConnectionState.DISCONNECTED, e.Connection.Status.State);
             Assert.Null(runtime.ActivePrimaryConnection);
+        }
+
+        [Fact]
+        public void ALogonOfAnotherShellIsTakenOverFromTheDesktopAgent()
+        {
+            var shell = new TestShell { UserLogsOn = false, OtherShellState = ConnectionState.Online, OtherShellLogin = new LoginData { LoginUser = "OTHER", Client = "200" } };
+            var runtime = new FederatedRuntime(shell);
+            runtime.FindConnectionById("g-dev").SetStatus(ConnectionState.DISCONNECTED);
+
+            Connection connection = runtime.ActivateConnection("g-dev", null);
+
+            Assert.Equal(("OTHER", "200", ConnectionState.Online), (connection.CurrentUser, connection.Client, connection.Status.State));
+            Assert.Equal(_fixture.ServerUrl, shell.CookiesAskedFor);
+        }
+
+        [Fact]
+        public void AProxyThatWantsCredentialsGetsWhatTheUserGives()
+        {
+            var shell = new TestShell();
+            new FederatedRuntime(shell);
+            var service = new dramevel.nw.nwbc.config.ServiceLandscape.LandscapeServiceNwbc { Name = "PROXY", Url = _fixture.ServerUrl.Replace("/sap/", "/proxy/") };
+
+            NwbcConnection.Create(dramevel.nw.nwbc.httpruntime.core.HttpRuntime.INSTANCE, service).Connect(dramevel.nw.nwbc.model.api.SncSsoLogonMode.Automatic, null).Wait();
+
+            Assert.True(shell.ProxyUserAsked);
+            Assert.Equal("PROXYUSER", ((System.Net.NetworkCredential)System.Net.WebRequest.DefaultWebProxy.Credentials).UserName);
+        }
+
+        [Fact]
+        public void TheTagsOfAGuiScreenAreDownloadedThroughTheShellsDownloader()
+        {
+            var runtime = new FederatedRuntime(new TestShell());
+            var downloader = new Downloader();
+            dramevel.nw.nwbc.httpruntime.core.HttpRuntime.INSTANCE.XmlDownloader = downloader;
+            try
+            {
+                var connection = (dramevel.nw.nwbc.httpruntime.core.HttpConnection)runtime.FindConnection("DEV");
+
+                Assert.Equal("<tags/>", connection.RequestTagInfo("SAPMV45A", "4001"));
+                Assert.Equal(_fixture.ServerUrl + "sapguitags?program=SAPMV45A&screen=4001", downloader.Url);
+            }
+            finally
+            {
+                dramevel.nw.nwbc.httpruntime.core.HttpRuntime.INSTANCE.XmlDownloader = null;
+            }
+        }
+
+        private class Downloader : WebUtil.IXmlDownloader
+        {
+            public string Url;
+
+            public System.Threading.Tasks.Task<string> DownloadXml(string url)
+            {
+                Url = url;
+                return System.Threading.Tasks.Task.FromResult("<tags/>");
+            }
+        }
+
+        [Fact]
+        public void AClosedSessionClosesItsCanvasInTheShell()
+        {
+            var shell = new TestShell();
+            var sessionId = new SessionId();
+
+            new FederatedRuntime(shell).EvCloseSession(sessionId);
+
+            Assert.Same(sessionId, shell.ClosedCanvas);
         }
 
         [Fact]

@@ -19,7 +19,7 @@ namespace dramevel.nw.nwbc.core.implementation.tag
     ///
     /// Another method gets data from the specified fields.
     /// </summary>
-    public static class SAPGUITagService
+    public static partial class SAPGUITagService
     {
         /// <summary>
         /// Created lazily on the first tag request; it is only assigned here and not read by this

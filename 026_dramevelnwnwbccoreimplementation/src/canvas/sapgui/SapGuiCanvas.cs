@@ -13,7 +13,7 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.sapgui
     /// in a <see cref="SapguiContainerControl"/>. Activation, focus and closing of the tab are passed
     /// on to the session's main frame.
     /// </summary>
-    internal class SapGuiCanvas : Canvas
+    internal partial class SapGuiCanvas : Canvas
     {
         private SapguiContainerControl _control;
         private ISapGuiSession _session;
@@ -54,7 +54,7 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.sapgui
                 }
 
                 _session = SapGuiController.INSTANCE.CreateSession(guiUrl, _canvasContainer.SessionInfo, _canvasContainer.ParentWindow,
-                    _control, null, context, null);
+                    _control, this, context, null);
                 OnScreenComplete();
                 ScreenComplete?.Invoke(this, EventArgs.Empty);
             }

@@ -69,6 +69,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
         }
               
         LastUsedShellWindow = this;
+        ScreenManager.ScreenManager.AddRoot(this);
 
         // Signal activation of new shell window to Nda.
         NdaHandler.Instance.SendWndActivated(HWND);

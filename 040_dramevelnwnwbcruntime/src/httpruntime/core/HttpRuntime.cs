@@ -24,6 +24,9 @@ namespace dramevel.nw.nwbc.httpruntime.core
         /// <summary>The host's callbacks; a logon asks it for its logon screen.</summary>
         public IUiCallback UiCallback { get; set; }
 
+        /// <summary>Downloads the XML documents of the back end's services (the shell's download window); null: plain requests.</summary>
+        public WebUtil.IXmlDownloader XmlDownloader { get; set; }
+
         public override string Name => "HttpRuntime";
 
         public override List<Connection> Connections => _connections ?? (_connections = LoadConnections());

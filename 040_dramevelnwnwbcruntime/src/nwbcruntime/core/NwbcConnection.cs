@@ -1,4 +1,6 @@
 using System;
+using System.Net;
+using System.Security;
 using System.Threading.Tasks;
 using dramevel.nw.nwbc.config.ServiceLandscape;
 using dramevel.nw.nwbc.httpruntime.core;
@@ -52,12 +54,15 @@ namespace dramevel.nw.nwbc.nwbcruntime.core
                 try
                 {
                     // Checked on the calling thread, so the logon screen below is made on it too (the host's UI thread).
-                    using (WebUtil.ResponseData response = WebUtil.SendHttpRequest(Url, this, timeout: 30000))
+                    HttpStatusCode status = CheckServer();
+                    if (status == HttpStatusCode.ProxyAuthenticationRequired && AskForProxyCredentials())
                     {
-                        if ((int)response.StatusCode >= 500)
-                        {
-                            throw new LogonUnsuccessfulException(this, LogonState.ConnectionUnreachable, Url + ": HTTP " + (int)response.StatusCode);
-                        }
+                        status = CheckServer();
+                    }
+
+                    if ((int)status >= 500)
+                    {
+                        throw new LogonUnsuccessfulException(this, LogonState.ConnectionUnreachable, Url + ": HTTP " + (int)status);
                     }
                 }
                 catch (System.Net.WebException e)
@@ -69,6 +74,12 @@ namespace dramevel.nw.nwbc.nwbcruntime.core
                 {
                     SetStatus(ConnectionState.DISCONNECTED);
                     throw;
+                }
+
+                if (TakeLogonOfOtherShell())
+                {
+                    FireUICallBackLogonFinished(windowId, Task.FromResult(true));
+                    return;
                 }
 
                 Task<bool> logon = Logon();
@@ -97,15 +108,7 @@ namespace dramevel.nw.nwbc.nwbcruntime.core
             ILoginControl control = loginUi.GetLoginControl();
             control.OnLoggedIn += (sender, e) =>
             {
-                LoginData = control.LoginData as LoginData;
-                if (LoginData != null)
-                {
-                    Client = LoginData.Client ?? Client;
-                    Language = LoginData.LoginLanguage ?? Language;
-                    SetSysParamValue("User", LoginData.LoginUser);
-                }
-
-                SetStatus(ConnectionState.Online);
+                TakeLoginData(control.LoginData as LoginData);
                 result.TrySetResult(true);
                 loginUi.Close();
             };
@@ -130,6 +133,62 @@ namespace dramevel.nw.nwbc.nwbcruntime.core
             return result.Task;
         }
 
+        private HttpStatusCode CheckServer()
+        {
+            using (WebUtil.ResponseData response = WebUtil.SendHttpRequest(Url, this, timeout: 30000))
+            {
+                return response.StatusCode;
+            }
+        }
+
+        private IShellUiCallback Shell => (Runtime as HttpRuntime)?.UiCallback as IShellUiCallback;
+
+        /// <summary>The proxy wants credentials: the user is asked, and the proxy gets what the user confirmed.</summary>
+        private bool AskForProxyCredentials()
+        {
+            string user = null;
+            SecureString password = null;
+            bool confirmed = false;
+            Shell?.UserPasswordNeeded(ref user, ref password, out confirmed);
+            if (confirmed && WebRequest.DefaultWebProxy != null)
+            {
+                WebRequest.DefaultWebProxy.Credentials = new NetworkCredential(user, password);
+            }
+
+            return confirmed;
+        }
+
+        /// <summary>
+        /// Another shell process is logged on to this connection: the desktop agent hands over its logon data and
+        /// cookies, and the connection is online without a logon screen.
+        /// </summary>
+        private bool TakeLogonOfOtherShell()
+        {
+            IShellUiCallback shell = Shell;
+            ConnectionState state = shell?.NdaGetConnectionState(Name) ?? ConnectionState.DISCONNECTED;
+            if ((state != ConnectionState.Online && state != ConnectionState.CONNECTED) || !(shell.NdaGetLoginData(Name) is LoginData loginData))
+            {
+                return false;
+            }
+
+            shell.NdaGetCookiesForUrl(Name, Url);
+            TakeLoginData(loginData);
+            return true;
+        }
+
+        private void TakeLoginData(LoginData loginData)
+        {
+            LoginData = loginData;
+            if (LoginData != null)
+            {
+                Client = LoginData.Client ?? Client;
+                Language = LoginData.LoginLanguage ?? Language;
+                SetSysParamValue("User", LoginData.LoginUser);
+            }
+
+            SetStatus(ConnectionState.Online);
+        }
+
         /// <summary>Makes a node's URL absolute against the connection's URL.</summary>
         public override bool Resolve(ref NavigationContext context)
         {
@@ -152,10 +211,50 @@ namespace dramevel.nw.nwbc.nwbcruntime.core
         {
         }
 
-        public override string RequestTagInfo(string programName, string screenNumber) =>
-            throw new NotSupportedException("The system " + Name + " offers no tag service.");
+        /// <summary>
+        /// The tags of a GUI screen as the system's tag service (beside the connection's URL) sends them, read by the
+        /// shell's XML download window where the shell gave one; null when the download failed.
+        /// </summary>
+        public override string RequestTagInfo(string programName, string screenNumber)
+        {
+            string url = ServiceUrl(TagService, "program=" + Uri.EscapeDataString(programName) + "&screen=" + Uri.EscapeDataString(screenNumber));
+            WebUtil.IXmlDownloader downloader = (Runtime as HttpRuntime)?.XmlDownloader;
+            if (downloader != null)
+            {
+                return downloader.DownloadXml(url).GetAwaiter().GetResult();
+            }
 
-        public override string RequestExtIntConversion(string queryString, string fieldsXml) =>
-            throw new NotSupportedException("The system " + Name + " offers no conversion service.");
+            return Request(url, "GET", null);
+        }
+
+        /// <summary>Sends the fields (XML) to the system's conversion service; its answer, or null when it failed.</summary>
+        public override string RequestExtIntConversion(string queryString, string fieldsXml)
+        {
+            return Request(ServiceUrl(ConversionService, queryString), "POST", fieldsXml);
+        }
+
+        private string Request(string url, string method, string postData)
+        {
+            try
+            {
+                using (WebUtil.ResponseData response = WebUtil.SendHttpRequest(url, this, method, true, postData))
+                {
+                    return response.IsSuccessful ? response.ContentString : null;
+                }
+            }
+            catch (WebException e)
+            {
+                Log.LogException(e, "Request to " + url + " failed");
+                return null;
+            }
+        }
+
+        /// <summary>The services of the system beside the connection's URL.</summary>
+        public const string TagService = "sapguitags";
+
+        public const string ConversionService = "sapguiconversion";
+
+        private string ServiceUrl(string service, string query) =>
+            new Uri(new Uri(Url.TrimEnd('/') + "/"), service) + (query.IsSet() ? "?" + query : "");
     }
 }

@@ -126,7 +126,12 @@ namespace dramevel.nw.nwbc.runtime.implementation
 
         public void EvContentChanged() => RuntimeContentChanged?.Invoke(this, EventArgs.Empty);
 
-        public void EvCloseSession(SessionId sessionId) => SessionClosed?.Invoke(sessionId);
+        /// <summary>A session was closed (for example after it was idle): its canvas is closed in the shell.</summary>
+        public void EvCloseSession(SessionId sessionId)
+        {
+            SessionClosed?.Invoke(sessionId);
+            (_uiCallback as IShellUiCallback)?.CloseCanvas(sessionId);
+        }
 
         /// <summary>True while no connection brought navigation content.</summary>
         public bool HasEmptyContent() => !VIRTUAL_ROOT.HasChildren && !MenuTree.HasChildren;
@@ -294,6 +299,10 @@ namespace dramevel.nw.nwbc.runtime.implementation
                 Connection connection = FindConnectionById(serviceGuid) ??
                                         throw new ArgumentException("No connection for the landscape service " + serviceGuid);
                 (_uiCallback as IShellUiCallback)?.SetBusyCursor(true);
+                if (windowId == null)
+                {
+                    (_uiCallback as IShellUiCallback)?.ShowPreloadingWindow(connection.Name);
+                }
                 try
                 {
                     connection.Connect(ignoreSso ? SncSsoLogonMode.SncNoSso : SncSsoLogonMode.Automatic, windowId).Wait();
@@ -309,6 +318,10 @@ namespace dramevel.nw.nwbc.runtime.implementation
                 finally
                 {
                     (_uiCallback as IShellUiCallback)?.SetBusyCursor(false);
+                    if (windowId == null)
+                    {
+                        (_uiCallback as IShellUiCallback)?.HidePreloadingWindow();
+                    }
                 }
 
                 if (!IsOnline(connection))

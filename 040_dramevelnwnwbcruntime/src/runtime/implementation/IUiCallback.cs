@@ -19,8 +19,9 @@ namespace dramevel.nw.nwbc.runtime.implementation
 {
     /// <summary>
     /// The further callbacks a shell offers (the desktop agent has none of them): the runtime tells it when a
-    /// logon finished, shows the busy cursor while it logs on, hands the logon data on to the desktop agent and opens
-    /// a shell window for a logon that has none.
+    /// logon finished, shows the busy cursor (and before the first shell window a waiting window) while it logs on,
+    /// shares logons with other shell processes through the desktop agent, asks for proxy credentials, opens a shell
+    /// window for a logon that has none and closes the canvas of a session it closed.
     /// </summary>
     public interface IShellUiCallback : IUiCallback
     {
@@ -31,5 +32,25 @@ namespace dramevel.nw.nwbc.runtime.implementation
         void SetBusyCursor(bool b);
 
         void NdaSetLoginData(object loginData);
+
+        /// <summary>Closes the tab or popup window of a session the runtime closed.</summary>
+        void CloseCanvas(model.api.runtime.SessionId sessionId);
+
+        /// <summary>Shows a waiting window with the text while a logon runs before any shell window is open.</summary>
+        void ShowPreloadingWindow(string loadingData);
+
+        void HidePreloadingWindow();
+
+        /// <summary>The state of the connection in the shell processes the desktop agent knows.</summary>
+        model.api.runtime.ConnectionState NdaGetConnectionState(string name);
+
+        /// <summary>The logon data of the connection another shell process logged on with; null when there is none.</summary>
+        object NdaGetLoginData(string connectionName);
+
+        /// <summary>Takes over the cookies another shell process holds for the URL on the connection.</summary>
+        bool NdaGetCookiesForUrl(string connectionName, string url);
+
+        /// <summary>Asks the user for the user and password the proxy wants.</summary>
+        void UserPasswordNeeded(ref string user, ref System.Security.SecureString password, out bool dataConfirmed);
     }
 }
