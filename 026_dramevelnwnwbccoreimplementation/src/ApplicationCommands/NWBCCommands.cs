@@ -53,6 +53,11 @@ namespace dramevel.nw.nwbc.core.implementation
                     (sender, e) => cmd.ExecuteExt(e.Parameter, sender as IInputElement),
                     (sender, e) => e.CanExecute = cmd.HasHandlers));
             }
+
+            // The tool pages' commands open the page their quick URL entry names.
+            OpenHistoryCommand.Executed += (sender, e) => ApplicationCommands.UrlQuickAccess.OpenPage(ApplicationCommands.UrlQuickAccess.sHistory);
+            ManageEdgeExtensionsCommand.Executed += (sender, e) => ApplicationCommands.UrlQuickAccess.OpenPage(ApplicationCommands.UrlQuickAccess.sExtensions);
+            DatabaseSupportViewCommand.Executed += (sender, e) => ApplicationCommands.UrlQuickAccess.OpenPage(ApplicationCommands.UrlQuickAccess.sSqliteViewer);
         }
 
         /// <summary>

@@ -20,7 +20,7 @@ namespace dramevel.nw.nwbc.core.implementation.ApplicationCommands
     /// <summary>
     /// Class maintaining the static <see cref="UrlQuickAccess"/> links used to handle the internal URL scheme (sapbc://).
     /// </summary>
-    public static class UrlQuickAccess
+    public static partial class UrlQuickAccess
     {
         /// <summary>
         /// Only queries that start with this scheme are resolved; the prefix is stripped before the

@@ -44,6 +44,9 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
 
         public CommandModel CloseTabCommandModel => _closeTabCommand;
 
+        /// <summary>The downloads of the window's browsers (its download bar).</summary>
+        public ViewModels.DownloadsViewModel Downloads { get; } = new ViewModels.DownloadsViewModel();
+
         internal static App GetAppCurrent() => App.Current;
 
         internal override void ActivateCommands() => _closeTabCommand.Activate();

@@ -1,4 +1,6 @@
+using System;
 using dramevel.nw.nwbc.core.implementation.MVVM;
+using dramevel.nw.nwbc.model.api.runtime;
 
 namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
 {
@@ -37,5 +39,23 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
 
         /// <summary>The tab of the page closes.</summary>
         internal virtual void UnloadViewModel() => DeactivateCommands();
+
+        /// <summary>
+        /// The view model of the page a node opens: the index and new tab pages by their type, a tool page
+        /// (history, Edge extensions, database ...) by its URL, which names the page's view model (UrlQuickAccess).
+        /// </summary>
+        internal static Type PageTypeOf(Node node)
+        {
+            switch (node?.CanvAppType)
+            {
+                case CanvasAppType.SAP_NWBC_TAB_TYPE_INDEXPAGE:
+                    return typeof(IndexPageViewModel);
+                case CanvasAppType.SAP_NWBC_TAB_TYPE_NEWTABPAGE:
+                    return typeof(NewTabPageViewModel);
+            }
+
+            Type type = node?.Url == null ? null : typeof(CanvasViewModel).Assembly.GetType(node.Url);
+            return type != null && typeof(CanvasViewModel).IsAssignableFrom(type) ? type : null;
+        }
     }
 }

@@ -109,6 +109,12 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
                 }
             }
 
+            if (browser is IDownloadItemHandler downloads)
+            {
+                downloads.BeforeDownloadStarted += OnDownload;
+                downloads.DownloadItemUpdated += OnDownload;
+            }
+
             // The Default guard ends the recursion. If Default cannot be created either, null is
             // returned.
             if (browser == null && type != BrowserType.Default)

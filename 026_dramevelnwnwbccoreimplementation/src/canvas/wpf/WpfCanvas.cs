@@ -1,3 +1,4 @@
+using dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels;
 using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.util.trace;
 using System;
@@ -13,6 +14,9 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.wpf
         /// Set by Create and cleared by Dispose; GetContent serializes whatever it holds.
         /// </summary>
         protected System.Windows.Controls.Control _wpfControl;
+
+        /// <summary>The page shown: the view model of the node navigated to last.</summary>
+        private CanvasViewModel _pageViewModel;
         protected WpfCanvas(ICanvasContainer canvasContainer, ICanvasCallback canvasCallback)
             : base(canvasContainer, canvasCallback)
         {
@@ -21,8 +25,11 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.wpf
 
         public override object Create()
         {
-            // Base canvas shows a blank control; subclasses replace this with their own view.
-            _wpfControl = new System.Windows.Controls.Control();
+            // The page's view model is shown through its data template; subclasses replace this with their own view.
+            var page = new ContentControl();
+            page.Resources.MergedDictionaries.Add(new TabbedBrowsing.Views.DatabaseSupportView());
+            page.Resources.MergedDictionaries.Add(new TabbedBrowsing.Views.CanvasPageViews());
+            _wpfControl = page;
             return _wpfControl;
         }
 
@@ -33,6 +40,7 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.wpf
 
         public override void Dispose()
         {
+            _pageViewModel?.UnloadViewModel();
             // Only drops the reference; the control stays alive while the caller still holds the
             // object from Create.
             _wpfControl = null;
@@ -56,12 +64,18 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.wpf
         }
 
         /// <summary>
-        /// No navigation takes place; the call is traced and nothing else.
+        /// Shows the page of the node: the page shown before is unloaded and the node's view model made and activated.
         /// </summary>
         public override void AsyncNavigate(string url, NavigationContext context)
         {
             using (new Footprint<Ambits.Canvas>())
             {
+                _pageViewModel?.UnloadViewModel();
+                Type type = CanvasViewModel.PageTypeOf(context.Node);
+                _pageViewModel = type == null ? null : (CanvasViewModel)Activator.CreateInstance(type);
+                _pageViewModel?.SetTag(context.Node);
+                _pageViewModel?.Activate();
+                ((ContentControl)_wpfControl).Content = _pageViewModel;
             }
         }
 
@@ -143,7 +157,8 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.wpf
         public class WpfCanvasFactory : CanvasFactory
         {
             /// <summary>
-            /// The requested CanvasType is ignored; a service map in a tab gets its canvas, every other request a plain WpfCanvas.
+            /// The requested CanvasType is ignored; a service map in a tab gets its canvas, every other request a WpfCanvas,
+            /// which shows the page of the node it is navigated to.
             /// </summary>
             public override Canvas Create(CanvasContainerBase canvasContainer, CanvasType type, ICanvasCallback canvasCallback)
             {

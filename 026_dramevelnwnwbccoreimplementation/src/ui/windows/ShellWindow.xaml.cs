@@ -80,6 +80,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
           //Initialize command bindings
           NWBCCommands.RefreshCommand.Executed += new EventHandler(OnRefreshCommandExecuted);
           NWBCCommands.NewWindowCommand.Executed += new EventHandler(OnNewWindowCommandExecuted);
+          NWBCCommands.StrecthScreenCommand.Executed += new EventHandler(OnStrecthScreenCommandExecuted);
 
           // Signal creation of new shell window to Nda.
           NdaHandler.Instance.SendWndCreated(HWND);
@@ -348,6 +349,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
         //Deregister handlers
         NWBCCommands.RefreshCommand.Executed -= new EventHandler(OnRefreshCommandExecuted);
         NWBCCommands.NewWindowCommand.Executed -= new EventHandler(OnNewWindowCommandExecuted);
+        NWBCCommands.StrecthScreenCommand.Executed -= new EventHandler(OnStrecthScreenCommandExecuted);
         App.FederatedRuntime.RuntimeContentChanged -= OnRuntimeContentChanged_PopulateUi;
 
         // The rest is only important if the last main window is closing
@@ -420,6 +422,14 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
       {
         CanvasContainer.Renavigate();
       }
+    }
+
+    /// <summary>Stretches the active window over the screens, or ends the stretched mode.</summary>
+    protected virtual void OnStrecthScreenCommandExecuted(object sender, EventArgs e)
+    {
+      if (IsActive != true) return;
+
+      IsStrecthedScreenMode = !IsStrecthedScreenMode;
     }
 
     protected virtual void OnNewWindowCommandExecuted(object sender, EventArgs e)
