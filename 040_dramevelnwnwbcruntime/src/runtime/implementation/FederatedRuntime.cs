@@ -145,10 +145,10 @@ namespace dramevel.nw.nwbc.runtime.implementation
         private Node _newTabPageNode;
 
         public Node GetIndexPageNode() =>
-            _indexPageNode ?? (_indexPageNode = new MutableNode(null, "Index", ContentNodeEnum.GetString(ContentNode.INDEX_PAGE), "sapbc://index", CanvasAppType.SAP_NWBC_TAB_TYPE_INDEXPAGE));
+            _indexPageNode ?? (_indexPageNode = new MutableNode(SyntheticRuntime.WEB_CONNECTION, "Index", ContentNodeEnum.GetString(ContentNode.INDEX_PAGE), "sapbc://index", CanvasAppType.SAP_NWBC_TAB_TYPE_INDEXPAGE));
 
         public Node GetNewTabPageNode() =>
-            _newTabPageNode ?? (_newTabPageNode = new MutableNode(null, "New Tab", ContentNodeEnum.GetString(ContentNode.NEW_TAB_PAGE), "sapbc://newtab", CanvasAppType.SAP_NWBC_TAB_TYPE_NEWTABPAGE));
+            _newTabPageNode ?? (_newTabPageNode = new MutableNode(SyntheticRuntime.WEB_CONNECTION, "New Tab", ContentNodeEnum.GetString(ContentNode.NEW_TAB_PAGE), "sapbc://newtab", CanvasAppType.SAP_NWBC_TAB_TYPE_NEWTABPAGE));
 
         /// <summary>A node of the navigation content (or a start page) by its id; with <paramref name="deep"/> the whole tree is searched.</summary>
         public Node GetNavigationNode(string nodeId, bool deep)
