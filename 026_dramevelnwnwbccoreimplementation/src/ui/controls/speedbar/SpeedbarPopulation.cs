@@ -5,8 +5,8 @@ using dramevel.nw.nwbc.util;
 namespace dramevel.nw.nwbc.core.implementation.ui.controls.speedbar
 {
     /// <summary>
-    /// Fills the drop-down of the speed bar for the text typed: an entry that searches the text with
-    /// the search service used last. A click on an entry goes to the speed bar's menu item handler.
+    /// Fills the drop-down of the speed bar for the text typed: the page of a sapbc:// quick URL, and an entry
+    /// that searches the text with the search service used last. A click on an entry goes to the speed bar's menu item handler.
     /// </summary>
     internal class SpeedbarPopulation
     {
@@ -37,6 +37,14 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls.speedbar
 
             _populatedText = text;
             menu.Items.Clear();
+            // A sapbc:// quick URL (index, new tab, history ...) is offered as the page it names.
+            ApplicationCommands.UrlQuickAccessEntry quickAccess = ApplicationCommands.UrlQuickAccess.FindAndValidateQlQuery(text);
+            if (quickAccess != null)
+            {
+                var quickEntry = new SpeedMenuItem { Header = quickAccess.Title, Tag = quickAccess.NavigationObject };
+                quickEntry.Click += _speedBar.OnGenericMenuItemClicked;
+                menu.Items.Add(quickEntry);
+            }
             if (text.Length > 0 && _lastUsedStaticSearchService != null)
             {
                 var entry = new SpeedMenuItem
