@@ -1593,6 +1593,16 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
             uiutil.implementation.ProcessUtil.StartInInstallationFolder("NwbcPropertyCollector.exe", arg);
         }
 
+        /// <summary>Switches the shell window into full screen mode, or back.</summary>
+        private void OnFullScreenClicked(object sender, RoutedEventArgs e)
+        {
+            ShellWindow sw = ShellWindow;
+            if (sw != null)
+            {
+                sw.IsFullScreenMode = !sw.IsFullScreenMode;
+            }
+        }
+
         private void OnStartBrowserDevTools(object sender, RoutedEventArgs e)
         {
             ShellWindow myShellWindow = ShellWindow;
