@@ -1593,6 +1593,11 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
             uiutil.implementation.ProcessUtil.StartInInstallationFolder("NwbcPropertyCollector.exe", arg);
         }
 
+        private void OnShowShortCutsClicked(object sender, RoutedEventArgs e)
+        {
+            ShortCutsPopUp.ShowShortCuts();
+        }
+
         /// <summary>Switches the shell window into full screen mode, or back.</summary>
         private void OnFullScreenClicked(object sender, RoutedEventArgs e)
         {
