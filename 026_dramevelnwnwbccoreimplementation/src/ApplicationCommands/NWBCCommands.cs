@@ -32,6 +32,9 @@ namespace dramevel.nw.nwbc.core.implementation
         public static readonly RoutedNwbcUiCommand ManageEdgeExtensionsCommand =
             new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_MANAGE_EDGE_EXTENSIONS_TITLE), "ManageEdgeExtensionsCommand");
 
+        public static readonly RoutedNwbcUiCommand OpenWindowManagerCommand =
+            new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_OPEN_WINDOW_MANAGER), "OpenWindowManagerCommand");
+
         public static readonly RoutedNwbcUiCommand DOMExplorerCommand =
             new RoutedNwbcUiCommand("DOM Explorer", "DOMExplorerCommand") { IsHidden = true };
 
@@ -41,7 +44,7 @@ namespace dramevel.nw.nwbc.core.implementation
         public static readonly List<RoutedNwbcUiCommand> RegisteredCommands = new List<RoutedNwbcUiCommand>
         {
             RefreshCommand, NewWindowCommand, OpenHistoryCommand, StrecthScreenCommand, OpenBrowserDevToolsCommand,
-            ManageEdgeExtensionsCommand, DOMExplorerCommand, DatabaseSupportViewCommand
+            ManageEdgeExtensionsCommand, OpenWindowManagerCommand, DOMExplorerCommand, DatabaseSupportViewCommand
         };
 
         static NWBCCommands()
@@ -58,6 +61,8 @@ namespace dramevel.nw.nwbc.core.implementation
             OpenHistoryCommand.Executed += (sender, e) => ApplicationCommands.UrlQuickAccess.OpenPage(ApplicationCommands.UrlQuickAccess.sHistory);
             ManageEdgeExtensionsCommand.Executed += (sender, e) => ApplicationCommands.UrlQuickAccess.OpenPage(ApplicationCommands.UrlQuickAccess.sExtensions);
             DatabaseSupportViewCommand.Executed += (sender, e) => ApplicationCommands.UrlQuickAccess.OpenPage(ApplicationCommands.UrlQuickAccess.sSqliteViewer);
+            // The window manager shows or hides its overview of the open windows (when it is switched on).
+            OpenWindowManagerCommand.Executed += (sender, e) => ScreenManager.ScreenManager.OpenWindowManager();
         }
 
         /// <summary>
