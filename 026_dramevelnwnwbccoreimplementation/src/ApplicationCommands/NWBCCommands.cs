@@ -35,6 +35,9 @@ namespace dramevel.nw.nwbc.core.implementation
         public static readonly RoutedNwbcUiCommand OpenWindowManagerCommand =
             new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_OPEN_WINDOW_MANAGER), "OpenWindowManagerCommand");
 
+        public static readonly RoutedNwbcUiCommand OpenFindCommand =
+            new RoutedNwbcUiCommand(Translation.Get(NwbcTextID.SH_OPENFIND_COMMAND), "OpenFindCommand");
+
         public static readonly RoutedNwbcUiCommand DOMExplorerCommand =
             new RoutedNwbcUiCommand("DOM Explorer", "DOMExplorerCommand") { IsHidden = true };
 
@@ -44,7 +47,7 @@ namespace dramevel.nw.nwbc.core.implementation
         public static readonly List<RoutedNwbcUiCommand> RegisteredCommands = new List<RoutedNwbcUiCommand>
         {
             RefreshCommand, NewWindowCommand, OpenHistoryCommand, StrecthScreenCommand, OpenBrowserDevToolsCommand,
-            ManageEdgeExtensionsCommand, OpenWindowManagerCommand, DOMExplorerCommand, DatabaseSupportViewCommand
+            ManageEdgeExtensionsCommand, OpenWindowManagerCommand, OpenFindCommand, DOMExplorerCommand, DatabaseSupportViewCommand
         };
 
         static NWBCCommands()
@@ -63,6 +66,9 @@ namespace dramevel.nw.nwbc.core.implementation
             DatabaseSupportViewCommand.Executed += (sender, e) => ApplicationCommands.UrlQuickAccess.OpenPage(ApplicationCommands.UrlQuickAccess.sSqliteViewer);
             // The window manager shows or hides its overview of the open windows (when it is switched on).
             OpenWindowManagerCommand.Executed += (sender, e) => ScreenManager.ScreenManager.OpenWindowManager();
+            // The find bar opens over the current tab of the window the command came from (else the last used one).
+            OpenFindCommand.Executed += (sender, e) =>
+                (sender as ui.windows.ShellWindow ?? ui.windows.ShellWindow.LastUsedShellWindow)?.TabbedContainer?.ViewModel.OpenFind();
         }
 
         /// <summary>

@@ -25,6 +25,8 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
         public TabbedViewModel()
         {
             _closeTabCommand = new CloseTabCommand(this, Translation.Get(NwbcTextID.SH_CLOSE_TAB));
+            Find = new ViewModels.FindViewModel(this);
+            Tabs.CurrentTabChanged += (sender, args) => ShowFindOfCurrentTab();
         }
 
         public TabModelCollection Tabs { get; } = new TabModelCollection();
@@ -47,11 +49,44 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
         /// <summary>The downloads of the window's browsers (its download bar).</summary>
         public ViewModels.DownloadsViewModel Downloads { get; } = new ViewModels.DownloadsViewModel();
 
+        /// <summary>The find bar of the window (it searches the page of the current tab).</summary>
+        public ViewModels.FindViewModel Find { get; }
+
         internal static App GetAppCurrent() => App.Current;
 
-        internal override void ActivateCommands() => _closeTabCommand.Activate();
+        internal override void ActivateCommands()
+        {
+            _closeTabCommand.Activate();
+            Find.Activate();
+        }
 
-        internal override void DeactivateCommands() => _closeTabCommand.Deactivate();
+        internal override void DeactivateCommands()
+        {
+            _closeTabCommand.Deactivate();
+            Find.Deactivate();
+        }
+
+        /// <summary>Opens the find bar over the current tab's page with the search options its browser offers.</summary>
+        internal void OpenFind()
+        {
+            Find.SearchFeatureList = (CurrentTab?.FetchCanvasContainer()?.Canvas as canvas.browser.SapBrowserCanvas2)?.SearchFeatures;
+            Find.FindVisible = true;
+        }
+
+        /// <summary>Shows the find bar as the new current tab left it: open or closed, its text and its matches.</summary>
+        private void ShowFindOfCurrentTab()
+        {
+            TabModel tab = CurrentTab;
+            if (tab != null)
+            {
+                ViewModels.FindViewModel.SetByTabChange = true;
+                Find.FindInput = tab.FindText;
+                Find.MatchCount = tab.FindMatches;
+                Find.CurrentPosition = tab.FindPosition;
+            }
+
+            Find.UpdateFindVisibility();
+        }
 
         /// <summary>Adds a tab behind another one (at the end without one) and makes it the current tab.</summary>
         internal void AddTab(TabModel tab, TabModel after = null)

@@ -9,6 +9,7 @@ using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.uiutil.api;
 using dramevel.nw.nwbc.util.trace;
 using dramevel.nw.nwbc.core.implementation.ui.windows;
+using dramevel.nw.nwbc.core.implementation.util;
 
 namespace dramevel.nw.nwbc.core.implementation.canvas.browser
 {
@@ -90,6 +91,12 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
 
         public void StopFinding() => (_browser as ISearchUiHandler)?.StopFinding();
 
+        /// <summary>The search options the control's find in page offers (null: none).</summary>
+        public List<SearchFeatures> SearchFeatures => (_browser as ISearchUiHandler)?.SearchFeatures;
+
+        /// <summary>The find bar of the canvas's shell window.</summary>
+        private TabbedBrowsing.ViewModels.FindViewModel FindBar => (_canvasContainer as MainCanvasContainer).FetchShellWindow()?.TabbedContainer?.ViewModel.Find;
+
         public override object Create()
         {
             using (new Footprint())
@@ -108,6 +115,13 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
 
                 _browser.OpticalZoom = DefaultZoom;
                 _browser.NavigationCompleted += OnNavigationCompleted;
+                if (_browser is ISearchUiHandler search)
+                {
+                    // The find bar shows the number of matches and the one selected.
+                    search.MatchCountChanged += (sender, e) => FindBar?.BrowserFindOnMatchCountChanged(this, e.MatchCount);
+                    search.SelectionChanged += (sender, e) => FindBar?.BrowserFindOnSelectionChanged(this, e.CurrentMatch);
+                }
+
                 OPEN_CANVASES.Add(this);
                 return (_browser as IControlWrapper)?.Control ?? _browser.ActiveX;
             }
