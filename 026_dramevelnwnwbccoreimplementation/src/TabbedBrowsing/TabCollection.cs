@@ -33,7 +33,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
             }
         }
 
-    internal TabModel CurrentTab
+    public TabModel CurrentTab
         {
             get
             {
