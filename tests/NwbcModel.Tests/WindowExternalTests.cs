@@ -50,5 +50,21 @@ namespace NwbcModel.Tests
             Assert.Equal(new[] { "[Order]", " list of ", "[order]", "s" }, match.Select(t => t.ToString()));
             Assert.Null(Match.Find(node, "user", 1));
         }
+
+        [Fact]
+        public void SearchFindsNodesBelowTheRootsOnceAndSkipsFolders()
+        {
+            var root = new Node(null, "Menu", "root", null, CanvasAppType.None);
+            var folder = new MutableNode(null, "Orders", "f", null, CanvasAppType.None);
+            var create = new MutableNode(null, "Create order", "c", "https://host/c", CanvasAppType.HTML);
+            root.AddChild(folder);
+            folder.AddChild(create);
+            root.AddChild(new MutableNode(null, "Users", "u", "https://host/u", CanvasAppType.HTML));
+
+            List<Match> hits = Match.FindAll(new Node[] { root, new MutableNode(create) }, "order", 2);
+
+            Assert.Same(create, Assert.Single(hits).NavigationNodeOrLink);
+            Assert.Equal(2, hits[0]._priority);
+        }
     }
 }

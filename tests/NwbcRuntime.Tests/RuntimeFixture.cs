@@ -41,6 +41,9 @@ namespace NwbcRuntime.Tests
                 "<Service type=\"NWBC\" GUID=\"g-dev\" Name=\"DEV\" Url=\"" + ServerUrl + "\"/>" +
                 "<Service type=\"NWBC\" GUID=\"g-broken\" Name=\"BROKEN\" Url=\"http://127.0.0.1:" + port + "/broken/\"/>" +
                 "<Service type=\"NWBC\" GUID=\"g-off\" Name=\"OFF\" Url=\"http://127.0.0.1:" + FreePort() + "/\"/>" +
+                "<Service type=\"GLOBAL_SEARCH_PROVIDER\" GUID=\"g-find\" Name=\"Find\" SERVICE_ACTION_SERVICE=\"http://127.0.0.1/find?q=\"/>" +
+                "<Service type=\"GLOBAL_SEARCH_PROVIDER\" GUID=\"g-wiki\" Name=\"Wiki\" SERVICE_ACTION_SERVICE=\"http://127.0.0.1/wiki?q={searchTerms}\"/>" +
+                "<Service type=\"GLOBAL_SEARCH_PROVIDER\" GUID=\"g-fav\" Name=\"Favorites and recents\"/>" +
                 "</Services></Landscape>");
         }
 
@@ -113,6 +116,10 @@ namespace NwbcRuntime.Tests
         }
 
         public void NdaSetLoginData(object loginData) => LoginDataSent = loginData;
+
+        public string DesktopSearched;
+
+        public void StartDesktopSearch(string query) => DesktopSearched = query;
 
         public int ShellWindowsCreated;
 

@@ -6,7 +6,12 @@ using dramevel.nw.nwbc.httpruntime.services;
 using dramevel.nw.nwbc.httpruntime.login.data;
 using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.nwbcruntime.core;
+using dramevel.nw.nwbc.config;
+using dramevel.nw.nwbc.httpruntime.navigation.portal;
 using dramevel.nw.nwbc.runtime.implementation;
+using dramevel.nw.nwbc.settings;
+using dramevel.nw.nwbc.translation.api;
+using dramevel.nw.nwbc.uiutil.api;
 using Xunit;
 
 namespace NwbcRuntime.Tests
@@ -164,6 +169,37 @@ namespace NwbcRuntime.Tests
             Assert.Equal("http://127.0.0.1/find?q=a%20b&p=", provider.CreateSearchUrl("a b"));
             runtime.ResetSearchProviders();
             Assert.Empty(DynamicOpenSearchProvider.GetProviders());
+        }
+
+        [Fact]
+        public void TheSpeedBarSearchesWithTheEnabledProvidersInTheUsersOrderThenTheDesktopAndThePagesSearch()
+        {
+            var shell = new TestShell();
+            var runtime = new FederatedRuntime(shell);
+            Connection connection = runtime.ActivateConnection("g-dev", null);
+            Settings.INSTANCE.Store("SP_SortPrio_Wiki_g-wiki", "0", "DEV");
+            Settings.INSTANCE.Store("SP_SortPrio_Find_g-find", "1", "DEV");
+            var page = DynamicOpenSearchProvider.GetOrCreateOpenSearchProvider(new Uri(new Uri(_fixture.ServerUrl), "/opensearch.xml").ToString(), connection, "n1");
+            page.Resolve();
+            var session = new Session(null) { DynamicSearchProvider = page };
+
+            var services = runtime.GetSearchServices(session);
+
+            string desktop = Translation.Get(NwbcTextID.SH_SEARCH_DESKTOP);
+            Assert.Equal(new[] { "Wiki", "Find", desktop, "Orders" }, services.Select(s => s.Name));
+            Assert.Equal("http://127.0.0.1/wiki?q=a%20b", ((ClassicCanvasSearchService)services[0]).GetSearchNode("a b").Url);
+            Assert.Equal("http://127.0.0.1/find?q=a%20b", ((ClassicCanvasSearchService)services[1]).GetSearchNode("a b").Url);
+            ((StandaloneSearchService)services[2]).TriggerSearch("report");
+            Assert.Equal("report", shell.DesktopSearched);
+            Assert.Equal("http://127.0.0.1/find?q=x&p=", ((ClassicCanvasSearchService)services[3]).GetSearchNode("x").Url);
+
+            // What the search provider page switches off is gone once it reset the searches; a built-in follows its flag.
+            Settings.INSTANCE.Store("SP_IsEnabled_Wiki_g-wiki", "False", "DEV");
+            Settings.INSTANCE.Store("SP_IsEnabled_Favorites and recents_g-fav", "False", "DEV");
+            runtime.ResetSearchProviders();
+            Assert.Equal(new[] { "Find", desktop }, runtime.GetSearchServices(null).Select(s => s.Name));
+            Assert.False(runtime.IsSearchProviderEnabled(NwbcTextID.SH_FAVORITES_AND_RECENTS, CfgEnums.FRONTEND_FAVORITES_RECENTS_SEARCH_ENABLED));
+            Assert.True(runtime.IsSearchProviderEnabled(NwbcTextID.SH_STANDARD_NAVIGATION_ITEMS, CfgEnums.STANDARD_NAVIGATION_SEARCH_ENABLED));
         }
     }
 }

@@ -249,8 +249,12 @@ namespace dramevel.nw.nwbc.runtime.implementation
         public Task ResolveDynamicOpenSearchServicesInBackground(httpruntime.services.OpenSearchProvider provider) =>
             httpruntime.services.DynamicOpenSearchProvider.ResolveInBackground(provider);
 
-        /// <summary>Forgets the search providers pages announced.</summary>
-        public void ResetSearchProviders() => httpruntime.services.DynamicOpenSearchProvider.Reset();
+        /// <summary>Forgets the search providers pages announced, and the searches built from the settings (they are built again).</summary>
+        public void ResetSearchProviders()
+        {
+            httpruntime.services.DynamicOpenSearchProvider.Reset();
+            _searchServices = null;
+        }
 
         public Connection FindOrCreateConnectionForSapShortcut(SapGuiRuntime runtime, SapShortcut shortcut) =>
             runtime.FindOrCreateTemporaryConnection(shortcut).GetAwaiter().GetResult();

@@ -21,7 +21,7 @@ namespace dramevel.nw.nwbc.runtime.implementation
     /// The further callbacks a shell offers (the desktop agent has none of them): the runtime tells it when a
     /// logon finished, shows the busy cursor (and before the first shell window a waiting window) while it logs on,
     /// shares logons with other shell processes through the desktop agent, asks for proxy credentials, opens a shell
-    /// window for a logon that has none and closes the canvas of a session it closed.
+    /// window for a logon that has none, closes the canvas of a session it closed and searches the desktop.
     /// </summary>
     public interface IShellUiCallback : IUiCallback
     {
@@ -52,5 +52,8 @@ namespace dramevel.nw.nwbc.runtime.implementation
 
         /// <summary>Asks the user for the user and password the proxy wants.</summary>
         void UserPasswordNeeded(ref string user, ref System.Security.SecureString password, out bool dataConfirmed);
+
+        /// <summary>Searches the desktop for the text (the speed bar's desktop search).</summary>
+        void StartDesktopSearch(string query);
     }
 }

@@ -68,6 +68,34 @@ namespace dramevel.nw.nwbc.model.api.runtime.search
             return match;
         }
 
+        /// <summary>
+        /// The hits of <paramref name="query"/> among the nodes and all nodes below them that open something (have a URL),
+        /// each node once.
+        /// </summary>
+        public static List<Match> FindAll(IEnumerable<Node> nodes, string query, int priority)
+        {
+            var hits = new List<Match>();
+            Collect(nodes, query, priority, hits, new HashSet<Node>());
+            return hits;
+        }
+
+        private static void Collect(IEnumerable<Node> nodes, string query, int priority, List<Match> hits, HashSet<Node> seen)
+        {
+            foreach (Node node in nodes)
+            {
+                if (!seen.Add(node))
+                {
+                    continue;
+                }
+                Match match = node.Url == null ? null : Find(node, query, priority);
+                if (match != null)
+                {
+                    hits.Add(match);
+                }
+                Collect(node.Children, query, priority, hits, seen);
+            }
+        }
+
         public IEnumerator<Text> GetEnumerator() => _texts.GetEnumerator();
 
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();

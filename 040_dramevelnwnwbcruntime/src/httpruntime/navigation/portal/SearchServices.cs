@@ -35,7 +35,10 @@ namespace dramevel.nw.nwbc.httpruntime.navigation.portal
         }
     }
 
-    /// <summary>A search that opens a result page of the back end in a canvas: its URL template takes the text for {searchTerms}.</summary>
+    /// <summary>
+    /// A search that opens a result page of the back end in a canvas: its URL template takes the text for {searchTerms}
+    /// (a template without it gets the text at its end); optional OpenSearch parameters are left empty.
+    /// </summary>
     public class ClassicCanvasSearchService : SingleSearchService
     {
         public const string SEARCH_TERMS = "{searchTerms}";
@@ -54,7 +57,9 @@ namespace dramevel.nw.nwbc.httpruntime.navigation.portal
             {
                 return null;
             }
-            string url = UrlTemplate.Replace(SEARCH_TERMS, Uri.EscapeDataString(searchText));
+            string text = Uri.EscapeDataString(searchText);
+            string url = UrlTemplate.Contains(SEARCH_TERMS) ? UrlTemplate.Replace(SEARCH_TERMS, text) : UrlTemplate + text;
+            url = url.Replace("{startPage?}", "").Replace("{count?}", "");
             return new MutableNode(Connection, Name + ": " + searchText, "search:" + Name, url, CanvasAppType.HTML);
         }
     }
