@@ -54,7 +54,6 @@ namespace dramevel.nw.nwbc.core.implementation
             ShutdownMode = ShutdownMode.OnExplicitShutdown;
             NavigationController = new NavigationController();
             TabManager = new TabManager();
-            RecentsManager = new RecentsManager();
         }
 
         public new static App Current
@@ -123,7 +122,8 @@ namespace dramevel.nw.nwbc.core.implementation
 
         public TabManager TabManager { get; private set; }
 
-        public RecentsManager RecentsManager { get; private set; }
+        /// <summary>The runtime's recents (the jump list and the speed bar read the same list the canvases fill).</summary>
+        public RecentsManager RecentsManager => FederatedRuntime.INSTANCE.RecentsManager;
 
         public FavoritesManager FavoritesManager
         {
