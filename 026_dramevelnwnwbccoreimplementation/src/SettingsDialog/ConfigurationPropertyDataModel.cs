@@ -76,6 +76,9 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog
 
         public bool IsReadOnly => _setting != null && _setting.IsReadOnly;
 
+        /// <summary>The label of the field: the display name of its property.</summary>
+        public string DisplayName => _setting?.DisplayName;
+
         public bool IsDirty
         {
             get => _isDirty;

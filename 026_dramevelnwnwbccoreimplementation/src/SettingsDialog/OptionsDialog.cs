@@ -27,6 +27,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog
             Width = width;
             Height = height;
             Owner = CanvasWindow.LastUsedCanvasWindow;
+            Resources.MergedDictionaries.Add(new ViewDataTemplates.SettingsPages());
 
             _canvas.Children.Clear();
             _canvas.Children.Add(new ContentControl { Content = viewModel, Focusable = false, Margin = new Thickness(6) });

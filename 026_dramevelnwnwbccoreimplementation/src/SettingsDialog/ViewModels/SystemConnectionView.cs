@@ -135,12 +135,13 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
             get
             {
                 // This list starts empty rather than null. The setter replaces the whole
-                // collection without raising a change notification.
+                // collection and tells the bound choice box.
                 return _availableServers;
             }
             set
             {
                 _availableServers = value;
+                SendPropertyChanged("AvailableServers");
             }
         }
 
@@ -153,6 +154,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
             set
             {
                 _availableUrls = value;
+                SendPropertyChanged("AvailableUrls");
             }
         }
 
@@ -165,6 +167,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
             set
             {
                 _availableSapGuiLogonDescriptions = value;
+                SendPropertyChanged("AvailableSapGuiLogonDescriptions");
             }
         }
 
