@@ -58,6 +58,9 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.Views
         internal AddSystemScreen(WorkspaceNode conetxtNode, SystemselectionScreenViewModel sssvm, ConnectionType connectionType)
         {
             InitializeComponent();
+            // The connection form of the second step is the settings dialog's, with the wizard's buttons.
+            Resources.MergedDictionaries.Add(new SettingsDialog.ViewDataTemplates.SettingsPages());
+            _contentView2.ContentTemplate = (DataTemplate)Resources["AddSystemConnectionForm"];
             this._systemselectionScreenViewModel = sssvm;
             _conetxtNode = conetxtNode;
             _connectionType = connectionType;
