@@ -217,6 +217,7 @@ namespace dramevel.nw.nwbc.core.implementation
                 base.OnStartup(e);
                 UiStatus.Handler = new CanvasWindow.UiStatusHandler();
                 SystemUtil.ErrorDialog = new util.ConfigurationMessageDialog();
+                LogInfrastructure.LoggedException += new util.LoggedExceptionViewer().OnLoggedException;
                 RuntimeUI = new RuntimeUi();
                 dramevel.nw.nwbc.model.runtime.RuntimeServices.UiCallbacks = RuntimeUI;
                 new FederatedRuntime(RuntimeUI);

@@ -59,6 +59,7 @@ namespace dramevel.nw.nwbc.util.trace
             if (LogInfrastructure.IsEnabled(TraceLevel.Error))
             {
                 LogInfrastructure.Write(TraceLevel.Error, ambit, Concat(parts) + " - Exception: " + ex);
+                LogInfrastructure.OnLoggedException(Concat(parts), ex);
             }
         }
 

@@ -19,6 +19,11 @@ namespace dramevel.nw.nwbc.util.trace
         [ThreadStatic]
         private static int __indent;
 
+        /// <summary>Raised for each exception written to the trace: the time, the text written with it, the exception.</summary>
+        public static event Action<DateTime, string, Exception> LoggedException;
+
+        internal static void OnLoggedException(string text, Exception ex) => LoggedException?.Invoke(DateTime.Now, text, ex);
+
         /// <summary>Messages above this level are not written (Off writes nothing).</summary>
         public static TraceLevel TraceLevel { get; set; } = TraceLevel.Warning;
 
