@@ -75,14 +75,8 @@ namespace dramevel.nw.nwbc.core.implementation
         /// The commands a GUI session passes on to the shell: those whose shortcut has Ctrl or Alt
         /// (plain function keys belong to the GUI session itself).
         /// </summary>
-        public static List<RoutedNwbcUiCommand> SAPGuiFilteredRegisteredCommands
-        {
-            get
-            {
-                return RegisteredCommands.Where(c => c.InputGestures.Count > 0 && c.InputGestures[0] is KeyGesture
-                    && (((KeyGesture)c.InputGestures[0]).Modifiers & (ModifierKeys.Control | ModifierKeys.Alt)) != 0).ToList();
-            }
-        }
+        public static List<RoutedNwbcUiCommand> SAPGuiFilteredRegisteredCommands =>
+            RegisteredCommands.Where(c => c.KeyGesture != null && (c.KeyGesture.Modifiers & (ModifierKeys.Control | ModifierKeys.Alt)) != 0).ToList();
 
         /// <summary>The commands whose shortcut another command has too, by name; empty when no shortcut is taken twice.</summary>
         public static Dictionary<string, RoutedNwbcUiCommand> GetCommandsWithSameKeys(this NwbcConfiguration configuration)

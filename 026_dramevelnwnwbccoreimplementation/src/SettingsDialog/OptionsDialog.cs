@@ -38,7 +38,6 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog
             _closeCommand = new CloseWindowCommandModel(this, Translation.Get(NwbcTextID.SH_WINDOW_CLOSE));
             ((RoutedUICommand)_closeCommand.Command).InputGestures.Add(new KeyGesture(Key.Escape));
             CreateCommandBinding.SetCommand(this, _closeCommand);
-            InputBindings.Add(new KeyBinding(_closeCommand.Command, new KeyGesture(Key.Escape)));
             _closeCommand.Activate();
 
             viewModel.TranslateTexts();

@@ -375,10 +375,7 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.ViewModels
             new AddSystemScreen(_currentWorkspaceNode, this, connectionType).Show();
         }
 
-        internal void CreateNewSapLogonConnection()
-        {
-            new AddSystemScreen(_currentWorkspaceNode, this, ConnectionType.Netweaver_SapGui).Show();
-        }
+        internal void CreateNewSapLogonConnection() => CreateNewNwbcConnection(ConnectionType.Netweaver_SapGui);
 
         internal void CreateNewSapLogonShortcut()
         {

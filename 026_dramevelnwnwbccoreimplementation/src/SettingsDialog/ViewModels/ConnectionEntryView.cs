@@ -1,4 +1,5 @@
 using System.Collections.Generic;
+using System.Linq;
 using dramevel.nw.nwbc.config.ServiceLandscape;
 using dramevel.nw.nwbc.core.implementation.MVVM;
 
@@ -75,21 +76,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
 
         public bool IsValid => _isValid;
 
-        public bool IsDirty
-        {
-            get
-            {
-                foreach (ConfigurationPropertyDataModel model in GetMyModels())
-                {
-                    if (model != null && model.IsDirty)
-                    {
-                        return true;
-                    }
-                }
-
-                return false;
-            }
-        }
+        public bool IsDirty => GetMyModels().Any(model => model != null && model.IsDirty);
 
         /// <summary>The field models of the entry (null for fields not assigned).</summary>
         internal virtual IList<ConfigurationPropertyDataModel> GetMyModels() => new List<ConfigurationPropertyDataModel> { _name, _url };
@@ -111,12 +98,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
 
         private void UpdateIsValid()
         {
-            bool valid = true;
-            foreach (ConfigurationPropertyDataModel model in GetMyModels())
-            {
-                valid &= model == null || model.IsValid;
-            }
-
+            bool valid = GetMyModels().All(model => model == null || model.IsValid);
             if (valid != _isValid)
             {
                 _isValid = valid;
