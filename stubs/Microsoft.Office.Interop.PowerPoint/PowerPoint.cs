@@ -1,8 +1,8 @@
 // Stand-in for PowerPoint automation (Microsoft.Office.Interop.PowerPoint). A plain host: presentations are opened
 // from files, track Saved, raise the application's close/before-save events, and list the absolute URLs found in
 // the file as the hyperlinks of one slide. There is no window and no editing.
-using System.Collections;
 using System.Collections.Generic;
+using System.Collections.ObjectModel;
 using System.IO;
 using System.Text.RegularExpressions;
 using Microsoft.Office.Core;
@@ -26,7 +26,7 @@ namespace Microsoft.Office.Interop.PowerPoint
 
         public MsoTriState Visible { get; set; }
 
-        public void Quit() { foreach (Presentation p in new List<Presentation>(Presentations.list)) p.Close(); }
+        public void Quit() { foreach (Presentation p in new List<Presentation>(Presentations)) p.Close(); }
 
         internal void OnClose(Presentation p) { PresentationClose?.Invoke(p); }
 
@@ -38,23 +38,18 @@ namespace Microsoft.Office.Interop.PowerPoint
         }
     }
 
-    public class Presentations : IEnumerable
+    public class Presentations : Collection<Presentation>
     {
-        internal readonly List<Presentation> list = new List<Presentation>();
         private readonly Application app;
 
         internal Presentations(Application app) { this.app = app; }
 
-        public int Count { get { return list.Count; } }
-
         public Presentation Open(string FileName, MsoTriState ReadOnly = MsoTriState.msoFalse, MsoTriState Untitled = MsoTriState.msoFalse, MsoTriState WithWindow = MsoTriState.msoTrue)
         {
             var p = new Presentation(app, Path.GetFullPath(FileName), ReadOnly == MsoTriState.msoTrue);
-            list.Add(p);
+            Add(p);
             return p;
         }
-
-        public IEnumerator GetEnumerator() { return list.GetEnumerator(); }
     }
 
     public class Presentation
@@ -69,9 +64,9 @@ namespace Microsoft.Office.Interop.PowerPoint
             Saved = MsoTriState.msoTrue;
             var slide = new Slide();
             foreach (Match m in Regex.Matches(File.ReadAllText(fullName), @"https?://[^\s""'<>\x00]+"))
-                slide.Hyperlinks.list.Add(new Hyperlink { Address = m.Value });
+                slide.Hyperlinks.Add(new Hyperlink { Address = m.Value });
             Slides = new Slides();
-            Slides.list.Add(slide);
+            Slides.Add(slide);
         }
 
         public string FullName { get; private set; }
@@ -93,28 +88,18 @@ namespace Microsoft.Office.Interop.PowerPoint
         public void Close()
         {
             app.OnClose(this);
-            app.Presentations.list.Remove(this);
+            app.Presentations.Remove(this);
         }
     }
 
-    public class Slides : IEnumerable
-    {
-        internal readonly List<Slide> list = new List<Slide>();
-        public int Count { get { return list.Count; } }
-        public IEnumerator GetEnumerator() { return list.GetEnumerator(); }
-    }
+    public class Slides : Collection<Slide> { }
 
     public class Slide
     {
         public Hyperlinks Hyperlinks { get; } = new Hyperlinks();
     }
 
-    public class Hyperlinks : IEnumerable
-    {
-        internal readonly List<Hyperlink> list = new List<Hyperlink>();
-        public int Count { get { return list.Count; } }
-        public IEnumerator GetEnumerator() { return list.GetEnumerator(); }
-    }
+    public class Hyperlinks : Collection<Hyperlink> { }
 
     public class Hyperlink
     {

@@ -1,8 +1,8 @@
 // Stand-in for Visio automation (Microsoft.Office.Interop.Visio). A plain host: documents are opened from files
 // (each counts as one window), track Saved, raise their before-close/before-save events, and list the absolute URLs
 // found in the file as the hyperlinks of one shape on one page. There is no window and no editing.
-using System.Collections;
 using System.Collections.Generic;
+using System.Collections.ObjectModel;
 using System.IO;
 using System.Text.RegularExpressions;
 
@@ -27,7 +27,7 @@ namespace Microsoft.Office.Interop.Visio
 
         public bool Visible { get; set; }
 
-        public void Quit() { foreach (Document d in new List<Document>(Documents.list)) d.Close(); }
+        public void Quit() { foreach (Document d in new List<Document>(Documents)) d.Close(); }
     }
 
     public class Windows
@@ -36,22 +36,16 @@ namespace Microsoft.Office.Interop.Visio
         public int Count { get; private set; }
     }
 
-    public class Documents : IEnumerable
+    public class Documents : Collection<Document>
     {
-        internal readonly List<Document> list = new List<Document>();
-
-        public int Count { get { return list.Count; } }
-
         public Document Open(string FileName) { return OpenEx(FileName, 0); }
 
         public Document OpenEx(string FileName, short Flags)
         {
             var d = new Document(this, Path.GetFullPath(FileName), (Flags & (short)VisOpenSaveArgs.visOpenRO) != 0);
-            list.Add(d);
+            Add(d);
             return d;
         }
-
-        public IEnumerator GetEnumerator() { return list.GetEnumerator(); }
     }
 
     public class Document
@@ -69,11 +63,11 @@ namespace Microsoft.Office.Interop.Visio
             Saved = true;
             var shape = new Shape();
             foreach (Match m in Regex.Matches(File.ReadAllText(fullName), @"https?://[^\s""'<>\x00]+"))
-                shape.Hyperlinks.list.Add(new Hyperlink { Address = m.Value });
+                shape.Hyperlinks.Add(new Hyperlink { Address = m.Value });
             var page = new Page();
-            page.Shapes.list.Add(shape);
+            page.Shapes.Add(shape);
             Pages = new Pages();
-            Pages.list.Add(page);
+            Pages.Add(page);
         }
 
         public string FullName { get; private set; }
@@ -93,41 +87,26 @@ namespace Microsoft.Office.Interop.Visio
         public void Close()
         {
             // The document leaves the collection first, so a handler that counts windows no longer sees it.
-            docs.list.Remove(this);
+            docs.Remove(this);
             BeforeDocumentClose?.Invoke(this);
         }
     }
 
-    public class Pages : IEnumerable
-    {
-        internal readonly List<Page> list = new List<Page>();
-        public int Count { get { return list.Count; } }
-        public IEnumerator GetEnumerator() { return list.GetEnumerator(); }
-    }
+    public class Pages : Collection<Page> { }
 
     public class Page
     {
         public Shapes Shapes { get; } = new Shapes();
     }
 
-    public class Shapes : IEnumerable
-    {
-        internal readonly List<Shape> list = new List<Shape>();
-        public int Count { get { return list.Count; } }
-        public IEnumerator GetEnumerator() { return list.GetEnumerator(); }
-    }
+    public class Shapes : Collection<Shape> { }
 
     public class Shape
     {
         public Hyperlinks Hyperlinks { get; } = new Hyperlinks();
     }
 
-    public class Hyperlinks : IEnumerable
-    {
-        internal readonly List<Hyperlink> list = new List<Hyperlink>();
-        public int Count { get { return list.Count; } }
-        public IEnumerator GetEnumerator() { return list.GetEnumerator(); }
-    }
+    public class Hyperlinks : Collection<Hyperlink> { }
 
     public class Hyperlink
     {

@@ -1,8 +1,8 @@
 // Stand-in for Word automation (Microsoft.Office.Interop.Word). A plain host: documents are opened from files,
 // track Saved, raise the application's before-close/before-save events, and list the absolute URLs found in the
 // file as their hyperlinks. There is no window and no editing.
-using System.Collections;
 using System.Collections.Generic;
+using System.Collections.ObjectModel;
 using System.IO;
 using System.Text.RegularExpressions;
 
@@ -25,7 +25,7 @@ namespace Microsoft.Office.Interop.Word
 
         public bool Visible { get; set; }
 
-        public void Quit() { foreach (Document d in new List<Document>(Documents.list)) d.Close(); }
+        public void Quit() { foreach (Document d in new List<Document>(Documents)) d.Close(); }
 
         internal bool OnBeforeClose(Document d)
         {
@@ -42,23 +42,18 @@ namespace Microsoft.Office.Interop.Word
         }
     }
 
-    public class Documents : IEnumerable
+    public class Documents : Collection<Document>
     {
-        internal readonly List<Document> list = new List<Document>();
         private readonly Application app;
 
         internal Documents(Application app) { this.app = app; }
 
-        public int Count { get { return list.Count; } }
-
         public Document Open(string FileName, bool ReadOnly = false)
         {
             var d = new Document(app, Path.GetFullPath(FileName), ReadOnly);
-            list.Add(d);
+            Add(d);
             return d;
         }
-
-        public IEnumerator GetEnumerator() { return list.GetEnumerator(); }
     }
 
     public class Document
@@ -72,7 +67,7 @@ namespace Microsoft.Office.Interop.Word
             ReadOnly = readOnly;
             Saved = true;
             foreach (Match m in Regex.Matches(File.ReadAllText(fullName), @"https?://[^\s""'<>\x00]+"))
-                Hyperlinks.list.Add(new Hyperlink { Address = m.Value });
+                Hyperlinks.Add(new Hyperlink { Address = m.Value });
         }
 
         public string FullName { get; private set; }
@@ -94,16 +89,11 @@ namespace Microsoft.Office.Interop.Word
         public void Close()
         {
             if (app.OnBeforeClose(this))
-                app.Documents.list.Remove(this);
+                app.Documents.Remove(this);
         }
     }
 
-    public class Hyperlinks : IEnumerable
-    {
-        internal readonly List<Hyperlink> list = new List<Hyperlink>();
-        public int Count { get { return list.Count; } }
-        public IEnumerator GetEnumerator() { return list.GetEnumerator(); }
-    }
+    public class Hyperlinks : Collection<Hyperlink> { }
 
     public class Hyperlink
     {
