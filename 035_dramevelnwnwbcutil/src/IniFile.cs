@@ -3,6 +3,7 @@ namespace dramevel.nw.nwbc.util
     using System;
     using System.Collections.Generic;
     using System.IO;
+    using System.Linq;
     using System.Text;
 
     /// <summary>
@@ -15,56 +16,27 @@ namespace dramevel.nw.nwbc.util
         /// <summary>The category names in file order.</summary>
         public static List<string> GetCategories(string file)
         {
-            var result = new List<string>();
-            foreach (var category in Read(file))
-            {
-                result.Add(category.Key);
-            }
-            return result;
+            return Read(file).Select(category => category.Key).ToList();
         }
 
         /// <summary>The key names of a category in file order (empty when the category is missing).</summary>
         public static List<string> GetKeys(string file, string category)
         {
-            var result = new List<string>();
-            var keys = Find(Read(file), category);
-            if (keys != null)
-            {
-                foreach (var pair in keys)
-                {
-                    result.Add(pair.Key);
-                }
-            }
-            return result;
+            return Find(Read(file), category).Select(pair => pair.Key).ToList();
         }
 
         /// <summary>The value of a key, or <paramref name="defaultValue"/> when the category or key is missing.</summary>
         public static string GetIniFileString(string file, string category, string key, string defaultValue)
         {
-            var keys = Find(Read(file), category);
-            if (keys != null)
-            {
-                foreach (var pair in keys)
-                {
-                    if (string.Equals(pair.Key, key, StringComparison.OrdinalIgnoreCase))
-                    {
-                        return pair.Value;
-                    }
-                }
-            }
-            return defaultValue;
+            var pair = Find(Read(file), category).FirstOrDefault(p => string.Equals(p.Key, key, StringComparison.OrdinalIgnoreCase));
+            return pair.Key == null ? defaultValue : pair.Value;
         }
 
+        /// <summary>The keys of the first category of that name (empty when there is none).</summary>
         private static List<KeyValuePair<string, string>> Find(List<KeyValuePair<string, List<KeyValuePair<string, string>>>> categories, string category)
         {
-            foreach (var pair in categories)
-            {
-                if (string.Equals(pair.Key, category, StringComparison.OrdinalIgnoreCase))
-                {
-                    return pair.Value;
-                }
-            }
-            return null;
+            return categories.FirstOrDefault(pair => string.Equals(pair.Key, category, StringComparison.OrdinalIgnoreCase)).Value
+                   ?? new List<KeyValuePair<string, string>>();
         }
 
         private static List<KeyValuePair<string, List<KeyValuePair<string, string>>>> Read(string file)

@@ -24,13 +24,12 @@ namespace dramevel.nw.nwbc.util
         /// </summary>
         public static Process StartProcessWithoutExceptions(string fileName, params string[] arguments)
         {
-            using (new Footprint(null, fileName, " ", string.Join(" ", arguments ?? new string[0])))
+            string joined = string.Join(" ", arguments ?? new string[0]);
+            using (new Footprint(null, fileName, " ", joined))
             {
                 try
                 {
-                    var info = new ProcessStartInfo(fileName, string.Join(" ", arguments ?? new string[0]));
-                    info.UseShellExecute = true;
-                    return Process.Start(info);
+                    return Process.Start(new ProcessStartInfo(fileName, joined) { UseShellExecute = true });
                 }
                 catch (Exception ex)
                 {

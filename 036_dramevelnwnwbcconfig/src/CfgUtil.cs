@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
-using System.Linq;
 using Microsoft.Win32;
 
 namespace dramevel.nw.nwbc.config
@@ -122,6 +121,6 @@ namespace dramevel.nw.nwbc.config
             return false;
         }
 
-        public static bool IsAny<T>(IEnumerable<T> items) => items != null && items.Any();
+        public static bool IsAny<T>(IEnumerable<T> items) => items.IsAny();
     }
 }

@@ -149,7 +149,6 @@ namespace dramevel.nw.nwbc.config
                 .Select(p => new XElement("Property", new XAttribute("id", CfgProperty.NameOf(p.PropertyId)), p.ValueAsString))
                 .OrderBy(e => (string)e.Attribute("id"), StringComparer.Ordinal)
                 .ToList();
-            Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(_userFile)));
             new XDocument(new XElement("Configuration", properties)).Save(_userFile);
         }
 

@@ -29,9 +29,8 @@ namespace dramevel.nw.nwbc.util.info
         {
             get
             {
-                var registry = new Registry(Microsoft.Win32.Registry.LocalMachine);
-                return registry.GetString(@"SOFTWARE\Microsoft\Internet Explorer", "svcVersion")
-                       ?? registry.GetString(@"SOFTWARE\Microsoft\Internet Explorer", "Version");
+                return LocalMachine.GetString(@"SOFTWARE\Microsoft\Internet Explorer", "svcVersion")
+                       ?? LocalMachine.GetString(@"SOFTWARE\Microsoft\Internet Explorer", "Version");
             }
         }
     }

@@ -2,6 +2,7 @@ namespace dramevel.nw.nwbc.util.trace
 {
     using System;
     using System.Diagnostics;
+    using System.Linq;
     using System.Runtime.CompilerServices;
 
     /// <summary>
@@ -33,7 +34,7 @@ namespace dramevel.nw.nwbc.util.trace
             }
             string name = args != null && args.Length > 0 && args[0] != null ? args[0].ToString() : null;
             _name = name ?? Scope.Current(depth);
-            string details = args != null && args.Length > 1 ? Log.Concat(SubArray(args)) : "";
+            string details = args != null && args.Length > 1 ? Log.Concat(args.Skip(1).ToArray()) : "";
             LogInfrastructure.Write(TraceLevel.Verbose, _ambit, "-> " + _name + (details.Length > 0 ? " " + details : ""));
             LogInfrastructure.IncrementIndent();
         }
@@ -54,13 +55,6 @@ namespace dramevel.nw.nwbc.util.trace
             _disposed = true;
             LogInfrastructure.DecrementIndent();
             LogInfrastructure.Write(TraceLevel.Verbose, _ambit, "<- " + _name + (_hasResult ? " = " + (_result ?? "(null)") : ""));
-        }
-
-        private static object[] SubArray(object[] args)
-        {
-            var rest = new object[args.Length - 1];
-            Array.Copy(args, 1, rest, 0, rest.Length);
-            return rest;
         }
     }
 

@@ -84,11 +84,7 @@ namespace dramevel.nw.nwbc.util.win32
                 bool enabled;
                 return DwmIsCompositionEnabled(out enabled) == 0 && enabled;
             }
-            catch (DllNotFoundException)
-            {
-                return false;
-            }
-            catch (EntryPointNotFoundException)
+            catch (Exception e) when (e is DllNotFoundException || e is EntryPointNotFoundException)
             {
                 return false;
             }

@@ -425,16 +425,10 @@ namespace dramevel.nw.nwbc.util.win32
         }
 
         /// <summary>The signed x coordinate in an lParam.</summary>
-        public static int GetXLParam(long lParam)
-        {
-            return unchecked((short)(lParam & 0xFFFF));
-        }
+        public static int GetXLParam(long lParam) => Loword(lParam);
 
         /// <summary>The signed y coordinate in an lParam.</summary>
-        public static int GetYLParam(long lParam)
-        {
-            return unchecked((short)((lParam >> 16) & 0xFFFF));
-        }
+        public static int GetYLParam(long lParam) => Hiword(lParam);
 
         [StructLayout(LayoutKind.Sequential)]
         private struct ANIMATIONINFO

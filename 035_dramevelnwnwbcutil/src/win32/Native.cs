@@ -44,11 +44,7 @@ namespace dramevel.nw.nwbc.util.win32
             {
                 return ChangeWindowMessageFilterNative(message, flag);
             }
-            catch (DllNotFoundException)
-            {
-                return false;
-            }
-            catch (EntryPointNotFoundException)
+            catch (Exception e) when (e is DllNotFoundException || e is EntryPointNotFoundException)
             {
                 return false;
             }

@@ -110,12 +110,10 @@ namespace dramevel.nw.nwbc.config.ServiceLandscape
         }
 
         /// <summary>The file as it is on disk (an empty landscape when there is none).</summary>
-        public Task<XDocument> LoadLandscapeAsXDocument()
-        {
-            return Task.Run(() => File.Exists(LandscapeFilePath)
-                ? XDocument.Load(LandscapeFilePath)
-                : new XDocument(new XElement("Landscape")));
-        }
+        public Task<XDocument> LoadLandscapeAsXDocument() => Task.Run(() => LoadFile());
+
+        private XDocument LoadFile() =>
+            File.Exists(LandscapeFilePath) ? XDocument.Load(LandscapeFilePath) : new XDocument(new XElement("Landscape"));
 
         public XDocument ToXDocument()
         {
@@ -174,7 +172,7 @@ namespace dramevel.nw.nwbc.config.ServiceLandscape
 
         private XElement ReadServiceFromFile(string uuid, out XDocument document)
         {
-            document = File.Exists(LandscapeFilePath) ? XDocument.Load(LandscapeFilePath) : new XDocument(new XElement("Landscape"));
+            document = LoadFile();
             return document.Root.Elements("Services").Elements("Service")
                 .FirstOrDefault(e => string.Equals((string)e.Attribute("GUID"), uuid, StringComparison.OrdinalIgnoreCase));
         }
@@ -241,12 +239,7 @@ namespace dramevel.nw.nwbc.config.ServiceLandscape
         /// <summary>Takes over the message servers another program added to the landscape file (for a new GUI entry).</summary>
         public void UpdateMessageServersByNewlyCreated(LandscapeService service)
         {
-            if (!File.Exists(LandscapeFilePath))
-            {
-                return;
-            }
-
-            foreach (XElement element in XDocument.Load(LandscapeFilePath).Root.Elements("Messageservers").Elements("Messageserver"))
+            foreach (XElement element in LoadFile().Root.Elements("Messageservers").Elements("Messageserver"))
             {
                 if (GetMessageServerByUuid((string)element.Attribute("GUID")) == null)
                 {
