@@ -53,7 +53,7 @@ namespace SapGuiScriptingHost
             var values = ReadIni(path);
             string Get(string key) => values.TryGetValue(key, out string v) ? v : "";
             string guiParm = Get("System.GuiParm");
-            GuiConnection connection = guiParm.StartsWith("/") ? AddConnection(Get("System.Description"), guiParm) : AddConnection(Get("System.Description"), null);
+            GuiConnection connection = AddConnection(Get("System.Description"), guiParm.StartsWith("/") ? guiParm : null);
             connection.SystemName = Get("System.Name");
             GuiSession session = connection.Sessions[0];
             session.Logon(Get("System.Client"), Get("User.Name"), Get("User.Language"));

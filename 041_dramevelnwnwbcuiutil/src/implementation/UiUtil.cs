@@ -5,6 +5,7 @@ using System.Windows;
 using System.Windows.Interop;
 using System.Windows.Media;
 using System.Windows.Media.Imaging;
+using dramevel.nw.nwbc.util.win32;
 
 namespace dramevel.nw.nwbc.uiutil.implementation
 {
@@ -136,11 +137,11 @@ namespace dramevel.nw.nwbc.uiutil.implementation
 
         public static WindowState GetWindowState(this IntPtr hwnd)
         {
-            if (IsIconic(hwnd))
+            if (Native.IsIconic(hwnd))
             {
                 return WindowState.Minimized;
             }
-            return IsZoomed(hwnd) ? WindowState.Maximized : WindowState.Normal;
+            return Native.IsZoomed(hwnd) ? WindowState.Maximized : WindowState.Normal;
         }
 
         /// <summary>The mouse position relative to the visual, read from the system (also while another window has the mouse).</summary>
@@ -230,25 +231,25 @@ namespace dramevel.nw.nwbc.uiutil.implementation
         /// <summary>A snapshot of a native window (also of hosted, non-WPF content).</summary>
         public static BitmapSource CanvasSnapshot(IntPtr hwnd)
         {
-            RECT rect;
-            if (hwnd == IntPtr.Zero || !GetWindowRect(hwnd, out rect))
+            Native.RECT rect;
+            if (hwnd == IntPtr.Zero || !Native.GetWindowRect(hwnd, out rect))
             {
                 return null;
             }
-            return CanvasSnapshot(hwnd, new Int32Rect(0, 0, rect.Right - rect.Left, rect.Bottom - rect.Top));
+            return CanvasSnapshot(hwnd, new Int32Rect(0, 0, rect.Width, rect.Height));
         }
 
         /// <summary>A snapshot of the given area (window coordinates in device pixels) of a native window.</summary>
         public static BitmapSource CanvasSnapshot(IntPtr hwnd, Int32Rect area)
         {
-            RECT rect;
-            if (hwnd == IntPtr.Zero || area.Width <= 0 || area.Height <= 0 || !GetWindowRect(hwnd, out rect))
+            Native.RECT rect;
+            if (hwnd == IntPtr.Zero || area.Width <= 0 || area.Height <= 0 || !Native.GetWindowRect(hwnd, out rect))
             {
                 return null;
             }
             IntPtr windowDc = GetWindowDC(hwnd);
             IntPtr memoryDc = CreateCompatibleDC(windowDc);
-            IntPtr bitmap = CreateCompatibleBitmap(windowDc, rect.Right - rect.Left, rect.Bottom - rect.Top);
+            IntPtr bitmap = CreateCompatibleBitmap(windowDc, rect.Width, rect.Height);
             IntPtr old = SelectObject(memoryDc, bitmap);
             try
             {
@@ -261,7 +262,7 @@ namespace dramevel.nw.nwbc.uiutil.implementation
             finally
             {
                 SelectObject(memoryDc, old);
-                DeleteObject(bitmap);
+                Native.DeleteObject(bitmap);
                 DeleteDC(memoryDc);
                 ReleaseDC(hwnd, windowDc);
             }
@@ -303,26 +304,8 @@ namespace dramevel.nw.nwbc.uiutil.implementation
             public int Y;
         }
 
-        [StructLayout(LayoutKind.Sequential)]
-        private struct RECT
-        {
-            public int Left;
-            public int Top;
-            public int Right;
-            public int Bottom;
-        }
-
         [DllImport("user32.dll")]
         private static extern bool GetCursorPos(out POINT point);
-
-        [DllImport("user32.dll")]
-        private static extern bool IsIconic(IntPtr hwnd);
-
-        [DllImport("user32.dll")]
-        private static extern bool IsZoomed(IntPtr hwnd);
-
-        [DllImport("user32.dll")]
-        private static extern bool GetWindowRect(IntPtr hwnd, out RECT rect);
 
         [DllImport("user32.dll")]
         private static extern IntPtr GetWindowDC(IntPtr hwnd);
@@ -341,9 +324,6 @@ namespace dramevel.nw.nwbc.uiutil.implementation
 
         [DllImport("gdi32.dll")]
         private static extern IntPtr SelectObject(IntPtr dc, IntPtr obj);
-
-        [DllImport("gdi32.dll")]
-        private static extern bool DeleteObject(IntPtr obj);
 
         [DllImport("gdi32.dll")]
         private static extern bool DeleteDC(IntPtr dc);

@@ -62,8 +62,7 @@ namespace dramevel.nw.nwbc.sapgui_com.api
         /// </summary>
         public bool AddSessionToCacheIfNecessary()
         {
-            SapguiEnvironment environment = SapguiEnvironment.INSTANCE;
-            return environment != null && environment.AddToCache(this);
+            return SapguiEnvironment.INSTANCE?.AddToCache(this) == true;
         }
 
         public virtual void OnEventSessionCreated(string sessionId, ISapguiEvent msg, IntPtr hWndMainFrame)

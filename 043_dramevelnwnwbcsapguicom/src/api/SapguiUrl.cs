@@ -1,5 +1,6 @@
 using System;
-using System.Collections.Generic;
+using System.Collections.Specialized;
+using dramevel.nw.nwbc.util;
 
 namespace dramevel.nw.nwbc.sapgui_com.api
 {
@@ -31,13 +32,13 @@ namespace dramevel.nw.nwbc.sapgui_com.api
                 return;
             }
             Host = uri.Host;
-            Dictionary<string, string> query = ParseQuery(uri.Query);
-            Client = Get(query, "sap-client");
-            Language = Get(query, "sap-language");
-            User = Get(query, "sap-user");
-            SystemId = Get(query, "sap-system");
-            Service = Get(query, "sap-service");
-            string transaction = Get(query, "~transaction");
+            NameValueCollection query = ConvertUtils.ParseQueryString(uri.Query, true);
+            Client = query["sap-client"];
+            Language = query["sap-language"];
+            User = query["sap-user"];
+            SystemId = query["sap-system"];
+            Service = query["sap-service"];
+            string transaction = query["~transaction"];
             if (transaction != null)
             {
                 transaction = transaction.TrimStart('*');
@@ -81,21 +82,6 @@ namespace dramevel.nw.nwbc.sapgui_com.api
             if (t.Contains("belize"))
                 return Theme.Belize;
             return Theme.Default;
-        }
-
-        private static string Get(Dictionary<string, string> query, string key) => query.TryGetValue(key, out string v) ? v : null;
-
-        private static Dictionary<string, string> ParseQuery(string query)
-        {
-            var result = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
-            foreach (string pair in query.TrimStart('?').Split(new[] { '&' }, StringSplitOptions.RemoveEmptyEntries))
-            {
-                int eq = pair.IndexOf('=');
-                string key = Uri.UnescapeDataString(eq < 0 ? pair : pair.Substring(0, eq));
-                string value = eq < 0 ? "" : Uri.UnescapeDataString(pair.Substring(eq + 1).Replace('+', ' '));
-                result[key] = value;
-            }
-            return result;
         }
 
         public override string ToString() => Url;
