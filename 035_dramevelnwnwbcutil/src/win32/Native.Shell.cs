@@ -365,8 +365,14 @@ namespace dramevel.nw.nwbc.util.win32
             return (GetKeyState((int)key) & 0x8000) != 0;
         }
 
-        [DllImport("user32.dll")]
-        public static extern bool GetCursorPos(ref POINT point);
+        /// <summary>The screen position of the mouse cursor, written into <paramref name="point"/> (POINT is a class, so it is handed over by value).</summary>
+        public static bool GetCursorPos(ref POINT point)
+        {
+            return GetCursorPos(point);
+        }
+
+        [DllImport("user32.dll", EntryPoint = "GetCursorPos")]
+        private static extern bool GetCursorPos([In, Out] POINT point);
 
         [DllImport("user32.dll")]
         public static extern bool GetCursorInfo(ref CURSORINFO info);
