@@ -1,12 +1,5 @@
 // Namespaces of the runtime layer that the desktop agent imports but takes no type from: each holds one anchor
 // type so the imports resolve.
-namespace dramevel.nw.nwbc.runtime
-{
-    internal static class RuntimeNamespace
-    {
-    }
-}
-
 namespace dramevel.nw.nwbc.runtime.api.pipe
 {
     internal static class PipeNamespace
@@ -17,13 +10,6 @@ namespace dramevel.nw.nwbc.runtime.api.pipe
 namespace dramevel.nw.nwbc.runtime.api.ui
 {
     internal static class UiNamespace
-    {
-    }
-}
-
-namespace dramevel.nw.nwbc.httpruntime
-{
-    internal static class HttpRuntimeNamespace
     {
     }
 }

@@ -62,7 +62,7 @@ namespace dramevel.nw.nwbc.fioriruntime.windowexternal
     /// site, its session timeout, whether an application keeps its session alive.
     /// </summary>
     [System.Runtime.InteropServices.ComVisible(true)]
-    public partial class FioriEpcmApi : MainEpcmApi
+    public class FioriEpcmApi : MainEpcmApi
     {
         private readonly ScriptExecutor _scriptExecutor;
 
@@ -97,5 +97,11 @@ namespace dramevel.nw.nwbc.fioriruntime.windowexternal
 
         private Task<object> AskPage(string function) =>
             Task.Run(() => _scriptExecutor?.Invoke(null, function, new object[0]));
+
+        /// <summary>The launchpad page hands the result of a test script of the API test page (called by its script).</summary>
+        public void testPageResult(object result)
+        {
+            core.FioriTestPageService.INSTANCE.ReportResult(result);
+        }
     }
 }

@@ -125,15 +125,3 @@ namespace dramevel.nw.nwbc.fioriruntime.core
         }
     }
 }
-
-namespace dramevel.nw.nwbc.fioriruntime.windowexternal
-{
-    public partial class FioriEpcmApi
-    {
-        /// <summary>The launchpad page hands the result of a test script of the API test page (called by its script).</summary>
-        public void testPageResult(object result)
-        {
-            core.FioriTestPageService.INSTANCE.ReportResult(result);
-        }
-    }
-}

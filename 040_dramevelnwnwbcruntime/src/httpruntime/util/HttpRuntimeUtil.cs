@@ -21,7 +21,6 @@ namespace dramevel.nw.nwbc.httpruntime.util
             SystemClient = System | Client,
             UserLanguage = User | Language,
             SystemClientAndUserLanguage = System | Client | User | Language,
-            UserLanguageAndSystemClient = SystemClientAndUserLanguage | 32,
             SYSTEM_ID = 64 | System,
             CLIENT = 64 | Client,
             USER = 64 | User,
@@ -33,8 +32,8 @@ namespace dramevel.nw.nwbc.httpruntime.util
         }
 
         /// <summary>
-        /// The asked parts of the connection's system (the active connection for null), "SID/client user language",
-        /// user and language first for <see cref="SystemInfoString.UserLanguageAndSystemClient"/>; empty without a connection.
+        /// The asked parts of the connection's system (the active connection for null), "SID/client user language";
+        /// empty without a connection.
         /// </summary>
         public static string GetSystemInfo(SystemInfoString parts, Connection connection)
         {
@@ -55,8 +54,7 @@ namespace dramevel.nw.nwbc.httpruntime.util
                 parts.HasFlag(SystemInfoString.User) ? connection.CurrentUser : null,
                 parts.HasFlag(SystemInfoString.Language) ? connection.Language : null,
             }.Where(p => p.IsSet()));
-            string[] ordered = parts == SystemInfoString.UserLanguageAndSystemClient ? new[] { user, system } : new[] { system, user };
-            return string.Join(" ", ordered.Where(p => p.Length > 0));
+            return string.Join(" ", new[] { system, user }.Where(p => p.Length > 0));
         }
 
         /// <summary>The settings scope of the active connection (values kept per system); empty without one.</summary>

@@ -26,10 +26,6 @@ namespace dramevel.nw.nwbc.nwbcruntime.core
 
         public NwbcConnection(HttpRuntime runtime, LandscapeService service) : base(service.Name, runtime, service)
         {
-            if (service is LandscapeServiceFiori)
-            {
-                Type = ConnectionType.FIORI;
-            }
         }
 
         /// <summary>The data of the last successful logon; null before one.</summary>

@@ -6,10 +6,8 @@ namespace dramevel.nw.nwbc.runtime.implementation
 {
     public partial class FederatedRuntime
     {
-        private readonly List<Connection> _remoteProviders = new List<Connection>();
-
         /// <summary>The connections of remote systems (reached from pages of the active one) whose content the runtime offers, in order.</summary>
-        public IList<Connection> RemoteProviders => _remoteProviders.AsReadOnly();
+        private readonly List<Connection> _remoteProviders = new List<Connection>();
 
         /// <summary>Adds a remote system's connection to the content providers at that position (once); the content changed.</summary>
         public void AddProvidersByRemoteConnection(int position, Connection remoteConnection)

@@ -46,8 +46,6 @@ namespace dramevel.nw.nwbc.runtime.implementation
             uiCallback?.SetRuntime(this);
         }
 
-        public IUiCallback UiCallback => _uiCallback;
-
         /// <summary>The root of the navigation content of all connections (the menus hang below it).</summary>
         public static readonly Node VIRTUAL_ROOT = new Node(null, "VIRTUAL_ROOT", "VIRTUAL_ROOT", null, CanvasAppType.None);
 
@@ -121,15 +119,11 @@ namespace dramevel.nw.nwbc.runtime.implementation
         /// <summary>Raised when the content (connections, menus) changed, for example after a connection was activated.</summary>
         public event EventHandler RuntimeContentChanged;
 
-        /// <summary>Raised when a shell closed a session.</summary>
-        public event Action<SessionId> SessionClosed;
-
         public void EvContentChanged() => RuntimeContentChanged?.Invoke(this, EventArgs.Empty);
 
         /// <summary>A session was closed (for example after it was idle): its canvas is closed in the shell.</summary>
         public void EvCloseSession(SessionId sessionId)
         {
-            SessionClosed?.Invoke(sessionId);
             (_uiCallback as IShellUiCallback)?.CloseCanvas(sessionId);
         }
 
@@ -279,18 +273,7 @@ namespace dramevel.nw.nwbc.runtime.implementation
                 : null;
 
         /// <summary>The connection whose URL is on the same server (scheme, host and port) as the URL; null when none is.</summary>
-        public Connection FindConnectionByUrl(string url)
-        {
-            Uri uri = ConvertUtils.CreateUriAndDotEscape(url);
-            if (uri == null)
-            {
-                return null;
-            }
-
-            return Connections.FirstOrDefault(c => ConvertUtils.CreateUriAndDotEscape(c.Url) is Uri own &&
-                                                   own.Scheme == uri.Scheme &&
-                                                   string.Equals(own.Authority, uri.Authority, StringComparison.OrdinalIgnoreCase));
-        }
+        public Connection FindConnectionByUrl(string url) => Connections.FirstOrDefault(c => SecurityUtil.SameServer(url, c.Url));
 
         /// <summary>
         /// Logs on to the connection of the landscape service and makes it the active one. A logon that does not
@@ -355,7 +338,7 @@ namespace dramevel.nw.nwbc.runtime.implementation
                 return connection;
             }
         }
-        }
+    }
 
     /// <summary>What a connection is looked up by.</summary>
     public enum RuntimeContextKey

@@ -13,10 +13,7 @@ namespace dramevel.nw.nwbc.runtime.implementation
 
         ILoginUi GetLoginUi(Connection connection);
     }
-}
 
-namespace dramevel.nw.nwbc.runtime.implementation
-{
     /// <summary>
     /// The further callbacks a shell offers (the desktop agent has none of them): the runtime tells it when a
     /// logon finished, shows the busy cursor (and before the first shell window a waiting window) while it logs on,

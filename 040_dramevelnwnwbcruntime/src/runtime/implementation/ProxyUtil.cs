@@ -20,17 +20,7 @@ namespace dramevel.nw.nwbc.runtime.implementation
         private static bool __restoreOnExit;
 
         /// <summary>Puts back the settings a session backed up and did not restore.</summary>
-        public static void RestorePendingOriginalProxySettingsFromPreviousSession()
-        {
-            using (RegistryKey backup = Registry.CurrentUser.OpenSubKey(BackupKey))
-            {
-                if (backup == null)
-                {
-                    return;
-                }
-            }
-            RestoreOriginalProxySettings();
-        }
+        public static void RestorePendingOriginalProxySettingsFromPreviousSession() => RestoreOriginalProxySettings();
 
         /// <summary>Keeps the user's proxy settings, to be put back later.</summary>
         public static void BackupOriginalProxySettings()

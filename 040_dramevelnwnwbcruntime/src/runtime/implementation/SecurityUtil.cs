@@ -67,7 +67,8 @@ namespace dramevel.nw.nwbc.runtime.implementation
         public static bool IsSapguiUrlOkUsingIeZoneModel(Connection connection, string url) =>
             GetZone(url) <= Zone.TRUSTED || (connection?.Url != null && SameServer(url, connection.Url));
 
-        private static bool SameServer(string url1, string url2)
+        /// <summary>Whether both URLs are on one server (scheme, host and port).</summary>
+        internal static bool SameServer(string url1, string url2)
         {
             Uri a = ConvertUtils.CreateUriAndDotEscape(url1);
             Uri b = ConvertUtils.CreateUriAndDotEscape(url2);
@@ -102,30 +103,5 @@ namespace dramevel.nw.nwbc.runtime.implementation
                 return running;
             }
         }
-    }
-
-    /// <summary>
-    /// The base of the objects a page's script reaches as window.external. Once a page outside the white list was
-    /// shown, the API is made unusable for the rest of the run.
-    /// </summary>
-    public abstract partial class WindowExternalAbstract
-    {
-        public static bool Unusable { get; private set; }
-
-        public static string UnusableReason { get; private set; }
-
-        public static void MakeUnusable(string reason)
-        {
-            Unusable = true;
-            UnusableReason = reason;
-        }
-
-        /// <summary>The session (canvas) whose page reaches this object.</summary>
-        public uiutil.api.Session Session { get; set; }
-
-        /// <summary>The console object the page's script writes to.</summary>
-        public object console { get; protected set; }
-
-        public virtual bool IsEnabled() => !Unusable;
     }
 }

@@ -63,8 +63,7 @@ namespace dramevel.nw.nwbc.runtime.implementation.favorites
 
         public Folder AddFolder(string name, Folder parent)
         {
-            var folder = new Folder { Name = name, Uuid = Guid.NewGuid().ToString(), IsWebFavorite = parent.IsWebFavorite };
-            Insert(folder, parent, -1);
+            Folder folder = SubFolder(name, parent);
             Changed();
             return folder;
         }

@@ -134,11 +134,8 @@ namespace dramevel.nw.nwbc.util.sqlite.Internals
                 if (!notifyOnly)
                 {
                     using (SqliteConnection connection = Database.Open())
-                    using (SqliteCommand command = connection.CreateCommand())
                     {
-                        command.CommandText = "DELETE FROM " + HistoryTable.NAME + " WHERE Timestamp < $before";
-                        command.Parameters.AddWithValue("$before", complete ? DateTime.MaxValue.Ticks : DateTime.Today.Ticks);
-                        command.ExecuteNonQuery();
+                        Database.Tables[HistoryTable.NAME].DeleteExpired(connection, complete ? DateTime.MaxValue : DateTime.Today);
                     }
                 }
 
