@@ -51,17 +51,6 @@ namespace SAP.Middleware.Connector
             }
         }
 
-        public static void UnregisterDestinationConfiguration(IDestinationConfiguration config)
-        {
-            lock (Lock)
-            {
-                if (!ReferenceEquals(config, configuration)) throw new RfcInvalidStateException("This destination configuration is not registered.");
-                config.ConfigurationChanged -= OnConfigurationChanged;
-                configuration = null;
-                Destinations.Clear();
-            }
-        }
-
         public static RfcDestination GetDestination(string name)
         {
             lock (Lock)

@@ -1,30 +1,14 @@
-' Stand-in for the BW text pool of the BW connection library (dramevel.bi.et.Communication.BExTextPool): texts come
-' from what a caller loaded into it (SetText); a key it does not hold gives the default text.
+' Stand-in for the BW text pool of the BW connection library (dramevel.bi.et.Communication.BExTextPool): no BW system
+' sends texts here, so each text is the caller's default text with its placeholders filled.
 Namespace dramevel.bi.et.Communication
 
   Public Class BExTextPool
-    Private Shared sTexts As New Dictionary(Of String, String)
-
-    Public Shared Sub SetText(ByVal iReport As String, ByVal iKey As String, ByVal iText As String)
-      SyncLock sTexts
-        sTexts(iReport & "/" & iKey) = iText
-      End SyncLock
-    End Sub
-
-    Private Shared Function Lookup(ByVal iReport As String, ByVal iKey As String, ByVal iDefault As String) As String
-      Dim lText As String = Nothing
-      SyncLock sTexts
-        If sTexts.TryGetValue(iReport & "/" & iKey, lText) Then Return lText
-      End SyncLock
-      Return iDefault
-    End Function
-
     Public Shared Function BWTextReport(ByVal iReport As String, ByVal iKey As String, ByVal iDefault As String, ByVal ParamArray iSubs() As String) As String
-      Return ReplaceParametersAsInMessages(Lookup(iReport, iKey, iDefault), iSubs)
+      Return ReplaceParametersAsInMessages(iDefault, iSubs)
     End Function
 
     Public Shared Function BWText(ByVal iKey As String, ByVal iDefault As String, ByVal ParamArray iSubs() As String) As String
-      Return ReplaceParametersAsInMessages(Lookup("", iKey, iDefault), iSubs)
+      Return ReplaceParametersAsInMessages(iDefault, iSubs)
     End Function
 
     Public Shared Function R3Text(ByVal iKey As String, ByVal iDefault As String, ByVal ParamArray iSubs() As String) As String

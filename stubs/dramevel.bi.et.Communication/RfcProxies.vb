@@ -71,15 +71,7 @@ Namespace dramevel.bi.et.Communication.RRXWS
   End Class
 
   Public Class BICS_PROV_MESSAGE
-    Public MSGTY As String = ""
-    Public MSGID As String = ""
-    Public MSGNO As String = ""
-    Public TEXT As String = ""
-    Public MSGV1 As String = ""
-    Public MSGV2 As String = ""
-    Public MSGV3 As String = ""
-    Public MSGV4 As String = ""
-    Public CONTEXT_ID As Integer
+    Inherits RZX2.BICS_PROV_MESSAGE
   End Class
 
   Public Class BICS_PROV_T_MESSAGE
@@ -105,84 +97,25 @@ Namespace dramevel.bi.et.Communication.RRXWS
 End Namespace
 
 Namespace dramevel.bi.et.Communication.RSWAD
-  Public Class RSWEBPUB_S_PARAMETER
-    Public PARAMETER As String = ""
-    Public VALUE As String = ""
+  ' The structures of RSWAD are those of RRXWS (messages those of RZX2), each under its own type name.
+  Public Class RSZWMD_X_ITEMPARAM
+    Inherits RRXWS.RSZWMD_X_ITEMPARAM
   End Class
 
   Public Class RSWEBPUB_T_PARAMETER
-    Inherits List(Of RSWEBPUB_S_PARAMETER)
-    Public Function CreateNewRow() As RSWEBPUB_S_PARAMETER
-      Return New RSWEBPUB_S_PARAMETER
-    End Function
-  End Class
-
-  Public Class RSWEBPUB_S_ATR_F4
-    Public CHAVL As String = ""
-    Public TEXT As String = ""
-  End Class
-
-  Public Class RSWEBPUB_S_ATR_F4Table
-    Inherits List(Of RSWEBPUB_S_ATR_F4)
+    Inherits RRXWS.RSWEBPUB_T_PARAMETER
   End Class
 
   Public Class RSWEBPUB_T_ATR_F4
-    Inherits List(Of RSWEBPUB_S_ATR_F4)
-  End Class
-
-  Public Class RRXWS_S_F4_LIST
-    Public INDEX As Integer
-    Public ITEM As String = ""
-    Public PARAMETER As String = ""
-    Public VALUE As String = ""
-    Public TEXT As String = ""
-  End Class
-
-  Public Class RRXWS_S_F4_LISTTable
-    Inherits List(Of RRXWS_S_F4_LIST)
-  End Class
-
-  Public Class RRXW1_FIXVAL
-    Public DOMAIN As String = ""
-    Public CHAVL As String = ""
-    Public TEXT As String = ""
-  End Class
-
-  Public Class RRXW1_FIXVALTable
-    Inherits List(Of RRXW1_FIXVAL)
-  End Class
-
-  Public Class RSZWMD_X_ITEMPARAM
-    Public MDITEMNAME As String = ""
-    Public GROUPNAME As String = ""
-    Public NAMESPACEPREFIX As String = ""
-    Public PARAMNAME As String = ""
-    Public PARAMTYPE As String = ""
-    Public PARAMCAT As String = ""
-    Public F4TYPE As String = ""
-    Public F1HELP As String = ""
-    Public VALUE As String = ""
-  End Class
-
-  ''' <summary>One line of HTML/text output.</summary>
-  Public Class W3HTML
-    Public LINE As String = ""
+    Inherits RRXWS.RSWEBPUB_T_ATR_F4
   End Class
 
   Public Class RRXW3THTML
-    Inherits List(Of W3HTML)
+    Inherits RRXWS.RRXW3THTML
   End Class
 
   Public Class BICS_PROV_MESSAGE
-    Public MSGTY As String = ""
-    Public MSGID As String = ""
-    Public MSGNO As String = ""
-    Public TEXT As String = ""
-    Public MSGV1 As String = ""
-    Public MSGV2 As String = ""
-    Public MSGV3 As String = ""
-    Public MSGV4 As String = ""
-    Public CONTEXT_ID As Integer
+    Inherits RZX2.BICS_PROV_MESSAGE
   End Class
 
   Public Class BICS_PROV_T_MESSAGE
