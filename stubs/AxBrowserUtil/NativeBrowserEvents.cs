@@ -1,5 +1,6 @@
 // Stand-in for the ActiveX wrapper of BrowserUtil's NativeBrowser control: the event objects and
-// handler types AxNativeBrowser raises (fields named after the native event parameters).
+// handler types AxNativeBrowser raises (fields named after the native event parameters; the events it never raises
+// carry no constructor).
 using System;
 
 namespace AxBrowserUtil
@@ -75,27 +76,12 @@ namespace AxBrowserUtil
         public uint dwFlags;
         public string bstrUrlContext;
         public string bstrUrl;
-
-        public INativeBrowserEvents_NewWindow3Event(object ppDisp, bool cancel, uint dwFlags, string bstrUrlContext, string bstrUrl)
-        {
-            this.ppDisp = ppDisp;
-            this.cancel = cancel;
-            this.dwFlags = dwFlags;
-            this.bstrUrlContext = bstrUrlContext;
-            this.bstrUrl = bstrUrl;
-        }
     }
 
     public class INativeBrowserEvents_FileDownloadEvent
     {
         public bool activeDocument;
         public bool cancel;
-
-        public INativeBrowserEvents_FileDownloadEvent(bool activeDocument, bool cancel)
-        {
-            this.activeDocument = activeDocument;
-            this.cancel = cancel;
-        }
     }
 
     public class INativeBrowserEvents_TitleChangeEvent
@@ -122,22 +108,11 @@ namespace AxBrowserUtil
     {
         public bool isChildWindow;
         public bool cancel;
-
-        public INativeBrowserEvents_WindowClosingEvent(bool isChildWindow, bool cancel)
-        {
-            this.isChildWindow = isChildWindow;
-            this.cancel = cancel;
-        }
     }
 
     public class INativeBrowserEvents_OnScriptErrorEvent
     {
         public object[] pVal;
-
-        public INativeBrowserEvents_OnScriptErrorEvent(object[] pVal)
-        {
-            this.pVal = pVal;
-        }
     }
 
     public class INativeBrowserEvents_CommandStateChangeEvent
@@ -155,11 +130,6 @@ namespace AxBrowserUtil
     public class INativeBrowserEvents_PrivacyImpactedStateChangeEvent
     {
         public bool bImpacted;
-
-        public INativeBrowserEvents_PrivacyImpactedStateChangeEvent(bool bImpacted)
-        {
-            this.bImpacted = bImpacted;
-        }
     }
 
     /// <summary>The data of the document events (OnDocumentKeyup, OnDocumentMouseup, OnDocumentClick): the event object.</summary>

@@ -1,6 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
-using System.Text;
+using dramevel.nw.nwbc.util.win32;
 
 namespace dramevel.nw.nwbc.browser.chromium.util
 {
@@ -13,9 +13,6 @@ namespace dramevel.nw.nwbc.browser.chromium.util
 
         [DllImport("user32.dll")]
         private static extern bool EnumChildWindows(IntPtr hwndParent, EnumWindowProc lpEnumFunc, IntPtr lParam);
-
-        [DllImport("user32.dll", CharSet = CharSet.Unicode)]
-        private static extern int GetClassName(IntPtr hWnd, StringBuilder lpClassName, int nMaxCount);
 
         /// <summary>
         /// The widget window among the children of the browser's window, once CEF has made it. Where the system has no
@@ -34,9 +31,7 @@ namespace dramevel.nw.nwbc.browser.chromium.util
                 IntPtr found = IntPtr.Zero;
                 EnumChildWindows(browserHandle, (hwnd, lParam) =>
                 {
-                    var className = new StringBuilder(100);
-                    GetClassName(hwnd, className, className.Capacity);
-                    if (className.ToString() == ChromeWidgetClassName)
+                    if (Native.GetWindowClassName(hwnd) == ChromeWidgetClassName)
                     {
                         found = hwnd;
                         return false;

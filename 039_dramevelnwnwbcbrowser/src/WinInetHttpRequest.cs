@@ -1,20 +1,24 @@
-using System;
-using System.Collections.Generic;
-using System.Collections.Specialized;
-using System.IO;
-using System.Linq;
-using System.Net;
-using System.Threading.Tasks;
-using dramevel.nw.nwbc.util.win32;
-
-namespace dramevel.nw.nwbc.browser.edge
+namespace dramevel.nw.nwbc.browser
 {
+    using System;
+    using System.Collections.Generic;
+    using System.Collections.Specialized;
+    using System.IO;
+    using System.Net;
+    using System.Threading.Tasks;
+    using dramevel.nw.nwbc.util.trace;
+    using dramevel.nw.nwbc.util.win32;
+
     /// <summary>
-    /// One HTTP request made by the program itself, outside the browser (WinINet's request flags; the request is sent
-    /// through .NET's HTTP stack, which also runs where WinINet is missing).
+    /// One HTTP request a browser control makes itself, beside the engine (IE: to open a connection ahead; Edge: a
+    /// cross-domain frame's request). It is sent through .NET's HTTP stack, which also runs where WinINet is missing;
+    /// the WinINet request flags that apply there are honoured.
     /// </summary>
-    internal class WinInetHttpRequest
+    public class WinInetHttpRequest
     {
+        /// <summary>The window the engine would show a request's dialogs on (the active browser control's).</summary>
+        public static IntPtr ActiveWindowHandle { get; set; }
+
         public WinInetHttpRequest(Uri uri, string method)
         {
             Uri = uri;
@@ -33,37 +37,41 @@ namespace dramevel.nw.nwbc.browser.edge
         public byte[] PostBody { get; set; }
 
         /// <summary>
-        /// Sends the request, without cookies (as with INTERNET_FLAG_NO_COOKIES: the caller sets the headers it wants);
-        /// redirects are followed only when asked for and INTERNET_FLAG_NO_AUTO_REDIRECT is not set. A timeout of 0 waits as long
-        /// as the system does. Error statuses are answered like any other response.
+        /// Sends the request and returns its HTTP status (0 when it failed or runs in the background).
+        /// </summary>
+        public int Send(int timeoutMs, bool followRedirects, bool keepAlive, bool useCache, bool ignoreCertificateErrors, ICredentials credentials, bool inBackground)
+        {
+            var request = Create(timeoutMs, followRedirects, useCache, keepAlive, ignoreCertificateErrors, credentials);
+            Func<int> send = () =>
+            {
+                try
+                {
+                    using (var response = (HttpWebResponse)request.GetResponse())
+                    {
+                        return (int)response.StatusCode;
+                    }
+                }
+                catch (WebException e)
+                {
+                    Log.Verbose("WinInetHttpRequest ", Method, " ", Uri, " failed: ", e.Message);
+                    return (e.Response as HttpWebResponse) != null ? (int)((HttpWebResponse)e.Response).StatusCode : 0;
+                }
+            };
+            if (inBackground)
+            {
+                Task.Run(send);
+                return 0;
+            }
+            return send();
+        }
+
+        /// <summary>
+        /// Sends the request with its headers and body; error statuses are answered like any other response.
         /// </summary>
         public async Task<WinInetHttpResponse> SendAsync(int timeoutMs, bool followRedirects, bool useCache, bool keepAlive,
             bool ignoreCertificateErrors, ICredentials credentials, bool readContent)
         {
-            var request = (HttpWebRequest)WebRequest.Create(Uri);
-            request.Method = Method;
-            request.AllowAutoRedirect = followRedirects && !Flags.Contains(Native.InetRequestFlags.INTERNET_FLAG_NO_AUTO_REDIRECT);
-            request.KeepAlive = keepAlive;
-            request.Credentials = credentials;
-            if (timeoutMs > 0)
-            {
-                request.Timeout = timeoutMs;
-            }
-            if (!useCache)
-            {
-                request.CachePolicy = new System.Net.Cache.RequestCachePolicy(System.Net.Cache.RequestCacheLevel.NoCacheNoStore);
-            }
-            if (ignoreCertificateErrors)
-            {
-                request.ServerCertificateValidationCallback = (sender, certificate, chain, errors) => true;
-            }
-            foreach (string name in Headers)
-            {
-                foreach (string value in Headers.GetValues(name))
-                {
-                    SetHeader(request, name, value);
-                }
-            }
+            var request = Create(timeoutMs, followRedirects, useCache, keepAlive, ignoreCertificateErrors, credentials);
             if (PostBody != null)
             {
                 using (var body = await request.GetRequestStreamAsync())
@@ -82,6 +90,44 @@ namespace dramevel.nw.nwbc.browser.edge
                 response = errorResponse;
             }
             return new WinInetHttpResponse(response, readContent);
+        }
+
+        /// <summary>
+        /// The request with its headers. Without INTERNET_FLAG_NO_COOKIES the program's cookie container is used; redirects
+        /// are followed only when asked for and INTERNET_FLAG_NO_AUTO_REDIRECT is not set. A timeout of 0 waits as long as
+        /// the system does.
+        /// </summary>
+        private HttpWebRequest Create(int timeoutMs, bool followRedirects, bool useCache, bool keepAlive, bool ignoreCertificateErrors, ICredentials credentials)
+        {
+            var request = (HttpWebRequest)WebRequest.Create(Uri);
+            request.Method = Method;
+            request.AllowAutoRedirect = followRedirects && !Flags.Contains(Native.InetRequestFlags.INTERNET_FLAG_NO_AUTO_REDIRECT);
+            request.KeepAlive = keepAlive;
+            request.Credentials = credentials;
+            if (timeoutMs > 0)
+            {
+                request.Timeout = timeoutMs;
+            }
+            if (!useCache)
+            {
+                request.CachePolicy = new System.Net.Cache.RequestCachePolicy(System.Net.Cache.RequestCacheLevel.NoCacheNoStore);
+            }
+            if (!Flags.Contains(Native.InetRequestFlags.INTERNET_FLAG_NO_COOKIES))
+            {
+                request.CookieContainer = new CookieContainer();
+            }
+            if (ignoreCertificateErrors)
+            {
+                request.ServerCertificateValidationCallback = (sender, certificate, chain, errors) => true;
+            }
+            foreach (string name in Headers)
+            {
+                foreach (string value in Headers.GetValues(name))
+                {
+                    SetHeader(request, name, value);
+                }
+            }
+            return request;
         }
 
         private static void SetHeader(HttpWebRequest request, string name, string value)
@@ -104,7 +150,7 @@ namespace dramevel.nw.nwbc.browser.edge
     }
 
     /// <summary>The answer to a <see cref="WinInetHttpRequest"/>.</summary>
-    internal class WinInetHttpResponse
+    public class WinInetHttpResponse
     {
         public WinInetHttpResponse(HttpWebResponse response, bool readContent)
         {
