@@ -5,6 +5,24 @@ namespace dramevel.nw.nwbc.model.runtime
 {
     public static class BaseUrlUtil
     {
+        /// <summary>Appends query text ("name=value", possibly several) to a URL; the fragment stays at the end.</summary>
+        public static void AddUrlParameter(ref string url, string parameter)
+        {
+            if (url == null || !parameter.IsSet())
+            {
+                return;
+            }
+            int hash = url.IndexOf('#');
+            string fragment = hash >= 0 ? url.Substring(hash) : "";
+            string head = hash >= 0 ? url.Substring(0, hash) : url;
+            string separator = head.IndexOf('?') < 0 ? "?" : head.EndsWith("?") || head.EndsWith("&") ? "" : "&";
+            url = head + separator + parameter + fragment;
+        }
+
+        /// <summary>Whether the url is one of a portal's (its path runs through the portal runtime, /irj/).</summary>
+        public static bool IsPortalUrl(string url) =>
+            Uri.TryCreate(url, UriKind.Absolute, out Uri uri) && uri.AbsolutePath.IndexOf("/irj/", StringComparison.OrdinalIgnoreCase) >= 0;
+
         /// <summary>
         /// Sets a query parameter of a URL: replaces the value of the first parameter of that name, or appends
         /// the parameter. The fragment stays at the end. The value is taken as given (already encoded).

@@ -7,8 +7,7 @@ namespace dramevel.nw.nwbc.runtime.implementation
     public static class FederatedRuntimeUtil
     {
         /// <summary>Whether the url is one of a portal's (its path runs through the portal runtime, /irj/).</summary>
-        public static bool IsPortalUrl(string url) =>
-            Uri.TryCreate(url, UriKind.Absolute, out Uri uri) && uri.AbsolutePath.IndexOf("/irj/", StringComparison.OrdinalIgnoreCase) >= 0;
+        public static bool IsPortalUrl(string url) => model.runtime.BaseUrlUtil.IsPortalUrl(url);
 
         /// <summary>
         /// When the node of the navigation opens a URL of another connection's server (a remote system reached from

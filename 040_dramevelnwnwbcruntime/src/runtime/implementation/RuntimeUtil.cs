@@ -8,18 +8,7 @@ namespace dramevel.nw.nwbc.runtime.implementation
     public static class RuntimeUtil
     {
         /// <summary>Appends query text ("name=value", possibly several) to a URL; the fragment stays at the end.</summary>
-        public static void AddUrlParameter(ref string url, string parameter)
-        {
-            if (url == null || !parameter.IsSet())
-            {
-                return;
-            }
-            int hash = url.IndexOf('#');
-            string fragment = hash >= 0 ? url.Substring(hash) : "";
-            string head = hash >= 0 ? url.Substring(0, hash) : url;
-            string separator = head.IndexOf('?') < 0 ? "?" : head.EndsWith("?") || head.EndsWith("&") ? "" : "&";
-            url = head + separator + parameter + fragment;
-        }
+        public static void AddUrlParameter(ref string url, string parameter) => BaseUrlUtil.AddUrlParameter(ref url, parameter);
 
         /// <summary>Sets a query parameter of a URL (replaces its value, or appends it).</summary>
         public static void AddOrReplaceUrlParameter(ref string url, string name, string value) =>
