@@ -46,7 +46,6 @@ namespace dramevel.nw.nwbc.core.implementation
         private static FlowDirection _flowDirection = FlowDirection.LeftToRight;
         private int _animationLocks;
         private bool _isRecording;
-        private FavoritesManager _favoritesManager;
 
         public App()
         {
@@ -125,10 +124,8 @@ namespace dramevel.nw.nwbc.core.implementation
         /// <summary>The runtime's recents (the jump list and the speed bar read the same list the canvases fill).</summary>
         public RecentsManager RecentsManager => FederatedRuntime.INSTANCE.RecentsManager;
 
-        public FavoritesManager FavoritesManager
-        {
-            get { return _favoritesManager ?? (_favoritesManager = FavoritesManager.Instance); }
-        }
+        /// <summary>The favourites' manager (it loads the favourites when it is made).</summary>
+        public FavoritesManager FavoritesManager => FavoritesManager.Instance;
 
         public event EventHandler RtlChanged;
 
@@ -173,15 +170,10 @@ namespace dramevel.nw.nwbc.core.implementation
             _animationLocks = 0;
         }
 
-        /// <summary>Loads the favourites (once) and gives their manager.</summary>
-        public async Task<FavoritesManager> GetFavoritesManager()
+        /// <summary>The favourites' manager, for the callers that await it.</summary>
+        public Task<FavoritesManager> GetFavoritesManager()
         {
-            if (_favoritesManager == null)
-            {
-                _favoritesManager = FavoritesManager.Instance;
-                await _favoritesManager.Reload(false);
-            }
-            return _favoritesManager;
+            return Task.FromResult(FavoritesManager);
         }
 
         public void CanvasElementEvent(ICanvasContainer canvasContainer, object elementEvent)
@@ -301,11 +293,7 @@ namespace dramevel.nw.nwbc.core.implementation
         /// <summary>Closes the start screen once the first window shows (the shell has no splash image: nothing to close).</summary>
         public static void CloseSplash()
         {
-            _splash?.Close(TimeSpan.Zero);
-            _splash = null;
         }
-
-        private static SplashScreen _splash;
 
         /// <summary>Tells the user (tray balloon) that the trace runs at a detailed level, which slows the program.</summary>
         public static void WarnAboutTraceLevel()

@@ -13,7 +13,7 @@ namespace dramevel.nw.nwbc.core.implementation
     {
         public bool IsClosing { get; private set; }
 
-        /// <summary>Closes every shell window, saves the settings and ends the program.</summary>
+        /// <summary>Closes every shell window and ends the program (App.OnExit saves the settings).</summary>
         public void CloseApp()
         {
             if (IsClosing)
@@ -32,7 +32,6 @@ namespace dramevel.nw.nwbc.core.implementation
                             window.JustClose(true);
                         }
                     }
-                    App.SETTINGS.Persist();
                     App.Current.Shutdown();
                 }
             });

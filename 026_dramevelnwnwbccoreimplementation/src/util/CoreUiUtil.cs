@@ -289,7 +289,7 @@ namespace dramevel.nw.nwbc.core.implementation.util {
         return System.Drawing.SystemIcons.Application;
       }
       var icon = (System.Drawing.Icon)System.Drawing.Icon.FromHandle(info.hIcon).Clone();
-      DestroyIcon(info.hIcon);
+      Native.DestroyIcon(info.hIcon);
       return icon;
     }
 
@@ -304,9 +304,6 @@ namespace dramevel.nw.nwbc.core.implementation.util {
 
     [System.Runtime.InteropServices.DllImport("shell32.dll", CharSet = System.Runtime.InteropServices.CharSet.Unicode)]
     private static extern IntPtr SHGetFileInfo(string pszPath, uint dwFileAttributes, ref SHFILEINFO psfi, uint cbFileInfo, uint uFlags);
-
-    [System.Runtime.InteropServices.DllImport("user32.dll")]
-    private static extern bool DestroyIcon(IntPtr hIcon);
 
     public static CanvasWindow GetParentWindow(FrameworkElement element) {
       FrameworkElement current = element;

@@ -32,10 +32,7 @@ namespace dramevel.nw.nwbc.core.implementation.util
             return new Rect(x, y, width, height);
         }
     }
-}
 
-namespace dramevel.nw.nwbc.core.implementation.util
-{
     /// <summary>A Windows icon as a WPF image.</summary>
     public static class IconExtensions
     {

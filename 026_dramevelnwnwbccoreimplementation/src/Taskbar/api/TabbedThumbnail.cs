@@ -1,11 +1,11 @@
 using System;
 using System.Collections.Generic;
 using System.Drawing;
-using System.Runtime.InteropServices;
 using System.Windows;
 using System.Windows.Media;
 using dramevel.nw.nwbc.core.implementation.TabbedBrowsing;
 using dramevel.nw.nwbc.core.implementation.ui.windows;
+using dramevel.nw.nwbc.util.win32;
 
 namespace dramevel.nw.nwbc.core.implementation.Taskbar.api
 {
@@ -127,30 +127,17 @@ namespace dramevel.nw.nwbc.core.implementation.Taskbar.api
 
     internal static class TabbedThumbnailNativeMethods
     {
-        [StructLayout(LayoutKind.Sequential)]
-        internal struct RECT
-        {
-            public int Left, Top, Right, Bottom;
-        }
-
-        [DllImport("user32.dll")]
-        private static extern bool GetClientRect(IntPtr hwnd, out RECT rect);
-
-        [DllImport("user32.dll")]
-        internal static extern bool GetWindowRect(IntPtr hwnd, out RECT rect);
-
         internal static bool GetClientSize(IntPtr hwnd, out System.Drawing.Size size)
         {
-            RECT rect;
-            bool ok = GetClientRect(hwnd, out rect);
-            size = new System.Drawing.Size(rect.Right - rect.Left, rect.Bottom - rect.Top);
+            var rect = new Native.RECT();
+            bool ok = Native.GetClientRect(hwnd, ref rect);
+            size = new System.Drawing.Size(rect.Width, rect.Height);
             return ok;
         }
 
         internal static Rectangle GetWindowRectangle(IntPtr hwnd)
         {
-            RECT rect;
-            GetWindowRect(hwnd, out rect);
+            Native.RECT rect = Native.GetWindowRect(hwnd);
             return Rectangle.FromLTRB(rect.Left, rect.Top, rect.Right, rect.Bottom);
         }
     }

@@ -89,10 +89,10 @@ namespace dramevel.nw.nwbc.core.implementation.ui.dialogs
                 _canvas.Children.Clear();
                 _canvas.Children.Add(_report);
 
-                var create = new Button { Content = Translation.Get(NwbcTextID.SH_OK_BUTTON), IsDefault = true, MinWidth = 80, Margin = new Thickness(4, 0, 0, 0) };
+                var create = new Button { Content = Translation.Get(NwbcTextID.SH_OK_BUTTON), IsDefault = true };
                 create.Click += (sender, e) => Create();
                 AddButton(create);
-                var cancel = new Button { Content = Translation.Get(NwbcTextID.SH_CANCEL_BUTTON), IsCancel = true, MinWidth = 80, Margin = new Thickness(4, 0, 0, 0) };
+                var cancel = new Button { Content = Translation.Get(NwbcTextID.SH_CANCEL_BUTTON), IsCancel = true };
                 cancel.Click += (sender, e) => JustClose(true);
                 AddButton(cancel);
             }

@@ -95,7 +95,8 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows {
         : this(title, String.Join(Environment.NewLine, messages.Where(m => m != null)), icon, optionalDefaultButton, buttons) {
       }
 
-      /// <summary>Set when closing the dialog must not end the program, also when it is the only window left.</summary>
+      /// <summary>Set when closing the dialog must not end the program, also when it is the only window left (the shell's App
+      /// ends only explicitly, so closing a dialog never ends it).</summary>
       public Boolean PreventShutDownOnClosing {
         get; set;
       }
@@ -187,7 +188,6 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows {
     private readonly PopupWindow _popupWindow;
 
     private String _buttonPressed = null;
-    private Boolean _preventShutDownOnClosing;
 
     private MessageDialogCanvas _messageDialogCanvas;
 
@@ -236,7 +236,6 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows {
       // text"; Success leaves an empty prefix, so two spaces remain.
       AutomationProperties.SetName(this._popupWindow, form.Title + " " + preMessageInformation + " " + form.Message);
       this._messageDialogCanvas.SetMessage(form.Message);
-      this._preventShutDownOnClosing = form.PreventShutDownOnClosing;
 
       // Closing without a button records WIN_CLOSE; a button that has already been pressed is
       // kept, because this handler also runs when the button handler closes the window.
@@ -314,18 +313,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows {
           this._popupWindow.Owner = foregroundWindow;
         }
       }
-      Application application = Application.Current;
-      ShutdownMode shutdownMode = application != null ? application.ShutdownMode : ShutdownMode.OnLastWindowClose;
-      if (this._preventShutDownOnClosing && application != null) {
-        application.ShutdownMode = ShutdownMode.OnExplicitShutdown;
-      }
-      try {
-        this._popupWindow.ShowDialog();
-      } finally {
-        if (this._preventShutDownOnClosing && application != null) {
-          application.ShutdownMode = shutdownMode;
-        }
-      }
+      this._popupWindow.ShowDialog();
       return this._buttonPressed;
     }
 

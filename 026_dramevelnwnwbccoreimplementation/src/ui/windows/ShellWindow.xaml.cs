@@ -1322,12 +1322,12 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
       this._contentLoaded = true;
     }
 
-    /// <summary>
-    /// Creates a shell window with its tab container and optionally shows it.
-    /// </summary>
     /// <summary>Set while the window shows the compact header style (this version's header has one style: off).</summary>
     internal bool IsCompactStyleHeaderOn { get; set; }
 
+    /// <summary>
+    /// Creates a shell window with its tab container and optionally shows it.
+    /// </summary>
     internal static ShellWindow Create(bool show)
     {
       ShellWindow window = new ShellWindow();
