@@ -40,6 +40,7 @@ namespace NwbcRuntime.Tests
                 "<Landscape><Services>" +
                 "<Service type=\"NWBC\" GUID=\"g-dev\" Name=\"DEV\" Url=\"" + ServerUrl + "\"/>" +
                 "<Service type=\"NWBC\" GUID=\"g-broken\" Name=\"BROKEN\" Url=\"http://127.0.0.1:" + port + "/broken/\"/>" +
+                "<Service type=\"FIORI\" GUID=\"g-flp\" Name=\"FLP\" Url=\"" + ServerUrl + "\"/>" +
                 "<Service type=\"NWBC\" GUID=\"g-off\" Name=\"OFF\" Url=\"http://127.0.0.1:" + FreePort() + "/\"/>" +
                 "<Service type=\"GLOBAL_SEARCH_PROVIDER\" GUID=\"g-find\" Name=\"Find\" SERVICE_ACTION_SERVICE=\"http://127.0.0.1/find?q=\"/>" +
                 "<Service type=\"GLOBAL_SEARCH_PROVIDER\" GUID=\"g-wiki\" Name=\"Wiki\" SERVICE_ACTION_SERVICE=\"http://127.0.0.1/wiki?q={searchTerms}\"/>" +

@@ -7,6 +7,9 @@ using dramevel.nw.nwbc.httpruntime.login.data;
 using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.nwbcruntime.core;
 using dramevel.nw.nwbc.config;
+using dramevel.nw.nwbc.fioriruntime.windowexternal;
+using dramevel.nw.nwbc.httpruntime.session;
+using dramevel.nw.nwbc.model.runtime;
 using dramevel.nw.nwbc.httpruntime.navigation.portal;
 using dramevel.nw.nwbc.runtime.implementation;
 using dramevel.nw.nwbc.settings;
@@ -122,6 +125,23 @@ namespace NwbcRuntime.Tests
         }
 
         [Fact]
+        public void AFioriConnectionStartsOnItsLaunchpadWhoseAssistantComesOnceThePageReportsIt()
+        {
+            var runtime = new FederatedRuntime(new TestShell());
+            runtime.ActivateConnection("g-dev", null);
+            Assert.Null(RuntimeServices.Nodes.NewFioriPageNode);
+
+            Connection connection = runtime.ActivateConnection("g-flp", null);
+
+            Node launchpad = RuntimeServices.Nodes.NewFioriPageNode;
+            Assert.Equal((connection, _fixture.ServerUrl, CanvasAppType.FioriLaunchpad), (launchpad.Connection, launchpad.Url, launchpad.CanvAppType));
+            var epcm = (FioriEpcmApi)((FioriRuntimeWindowExternal)((SapSession)connection.CreateSession(launchpad)).WindowExternal).getPrivateEpcm();
+            Assert.False(RuntimeServices.Joule.IsJouleBootstrapInfoAvailable);
+            epcm.setJouleWebClientBridgeUrl("https://127.0.0.1/joule");
+            Assert.Equal("https://127.0.0.1/joule", RuntimeServices.Joule.WebClientBridgeUrl);
+        }
+
+        [Fact]
         public void AClosedSessionClosesItsCanvasInTheShell()
         {
             var shell = new TestShell();
@@ -137,7 +157,7 @@ namespace NwbcRuntime.Tests
         {
             var runtime = new FederatedRuntime(new TestShell());
 
-            Assert.Equal(new[] { "DEV", "BROKEN", "OFF" }, runtime.Connections.Select(c => c.Name));
+            Assert.Equal(new[] { "DEV", "BROKEN", "FLP", "OFF" }, runtime.Connections.Select(c => c.Name));
             Assert.Equal("DEV", runtime.FindConnectionById("G-DEV").Name);
             Assert.Equal("g-dev", runtime.FindConnection("DEV").LandscapeService.GUID);
             Assert.Null(runtime.FindConnection(null));

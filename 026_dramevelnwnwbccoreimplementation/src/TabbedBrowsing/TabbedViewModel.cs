@@ -8,6 +8,7 @@ using dramevel.nw.nwbc.core.implementation.Sidepanel;
 using dramevel.nw.nwbc.core.implementation.ui.windows;
 using dramevel.nw.nwbc.core.implementation.util;
 using dramevel.nw.nwbc.model.api.runtime;
+using dramevel.nw.nwbc.model.runtime;
 using dramevel.nw.nwbc.translation.api;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.uiutil.implementation;
@@ -21,10 +22,12 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
     public class TabbedViewModel : ViewModel
     {
         private readonly CloseTabCommand _closeTabCommand;
+        private readonly ToggleJouleCommand _toggleJouleCommand;
 
         public TabbedViewModel()
         {
             _closeTabCommand = new CloseTabCommand(this, Translation.Get(NwbcTextID.SH_CLOSE_TAB));
+            _toggleJouleCommand = new ToggleJouleCommand(this, "Joule");
             Find = new ViewModels.FindViewModel(this);
             Tabs.CurrentTabChanged += (sender, args) => ShowFindOfCurrentTab();
         }
@@ -46,6 +49,9 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
 
         public CommandModel CloseTabCommandModel => _closeTabCommand;
 
+        /// <summary>Shows or hides the assistant (Joule) window of a launchpad tab.</summary>
+        public CommandModel ToggleJouleCommandModel => _toggleJouleCommand;
+
         /// <summary>The downloads of the window's browsers (its download bar).</summary>
         public ViewModels.DownloadsViewModel Downloads { get; } = new ViewModels.DownloadsViewModel();
 
@@ -57,12 +63,14 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
         internal override void ActivateCommands()
         {
             _closeTabCommand.Activate();
+            _toggleJouleCommand.Activate();
             Find.Activate();
         }
 
         internal override void DeactivateCommands()
         {
             _closeTabCommand.Deactivate();
+            _toggleJouleCommand.Deactivate();
             Find.Deactivate();
         }
 
@@ -235,6 +243,30 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
             string key = (node == null ? "LocalSidePanel" : node.Connection + node.Id).Sha3Hash();
             string id = App.SETTINGS.Fetch("SidePanelAppID" + key, "", SidePanelViewModel.SidepanelSettingsScope);
             return id.IsSet() ? sidePanels.GetPanelById(id, container) ?? sidePanels.GetLocalPanelById(id) : null;
+        }
+
+        /// <summary>
+        /// Toggles the assistant (Joule) window of the tab an element stands for (its DataContext); enabled while that tab
+        /// shows a launchpad and the launchpad reported its assistant.
+        /// </summary>
+        public class ToggleJouleCommand : ViewCommandModel
+        {
+            public ToggleJouleCommand(TabbedViewModel viewModel, string description) : base(viewModel, description)
+            {
+            }
+
+            public override void OnQueryEnabled(object sender, CanExecuteRoutedEventArgs e)
+            {
+                e.CanExecute = IsActive && RuntimeServices.Joule.IsJouleBootstrapInfoAvailable
+                    && ((e.OriginalSource as FrameworkElement)?.DataContext as TabModel)?.CurrentCanvasAppType == CanvasAppType.FioriLaunchpad;
+                e.Handled = true;
+            }
+
+            public override void OnExecute(object sender, ExecutedRoutedEventArgs e)
+            {
+                _ = Joule.JouleWindow.OpenOrShowForTab((e.OriginalSource as FrameworkElement)?.DataContext as TabModel);
+                e.Handled = true;
+            }
         }
 
         /// <summary>Closes the tab an element stands for (its DataContext): the tab's canvas is torn down first.</summary>

@@ -103,7 +103,8 @@ namespace dramevel.nw.nwbc.core.implementation.model
         /// <summary>Opens the new tab page of the active connection.</summary>
         public SystemTask NavigateToNewTabPage(LsapiNavMode mode, CanvasWindow window = null)
         {
-            Node node = FederatedRuntime.INSTANCE?.GetNewTabPageNode();
+            // A Fiori connection's new tab page is its launchpad.
+            Node node = FederatedRuntime.INSTANCE?.GetNewFioriPageNode() ?? FederatedRuntime.INSTANCE?.GetNewTabPageNode();
             if (node == null)
             {
                 Log.Warn("No new tab page for the active connection");

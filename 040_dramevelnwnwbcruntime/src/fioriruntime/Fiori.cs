@@ -89,6 +89,12 @@ namespace dramevel.nw.nwbc.fioriruntime.windowexternal
             core.FioriService.INSTANCE.CurrentFlpVersion = new model.runtime.FlpVersion(version);
         }
 
+        /// <summary>The launchpad page reports the URL of its assistant's (Joule's) web client bridge (called by its script).</summary>
+        public void setJouleWebClientBridgeUrl(string url)
+        {
+            core.JouleService.INSTANCE.WebClientBridgeUrl = url;
+        }
+
         /// <summary>The session timeout the launchpad page's script reports.</summary>
         public Task<object> GetSessionTimeOut() => AskPage("getSessionTimeOut");
 

@@ -47,8 +47,8 @@ namespace dramevel.nw.nwbc.nwbcruntime.windowexternal
 namespace dramevel.nw.nwbc.fioriruntime.core
 {
     /// <summary>
-    /// The assistant (Joule) of the launchpad: available once the URL of its web client bridge is known; nothing of
-    /// this version reports it, so the assistant stays unavailable.
+    /// The assistant (Joule) of the launchpad: available once the launchpad page reported the URL of its web client
+    /// bridge (FioriEpcmApi.setJouleWebClientBridgeUrl).
     /// </summary>
     public class JouleService : model.runtime.IJouleService
     {

@@ -29,6 +29,7 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.wpf
             var page = new ContentControl();
             page.Resources.MergedDictionaries.Add(new TabbedBrowsing.Views.DatabaseSupportView());
             page.Resources.MergedDictionaries.Add(new TabbedBrowsing.Views.CanvasPageViews());
+            page.Resources.MergedDictionaries.Add(new TabbedBrowsing.Views.FioriApiTestView());
             _wpfControl = page;
             return _wpfControl;
         }

@@ -27,6 +27,7 @@ using dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels;
 using dramevel.nw.nwbc.core.implementation.Sidepanel;
 using dramevel.nw.nwbc.core.implementation.supportability;
 using dramevel.nw.nwbc.core.implementation.TabbedBrowsing;
+using dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels;
 using dramevel.nw.nwbc.core.implementation.ui.controls.attachedbehaviors;
 using dramevel.nw.nwbc.core.implementation.ui.dialogs;
 using dramevel.nw.nwbc.core.implementation.ui.windows;
@@ -2399,6 +2400,12 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                 NavigationContext ctx = new NavigationContext(node);
                 ctx.NavigationMode = LsapiNavMode.Default;
                 App.Current.NavigationController.Navigate(ctx);
+            }
+            else if (connection != null)
+            {
+                // A launchpad has no API page of its own: the shell's launchpad API test page opens in the WPF canvas.
+                var node = new MutableNode(connection, "API Test Page", null, typeof(FioriApiTestViewModel).FullName, CanvasAppType.WpfCanvasWebdynproLocal);
+                App.Current.NavigationController.Navigate(new NavigationContext(node) { NavigationMode = LsapiNavMode.Default });
             }
         }
 

@@ -103,7 +103,7 @@ namespace dramevel.nw.nwbc.runtime.implementation
 
         Node INodesService.NewTabPageNode => GetNewTabPageNode();
 
-        Node INodesService.NewFioriPageNode => null;
+        Node INodesService.NewFioriPageNode => GetNewFioriPageNode();
 
         Node INodesService.EasyAccessPageNode => null;
 
@@ -143,6 +143,22 @@ namespace dramevel.nw.nwbc.runtime.implementation
 
         public Node GetNewTabPageNode() =>
             _newTabPageNode ?? (_newTabPageNode = new MutableNode(SyntheticRuntime.WEB_CONNECTION, "New Tab", ContentNodeEnum.GetString(ContentNode.NEW_TAB_PAGE), "sapbc://newtab", CanvasAppType.SAP_NWBC_TAB_TYPE_NEWTABPAGE));
+
+        private Node _newFioriPageNode;
+
+        /// <summary>The launchpad of the active Fiori connection (its new tab page); null while no Fiori connection is active.</summary>
+        public Node GetNewFioriPageNode()
+        {
+            if (!(ActivePrimaryConnection is FioriConnection connection))
+            {
+                return null;
+            }
+            if (_newFioriPageNode?.Connection != connection)
+            {
+                _newFioriPageNode = new MutableNode(connection, connection.Name, "FLP:" + connection.Name, connection.Url, CanvasAppType.FioriLaunchpad);
+            }
+            return _newFioriPageNode;
+        }
 
         /// <summary>A node of the navigation content (or a start page) by its id; with <paramref name="deep"/> the whole tree is searched.</summary>
         public Node GetNavigationNode(string nodeId, bool deep)
