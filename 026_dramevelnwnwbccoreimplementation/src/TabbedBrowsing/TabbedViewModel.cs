@@ -55,6 +55,9 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
         /// <summary>The downloads of the window's browsers (its download bar).</summary>
         public ViewModels.DownloadsViewModel Downloads { get; } = new ViewModels.DownloadsViewModel();
 
+        /// <summary>The status bar of the window: what the GUI session of the current tab reports.</summary>
+        public ViewModels.StatusBarViewModel StatusBar { get; } = new ViewModels.StatusBarViewModel();
+
         /// <summary>The find bar of the window (it searches the page of the current tab).</summary>
         public ViewModels.FindViewModel Find { get; }
 
@@ -65,6 +68,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
             _closeTabCommand.Activate();
             _toggleJouleCommand.Activate();
             Find.Activate();
+            StatusBar.Activate();
         }
 
         internal override void DeactivateCommands()
@@ -72,6 +76,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
             _closeTabCommand.Deactivate();
             _toggleJouleCommand.Deactivate();
             Find.Deactivate();
+            StatusBar.DeactivateCommands();
         }
 
         /// <summary>Opens the find bar over the current tab's page with the search options its browser offers.</summary>

@@ -16,6 +16,7 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.sapgui
     {
         public void OnEventRequestEnded(string sessionId, ISapguiEvent msg)
         {
+            (_canvasContainer.ParentWindow as ui.windows.ShellWindow)?.TabbedContainer?.UpdateStatusBar();
             var session = _session as SapguiSession;
             var dataContext = _canvasContainer.SessionInfo?.Session?.DataContextInternal as DataContextInternal;
             var connection = _canvasContainer.SessionInfo?.Session?.Node?.Connection;

@@ -29,6 +29,9 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.sapgui
 
         private string SessionId => _session?.SessionId;
 
+        /// <summary>What the session reports for the status bar (system, client, user, transaction, times).</summary>
+        internal SapGuiStatusBarInfo StatusBarInfo => (_session as SapguiSession)?.StatusBarInfo;
+
         public override object Create()
         {
             _control = new SapguiContainerControl(new System.Drawing.Size(800, 600));
