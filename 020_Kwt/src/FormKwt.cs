@@ -358,7 +358,7 @@ namespace Kwt
 
     private static bool SamePath(string a, string b)
     {
-      return b != null && String.Equals(a, Path.GetFullPath(b), StringComparison.OrdinalIgnoreCase);
+      return !String.IsNullOrEmpty(b) && String.Equals(a, Path.GetFullPath(b), StringComparison.OrdinalIgnoreCase);
     }
 
     #endregion

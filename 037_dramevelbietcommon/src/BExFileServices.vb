@@ -78,7 +78,7 @@ Namespace dramevel.bi.et.common
     ''' <summary>Removes a leading byte order mark.</summary>
     Public Shared Function StripBOM(ByVal iString As String) As String
       If iString IsNot Nothing AndAlso iString.Length > 0 AndAlso iString(0) = ChrW(&HFEFF) Then Return iString.Substring(1)
-      Return iString
+      Return If(iString, "")
     End Function
   End Class
 

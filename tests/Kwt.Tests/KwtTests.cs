@@ -79,6 +79,20 @@ namespace Kwt.Tests
     }
 
     [Fact]
+    public void FormKwt_CloseEventWithoutTitleLeavesOpenJobs()
+    {
+      string src = TestFiles.Write("other-src.html", TestFiles.Page);
+      string dst = TestFiles.Write("other-dst.html", TestFiles.Page);
+      using (var form = new FormKwt())
+      {
+        form.Show();
+        form.OpenJob(src, dst);
+        form.HandleCloseEvent("");
+        Assert.Equal(KwtConst.ICON_OPENED, Field<TreeView>(form, "tree").Nodes[0].ImageKey);
+      }
+    }
+
+    [Fact]
     public void WordAdapter_OpensPairReportsLinksSavesAndCloses()
     {
       string src = TestFiles.Write("src.doc", "see http://example.com/doc");
