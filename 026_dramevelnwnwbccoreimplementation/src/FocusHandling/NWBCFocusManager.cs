@@ -55,9 +55,11 @@ namespace dramevel.nw.nwbc.core.implementation.FocusHandling
             return (int)element.GetValue(NavigationGroupProperty);
         }
 
+        /// <summary>Marks the group and adds it to the F6 ring of its shell window (groups register when loaded).</summary>
         public static void AddNavigationGroup(FrameworkElement group, int groupNumber = (int)ItemsType.Menu)
         {
             group.SetValue(NavigationGroupProperty, groupNumber);
+            (Window.GetWindow(group) as ui.windows.ShellWindow)?.GroupNavigation.AddNavigationGroup(group, groupNumber);
         }
 
         public static void AddNavigationGroup(FrameworkElement group, ItemsType type)

@@ -2299,6 +2299,12 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
 
         private void OnPersonalizeClicked(object sender, RoutedEventArgs e)
         {
+            ShowPersonalizeDialog();
+        }
+
+        /// <summary>The settings dialog with the personalize page (Settings > Personalize, and sapbc://settings in the speed bar).</summary>
+        internal static void ShowPersonalizeDialog()
+        {
             var personalizeOptionsViewModel = new PersonalizePageViewModel { TitleTxtID = NwbcTextID.SH_CONFIG_PERSONALIZE_TAB };
             OptionsDialog sysDialog = new OptionsDialog(personalizeOptionsViewModel, 600, 1000);
             sysDialog.MinHeight = sysDialog.MinWidth = 330;
@@ -2306,6 +2312,15 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
             {
                 sysDialog.Height = 350;
             }
+            sysDialog.ShowDialog();
+        }
+
+        private void OnConnectionsClicked(object sender, RoutedEventArgs e)
+        {
+            var connectionsOptionsViewModel = new SystemConnectionsViewModel { TitleTxtID = NwbcTextID.SH_CONFIG_SYSTEMS_TAB };
+            OptionsDialog sysDialog = new OptionsDialog(connectionsOptionsViewModel, 700, 350);
+            sysDialog.MinHeight = 200;
+            sysDialog.MinWidth = 450;
             sysDialog.ShowDialog();
         }
 

@@ -52,9 +52,13 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
       }
     }
 
+    /// <summary>The window's keyboard navigation groups (menu, speed bar, tabs), which F6 and Shift+F6 move between.</summary>
+    internal readonly FocusHandling.GroupNavigationManager GroupNavigation;
+
     public ShellWindow()
     {
       InitializeComponent();
+      GroupNavigation = new FocusHandling.GroupNavigationManager(this);
 
       _allowsDoubleClickMaximize = true;
       
@@ -121,6 +125,23 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
     {
       App.FederatedRuntime.RuntimeContentChanged += OnRuntimeContentChanged_PopulateUi;
       base.OnSourceInitialized(e);
+    }
+
+    protected override void OnPreviewKeyDown(System.Windows.Input.KeyEventArgs e)
+    {
+      base.OnPreviewKeyDown(e);
+      if (e.Key == System.Windows.Input.Key.F6)
+      {
+        if (System.Windows.Input.Keyboard.Modifiers == System.Windows.Input.ModifierKeys.Shift)
+        {
+          GroupNavigation.FocusPreviousGroup();
+        }
+        else
+        {
+          GroupNavigation.FocusNextGroup();
+        }
+        e.Handled = true;
+      }
     }
 
     protected override void OnStateChanged(EventArgs e)

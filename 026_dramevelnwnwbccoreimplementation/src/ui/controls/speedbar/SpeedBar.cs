@@ -564,7 +564,16 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls.speedbar
 
                 _speedMenuItem.IsSubmenuOpen = false;
 
-                if (tag is NavigationContext)
+                // sapbc://settings names the personalize page: it opens in the settings dialog, as Settings > Personalize does.
+                if (tag is NavigationContext && ((NavigationContext)tag).Node.Url == typeof(SettingsDialog.ViewModels.PersonalizePageViewModel).FullName)
+                {
+                    if (e != null)
+                    {
+                        e.Handled = true;
+                    }
+                    ShellMenu.ShowPersonalizeDialog();
+                }
+                else if (tag is NavigationContext)
                 {
                     if (e != null)
                     {
@@ -601,6 +610,15 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls.speedbar
                         e.Handled = true;
                     }
                     OnSearchItemClicked(searchService, tuple.second);
+                }
+                // A quick URL of a tool page (sapbc://history, edgeextensions, sqliteviewer) holds its command, which opens the page.
+                else if (tag is RoutedNwbcUiCommand)
+                {
+                    if (e != null)
+                    {
+                        e.Handled = true;
+                    }
+                    ((RoutedNwbcUiCommand)tag).Execute(null, this);
                 }
                 else
                 {
