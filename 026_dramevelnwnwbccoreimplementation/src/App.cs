@@ -217,6 +217,8 @@ namespace dramevel.nw.nwbc.core.implementation
                 ScreenManager.ScreenManager.IsActive = NwbcConfig.INSTANCE.GetSinglePropertyValue<bool>(CfgEnums.ENABLE_WINDOW_MANAGER, false);
                 ScreenManager.ScreenManager.IsWindowManagerActive.Value = ScreenManager.ScreenManager.IsActive;
                 ui.theme.ThemeSwitch.RestoreTheme();
+                // The GUI environment is made once, on the UI thread, where GUI sessions and their host controls live.
+                uiutil.api.UI.Thread.Run(new uiutil.api.Task((a, b) => sapgui.SapGuiController.INSTANCE.Initialize()));
                 RuntimeUI.StartRuntimeInBackground();
                 Task.Run(() => processagent.ProcAgentWrapper.Instance.OpenConnection());
             }

@@ -2,11 +2,15 @@
 // and drives it late-bound, as it would drive the real one. It keeps connections and sessions in memory:
 // a connection is opened from a landscape entry's name or from a connection string, a shortcut file opens
 // a connection and a session at once, and each session has a status bar. There is no back-end: a session
-// shows the transaction it was told to start, and leaving a transaction returns to the empty start screen.
+// shows the transaction it was told to start, and leaving a transaction returns to the empty start screen;
+// its window has a title bar and a status bar, found by their ids. The logon pad's entry dialogs accept
+// what they are given: the entry is written into the landscape file named in the call.
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Runtime.InteropServices;
+using System.Xml.Linq;
 
 namespace SapGuiScriptingHost
 {
@@ -64,6 +68,78 @@ namespace SapGuiScriptingHost
             return session;
         }
 
+        /// <summary>Writes a system entry (with its message server) into the landscape file, listed in the folder of that GUID.</summary>
+        public GuiLandscapeEntry CreateConnectionEntry(string landscapeFile, string workspaceNodeUuid, string systemId, string messageServer, string msPort, string sapRouter)
+        {
+            XDocument document = LoadLandscape(landscapeFile);
+            string messageServerId = Guid.NewGuid().ToString();
+            Section(document, "Messageservers").Add(new XElement("Messageserver", new XAttribute("GUID", messageServerId),
+                new XAttribute("Name", systemId ?? ""), new XAttribute("Host", messageServer ?? ""), new XAttribute("Port", msPort ?? "")));
+            var service = new XElement("Service", new XAttribute("type", "SAPGUI"), new XAttribute("Name", systemId ?? ""),
+                new XAttribute("SYSTEM_ID", systemId ?? ""), new XAttribute("MESSAGE_SERVER", messageServerId), new XAttribute("ROUTER", sapRouter ?? ""));
+            return AddEntry(document, landscapeFile, workspaceNodeUuid, service);
+        }
+
+        /// <summary>Writes a shortcut of the session opened last (its system, client, user, language and transaction); null without a session.</summary>
+        public GuiLandscapeEntry CreateShortcutEntry(string landscapeFile, string workspaceNodeUuid)
+        {
+            GuiSession session = Connections.SelectMany(c => c.Sessions).LastOrDefault();
+            if (session == null)
+            {
+                return null;
+            }
+            GuiSessionInfo info = session.Info;
+            var service = new XElement("Service", new XAttribute("type", "SHORTCUT"), new XAttribute("Name", info.SystemName + " " + info.Transaction),
+                new XAttribute("SYSTEM_ID", info.SystemName), new XAttribute("CLIENT", info.Client), new XAttribute("USER", info.User),
+                new XAttribute("LANG", info.Language), new XAttribute("SHORTCUT_COMMAND", info.Transaction));
+            return AddEntry(LoadLandscape(landscapeFile), landscapeFile, workspaceNodeUuid, service);
+        }
+
+        /// <summary>Writes the entry of that GUID back under the given name; null when the file has no such entry.</summary>
+        public GuiLandscapeEntry ModifyEntry(string landscapeFile, string uuid, string name)
+        {
+            XDocument document = LoadLandscape(landscapeFile);
+            XElement service = Section(document, "Services").Elements("Service").FirstOrDefault(e => (string)e.Attribute("GUID") == uuid);
+            if (service == null)
+            {
+                return null;
+            }
+            service.SetAttributeValue("Name", name);
+            document.Save(landscapeFile);
+            return new GuiLandscapeEntry(uuid, null);
+        }
+
+        private static XDocument LoadLandscape(string path) =>
+            File.Exists(path) ? XDocument.Load(path) : new XDocument(new XElement("Landscape"));
+
+        private static XElement Section(XDocument document, string name)
+        {
+            XElement section = document.Root.Element(name);
+            if (section == null)
+            {
+                section = new XElement(name);
+                document.Root.Add(section);
+            }
+            return section;
+        }
+
+        private static GuiLandscapeEntry AddEntry(XDocument document, string path, string workspaceNodeUuid, XElement service)
+        {
+            var entry = new GuiLandscapeEntry(Guid.NewGuid().ToString(), Guid.NewGuid().ToString());
+            service.Add(new XAttribute("GUID", entry.Uuid));
+            Section(document, "Services").Add(service);
+            XElement workspaces = Section(document, "Workspaces");
+            XElement folder = workspaces.Descendants().FirstOrDefault(e => (string)e.Attribute("GUID") == workspaceNodeUuid) ?? workspaces.Element("Workspace");
+            if (folder == null)
+            {
+                folder = new XElement("Workspace", new XAttribute("GUID", Guid.NewGuid().ToString()), new XAttribute("Name", "Local"));
+                workspaces.Add(folder);
+            }
+            folder.Add(new XElement("Item", new XAttribute("GUID", entry.ItemUuid), new XAttribute("ServiceId", entry.Uuid)));
+            document.Save(path);
+            return entry;
+        }
+
         private GuiConnection AddConnection(string description, string connectString)
         {
             var connection = new GuiConnection(this, "con[" + _lastConnection++ + "]", description, connectString);
@@ -90,6 +166,20 @@ namespace SapGuiScriptingHost
             }
             return values;
         }
+    }
+
+    /// <summary>A landscape entry a dialog wrote: its GUID and the GUID of its item in the folder.</summary>
+    public class GuiLandscapeEntry
+    {
+        public GuiLandscapeEntry(string uuid, string itemUuid)
+        {
+            Uuid = uuid;
+            ItemUuid = itemUuid;
+        }
+
+        public string Uuid { get; }
+
+        public string ItemUuid { get; }
     }
 
     public class GuiConnection
@@ -154,8 +244,24 @@ namespace SapGuiScriptingHost
         public int Flushes { get; set; }
     }
 
+    /// <summary>A screen element that shows a text (the window's title bar).</summary>
+    public class GuiTextField
+    {
+        public GuiTextField(string id, string text)
+        {
+            Id = id;
+            Text = text;
+        }
+
+        public string Id { get; }
+
+        public string Text { get; }
+    }
+
     public class GuiStatusbar
     {
+        public string Id => "wnd[0]/sbar";
+
         public string Text { get; internal set; } = "";
 
         /// <summary>"" (none), "S" success, "W" warning, "E" error.</summary>
@@ -182,6 +288,23 @@ namespace SapGuiScriptingHost
         public string Title => Info.Transaction == "S000" ? "Start" : Info.Transaction;
 
         public bool IsClosed { get; private set; }
+
+        /// <summary>The element of that id in the session's window ("wnd[0]/titl", "wnd[0]/sbar"); none is null, or an error when raise is set.</summary>
+        public object FindById(string id, bool raise = true)
+        {
+            switch (id)
+            {
+                case "wnd[0]/titl":
+                    return new GuiTextField(id, Title);
+                case "wnd[0]/sbar":
+                    return Statusbar;
+            }
+            if (raise)
+            {
+                throw new ArgumentException("The control could not be found by id: " + id, nameof(id));
+            }
+            return null;
+        }
 
         public void Logon(string client, string user, string language)
         {

@@ -1,6 +1,10 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Windows.Forms;
+using dramevel.nw.nwbc.config.ServiceLandscape;
+using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.sapgui_com.api;
 using Xunit;
 
@@ -157,6 +161,66 @@ namespace NwbcSapGuiCom.Tests
 
             SapguiSession reused = Open(AbcUrl, user: "");
             Assert.Equal(first.SessionId, reused.SessionId);
+        }
+
+        [Fact]
+        public void TaggedFieldsOfTheShownScreenGetTheirTextsFromTheSession()
+        {
+            SapguiSession session = Open(AbcUrl);
+            SapguiEnvironment.TryToNavigateInNewBackendSession(session.SessionId);
+            SapguiEnvironment.SendOkCode(session.SessionId, "XYZ");
+            var tags = new List<SapGuiTagData>
+            {
+                new SapGuiTagData("SAPLSU01", "1000", "Title", "lid:/wnd[0]/titl", false, SapGuiTagData.LifetimeT.TEMPORARY),
+                new SapGuiTagData("SAPLSU01", "1000", "Message", "lid:wnd[0]/sbar", false, SapGuiTagData.LifetimeT.TEMPORARY),
+                new SapGuiTagData("SAPLSU01", "2000", "Other", "lid:wnd[0]/sbar", false, SapGuiTagData.LifetimeT.TEMPORARY),
+            };
+
+            SapguiEnvironment.INSTANCE.ExtractDynproData(session.SessionId, IntPtr.Zero, tags, out SapguiEnvironment.ExtractedFieldDataList data);
+
+            Assert.Equal(new[] { "Title=SU01", "Message=Function code XYZ is not possible" }, data.Select(d => d.TagId + "=" + d.Value));
+        }
+
+        /// <summary>The logon pad's side: it is told the entries the host's dialogs wrote.</summary>
+        private class LogonPad : ISapGuiLogonDialogListener
+        {
+            public readonly List<ISapguiEvent> Told = new List<ISapguiEvent>();
+
+            public void OnConnectionEntryCreated(ISapguiEvent msg) => Told.Add(msg);
+            public void OnConnectionEntryModified(ISapguiEvent msg) => Told.Add(msg);
+            public void OnShortcutEntryCreated(ISapguiEvent msg) => Told.Add(msg);
+            public void OnShortcutEntryModified(ISapguiEvent msg) => Told.Add(msg);
+        }
+
+        [Fact]
+        public void TheEntryDialogsWriteTheLandscapeFileAndReportTheEntry()
+        {
+            SapguiEnvironment.INSTANCE.DoShutdown("restart with a logon pad");
+            var pad = new LogonPad();
+            SapguiEnvironment.Create(null, SapguiUrl.Theme.Default, 1.0, null, null, pad);
+            string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".xml");
+            File.WriteAllText(path, "<Landscape><Workspaces><Workspace GUID=\"w1\" Name=\"Local\"><Node GUID=\"n1\" Name=\"Dev\"/></Workspace></Workspaces></Landscape>");
+
+            Assert.True(SapguiEnvironment.CreateConnectionEntry(new CreateConnectionEntryParams { LocalLandscapeFile = path, WorkspaceNodeUuid = "n1", SystemId = "ABC", MessageServer = "ms1", MsPort = "3600" }));
+            pad.Told[0].GetValue("uuid", out string uuid);
+            pad.Told[0].GetValue("ItemUuid", out string itemUuid);
+            pad.Told[0].GetValue("ReturnValue", out int result);
+            // As the shell takes the entry over from the file.
+            var landscape = new LandscapeLocal(path);
+            var service = (LandscapeServiceSapGui)landscape.GetNewServiceByIdFromXml(uuid, itemUuid);
+            landscape.UpdateMessageServersByNewlyCreated(service);
+            SapguiEnvironment.ModifyConnectionEntry(IntPtr.Zero, "EN", "ABC Development", uuid, path);
+            string text = File.ReadAllText(path);
+            File.Delete(path);
+
+            Assert.Equal(1, result);
+            Assert.Equal("ABC", service.SystemID);
+            Assert.Equal("ms1", landscape.GetMessageServerByUuid(service.MsgServerID).Host);
+            landscape.GetWorkspaceItemByServiceId(uuid, out WorkspaceNode folder);
+            Assert.Equal("n1", folder.GUID);
+            pad.Told[1].GetValue("uuid", out string modified);
+            Assert.Equal(uuid, modified);
+            Assert.Contains("Name=\"ABC Development\"", text);
         }
     }
 }

@@ -739,14 +739,14 @@ namespace dramevel.nw.nwbc.core.implementation.sapgui
         {
             App.SendMsgSpyComment("SapGuiController.ModifyConnectionEntry(\"" + name + "\")", IntPtr.Zero);
 
-            return SapguiEnvironment.ModifyConnectionEntry(parentWindowHwnd, language, name, uuid);
+            return SapguiEnvironment.ModifyConnectionEntry(parentWindowHwnd, language, name, uuid, LandscapeLocal.Instance.LandscapeFilePath);
         }
 
         public static bool ModifyShortcutEntry(IntPtr parentWindowHwnd, string language, string name, string uuid)
         {
             App.SendMsgSpyComment("SapGuiController.ModifyShorcutEntry(\"" + name + "\")", IntPtr.Zero);
 
-            return SapguiEnvironment.ModifyShortcutEntry(parentWindowHwnd, language, name, uuid);
+            return SapguiEnvironment.ModifyShortcutEntry(parentWindowHwnd, language, name, uuid, LandscapeLocal.Instance.LandscapeFilePath);
         }
 
         public static bool InitPipes()

@@ -592,11 +592,12 @@ namespace dramevel.nw.nwbc.sapgui_com.api
             Log.Verbose("Field extraction for ", sessionId);
         }
 
-        /// <summary>The tagged fields of the session's current screen (program and screen number match).</summary>
+        /// <summary>The tagged fields of the session's current screen (program and screen number match), with their texts.</summary>
         public void ExtractDynproData(string sessionId, IntPtr hWndMainFrame, List<SapGuiTagData> fieldsToExtract, out ExtractedFieldDataList extractedData)
         {
             extractedData = new ExtractedFieldDataList();
-            SapguiSession session = Find(sessionId)?.Session;
+            Entry entry = Find(sessionId);
+            SapguiSession session = entry?.Session;
             if (session == null || fieldsToExtract == null)
             {
                 return;
@@ -604,23 +605,52 @@ namespace dramevel.nw.nwbc.sapgui_com.api
             foreach (SapGuiTagData field in fieldsToExtract.Where(f => f.ProgramName == session.CurrentProgram &&
                 f.ScreenNumber == session.CurrentScreenNo.ToString()))
             {
-                extractedData.Add(new ExtractedFieldData { TagId = field.TagId, ScriptId = field.ScriptId });
+                extractedData.Add(new ExtractedFieldData { TagId = field.TagId, ScriptId = field.ScriptId, Value = FieldText(entry.Host, field.ScriptId) });
             }
         }
 
-        // The landscape entry dialogs belong to the host's logon pad, which the scripting host does not offer.
-        public static bool CreateConnectionEntry(CreateConnectionEntryParams createConnectionEntryParams) => NoDialog("CreateConnectionEntry");
-
-        public static bool CreateShortcutEntry(CreateShortcutEntryParams createShortcutEntryParams) => NoDialog("CreateShortcutEntry");
-
-        public static bool ModifyConnectionEntry(IntPtr parentWindowHwnd, string language, string name, string uuid) => NoDialog("ModifyConnectionEntry");
-
-        public static bool ModifyShortcutEntry(IntPtr parentWindowHwnd, string language, string name, string uuid) => NoDialog("ModifyShortcutEntry");
-
-        private static bool NoDialog(string what)
+        /// <summary>The text of the screen element of that script id ("lid:" prefix and leading '/' dropped); null when the screen has none.</summary>
+        private static string FieldText(dynamic host, string scriptId)
         {
-            Log.Warn(what, ": the GUI host offers no landscape dialogs");
-            return false;
+            string id = scriptId.StartsWith("lid:") ? scriptId.Substring(4) : scriptId;
+            dynamic element = host.FindById(id.TrimStart('/'), false);
+            return element == null ? null : (string)element.Text;
+        }
+
+        // The landscape entry dialogs run in the host: it writes the entry into the landscape file, and the
+        // listener is told the entry (ReturnValue 1 Ok, 0 cancelled, 3 entry not found).
+        public static bool CreateConnectionEntry(CreateConnectionEntryParams p) =>
+            EntryDialog("ConnectionEntryCreated", h => h.CreateConnectionEntry(p.LocalLandscapeFile, p.WorkspaceNodeUuid, p.SystemId, p.MessageServer, p.MsPort, p.SapRouter),
+                (l, e) => l.OnConnectionEntryCreated(e), 0);
+
+        public static bool CreateShortcutEntry(CreateShortcutEntryParams p) =>
+            EntryDialog("ShortcutEntryCreated", h => h.CreateShortcutEntry(p.LocalLandscapeFile, p.WorkspaceNodeUuid), (l, e) => l.OnShortcutEntryCreated(e), 0);
+
+        public static bool ModifyConnectionEntry(IntPtr parentWindowHwnd, string language, string name, string uuid, string landscapeFile) =>
+            EntryDialog("ConnectionEntryModified", h => h.ModifyEntry(landscapeFile, uuid, name), (l, e) => l.OnConnectionEntryModified(e.Set("uuid", uuid)), 3);
+
+        public static bool ModifyShortcutEntry(IntPtr parentWindowHwnd, string language, string name, string uuid, string landscapeFile) =>
+            EntryDialog("ShortcutEntryModified", h => h.ModifyEntry(landscapeFile, uuid, name), (l, e) => l.OnShortcutEntryModified(e.Set("uuid", uuid)), 3);
+
+        private static bool EntryDialog(string what, Func<dynamic, object> dialog, Action<ISapGuiLogonDialogListener, SapguiEvent> report, int noEntryResult)
+        {
+            SapguiEnvironment env = INSTANCE;
+            if (env?._host == null)
+            {
+                Log.Warn(what, ": the GUI is not installed");
+                return false;
+            }
+            dynamic entry = dialog(env._host);
+            var msg = new SapguiEvent(what).Set("ReturnValue", entry == null ? noEntryResult : 1).Set("LandscapeModified", entry != null);
+            if (entry != null)
+            {
+                msg.Set("uuid", (string)entry.Uuid).Set("ItemUuid", (string)entry.ItemUuid);
+            }
+            if (env._logonDialogListener != null)
+            {
+                report(env._logonDialogListener, msg);
+            }
+            return entry != null;
         }
 
         /// <summary>The shell shuts down: every session is closed and told, and the environment is gone.</summary>

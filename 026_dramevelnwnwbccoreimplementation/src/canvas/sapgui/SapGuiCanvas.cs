@@ -56,8 +56,21 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.sapgui
                     return;
                 }
 
-                _session = SapGuiController.INSTANCE.CreateSession(guiUrl, _canvasContainer.SessionInfo, _canvasContainer.ParentWindow,
-                    _control, this, context, null);
+                // A shortcut session (from the command line, the agent or the URL handler) starts its shortcut file; a waiting
+                // session takes the session the GUI opened itself.
+                if (context?.Tag is SapGuiShortcutSession shortcutSession)
+                {
+                    _session = SapGuiController.StartSapShortcut(shortcutSession, _canvasContainer.SessionInfo, _canvasContainer.ParentWindow, _control, this);
+                }
+                else if (context?.Tag is SapGuiWaitingSession waitingSession)
+                {
+                    _session = SapGuiController.INSTANCE.SetParentForBackendSession(waitingSession, _canvasContainer.SessionInfo, _canvasContainer.ParentWindow, _control, this);
+                }
+                else
+                {
+                    _session = SapGuiController.INSTANCE.CreateSession(guiUrl, _canvasContainer.SessionInfo, _canvasContainer.ParentWindow,
+                        _control, this, context, null);
+                }
                 OnScreenComplete();
                 ScreenComplete?.Invoke(this, EventArgs.Empty);
             }
