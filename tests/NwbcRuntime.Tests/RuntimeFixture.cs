@@ -54,6 +54,12 @@ namespace NwbcRuntime.Tests
 
         public int Requests;
 
+        /// <summary>The navigation content the system sends; null: an empty answer.</summary>
+        public string Navigation;
+
+        /// <summary>The Cookie header of the last request to each path.</summary>
+        public readonly System.Collections.Concurrent.ConcurrentDictionary<string, string> Cookies = new System.Collections.Concurrent.ConcurrentDictionary<string, string>();
+
         private static int FreePort()
         {
             var listener = new TcpListener(IPAddress.Loopback, 0);
@@ -79,8 +85,14 @@ namespace NwbcRuntime.Tests
 
                 Interlocked.Increment(ref Requests);
                 string path = context.Request.Url.AbsolutePath;
+                Cookies[path] = context.Request.Headers["Cookie"];
                 context.Response.StatusCode = path.StartsWith("/broken") ? 500 : path.StartsWith("/proxy") ? 407 : 200;
-                if (path == "/opensearch.xml")
+                if (path.EndsWith("/sapnavigation") && Navigation != null)
+                {
+                    byte[] body = System.Text.Encoding.UTF8.GetBytes(Navigation);
+                    context.Response.OutputStream.Write(body, 0, body.Length);
+                }
+                else if (path == "/opensearch.xml")
                 {
                     byte[] body = System.Text.Encoding.UTF8.GetBytes(
                         "<OpenSearchDescription xmlns=\"http://a9.com/-/spec/opensearch/1.1/\"><ShortName>Orders</ShortName>" +
@@ -102,6 +114,8 @@ namespace NwbcRuntime.Tests
     {
         public bool UserLogsOn = true;
         public string StartupFinishedFor;
+        public bool LogonOnUiThread;
+        public string SessionCookie;
         public object LoginDataSent;
 
         public void SetRuntime(FederatedRuntime federatedRuntime)
@@ -191,7 +205,11 @@ namespace NwbcRuntime.Tests
             {
             }
 
-            public void Logon(ILoginData loginData) => LoginData = loginData;
+            public void Logon(ILoginData loginData)
+            {
+                _shell.LogonOnUiThread = dramevel.nw.nwbc.uiutil.api.UI.Thread.IsSameThread();
+                LoginData = loginData;
+            }
 
             public void Show()
             {
@@ -199,6 +217,13 @@ namespace NwbcRuntime.Tests
                 {
                     LoginData.LoginUser = "TESTER";
                     LoginData.Client = "100";
+                    if (_shell.SessionCookie != null)
+                    {
+                        // The logon page's answer sets the session cookie, which the browser hands to the program's store.
+                        dramevel.nw.nwbc.util.cookiestore.CookieHandler.Instance.OnExternalResponse(
+                            dramevel.nw.nwbc.util.cookiestore.CookieHandler.Instance.GetInternalCookieStore().ID, LoginData.ConnectionUrl, _shell.SessionCookie);
+                    }
+
                     IsLoggedIn = true;
                     OnLoggedIn?.Invoke(this, EventArgs.Empty);
                 }

@@ -153,6 +153,81 @@ namespace NwbcRuntime.Tests
         }
 
         [Fact]
+        public void TheLogonScreenIsDrivenOnTheUiThread()
+        {
+            var shell = new TestShell();
+            var runtime = new FederatedRuntime(shell);
+            runtime.FindConnectionById("g-dev").SetStatus(ConnectionState.DISCONNECTED);
+
+            runtime.ActivateConnection("g-dev", null);
+
+            Assert.True(shell.LogonOnUiThread);
+        }
+
+        [Fact]
+        public void AfterALogonAndOnReloadTheConnectionsNavigationContentIsLoaded()
+        {
+            var runtime = new FederatedRuntime(new TestShell());
+            var connection = (NwbcConnection)runtime.FindConnectionById("g-dev");
+            connection.SetStatus(ConnectionState.DISCONNECTED);
+            _fixture.Navigation = "<Navigation><Root><Node id=\"WC\" title=\"Sales\" flags=\"ShowWorkcenters\">" +
+                "<Node id=\"VA01\" title=\"Create order\" url=\"va01\" type=\"Web\"/></Node></Root>" +
+                "<Menu><Node id=\"M1\" title=\"Reports\" flags=\"OnlyInvisibleServerNodes\"/></Menu></Navigation>";
+            try
+            {
+                runtime.ActivateConnection("g-dev", null);
+
+                Assert.Contains(connection.Root, FederatedRuntime.VIRTUAL_ROOT.Children);
+                Assert.Equal(("Create order", CanvasAppType.Web), (connection.FindNode("VA01").DisplayName, connection.FindNode("VA01").CanvAppType));
+                Assert.Equal(new[] { "Reports" }, runtime.MenuTree.FilterChildren(FilterFlags.OnlyInvisibleServerNodes).Select(n => n.DisplayName));
+                Assert.False(runtime.HasEmptyContent());
+
+                _fixture.Navigation = "<Navigation><Menu><Node id=\"M2\" title=\"Lists\"/></Menu></Navigation>";
+                var changed = new System.Threading.ManualResetEventSlim();
+                runtime.RuntimeContentChanged += (sender, e) => changed.Set();
+                connection.ReloadNavigationTree();
+
+                Assert.True(changed.Wait(10000));
+                Assert.Equal(new[] { "Lists" }, runtime.MenuTree.Children.Select(n => n.DisplayName));
+            }
+            finally
+            {
+                _fixture.Navigation = null;
+            }
+        }
+
+        [Fact]
+        public void AServiceAddedToTheLandscapeAfterStartIsActivated()
+        {
+            var runtime = new FederatedRuntime(new TestShell());
+            Assert.NotEmpty(runtime.Connections);
+            var service = new dramevel.nw.nwbc.config.ServiceLandscape.LandscapeServiceNwbc { Name = "ADDED", Url = _fixture.ServerUrl };
+            dramevel.nw.nwbc.config.ServiceLandscape.Landscape.Instance.AddService(service);
+            try
+            {
+                Assert.Equal(ConnectionState.Online, runtime.ActivateConnection(service.GUID, null).Status.State);
+            }
+            finally
+            {
+                runtime.FindConnectionById(service.GUID)?.SetStatus(ConnectionState.DISCONNECTED);
+                dramevel.nw.nwbc.config.ServiceLandscape.Landscape.Instance.DeleteService(service);
+            }
+        }
+
+        [Fact]
+        public void TheRuntimesRequestsAfterALogonCarryItsSessionCookie()
+        {
+            var runtime = new FederatedRuntime(new TestShell { SessionCookie = "SAP_SESSIONID_DEV=S1; path=/" });
+            var connection = (NwbcConnection)runtime.FindConnectionById("g-dev");
+            connection.SetStatus(ConnectionState.DISCONNECTED);
+            runtime.ActivateConnection("g-dev", null);
+
+            connection.RequestExtIntConversion("mode=1", "<fields/>");
+
+            Assert.Equal("SAP_SESSIONID_DEV=S1", _fixture.Cookies[new Uri(_fixture.ServerUrl).AbsolutePath + "sapguiconversion"]);
+        }
+
+        [Fact]
         public void FindsConnectionsByNameIdAndServer()
         {
             var runtime = new FederatedRuntime(new TestShell());

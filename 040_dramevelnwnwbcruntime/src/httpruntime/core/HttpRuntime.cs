@@ -18,6 +18,31 @@ namespace dramevel.nw.nwbc.httpruntime.core
 
         private List<Connection> _connections;
 
+        private HttpRuntime()
+        {
+            // Follows the services the user adds to and deletes from the landscape (the logon pad), as the GUI runtime does.
+            NwbcConfiguration.Instance.ServiceAdded += EvServiceAdded;
+            NwbcConfiguration.Instance.ServiceDeleted += EvServiceDeleted;
+        }
+
+        /// <summary>An added HTTP or Fiori service gets its connection (once).</summary>
+        private void EvServiceAdded(LandscapeService service)
+        {
+            if (IsHttpService(service) && Connections.All(c => c.LandscapeService?.GUID != service.GUID))
+            {
+                _connections.Add(NwbcConnection.Create(this, service));
+            }
+        }
+
+        /// <summary>The connection of a deleted service goes, unless it is logged on.</summary>
+        private void EvServiceDeleted(ConfigurationObject configurationObject)
+        {
+            _connections?.RemoveAll(c => c.LandscapeService == configurationObject && c.Status.State != ConnectionState.Online);
+        }
+
+        private static bool IsHttpService(LandscapeService service) =>
+            service is LandscapeServiceFiori || (service is LandscapeServiceNwbc && service.ServiceType == LandscapeServiceType.NWBC);
+
         /// <summary>Whether menus show the technical names of their entries next to the texts.</summary>
         public static bool ShowTechnicalNames { get; set; }
 
@@ -38,7 +63,7 @@ namespace dramevel.nw.nwbc.httpruntime.core
                 var connections = new List<Connection>();
                 foreach (LandscapeService service in Landscape.Instance.Services)
                 {
-                    if (service is LandscapeServiceFiori || (service is LandscapeServiceNwbc && service.ServiceType == LandscapeServiceType.NWBC))
+                    if (IsHttpService(service))
                     {
                         connections.Add(NwbcConnection.Create(this, service));
                     }

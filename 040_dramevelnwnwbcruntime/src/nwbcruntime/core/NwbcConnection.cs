@@ -1,16 +1,21 @@
 using System;
+using System.Linq;
 using System.Net;
 using System.Security;
 using System.Threading.Tasks;
+using System.Xml;
+using System.Xml.Linq;
 using dramevel.nw.nwbc.config.ServiceLandscape;
 using dramevel.nw.nwbc.httpruntime.core;
 using dramevel.nw.nwbc.httpruntime.login.api;
 using dramevel.nw.nwbc.httpruntime.login.data;
+using dramevel.nw.nwbc.httpruntime.navigation.core;
 using dramevel.nw.nwbc.model.api;
 using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.runtime.implementation;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
+using UI = dramevel.nw.nwbc.uiutil.api.UI;
 
 namespace dramevel.nw.nwbc.nwbcruntime.core
 {
@@ -49,7 +54,7 @@ namespace dramevel.nw.nwbc.nwbcruntime.core
                 SetStatus(ConnectionState.Logon);
                 try
                 {
-                    // Checked on the calling thread, so the logon screen below is made on it too (the host's UI thread).
+                    // Checked on the calling thread; the logon screen below is made on the UI thread.
                     HttpStatusCode status = CheckServer();
                     if (status == HttpStatusCode.ProxyAuthenticationRequired && AskForProxyCredentials())
                     {
@@ -75,6 +80,7 @@ namespace dramevel.nw.nwbc.nwbcruntime.core
                 if (TakeLogonOfOtherShell())
                 {
                     FireUICallBackLogonFinished(windowId, Task.FromResult(true));
+                    await LoadNavigationTree().ConfigureAwait(false);
                     return;
                 }
 
@@ -86,11 +92,26 @@ namespace dramevel.nw.nwbc.nwbcruntime.core
                 {
                     throw new LogonUnsuccessfulException(this, LogonState.Cancelled, "Logon to " + Name + " was cancelled.");
                 }
+
+                await LoadNavigationTree().ConfigureAwait(false);
             }
         }
 
-        /// <summary>Runs the logon in the host's logon screen; true when the user got logged on.</summary>
+        /// <summary>
+        /// The navigation content after a logon, loaded off the calling thread (the shell's download window needs the
+        /// UI thread); a launchpad brings its own content.
+        /// </summary>
+        private Task LoadNavigationTree() => IsFiori ? Task.CompletedTask : Task.Run(LoadNavigationContent);
+
+        /// <summary>Runs the logon in the host's logon screen, made and driven on the UI thread; true when the user got logged on.</summary>
         private Task<bool> Logon()
+        {
+            var result = new TaskCompletionSource<bool>();
+            UI.Thread.Run((state, args) => ShowLogon(result));
+            return result.Task;
+        }
+
+        private void ShowLogon(TaskCompletionSource<bool> result)
         {
             ILoginUi loginUi = (Runtime as HttpRuntime)?.UiCallback?.GetLoginUi(this);
             if (loginUi == null)
@@ -99,7 +120,6 @@ namespace dramevel.nw.nwbc.nwbcruntime.core
                 throw new LogonUnsuccessfulException(this, LogonState.Failed, "The program has no logon screen for " + Name);
             }
 
-            var result = new TaskCompletionSource<bool>();
             loginUi.CreateBrowser();
             ILoginControl control = loginUi.GetLoginControl();
             control.OnLoggedIn += (sender, e) =>
@@ -126,7 +146,6 @@ namespace dramevel.nw.nwbc.nwbcruntime.core
                 LoginUser = CurrentUser,
             });
             loginUi.Show();
-            return result.Task;
         }
 
         private HttpStatusCode CheckServer()
@@ -203,8 +222,67 @@ namespace dramevel.nw.nwbc.nwbcruntime.core
             return true;
         }
 
+        /// <summary>Loads the navigation content again, in the background (the shell calls it on its UI thread).</summary>
         public override void ReloadNavigationTree()
         {
+            Task.Run(LoadNavigationContent);
+        }
+
+        /// <summary>
+        /// Reads the navigation content from the system's navigation service (beside the connection's URL):
+        /// <c>&lt;Navigation&gt;</c> with <c>&lt;Root&gt;</c>, <c>&lt;Menu&gt;</c>, <c>&lt;Help&gt;</c> and
+        /// <c>&lt;Personalization&gt;</c>, each holding <c>&lt;Node id title url type flags&gt;</c> elements (type: a
+        /// <see cref="CanvasAppType"/>, flags: <see cref="FilterFlags"/> names) with their child nodes. The connection's
+        /// root goes under the runtime's virtual root, the others fill its menu trees; then the runtime's content changed.
+        /// </summary>
+        private void LoadNavigationContent()
+        {
+            string xml = DownloadXml(ServiceUrl(NavigationService, null));
+            XElement navigation;
+            try
+            {
+                navigation = XDocument.Parse(xml ?? "").Root;
+            }
+            catch (XmlException e)
+            {
+                Log.LogException(e, "No navigation content from " + Url);
+                return;
+            }
+
+            var root = new RootNode(this) { Flags = FlagsOf(navigation.Element("Root")) };
+            AddNodes(root, navigation.Element("Root"));
+            FederatedRuntime runtime = FederatedRuntime.INSTANCE;
+            FederatedRuntime.VIRTUAL_ROOT.Children.Remove(Root);
+            Root = root;
+            FederatedRuntime.VIRTUAL_ROOT.AddChild(root);
+            AddNodes(runtime.MenuTree, navigation.Element("Menu"));
+            AddNodes(runtime.HelpTree, navigation.Element("Help"));
+            AddNodes(runtime.PersonalizationTree, navigation.Element("Personalization"));
+            runtime.EvContentChanged();
+        }
+
+        /// <summary>The parent's children become the nodes of the element, with theirs.</summary>
+        private void AddNodes(Node parent, XElement element)
+        {
+            parent.Children.Clear();
+            foreach (XElement child in element?.Elements("Node") ?? Enumerable.Empty<XElement>())
+            {
+                Enum.TryParse((string)child.Attribute("type"), true, out CanvasAppType type);
+                var node = new NavigationNode(this, (string)child.Attribute("title"), (string)child.Attribute("id"), (string)child.Attribute("url"), type)
+                {
+                    Flags = FlagsOf(child),
+                };
+                parent.AddChild(node);
+                AddNodes(node, child);
+            }
+
+            parent.ChildrenLoaded = true;
+        }
+
+        private static FilterFlags FlagsOf(XElement element)
+        {
+            Enum.TryParse((string)element?.Attribute("flags"), true, out FilterFlags flags);
+            return flags;
         }
 
         /// <summary>
@@ -213,7 +291,11 @@ namespace dramevel.nw.nwbc.nwbcruntime.core
         /// </summary>
         public override string RequestTagInfo(string programName, string screenNumber)
         {
-            string url = ServiceUrl(TagService, "program=" + Uri.EscapeDataString(programName) + "&screen=" + Uri.EscapeDataString(screenNumber));
+            return DownloadXml(ServiceUrl(TagService, "program=" + Uri.EscapeDataString(programName) + "&screen=" + Uri.EscapeDataString(screenNumber)));
+        }
+
+        private string DownloadXml(string url)
+        {
             WebUtil.IXmlDownloader downloader = (Runtime as HttpRuntime)?.XmlDownloader;
             if (downloader != null)
             {
@@ -249,6 +331,8 @@ namespace dramevel.nw.nwbc.nwbcruntime.core
         public const string TagService = "sapguitags";
 
         public const string ConversionService = "sapguiconversion";
+
+        public const string NavigationService = "sapnavigation";
 
         private string ServiceUrl(string service, string query) =>
             new Uri(new Uri(Url.TrimEnd('/') + "/"), service) + (query.IsSet() ? "?" + query : "");
