@@ -224,6 +224,7 @@ namespace dramevel.nw.nwbc.core.implementation
 
         protected override void OnExit(ExitEventArgs e)
         {
+            desktopagent.NdaHandler.Instance.SendProcessDestroyed();
             SETTINGS.Persist();
             base.OnExit(e);
         }

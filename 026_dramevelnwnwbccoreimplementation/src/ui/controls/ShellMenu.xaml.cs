@@ -1743,13 +1743,11 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
             SidePanelViewModel panels = sidepanelWindow.GetSidePanelViewModel();
             if (panels == null) { return; }
 
-            // Searches for "node#" plus the id, while AddTemporarySidepanel sets the panel Id to
-            // the bare id. Only the first match is removed.
-            string panelIndentifier = "node#" + panelId;
+            // AddTemporarySidepanel sets the panel Id to the bare id. Only the first match is removed.
             foreach (var item in panels.SidepanelsView.View)
             {
                 var panel = item as SidePanelModel;
-                if (panel != null && panel.Id == panelIndentifier)
+                if (panel != null && panel.Id == panelId)
                 {
                     panels.RemovePanel(panel);
                     break;

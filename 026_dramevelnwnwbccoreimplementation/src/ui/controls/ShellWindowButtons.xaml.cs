@@ -61,6 +61,12 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls {
     public ShellWindowButtons() {
       InitializeComponent();
 
+      // Restore toggles like maximize does.
+      _imMin.Click += OnMinimizeClicked;
+      _imMax.Click += OnMaximizeClicked;
+      _imRestore.Click += OnMaximizeClicked;
+      _imClose.Click += OnCloseClicked;
+
       // Fills the texts once now; the Refilled subscription below refreshes them after
       // translations are reloaded.
       TranslateTexts();

@@ -639,8 +639,8 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
         #endregion Drop Shadow Support
 
         /// <summary>
-        /// Reacts to a few messages for focus tracking and size/move state, then always passes the
-        /// message on to the base hook.
+        /// Reacts to a few messages for focus tracking, size/move state and the taskbar jump list's
+        /// commands, then always passes the message on to the base hook.
         /// </summary>
         protected override IntPtr HwndSourceHook(IntPtr hwnd, int msg, IntPtr wParam, IntPtr lParam, ref bool handled)
         {
@@ -750,6 +750,15 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
                         }
                     }
                     break;
+                case (Native.WM)Native.WM_COPYDATA:
+                {
+                    // A jump list link run by NwbcTaskbarHandler: wParam is the command (50100 or 50101),
+                    // the data its argument (a recent's node id, "newwindow" or "newtab").
+                    var data = (Native.COPYDATASTRUCT)Marshal.PtrToStructure(lParam, typeof(Native.COPYDATASTRUCT));
+                    Taskbar.NwbcJumplist.ExecuteJumpListCommand((Taskbar.NwbcJumplist.JumplistCommand)wParam.ToInt32(), data.lpData);
+                    handled = true;
+                    break;
+                }
             }
             return base.HwndSourceHook(hwnd, msg, wParam, lParam, ref handled);
         }
