@@ -1,8 +1,11 @@
+using System;
 using System.Collections.Generic;
 using System.Text;
 using System.Threading;
 using dramevel.nw.nwbc.browser;
 using dramevel.nw.nwbc.browser.ie.controls;
+using dramevel.nw.nwbc.browser_com.implementation.cookies;
+using dramevel.nw.nwbc.util.trace;
 using Xunit;
 
 namespace NwbcBrowserIE.Tests
@@ -73,6 +76,28 @@ namespace NwbcBrowserIE.Tests
                 Assert.True(method.Success);
                 Assert.Equal("ab", method.Result);
             }
+        }
+
+        [Fact]
+        public void NewControl_StartsTheNativeHttpInterceptor()
+        {
+            // The native interceptor (BrowserUtil over COM) is not to be had here: its start is tried and fails.
+            var failed = new List<string>();
+            Action<DateTime, string, Exception> logged = (time, text, ex) => { lock (failed) failed.Add(text); };
+            LogInfrastructure.LoggedException += logged;
+            try
+            {
+                using (new IeBrowserCtrl())
+                {
+                }
+            }
+            finally
+            {
+                LogInfrastructure.LoggedException -= logged;
+            }
+
+            Assert.Contains("Failed to start the HttpInterceptor", failed);
+            Assert.False(HttpInterceptor.Instance.IsStarted);
         }
 
         [Fact]

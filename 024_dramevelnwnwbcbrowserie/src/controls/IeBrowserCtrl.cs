@@ -123,6 +123,20 @@ namespace dramevel.nw.nwbc.browser.ie.controls
                 HttpInterceptor.Instance.HttpInterceptorEmulationModeMissing += HttpInterceptorEmulationModeMissing;
                 HttpInterceptor.Instance.HttpInterceptorSecurityIssue += HttpInterceptorSecurityIssue;
             }
+
+            // The native interceptor is started once; a start that failed (native library missing) is tried again with
+            // the next control.
+            try
+            {
+                if (!HttpInterceptor.Instance.IsStarted)
+                {
+                    HttpInterceptor.Instance.Start();
+                }
+            }
+            catch (Exception e)
+            {
+                Log.LogException(e, "Failed to start the HttpInterceptor");
+            }
         }
 
         /// <summary>
