@@ -71,11 +71,11 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
             Type typeToCreate = null;
             try
             {
-                // External variants are recognised by the enum name suffix and all use the
+                // External variants are recognised by the enum name prefix (EXTERNAL_IE_BROWSER) and all use the
                 // ExternalWebBrowserCtrl type. The executable passed to its constructor is the
                 // BrowserPlugins setting keyed by the lowercased description, or the description
                 // itself when that setting is absent.
-                if (type.ToString().EndsWith("External", StringComparison.InvariantCultureIgnoreCase))
+                if (type.ToString().StartsWith("External", StringComparison.InvariantCultureIgnoreCase))
                 {
                     typeToCreate = GetTypeToCreate("ExternalWebBrowserCtrl".ToLowerInvariant());
 
