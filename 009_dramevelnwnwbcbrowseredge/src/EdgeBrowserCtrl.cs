@@ -822,7 +822,7 @@ try{
                     {
                         LocationUrl = actualUrl;
                         NavigationCompleted?.Invoke(this, new WebResourceEventArgs(actualUrl, true));
-                        DomContentLoaded.Invoke(this, new DomContentLoadedEventArgs(actualUrl, true, 0, 0, null));
+                        DomContentLoaded?.Invoke(this, new DomContentLoadedEventArgs(actualUrl, true, 0, 0, null));
                         if (actualUrl.StartsWith("http", StringComparison.InvariantCultureIgnoreCase) && FaviconUrlChanged != null)
                         {
                             EdgeCookieProvider.Instance.OnNavigated();
@@ -1425,6 +1425,7 @@ try{
                 __dispatcher = Dispatcher.FromThread(Thread.CurrentThread);
             }
             _edgeControl.IsStatusBarEnabled = false;
+            _edgeControl.OpticalZoom = OpticalZoom;
             OpenEdgeInstances.Add(this);
             WebViewCreated?.Invoke(this, e);
             }
@@ -1730,6 +1731,17 @@ try{
                 _closingByScript = true;
                 Closing?.Invoke(this, new CancellableEventArgs());
             }
+        }
+
+        /// <summary>A zoom set on the control goes to the web view once it exists (the web view reports its own changes back).</summary>
+        protected override void OnPropertyChanged(object sender, PropertyChangedEventArgs args)
+        {
+            if (args.PropertyName == nameof(OpticalZoom) && OpenEdgeInstances.Contains(this) && _edgeControl.OpticalZoom != OpticalZoom)
+            {
+                _edgeControl.OpticalZoom = OpticalZoom;
+            }
+
+            base.OnPropertyChanged(sender, args);
         }
 
         private void OnZoomFactorChanged(object sender, AxEdgeAxControl.IEdgeControlEvents_OnZoomFactorChangedEvent e)
