@@ -6,9 +6,15 @@ using dramevel.nw.nwbc.browser.search;
 using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.httpruntime.windowexternal.implementation;
 using dramevel.nw.nwbc.model.api.runtime;
+using dramevel.nw.nwbc.runtime.implementation;
+using dramevel.nw.nwbc.translation.api;
 using dramevel.nw.nwbc.uiutil.api;
+using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
+using dramevel.nw.nwbc.core.implementation.ui.controls;
+using dramevel.nw.nwbc.core.implementation.ui.dialogs;
 using dramevel.nw.nwbc.core.implementation.ui.windows;
+using dramevel.nw.nwbc.core.implementation.TabbedBrowsing;
 using dramevel.nw.nwbc.core.implementation.util;
 
 namespace dramevel.nw.nwbc.core.implementation.canvas.browser
@@ -25,6 +31,7 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
 
         private IWebBrowserCtrl _browser;
         private bool _zoomChangedByMouseWheel;
+        private string _favIconUrl;
         internal WindowExternal _lastSetWindowExternal;
 
         public SapBrowserCanvas2(ICanvasContainer canvasContainer, ICanvasCallback canvasCallback) : base(canvasContainer, canvasCallback)
@@ -114,7 +121,15 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
                 }
 
                 _browser.OpticalZoom = DefaultZoom;
-                _browser.NavigationCompleted += OnNavigationCompleted;
+                _browser.DomContentLoaded += OnDomContentLoaded;
+                _browser.FaviconUrlChanged += OnFaviconUrlChanged;
+                _browser.NewWindowRequested += OnNewWindowRequested;
+                _browser.OpenUrlWithTargetDisposition += OnOpenUrlWithTargetDisposition;
+                _browser.NavigationStarting += OnNavigationStarting;
+                _browser.Closing += (sender, e) => CloseTabOrWindow();
+                _browser.InstanceCrashed += OnInstanceCrashed;
+                _browser.BasicAuthenticationRequested += LoginControl.OnBasicAuthenticationRequested;
+                _browser.CertificateIssue += OnCertificateIssue;
                 if (_browser is ISearchUiHandler search)
                 {
                     // The find bar shows the number of matches and the one selected.
@@ -127,10 +142,145 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
             }
         }
 
-        private void OnNavigationCompleted(object sender, IWebResourceEventArgs e)
+        /// <summary>The page is loaded: the container takes its title, address and icon.</summary>
+        private void OnDomContentLoaded(object sender, IDomContentLoadedEventArgs e)
         {
             OnScreenComplete();
             ScreenComplete?.Invoke(this, EventArgs.Empty);
+        }
+
+        /// <summary>The control reports the page's icon (after the page loaded): it is kept, and the tab shows it.</summary>
+        private void OnFaviconUrlChanged(object sender, IWebResourceEventArgs e)
+        {
+            _favIconUrl = e.Url;
+            UI.Thread.RunOrBeginRun(delegate (TaskState a, object[] b)
+            {
+                TabModel tab = (_canvasContainer as MainCanvasContainer)?.FetchTab();
+                if (tab != null)
+                {
+                    tab.IconPath = _favIconUrl;
+                }
+            });
+        }
+
+        /// <summary>
+        /// The connection of the canvas's session (the active connection without one).
+        /// </summary>
+        private Connection Connection => _canvasContainer.SessionInfo?.Session?.Connection ?? FederatedRuntime.INSTANCE.ActiveConnection;
+
+        /// <summary>
+        /// A page opens a window (target or window.open): a new tab behind this one in its shell window, or a popup window
+        /// where the page asks for a window or the canvas has no shell window. The new canvas is not navigated: its
+        /// control goes back to the engine, which loads the page into it.
+        /// </summary>
+        private void OnNewWindowRequested(object sender, INewWindowRequestedEventArgs e)
+        {
+            using (new Footprint(null, "url=", e.Url))
+            {
+                try
+                {
+                    var node = new MutableNode(Connection, null, null, e.Url, CanvasAppType.CanvasBrowserInterceptorApplication);
+                    ShellWindow shellWindow = (_canvasContainer as MainCanvasContainer)?.FetchShellWindow();
+                    ICanvasContainer container;
+                    if (!e.EnforceWindow && shellWindow?._tabbedContainer != null)
+                    {
+                        var tabModel = new TabModel { TabType = TabType.NORMAL, TabState = TabState.NavigationTriggered, NavigationContext = new NavigationContext(node) };
+                        shellWindow._tabbedContainer.ViewModel.AddTab(tabModel, shellWindow._tabbedContainer.ViewModel.CurrentTab);
+                        container = shellWindow._tabbedContainer.GetCanvasContainer();
+                    }
+                    else
+                    {
+                        var popupWindow = new PopupWindow
+                        {
+                            SizeToContent = System.Windows.SizeToContent.Manual,
+                            Width = e.Width > 0 ? e.Width : 800,
+                            Height = e.Height > 0 ? e.Height : 600
+                        };
+                        popupWindow.SetTitle(e.Url);
+                        popupWindow.Show();
+                        popupWindow.RegisterAsOpenWindow();
+                        container = popupWindow.CanvasContainer;
+                    }
+
+                    container.EnsureTypeAndReturnCanvasControl(CanvasAppType.CanvasBrowserInterceptorApplication);
+                    e.NewWebBrowserCtrl = (container.Canvas as SapBrowserCanvas2)?.SapBrowserControl as IControlWrapper;
+                }
+                catch (Exception exc)
+                {
+                    Log.LogException(exc, "Failed in processing NewWindowRequested call.");
+                }
+            }
+        }
+
+        /// <summary>A link the user opens in a new tab or window: the shell navigates there.</summary>
+        private void OnOpenUrlWithTargetDisposition(object sender, IOpenUrlWithTargetDispositionEventArgs e)
+        {
+            var node = new MutableNode(Connection, null, null, e.Url, CanvasAppType.Web);
+            App.Current.NavigationController.Navigate(new NavigationContext(node)
+            {
+                NavigationMode = e.NavigationMode == BrowserNavigationMode.Window ? LsapiNavMode.NewWindow : LsapiNavMode.TabInsert
+            });
+        }
+
+        /// <summary>
+        /// Navigations to URLs outside the connection's whitelist are stopped with a warning (javascript:, about: and res:
+        /// pass).
+        /// </summary>
+        private void OnNavigationStarting(object sender, INavigationStartingEventArgs e)
+        {
+            string url = e.NavigationData.Url;
+            if (!url.StartsWith("javascript:") && !url.StartsWith("res:")
+                && !CanvasContainerBase.IsSecurityCheckPassed(Connection, url, CanvasAppType.CanvasBrowserInterceptorApplication))
+            {
+                e.Cancel = true;
+            }
+        }
+
+        /// <summary>The page closes its window: the tab is closed (the popup window, where the canvas is in one).</summary>
+        private void CloseTabOrWindow()
+        {
+            if (_canvasContainer.ParentWindow is PopupWindow popupWindow)
+            {
+                popupWindow.Close();
+            }
+            else
+            {
+                _canvasContainer.CloseTab();
+            }
+        }
+
+        /// <summary>The browser process crashed: the user is told, and the tab (or popup window) is closed.</summary>
+        private void OnInstanceCrashed(object sender, EventArgs e)
+        {
+            bool inPopup = _canvasContainer.ParentWindow is PopupWindow;
+            string ok = Translation.Get(NwbcTextID.SH_OK_BUTTON);
+            MessageDialog.Show(new MessageDialog.Form(Translation.Get(NwbcTextID.SH_APP_BROWSER_CRASH_TITLE),
+                Translation.Get(inPopup ? NwbcTextID.SH_APP_BROWSER_CRASH_IN_POPUP : NwbcTextID.SH_APP_BROWSER_CRASH_IN_TAB),
+                MessageDialogCanvas.Icon.Error, ok, ok));
+            CloseTabOrWindow();
+        }
+
+        /// <summary>
+        /// A certificate problem: a navigation the control must block is stopped with a warning; otherwise the user
+        /// decides whether to go on.
+        /// </summary>
+        private void OnCertificateIssue(object sender, ICertificateIssueEventArgs e)
+        {
+            Log.Warn("Certificate issue ", e.CertStatus, " for ", e.Url);
+            string title = Translation.Get(NwbcTextID.SH_SECURITY_WARNING);
+            string message = Translation.Get(NwbcTextID.SH_APP_BROWSER_CERTIFICATE_ERROR);
+            if (e.MustBlockNavigation)
+            {
+                string ok = Translation.Get(NwbcTextID.SH_OK_BUTTON);
+                MessageDialog.Show(new MessageDialog.Form(title, message, MessageDialogCanvas.Icon.Warning, ok, ok));
+                e.Cancel = true;
+            }
+            else
+            {
+                string yes = Translation.Get(NwbcTextID.SH_YES_BUTTON);
+                string no = Translation.Get(NwbcTextID.SH_NO_BUTTON);
+                e.Cancel = MessageDialog.Show(new MessageDialog.Form(title, message, MessageDialogCanvas.Icon.Warning, no, yes, no)) != yes;
+            }
         }
 
         public override void Initialize()
@@ -156,7 +306,7 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
             ReleaseWindowExternal();
             if (_browser != null)
             {
-                _browser.NavigationCompleted -= OnNavigationCompleted;
+                _browser.DomContentLoaded -= OnDomContentLoaded;
                 _browser.Dispose();
                 _browser = null;
             }
@@ -209,7 +359,8 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
 
         public override object GetScriptObject() => _browser?.JavascriptObject;
 
-        public override string FavIconUrl => null;
+        /// <summary>The page's icon as the control last reported it.</summary>
+        public override string FavIconUrl => _favIconUrl;
 
         /// <summary>The text size of the canvas setting, passed to the browser's font size.</summary>
         public NwbcCanvasFontSize FontSize

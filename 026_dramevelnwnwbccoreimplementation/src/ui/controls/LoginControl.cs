@@ -160,7 +160,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
             }
         }
 
-        private void OnBasicAuthenticationRequested(object sender, IBasicAuthenticationRequestedEventArgs e)
+        internal static void OnBasicAuthenticationRequested(object sender, IBasicAuthenticationRequestedEventArgs e)
         {
             using (new Footprint())
             {
