@@ -82,7 +82,9 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
                     if (typeToCreate != null)
                     {
                         string externalExe = App.SETTINGS.Fetch(ToDescription(type).ToLower(), null, SETTINGS_SECTION);
-                        browser = Activator.CreateInstance(typeToCreate, externalExe ?? ToDescription(type), App.GlobalUserAgent)
+                        // OptionalParamBinding: the constructor's timeout and user agent mode keep their defaults.
+                        browser = Activator.CreateInstance(typeToCreate, BindingFlags.OptionalParamBinding | BindingFlags.Instance | BindingFlags.Public | BindingFlags.CreateInstance,
+                                      null, new object[] { externalExe ?? ToDescription(type), App.GlobalUserAgent }, null)
                                   as IWebBrowserCtrl;
                     }
                 }
