@@ -71,18 +71,20 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
             Type typeToCreate = null;
             try
             {
-                // External variants are recognised by the enum name suffix and all use the
+                // External variants are recognised by the enum name prefix (EXTERNAL_IE_BROWSER) and all use the
                 // ExternalWebBrowserCtrl type. The executable passed to its constructor is the
                 // BrowserPlugins setting keyed by the lowercased description, or the description
                 // itself when that setting is absent.
-                if (type.ToString().EndsWith("External", StringComparison.InvariantCultureIgnoreCase))
+                if (type.ToString().StartsWith("External", StringComparison.InvariantCultureIgnoreCase))
                 {
                     typeToCreate = GetTypeToCreate("ExternalWebBrowserCtrl".ToLowerInvariant());
 
                     if (typeToCreate != null)
                     {
                         string externalExe = App.SETTINGS.Fetch(ToDescription(type).ToLower(), null, SETTINGS_SECTION);
-                        browser = Activator.CreateInstance(typeToCreate, externalExe ?? ToDescription(type), App.GlobalUserAgent)
+                        // OptionalParamBinding: the constructor's timeout and user agent mode keep their defaults.
+                        browser = Activator.CreateInstance(typeToCreate, BindingFlags.OptionalParamBinding | BindingFlags.Instance | BindingFlags.Public | BindingFlags.CreateInstance,
+                                      null, new object[] { externalExe ?? ToDescription(type), App.GlobalUserAgent }, null)
                                   as IWebBrowserCtrl;
                     }
                 }
