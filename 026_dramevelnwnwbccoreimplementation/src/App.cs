@@ -219,6 +219,8 @@ namespace dramevel.nw.nwbc.core.implementation
                 ui.theme.ThemeSwitch.RestoreTheme();
                 // The GUI environment is made once, on the UI thread, where GUI sessions and their host controls live.
                 uiutil.api.UI.Thread.Run(new uiutil.api.Task((a, b) => sapgui.SapGuiController.INSTANCE.Initialize()));
+                // Once, before the runtime's logon, which asks the desktop agent for another shell's logon and tells it this one.
+                desktopagent.NdaHandler.Instance.Start();
                 RuntimeUI.StartRuntimeInBackground();
                 Task.Run(() => processagent.ProcAgentWrapper.Instance.OpenConnection());
             }

@@ -152,8 +152,14 @@ namespace dramevel.nw.nwbc.core.implementation.desktopagent
             // Send pending process created message
             var currentProcessId = ProcessTools.GetCurrentProcessId();
             SendPipeMessage(NdaDefs.DCMD_PROCESS_CREATED, new NwbcProcCreatedCommand(currentProcessId));
-            // Send pending shell window created message
-            SendPipeMessage(NdaDefs.DCMD_SHELL_CREATED, new ShellWndCreatedCommand(dramevel.nw.nwbc.core.implementation.ui.windows.ShellWindow.LastUsedShellWindow.HWND, currentProcessId));
+            // Send pending shell window created message: a shell window made before this connection
+            // went unannounced (its Loaded handler's message was dropped). None exists yet when Start
+            // connects at startup; windows made later announce themselves when loaded.
+            var shellWindow = dramevel.nw.nwbc.core.implementation.ui.windows.ShellWindow.LastUsedShellWindow;
+            if (shellWindow != null)
+            {
+              SendPipeMessage(NdaDefs.DCMD_SHELL_CREATED, new ShellWndCreatedCommand(shellWindow.HWND, currentProcessId));
+            }
           }
           catch (Exception ex)
           {

@@ -1913,8 +1913,6 @@ namespace dramevel.nw.nwbc.core.implementation.runtime
 				using (new Footprint<Ambits.Runtime>())
 				{
 					ShellWindow.Create(true, false);
-					// The desktop agent client announces the shell window it finds here (LastUsedShellWindow).
-					NdaHandler.Instance.Start();
 					return ShellWindow.LastUsedShellWindow.CanvasWindowId;
 				}
 			});

@@ -52,6 +52,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
             using (new Footprint())
             {
                 InitializeComponent();
+                _imClose.Click += OnCloseClicked;
                 // This must follow InitializeComponent, because SetTitle writes to _title and
                 // _loginControl, which are created there.
                 SetTitle(Translation.Get(NwbcTextID.SH_CONNECTING_TITLE));
