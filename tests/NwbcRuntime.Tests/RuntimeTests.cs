@@ -228,6 +228,20 @@ namespace NwbcRuntime.Tests
         }
 
         [Fact]
+        public void TheLogoffRequestWithoutAConnectionCarriesTheCookieStoredForItsUrl()
+        {
+            string url = _fixture.ServerUrl + "logoff";
+            dramevel.nw.nwbc.util.cookiestore.CookieHandler.Instance.OnExternalResponse(
+                dramevel.nw.nwbc.util.cookiestore.CookieHandler.Instance.GetInternalCookieStore().ID, url, "SAP_SESSIONID_LOGOFF=S2; path=" + new Uri(url).AbsolutePath);
+            var answered = new System.Threading.ManualResetEventSlim();
+
+            WebUtil.AsyncDoHttpRequest(response => { answered.Set(); return null; }, url, null, null, false);
+
+            Assert.True(answered.Wait(10000));
+            Assert.Equal("SAP_SESSIONID_LOGOFF=S2", _fixture.Cookies[new Uri(url).AbsolutePath]);
+        }
+
+        [Fact]
         public void FindsConnectionsByNameIdAndServer()
         {
             var runtime = new FederatedRuntime(new TestShell());

@@ -2,6 +2,7 @@ using System;
 using System.Net;
 using System.Threading.Tasks;
 using System.Windows.Forms;
+using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.translation.api;
 using dramevel.nw.nwbc.util.trace;
 
@@ -53,6 +54,13 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
             _status.Text = url;
             try
             {
+                // The logon's session cookies go along, as with the shell's other requests to the system.
+                string cookies = Connection.GetStoredCookies(url).AsCookieString();
+                if (cookies != null)
+                {
+                    _client.Headers[HttpRequestHeader.Cookie] = cookies;
+                }
+
                 return await _client.DownloadStringTaskAsync(new Uri(url));
             }
             catch (Exception e) when (e is WebException || e is UriFormatException || e is InvalidOperationException)

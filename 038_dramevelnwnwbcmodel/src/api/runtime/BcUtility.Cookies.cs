@@ -32,6 +32,12 @@ namespace dramevel.nw.nwbc.model.api.runtime
         /// <summary>The stored cookies the program's browsers send to <paramref name="url"/> of this connection.</summary>
         public List<ICookieData> GetCookies(string url)
         {
+            return GetStoredCookies(url);
+        }
+
+        /// <summary>The program's stored cookies for <paramref name="url"/>, for a request that names no connection.</summary>
+        public static List<ICookieData> GetStoredCookies(string url)
+        {
             return CookieHandler.Instance.GetInternalCookieStore().GetCookieDatasForUrl(new Uri(url));
         }
     }
