@@ -26,8 +26,10 @@ namespace BrowserUtil
 
     /// <summary>
     /// Outgoing event interface of the interceptor; the signatures are those of
-    /// _IHttpInterceptorEvents_SinkHelper. The native DispIds are not known.
+    /// _IHttpInterceptorEvents_SinkHelper; its interface ID is the one _IHttpInterceptorEvents_EventProvider
+    /// asks the native interceptor for. The native DispIds are not known.
     /// </summary>
+    [Guid("4461E2C8-9B13-4722-A95D-04C992843293")]
     [InterfaceType(ComInterfaceType.InterfaceIsIDispatch), TypeLibType(TypeLibTypeFlags.FDispatchable)]
     public interface _IHttpInterceptorEvents
     {

@@ -534,7 +534,7 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
             HandleSetSecureLockIcon(_canvasContainer, sender, e);
         }
 
-        static void HandleSetSecureLockIcon(ICanvasContainer canvasContainer, object sender, setSecureLockIconEventArgs e)
+        internal static void HandleSetSecureLockIcon(ICanvasContainer canvasContainer, object sender, setSecureLockIconEventArgs e)
         {
             SecureLockIconConstants secureLockIconEnm = (SecureLockIconConstants)e.SecureLockIcon;
             // The icon state is used only for the footprint name. Mixed, unknown and unsecure all

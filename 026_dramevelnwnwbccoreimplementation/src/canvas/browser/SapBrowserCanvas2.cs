@@ -1,7 +1,9 @@
 using System;
 using System.Collections.Generic;
+using System.ComponentModel;
 using System.Linq;
 using dramevel.nw.nwbc.browser;
+using dramevel.nw.nwbc.browser.events;
 using dramevel.nw.nwbc.browser.search;
 using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.httpruntime.windowexternal.implementation;
@@ -130,6 +132,12 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
                 _browser.InstanceCrashed += OnInstanceCrashed;
                 _browser.BasicAuthenticationRequested += LoginControl.OnBasicAuthenticationRequested;
                 _browser.CertificateIssue += OnCertificateIssue;
+                _browser.NavigationFailed += OnNavigationFailed;
+                if (_browser is INotifyPropertyChanged notifying)
+                {
+                    notifying.PropertyChanged += OnBrowserPropertyChanged;
+                }
+
                 if (_browser is ISearchUiHandler search)
                 {
                     // The find bar shows the number of matches and the one selected.
@@ -142,11 +150,57 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
             }
         }
 
-        /// <summary>The page is loaded: the container takes its title, address and icon.</summary>
+        /// <summary>
+        /// The page is loaded: the container takes its title, address and icon; the tab is no longer busy and its lock
+        /// shows the page's security level.
+        /// </summary>
         private void OnDomContentLoaded(object sender, IDomContentLoadedEventArgs e)
         {
             OnScreenComplete();
             ScreenComplete?.Invoke(this, EventArgs.Empty);
+            if (e.TopLevel)
+            {
+                _canvasContainer.SetIdle();
+                ShowSecurityLevel();
+            }
+        }
+
+        /// <summary>The page failed to load: the tab is no longer busy.</summary>
+        private void OnNavigationFailed(object sender, INavigationFailedEventArgs e)
+        {
+            if (e.TopLevel)
+            {
+                _canvasContainer.SetIdle();
+            }
+        }
+
+        /// <summary>
+        /// The control's security level changed: the tab's lock shows it (Edge and Chromium set it after the page-loaded
+        /// event).
+        /// </summary>
+        private void OnBrowserPropertyChanged(object sender, PropertyChangedEventArgs e)
+        {
+            if (e.PropertyName == nameof(IWebBrowserCtrl.SecurityLevel))
+            {
+                ShowSecurityLevel();
+            }
+        }
+
+        /// <summary>
+        /// Sets the container's lock status from the control's security level, with the older web canvas's texts (256 bit,
+        /// for which its lock icon has no value, in the same form).
+        /// </summary>
+        private void ShowSecurityLevel()
+        {
+            SecurityEncryptionLevel level = _browser.SecurityLevel;
+            if (level == SecurityEncryptionLevel.Encrypted256Bit)
+            {
+                _canvasContainer.SetLockStatus("\n  Cypher: 256 Bit");
+            }
+            else
+            {
+                SapBrowserCanvas.HandleSetSecureLockIcon(_canvasContainer, _browser, new setSecureLockIconEventArgs((int)level));
+            }
         }
 
         /// <summary>The control reports the page's icon (after the page loaded): it is kept, and the tab shows it.</summary>
@@ -224,7 +278,8 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
 
         /// <summary>
         /// Navigations to URLs outside the connection's whitelist are stopped with a warning (javascript:, about: and res:
-        /// pass).
+        /// pass). A top-level navigation to another page (http or the shell's own res: pages; not a jump within the page)
+        /// sets the tab busy until the page is loaded.
         /// </summary>
         private void OnNavigationStarting(object sender, INavigationStartingEventArgs e)
         {
@@ -233,6 +288,14 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
                 && !CanvasContainerBase.IsSecurityCheckPassed(Connection, url, CanvasAppType.CanvasBrowserInterceptorApplication))
             {
                 e.Cancel = true;
+            }
+            else if (e.TopLevel && (url.ToLower().StartsWith("http") || url.ToLower().StartsWith("res://nwbc.exe")))
+            {
+                string[] urlParts = url.Split('#');
+                if (urlParts.Length <= 1 || !urlParts[0].Equals(CurrentUrl))
+                {
+                    _canvasContainer.SetBusy();
+                }
             }
         }
 
@@ -307,6 +370,11 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
             if (_browser != null)
             {
                 _browser.DomContentLoaded -= OnDomContentLoaded;
+                if (_browser is INotifyPropertyChanged notifying)
+                {
+                    notifying.PropertyChanged -= OnBrowserPropertyChanged;
+                }
+
                 _browser.Dispose();
                 _browser = null;
             }
