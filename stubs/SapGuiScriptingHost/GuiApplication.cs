@@ -3,8 +3,10 @@
 // a connection is opened from a landscape entry's name or from a connection string, a shortcut file opens
 // a connection and a session at once, and each session has a status bar. There is no back-end: a session
 // shows the transaction it was told to start, and leaving a transaction returns to the empty start screen;
-// its window has a title bar and a status bar, found by their ids. The logon pad's entry dialogs accept
-// what they are given: the entry is written into the landscape file named in the call.
+// its window has a title bar and a status bar, found by their ids. The OK code "/o<transaction>" opens a
+// new session of the same connection, as the GUI does by itself, and the application's CreateSession event
+// hands it to whoever listens. The logon pad's entry dialogs accept what they are given: the entry is
+// written into the landscape file named in the call.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -23,6 +25,14 @@ namespace SapGuiScriptingHost
         public List<GuiConnection> Connections { get; } = new List<GuiConnection>();
 
         public string Version => "8.0";
+
+        /// <summary>Raised with the session when the GUI opens a new session by itself.</summary>
+        public event Action<object> CreateSession;
+
+        internal void OnCreateSession(GuiSession session)
+        {
+            CreateSession?.Invoke(session);
+        }
 
         /// <summary>Opens a connection to the landscape entry of that name.</summary>
         public GuiConnection OpenConnection(string description, bool sync = true)
@@ -197,6 +207,8 @@ namespace SapGuiScriptingHost
             CreateSession();
         }
 
+        internal GuiApplication Application => _application;
+
         public string Id { get; }
 
         public string Description { get; }
@@ -209,7 +221,8 @@ namespace SapGuiScriptingHost
 
         public GuiSession CreateSession()
         {
-            var session = new GuiSession(this, Id + "/ses[" + _lastSession++ + "]");
+            var session = new GuiSession(this, Id + "/ses[" + _lastSession + "]");
+            session.Info.SessionNumber = ++_lastSession;
             Sessions.Add(session);
             return session;
         }
@@ -235,6 +248,8 @@ namespace SapGuiScriptingHost
         public string Client { get; set; } = "";
         public string User { get; set; } = "";
         public string Language { get; set; } = "";
+        /// <summary>The session's number within its connection, from 1.</summary>
+        public int SessionNumber { get; set; }
         public string Transaction { get; set; } = "S000";
         public string Program { get; set; } = "SAPMSYST";
         public int ScreenNumber { get; set; } = 40;
@@ -340,7 +355,10 @@ namespace SapGuiScriptingHost
             Roundtrip("", "");
         }
 
-        /// <summary>An OK code: "/nXYZ" (or "/oXYZ") starts XYZ, "/n" ends the transaction; anything else is unknown.</summary>
+        /// <summary>
+        /// An OK code: "/nXYZ" starts XYZ, "/n" ends the transaction, "/oXYZ" opens a new session of the connection
+        /// (logged on as this one) that starts XYZ and tells the application; anything else is unknown.
+        /// </summary>
         public void SendCommand(string command)
         {
             string c = command ?? "";
@@ -348,9 +366,20 @@ namespace SapGuiScriptingHost
             {
                 EndTransaction();
             }
-            else if (c.StartsWith("/n", StringComparison.OrdinalIgnoreCase) || c.StartsWith("/o", StringComparison.OrdinalIgnoreCase))
+            else if (c.StartsWith("/n", StringComparison.OrdinalIgnoreCase))
             {
                 StartTransaction(c.Substring(2));
+            }
+            else if (c.StartsWith("/o", StringComparison.OrdinalIgnoreCase))
+            {
+                GuiSession session = _connection.CreateSession();
+                session.Logon(Info.Client, Info.User, Info.Language);
+                if (c.Length > 2)
+                {
+                    session.StartTransaction(c.Substring(2));
+                }
+                Roundtrip("", "");
+                _connection.Application.OnCreateSession(session);
             }
             else
             {

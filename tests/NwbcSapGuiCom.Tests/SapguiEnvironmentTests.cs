@@ -55,13 +55,17 @@ namespace NwbcSapGuiCom.Tests
         }
 
         /// <summary>The shell's side: host controls are made in the parent control and disposed on request.</summary>
-        private class Shell : ISapguiSessionService
+        private class Shell : ISapguiSessionService, IPipeListener
         {
             public SapguiWrapper Disposed;
+            public WaitingSession Waiting;
+            public int ProtocolVersion;
 
             public SapguiSession GetNewSession(IntPtr hWndMainFrame) => new SapguiSession("");
-            public SapguiSession GetNewWaitingSession() => new SapguiSession("");
+            public SapguiSession GetNewWaitingSession() => Waiting = new WaitingSession();
             public void HideWrapper(SapguiWrapper wrapper, IntPtr wrapperHandle) { }
+            public void OnPipeUpAndRunning(int protocolVersion, int productVersion) => ProtocolVersion = protocolVersion;
+            public void OnPipesShutdown(string reason) { }
             public void DisposeWrapper(SapguiWrapper wrapper) => Disposed = wrapper;
 
             public SapguiWrapper CreateWrapper(Control parent)
@@ -88,6 +92,55 @@ namespace NwbcSapGuiCom.Tests
             Assert.Equal("tab1", wrapper.SessionId);
             Assert.Equal(wrapper.Handle, session.MainFrameWindowHandle);
             Assert.Same(wrapper, shell.Disposed);
+        }
+
+        /// <summary>The shell's waiting session: it keeps the index the environment tells it.</summary>
+        private class WaitingSession : SapguiSession
+        {
+            public int? Index;
+
+            public WaitingSession() : base("")
+            {
+            }
+
+            public override void OnEventNewBackendSessionReceived(string sessionId, ISapguiEvent msg)
+            {
+                msg.GetValue("index", out int index);
+                Index = index;
+            }
+        }
+
+        [Fact]
+        public void ASessionTheGuiOpensGoesToTheWaitingSessionAndThenToItsTab()
+        {
+            SapguiEnvironment.INSTANCE.DoShutdown("restart with a shell");
+            var shell = new Shell();
+            SapguiEnvironment.Create(null, SapguiUrl.Theme.Default, 1.0, shell, null, null);
+            SapguiSession first = Open(AbcUrl);
+
+            Assert.True(SapguiEnvironment.SendOkCode(first.SessionId, "/oVA01"));
+            // As the shell's empty GUI tab takes the waiting session's GUI session.
+            var parent = new Control();
+            var tab = new SapguiSession("tab2");
+            SapguiEnvironment.SetParentForBackendSession(shell.Waiting.Index.Value, shell.Waiting.SessionId, parent, tab);
+
+            Assert.Equal(2, shell.Waiting.Index);
+            Assert.NotEqual(StateT.DESTROYED, tab.State);
+            Assert.Equal("VA01", tab.CurrentTransaction);
+            Assert.Equal("DEV", tab.StatusBarInfo.User);
+            Assert.Equal(((SapguiWrapper)parent.Controls[0]).Handle, tab.MainFrameWindowHandle);
+            Assert.NotEqual("VA01", first.CurrentTransaction);
+        }
+
+        [Fact]
+        public void TheShellIsToldTheHostRunsInAProtocolVersionThatShowsTitlePrefixes()
+        {
+            SapguiEnvironment.INSTANCE.DoShutdown("restart with a shell");
+            var shell = new Shell();
+
+            SapguiEnvironment.Create(null, SapguiUrl.Theme.Default, 1.0, shell, shell, null);
+
+            Assert.True(shell.ProtocolVersion >= 16);
         }
 
         [Fact]

@@ -130,6 +130,10 @@ namespace dramevel.nw.nwbc.sapgui_com.api
             _pipeListener = pipeListener;
             _logonDialogListener = logonDialogListener;
             WinguiUsage = host == null ? WinguiProblem.WINGUI_NOT_INSTALLED : WinguiProblem.OK;
+            if (host != null)
+            {
+                _host.CreateSession += new Action<object>(OnHostSessionCreated);
+            }
         }
 
         public SapguiUrl.Theme Theme { get; }
@@ -166,6 +170,7 @@ namespace dramevel.nw.nwbc.sapgui_com.api
                     Log.LogException(e, "The GUI scripting host could not be started");
                 }
                 INSTANCE = new SapguiEnvironment(host, theme, fontSize, sessionService, pipeListener, logonDialogListener);
+                InitPipes();
             }
         }
 
@@ -331,6 +336,39 @@ namespace dramevel.nw.nwbc.sapgui_com.api
             }
             env.Remove(waitingSessionId);
             env.Attach(entry, session, parentalControl);
+        }
+
+        /// <summary>
+        /// The host opened a session by itself (an OK code "/o&lt;transaction&gt;"): the shell's waiting session takes it, under
+        /// the waiting session's id, and is told the host's session number as "index"; the shell then hands it to a GUI tab
+        /// (<see cref="SetParentForBackendSession"/>).
+        /// </summary>
+        private void OnHostSessionCreated(object hostSession)
+        {
+            SapguiSession waiting = _sessionService?.GetNewWaitingSession();
+            if (waiting == null)
+            {
+                return;
+            }
+            dynamic h = hostSession;
+            var entry = new Entry
+            {
+                Host = h,
+                Session = waiting,
+                SystemId = (string)h.Info.SystemName,
+                Client = (string)h.Info.Client,
+                User = (string)h.Info.User,
+                Language = (string)h.Info.Language,
+            };
+            if (!waiting.SessionId.IsSet())
+            {
+                waiting.SessionId = (string)h.Id;
+            }
+            lock (_sessions)
+            {
+                _sessions[waiting.SessionId] = entry;
+            }
+            waiting.OnEventNewBackendSessionReceived(waiting.SessionId, new SapguiEvent("NewBackendSessionReceived").Set("index", (int)h.Info.SessionNumber));
         }
 
         private void Attach(Entry entry, SapguiSession session, Control parent)
