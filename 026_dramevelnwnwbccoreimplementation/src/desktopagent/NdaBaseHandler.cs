@@ -152,9 +152,7 @@ namespace dramevel.nw.nwbc.core.implementation.desktopagent
             // Send pending process created message
             var currentProcessId = ProcessTools.GetCurrentProcessId();
             SendPipeMessage(NdaDefs.DCMD_PROCESS_CREATED, new NwbcProcCreatedCommand(currentProcessId));
-            // Send pending shell window created message: a shell window made before this connection
-            // went unannounced (its Loaded handler's message was dropped). None exists yet when Start
-            // connects at startup; windows made later announce themselves when loaded.
+            // Send pending shell window created message (none exists yet when Start connects at startup)
             var shellWindow = dramevel.nw.nwbc.core.implementation.ui.windows.ShellWindow.LastUsedShellWindow;
             if (shellWindow != null)
             {
