@@ -55,7 +55,7 @@ namespace dramevel.nw.nwbc.model.api.runtime
         /// <summary>
         /// Sends a request and reads the answer; an answer with an error status is returned (not thrown).
         /// With <paramref name="setContextInformation"/> the connection's client and language go along as URL parameters;
-        /// the stored cookies of the connection (those of its logon) go along as well, the stored cookies for the URL where no connection is given.
+        /// the stored cookies for the URL (those of the logon) go along as well, also where no connection is given.
         /// </summary>
         public static ResponseData SendHttpRequest(string url, Connection connection, string requestMethod = "GET",
             bool setContextInformation = false, string postData = null, bool allowAutoRedirect = true, int timeout = 100000,
@@ -79,7 +79,7 @@ namespace dramevel.nw.nwbc.model.api.runtime
             request.AllowAutoRedirect = allowAutoRedirect;
             request.Timeout = timeout;
             request.UseDefaultCredentials = useDefaultCredentials;
-            string cookies = (connection != null ? connection.GetCookies(url) : Connection.GetStoredCookies(url)).AsCookieString();
+            string cookies = Connection.GetStoredCookies(url).AsCookieString();
             if (cookies != null)
             {
                 request.Headers[HttpRequestHeader.Cookie] = cookies;
