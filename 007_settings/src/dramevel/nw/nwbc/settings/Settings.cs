@@ -296,6 +296,7 @@ namespace dramevel.nw.nwbc.settings
 
                 // A scope not in the cache gets a fresh document with an empty configuration root
                 // that holds only keys stored from now on.
+                LoadSettings(scope);
                 var settingsObj = this.loadedSettings.ContainsKey(scope) ? this.loadedSettings[scope] : null;
 
                 if (settingsObj != null)
@@ -479,9 +480,9 @@ namespace dramevel.nw.nwbc.settings
         public bool DeleteSettings(string scope, bool deleteCache = true)
         {
             // url encode scope for jumps.. won't work without this!
-            scope = ConvertUtils.UrlEncode(scope);
+            string urlEncodedScope = ConvertUtils.UrlEncode(scope);
 
-            string fileName = Path.Combine(this._folder, scope + this._settingsName + ".settings");
+            string fileName = Path.Combine(this._folder, urlEncodedScope + this._settingsName + ".settings");
             try
             {
                 if (File.Exists(fileName))
