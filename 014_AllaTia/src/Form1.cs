@@ -168,6 +168,7 @@ namespace AllaTia
                 // items built for an earlier editable document stay in it.
                 if (!readOnly)
                 {
+                    shellToolStripMenuItem.Enabled = true;
                     GetShellItems();
                     AddMenuItemsForShell();
                 }
@@ -351,6 +352,10 @@ namespace AllaTia
         /// </summary>
         private void axDHTMLWrapper1_ChangePosition(object sender, EventArgs e)
         {
+            if (axDHTMLWrapper1 == null)
+            {
+                return;
+            }
             axDHTMLWrapper1.Top = menuStrip1.Height + 10;
             axDHTMLWrapper1.Left = 0;
             axDHTMLWrapper1.Height = this.Height - 3 * (menuStrip1.Height);
@@ -457,7 +462,7 @@ namespace AllaTia
             for (int i = 0; i < cntKeys; i++)
             {
                 Array.Clear(lpData, 0, lpData.Length);
-                Array.Resize(ref lpData, 256);
+                Array.Resize(ref lpData, 512);
                 len = 256;
                 Err = RegEnumKeyEx(hKey, i, lpData, ref len, 0, null, 0, IntPtr.Zero);
                 if (Err != 0)
@@ -665,9 +670,12 @@ namespace AllaTia
                         }
                     }
                     fileName = openFileDialog1.FileName;
+                    bReadonly = false;
+                    language = "DE";
                     lastModified = File.GetLastWriteTime(fileName);
                     // The Shell menu is built from the new file name before the document is
                     // opened. The document always opens editable, with "DE".
+                    shellToolStripMenuItem.Enabled = true;
                     GetShellItems();
                     AddMenuItemsForShell();
                     try
@@ -735,9 +743,9 @@ namespace AllaTia
                     {
                         lastModified = File.GetLastWriteTime(fileName);
                         // ShellExecute returns a value above 32 on success. Values of 32 and below
-                        // are error codes, hence the ret < 33 test. SW_HIDE is the show command
-                        // passed to the launched program.
-                        int ret = (int)ShellExecute(IntPtr.Zero, command, fileName, "", "", ShowCommands.SW_HIDE);
+                        // are error codes, hence the ret < 33 test. SW_SHOWNORMAL is the show
+                        // command passed to the launched program.
+                        int ret = (int)ShellExecute(IntPtr.Zero, command, fileName, "", "", ShowCommands.SW_SHOWNORMAL);
                         if (ret < 33)
                         {
                             MessageBox.Show("Shell call impossible, Err = " + Convert.ToString(ret), "KW HTML Editor", MessageBoxButtons.OK, MessageBoxIcon.Error);
