@@ -823,7 +823,7 @@ namespace dramevel.nw.nwbc.browser.external
     public IJavascriptResponse InvokeJsObjectMethod(object jsObject, string methodName, object[] methodParams)
     {
       Log<ambit.Ambits.Browser>.Verbose("ExternalWebBrowserCtrl: Call of InvokeJsObjectMethod()");
-      var response = RemoteBrowser.InvokeJsObjectMethod(jsObject, methodName, methodParams);
+      var response = RemoteBrowser?.InvokeJsObjectMethod(jsObject, methodName, methodParams);
       if (response == null)
         response = new JavascriptResponse(false, "Remote browser instance destroyed.");
       return response;
@@ -1585,8 +1585,10 @@ namespace dramevel.nw.nwbc.browser.external
           var window = ev.NewWebBrowserCtrl as IWindowStub;
           window.WindowName = windowName;
           window.OpenerName = openerName;
-          window.ReferencedWindows[openerName] = this;
-          ReferencedWindows[windowName] = window;
+          if (openerName.IsSet())
+            window.ReferencedWindows[openerName] = this;
+          if (windowName.IsSet())
+            ReferencedWindows[windowName] = window;
           ((IWebBrowserCtrl)window).Navigate(args.Url);
         }
       }
