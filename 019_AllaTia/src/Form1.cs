@@ -625,7 +625,7 @@ namespace AllaTia
                 // so it is resized each time.
                 Array.Clear(data, 0, data.Length);
                 Array.Resize<byte>(ref data, 256);
-                size = 256;
+                size = data.Length / 2;
                 error = RegEnumKeyEx(hKey1, zaehler, data, ref size, 0, null, 0, System.IntPtr.Zero);
 
                 if (error != ERROR_SUCCESS)
@@ -957,7 +957,7 @@ namespace AllaTia
                     // ShellExecute returns a value of 32 or less on failure. The verb is one of
                     // the subkey names read from the registry, and it is run on the file currently
                     // open.
-                    retVal = (int) ShellExecute(IntPtr.Zero, command, fileName, "", "", ShowCommands.SW_HIDE);
+                    retVal = (int) ShellExecute(IntPtr.Zero, command, fileName, "", "", ShowCommands.SW_SHOWNORMAL);
                     if (retVal < 33)
                     {
                         MessageBox.Show("Shell call impossible, Err = " + Convert.ToString(retVal), "KW HTML Editor", MessageBoxButtons.OK, MessageBoxIcon.Error);
