@@ -239,7 +239,7 @@ internal class State
             ret = true;
             break;
         case Status.MODIFIED_OPENUNCHANGED :
-            state = Status.UNCHANGED;
+            state = Status.MODIFIED_UNCHANGED;
             ret = true;
             break;
         case Status.MODIFIED_UNCHANGED :
@@ -538,7 +538,7 @@ internal class State
             ret = true;
             break;
         case Status.MODIFIED_UNCHANGED :
-            state = Status.UNCHANGED_OPENMODIFIED;
+            state = Status.MODIFIED_OPENUNCHANGED;
             ret = true;
             break;
         case Status.UNCHANGED :
