@@ -105,7 +105,7 @@ namespace CefSharp.BrowserSubprocess
 
             try
             {
-                if (channelFactory.State == CommunicationState.Opened)
+                if (channelFactory != null && channelFactory.State == CommunicationState.Opened)
                 {
                     channelFactory.Close();
                 }
@@ -121,7 +121,7 @@ namespace CefSharp.BrowserSubprocess
 
             try
             {
-                if (channel.State == CommunicationState.Opened)
+                if (channel != null && channel.State == CommunicationState.Opened)
                 {
                     channel.Close();
                 }
