@@ -639,7 +639,7 @@ namespace dramevel.nw.nwbc.browser.chromium
                 return false;
             }
 
-            var mustBlockNavigation = certificateErrorMode != CertificateErrorMode.UseHandler && sslInfo.CertStatus != CertStatus.Revoked;
+            var mustBlockNavigation = certificateErrorMode != CertificateErrorMode.UseHandler;
             var args = new CertificateIssueEventArgs(requestUrl, (uint)sslInfo.CertStatus, mustBlockNavigation);
 
             InvokeSynchronousOnUiThreadIfRequired(() => CertificateIssue?.Invoke(this, args));
