@@ -18,11 +18,12 @@ namespace dramevel.nw.nwbc.browser.chromium.Filters
     public class InjectInlineScriptResponseFilter : IResponseFilter
     {
         /// <summary>
-        /// Static, so the charset and encoding set by one filter instance are seen by every other
-        /// instance.
+        /// Per instance, so the charset and encoding set by one filter instance belong to its own
+        /// response only.
         /// </summary>
-        private static string _charsetHttp;
-        private static Encoding _encoding = Encoding.UTF8;
+        private string _charsetHttp;
+        private Encoding _encoding = Encoding.UTF8;
+        private Decoder _decoder;
         private readonly string _scriptToInject;
 
         private const string Doctype = "<!DOCTYPE";
@@ -86,7 +87,11 @@ namespace dramevel.nw.nwbc.browser.chromium.Filters
 
             var dataInBytes = dataInMemoryStream.ToArray();
 
-            var dataInString = _encoding.GetString(dataInBytes);
+            if (_decoder == null)
+            {
+                _decoder = _encoding.GetDecoder();
+            }
+            var dataInString = DecodeChunk(dataInBytes);
 
             // try to get charset from meta header, if not set in http response
             if (!_encodingDone && !_charsetHttp.IsSet())
@@ -97,7 +102,8 @@ namespace dramevel.nw.nwbc.browser.chromium.Filters
                 if (!encoding.Equals(Encoding.UTF8))
                 {
                     _encoding = encoding;
-                    dataInString = _encoding.GetString(dataInBytes);
+                    _decoder = _encoding.GetDecoder();
+                    dataInString = DecodeChunk(dataInBytes);
                 }
             }
 
@@ -155,6 +161,13 @@ namespace dramevel.nw.nwbc.browser.chromium.Filters
             }
 
             return FilterStatus.Done;
+        }
+
+        private string DecodeChunk(byte[] bytes)
+        {
+            var chars = new char[_decoder.GetCharCount(bytes, 0, bytes.Length)];
+            var count = _decoder.GetChars(bytes, 0, bytes.Length, chars, 0);
+            return new string(chars, 0, count);
         }
 
         private void WriteOverflow(Stream dataOut, ref long dataOutWritten)
