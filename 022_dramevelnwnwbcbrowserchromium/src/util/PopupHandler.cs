@@ -38,17 +38,17 @@ namespace dramevel.nw.nwbc.browser.chromium.util
                 }
                 
                 // if owner is set for disposing and there are no popup attached anymore than dispose owner also
-                if (_popupOwners.ContainsKey(id) && !_popupOwners[id].HasPopups)
+                if (_popupOwners.ContainsKey(owner.InstanceNo) && !_popupOwners[owner.InstanceNo].HasPopups)
                 {
-                    PopupOwner inactiveOwner = _popupOwners[id];
+                    PopupOwner inactiveOwner = _popupOwners[owner.InstanceNo];
                     if (inactiveOwner.Disposing)
                     {
                         Log<Ambits.Chrome>.Verbose("Last popup was disposed and removed from a popup owner => finally dispose also the "); 
                         CefSharp.WinForms.ChromiumWebBrowser.WriteToLog("Last children popup was disposed and removed => finally dispose the opener control", inactiveOwner.InstanceNo);
-                        _popupOwners[id].Browser.Dispose();
-                        CefSharp.WinForms.ChromiumWebBrowser.WriteToLog("Disposed the opener instance", id);
+                        inactiveOwner.Browser.Dispose();
+                        CefSharp.WinForms.ChromiumWebBrowser.WriteToLog("Disposed the opener instance", inactiveOwner.InstanceNo);
                     }
-                    _popupOwners.Remove(id);
+                    _popupOwners.Remove(owner.InstanceNo);
                 }
             }
             else
