@@ -94,8 +94,11 @@ namespace dramevel.nw.nwbc.browser.chromium.util
                     // need to replace the standard wild card text 
                     String cleanedUrl = item.TrimStart('*', '.');
 
-                    // now just check if the url given includes the white list item
-                    if (url.ToLowerInvariant().Contains(cleanedUrl.ToLowerInvariant()))
+                    // now check if the host of the url given is the white list item or a sub domain of it
+                    Uri uri;
+                    String host = Uri.TryCreate(url, UriKind.Absolute, out uri) ? uri.Host.ToLowerInvariant() : "";
+                    String cleanedItem = cleanedUrl.ToLowerInvariant();
+                    if (host.IsSet() && (host.Equals(cleanedItem) || host.EndsWith("." + cleanedItem)))
                     {
                         return CefState.Enabled;
                     }
