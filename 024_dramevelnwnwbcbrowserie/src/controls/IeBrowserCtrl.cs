@@ -1387,6 +1387,7 @@ namespace dramevel.nw.nwbc.browser.ie.controls
                     // A leave deferred by an active download is forced after 5 seconds.
                     if (timeoutTime.Value.TotalSeconds >= 5.0)
                     {
+                        _leavingWhileBusyRequested = null;
                         LeavePageForcefully();
                     }
                 }
@@ -1590,7 +1591,7 @@ namespace dramevel.nw.nwbc.browser.ie.controls
                         // control, and this request is cancelled.
                         var existing = _namedFrames[navData.TargetFrameName];
                         existing.Navigate(navData);
-                        NavigationFailed(this, new NavigationFailedEventArgs(navData.Url, IsTopLevel(ev.pDisp), existing));
+                        NavigationFailed?.Invoke(this, new NavigationFailedEventArgs(navData.Url, IsTopLevel(ev.pDisp), existing));
                         ev.cancel = true;
                         return;
                     }
