@@ -350,6 +350,10 @@ namespace dramevel.nw.nwbc.browser.ie.util
                 }
                 previous = c;
             }
+            if (currentString.IsSet())
+            {
+                strings.Add(currentString);
+            }
             // Key Value Pairs
             bool wasEquals = false;
             // Key, "=", value forms a pair. A key followed by another key is stored as "Unary
@@ -381,6 +385,10 @@ namespace dramevel.nw.nwbc.browser.ie.util
                         }
                         key = token;
                     }
+                }
+                if (key != null && !_attributes.ContainsKey(key))
+                {
+                    _attributes.Add(key, "Unary Attribute");
                 }
             }
         }
