@@ -56,7 +56,7 @@ namespace dramevel.nw.nwbc.core.implementation.Adorners
         {
             DataTip datatip = d as DataTip;
             datatip.Messages.Clear();
-            datatip.Messages.Add(new Message(MessageDialogCanvas.Icon.None, e.NewValue.ToString()));
+            datatip.Messages.Add(new Message(MessageDialogCanvas.Icon.None, (e.NewValue as string) ?? string.Empty));
         }
 
         /// <summary>
