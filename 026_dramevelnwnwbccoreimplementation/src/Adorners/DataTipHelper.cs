@@ -421,7 +421,7 @@ namespace dramevel.nw.nwbc.core.implementation.Adorners
                     {
                         _windowsPopupsMap.Add(window, popUp);
                     }
-                    if (!_popupsWindowMap.ContainsValue(window))
+                    if (!_popupsWindowMap.ContainsKey(popUp))
                     {
                         _popupsWindowMap.Add(popUp, window);
                     }
@@ -584,9 +584,17 @@ namespace dramevel.nw.nwbc.core.implementation.Adorners
                 if (_popupsWindowMap.ContainsKey(popup))
                 {
                     Window window = _popupsWindowMap[popup];
-                    window.LocationChanged -= OnWindowLocationChanged;
                     _popupsWindowMap.Remove(popup);
-                    _windowsPopupsMap.Remove(window);
+                    IList<Popup> windowPopups = _windowsPopupsMap.ContainsKey(window) ? _windowsPopupsMap[window] : null;
+                    if (windowPopups != null)
+                    {
+                        windowPopups.Remove(popup);
+                    }
+                    if (windowPopups == null || windowPopups.Count == 0)
+                    {
+                        window.LocationChanged -= OnWindowLocationChanged;
+                        _windowsPopupsMap.Remove(window);
+                    }
                 }
             }
             Label label = AutomationProperties.GetLabeledBy(adornedElement) as Label;
