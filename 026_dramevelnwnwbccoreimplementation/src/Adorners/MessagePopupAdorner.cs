@@ -63,7 +63,7 @@ namespace dramevel.nw.nwbc.core.implementation.Adorners
                     }
                 case PlacementMode.BottomCenter:
                     {
-                        _messagePopUp.Arrange(new Rect((_messagePopUp.DesiredSize.Width - AdornedElement.DesiredSize.Width) / 2, AdornedElement.DesiredSize.Height, _messagePopUp.DesiredSize.Width, _messagePopUp.DesiredSize.Height));
+                        _messagePopUp.Arrange(new Rect((AdornedElement.DesiredSize.Width - _messagePopUp.DesiredSize.Width) / 2, AdornedElement.DesiredSize.Height, _messagePopUp.DesiredSize.Width, _messagePopUp.DesiredSize.Height));
                         break;
                     }
                 case PlacementMode.TopLeft:
@@ -80,7 +80,7 @@ namespace dramevel.nw.nwbc.core.implementation.Adorners
                     }
                 case PlacementMode.TopCenter:
                     {
-                        _messagePopUp.Arrange(new Rect((_messagePopUp.DesiredSize.Width - AdornedElement.DesiredSize.Width) / 2, -AdornedElement.DesiredSize.Height - _messagePopUp.DesiredSize.Height, _messagePopUp.DesiredSize.Width, _messagePopUp.DesiredSize.Height));
+                        _messagePopUp.Arrange(new Rect((AdornedElement.DesiredSize.Width - _messagePopUp.DesiredSize.Width) / 2, -AdornedElement.DesiredSize.Height - _messagePopUp.DesiredSize.Height, _messagePopUp.DesiredSize.Width, _messagePopUp.DesiredSize.Height));
                         break;
                     }
                 // Any other value leaves the tip unarranged.
