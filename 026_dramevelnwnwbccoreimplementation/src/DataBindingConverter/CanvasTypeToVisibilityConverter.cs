@@ -51,7 +51,7 @@ namespace dramevel.nw.nwbc.core.implementation.DataBindingConverter
                         return isSelectedTab ? Visibility.Visible : Visibility.Collapsed;
 
                     // Blue Crystal theme: close button visible only on active tab
-                    if (ThemeManager.CurrentInstance.CurrentTheme.Equals("BLUECRYSTAL"))
+                    if (ThemeManager.CurrentInstance.CurrentTheme.ThemeId.Equals(ThemeManager.ThemeBlueCrystal))
                     {
                         if (showCloseTabIconOnMouseHover) //parameterized for icon visible only on active tab
                             return isSelectedTab ? Visibility.Visible : Visibility.Collapsed;
