@@ -104,13 +104,13 @@ namespace dramevel.nw.nwbc.core.implementation.DataBindingConverter
         /// <returns>The result of a calculation with the given values and its operator</returns>
         public object Convert(object[] values, Type targetType, object parameter, System.Globalization.CultureInfo culture)
         {
-            // Both values must be boxed doubles; unset values or ints throw here, outside the try.
-            double first = (double)values[0];
-            double second = (double)values[1];
-
             double result;
             try
             {
+                // Both values are converted to double; unset values throw here and are caught below.
+                double first = System.Convert.ToDouble(values[0]);
+                double second = System.Convert.ToDouble(values[1]);
+
                 switch (_operator)
                 {
                     case "+":
