@@ -16,7 +16,7 @@ namespace dramevel.nw.nwbc.core.implementation.DataBindingConverter
         /// <returns>the extended url (if the protocol has been changed)</returns>
         private string ExtentWithProtocol(string strUrl)
         {
-            if ((strUrl != null) 
+            if ((!String.IsNullOrEmpty(strUrl)) 
                 &&
                 (!strUrl.ToLower().StartsWith("http://")) 
                 &&
