@@ -205,11 +205,11 @@ namespace dramevel.nw.nwbc.core.implementation.DragDrop
                     // Grow the bitmap so the pointer image placed at the offset is not clipped.
                     // For example, a size of 100, a pointer width of 32 and an offset of 80 give a
                     // width of 112.
-                    if ((cursorImageSource.Width + iconOffSet.X) > cursorSize.Width)
+                    if (cursorBitmap != null && (cursorImageSource.Width + iconOffSet.X) > cursorSize.Width)
                     {
                         renderBitmapWidth = (cursorImageSource.Width + iconOffSet.X);
                     }
-                    if ((cursorImageSource.Height + iconOffSet.Y) > cursorSize.Height)
+                    if (cursorBitmap != null && (cursorImageSource.Height + iconOffSet.Y) > cursorSize.Height)
                     {
                         renderBitmapHeight = (cursorImageSource.Height + iconOffSet.Y);
                     }
