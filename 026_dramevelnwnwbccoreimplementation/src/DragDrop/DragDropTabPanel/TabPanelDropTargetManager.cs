@@ -347,7 +347,7 @@ namespace dramevel.nw.nwbc.core.implementation.DragDrop.DragDropTabPanel
 
                         //If the index was bigger than the total, then just add to the end
                         if (i == tabpanel.Children.Count - 1 &&
-                            dragPosition.X > distanceFromLeft + ((FrameworkElement)tabpanel.Children[i]).ActualWidth)
+                            dragPosition.X > distanceFromLeft)
                         {
                             _indexToDropIn = tabpanel.Children.Count;
                             break;
