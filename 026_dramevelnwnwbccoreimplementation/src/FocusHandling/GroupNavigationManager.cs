@@ -88,7 +88,7 @@ namespace dramevel.nw.nwbc.core.implementation.FocusHandling
             }
             else if (group is Sidepanel.StackedSidepanelItemsControl && FocusHandling.NWBCFocusManager.CurrentFocusHandlingMode == FocusHandlingMode.RemoteBrowserHost)
             {
-                RemoteBrowserHost remoteBrowserHost = ((Sidepanel.StackedSidepanelItemsControl)group).VisibleCanvasContainer.RemoteBrowserHost;
+                RemoteBrowserHost remoteBrowserHost = ((Sidepanel.StackedSidepanelItemsControl)group).VisibleCanvasContainer?.RemoteBrowserHost;
                 if (remoteBrowserHost != null && remoteBrowserHost.FocusWithinHost)
                 {
                     __currentFocusedGroup = group;
@@ -122,11 +122,11 @@ namespace dramevel.nw.nwbc.core.implementation.FocusHandling
     {
         if (_keyboardNavigationGroups.Count > 0)
         {
-            if (currentStartGroup == null) FindFocusedGroup();
+            if (currentStartGroup == null) { FindFocusedGroup(); loopIndex = 0; }
 
             var index = _keyboardNavigationGroups.IndexOf(__currentFocusedGroup);
             // Wraps to the end: with 4 groups, index 0 becomes 3.
-            if (index == 0)
+            if (index <= 0)
                 index = _keyboardNavigationGroups.Count - 1;
             else
                 index--;
@@ -135,7 +135,7 @@ namespace dramevel.nw.nwbc.core.implementation.FocusHandling
 
             if (ShouldTryNextOne(__currentFocusedGroup))
             {
-                loopIndex = 0;
+                if (currentStartGroup == null) loopIndex = 0;
                 TryPreviousOne(index); // get another one
             }
         }
@@ -214,6 +214,7 @@ namespace dramevel.nw.nwbc.core.implementation.FocusHandling
             if (i == groupNumber)
             {
                 __currentFocusedGroup = group;
+                loopIndex = 0;
                 FocusGroup(new TraversalRequest(FocusNavigationDirection.Next));
                 return;
             }
@@ -224,7 +225,7 @@ namespace dramevel.nw.nwbc.core.implementation.FocusHandling
     {
         if (_keyboardNavigationGroups.Count > 0)
         {
-            if (currentStartGroup == null) FindFocusedGroup();
+            if (currentStartGroup == null) { FindFocusedGroup(); loopIndex = 0; }
 
             // Guards IndexOf against a current group that was removed or never registered.
             if (_keyboardNavigationGroups.Contains(__currentFocusedGroup))
@@ -238,7 +239,7 @@ namespace dramevel.nw.nwbc.core.implementation.FocusHandling
 
                 if (ShouldTryNextOne(__currentFocusedGroup))
                 {
-                    loopIndex = 0;
+                    if (currentStartGroup == null) loopIndex = 0;
                     TryNextOne(index);
                 }
             }
@@ -305,6 +306,7 @@ namespace dramevel.nw.nwbc.core.implementation.FocusHandling
             }
             else if (focusGroup.Canvas is canvas.wpf.WpfCanvas)
             {
+                if (++loopIndex > _keyboardNavigationGroups.Count + 1) return;
                 if (request.FocusNavigationDirection == FocusNavigationDirection.Next)
                     FocusNextGroup(__currentFocusedGroup);
                 else
@@ -508,7 +510,7 @@ namespace dramevel.nw.nwbc.core.implementation.FocusHandling
                     }
 
                     // Focus could not be placed, so the traversal goes on in the same direction.
-                    if (focusedElement == null)
+                    if (focusedElement == null && ++loopIndex <= _keyboardNavigationGroups.Count + 1)
                     {
                         if (request.FocusNavigationDirection == FocusNavigationDirection.Next)
                             FocusNextGroup(__currentFocusedGroup);
