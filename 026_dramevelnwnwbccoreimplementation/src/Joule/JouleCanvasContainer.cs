@@ -176,9 +176,12 @@ namespace dramevel.nw.nwbc.core.implementation.Joule
             // is handled.
             if (nameSpace == DataContextEvtNamespace && name == DataContextUpdateFinishedEventName)
             {
-                // The handler removes itself, so each refresh reacts to one finished event at
-                // most.
-                UnsubscribeMainEpcmEventFilter();
+                // The handler removes itself on the finished event of the latest refresh, so each
+                // refresh reacts to one finished event at most.
+                if (parameters as string == _lastRefreshId)
+                {
+                    UnsubscribeMainEpcmEventFilter();
+                }
                 dramevel.nw.nwbc.uiutil.api.UI.Thread.RunOrBeginRun(new dramevel.nw.nwbc.uiutil.api.Task((_TaskState, _args) => { HandleUpdateFinished(parameters); }));
             }
         }
