@@ -71,6 +71,7 @@ namespace dramevel.nw.nwbc.core.implementation.Joule
                 // Both names are raised because EditableConversationTitle reads the same backing
                 // field.
                 SendPropertyChanged("EditableConversationTitle");
+                SendPropertyChanged("IsConversationEditable");
             }
         }
 
