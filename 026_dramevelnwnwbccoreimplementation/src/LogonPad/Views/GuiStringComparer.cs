@@ -83,7 +83,7 @@ internal class VisibilityToWidthConverter : IValueConverter
         if (value != DependencyProperty.UnsetValue && value != null)
             return ((Visibility)value == Visibility.Visible)
                 ? (object)double.NaN
-                : 150;
+                : 150d;
 
         return double.NaN;
     }
