@@ -791,7 +791,11 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.Views
 				foreach (var item in items)
 				{
 					var lvii = _lb.ItemContainerGenerator.ContainerFromItem(item) as ListBoxItem;
-					if (lvii != lvi)
+					if (lvii == null)
+					{
+						_lb.SelectedItems.Remove(item);
+					}
+					else if (lvii != lvi)
 					{
 						lvii.IsSelected = false;
 					}
