@@ -25,9 +25,14 @@ namespace dramevel.nw.nwbc.core.implementation.MVVM
         /// <returns></returns>
         public static CommandParameter<TCustomParameter> Cast(object parameter)
         {
-            // Generic classes are not covariant. Only an object created as
-            // CommandParameter<object>, or a subclass of it, passes; a CommandParameter<string>
-            // does not.
+            // A container of this type is returned as is. Otherwise, since generic classes are
+            // not covariant, only an object created as CommandParameter<object>, or a subclass
+            // of it, passes.
+            var typedParam = parameter as CommandParameter<TCustomParameter>;
+            if (typedParam != null)
+            {
+                return typedParam;
+            }
             var commandParam = parameter as CommandParameter<Object>;
             
             if (commandParam == null)
