@@ -22,25 +22,28 @@ namespace dramevel.nw.nwbc.core.implementation.MVVM
                         element.InputBindings.Clear();
                         element.InputBindings.AddRange(e.NewValue as InputBindingCollection);
 
-                        // A new handler is added on every change of the property, so earlier
-                        // handlers stay attached.
-                        element.PreviewKeyDown += (dsender, de) =>
-                        {
-                            var frameworkElement = (UIElement)dsender;
-                            var inputBinding = frameworkElement.InputBindings.OfType<KeyBinding>().FirstOrDefault(inputBinding => inputBinding.Gesture.Matches(sender, de));
-                            // The command comes from the element's CreateCommandBinding, not from
-                            // the key binding itself.
-                            var command = CreateCommandBinding.GetCommand(frameworkElement).Command;
-                            if (inputBinding != null)
-                            {
-                                if (command is RoutedUICommand && command.CanExecute(inputBinding.CommandParameter))
-                                    command.Execute(inputBinding.CommandParameter);
-                                // The key is marked handled whenever a gesture matches, even if
-                                // the command did not run.
-                                de.Handled = true;
-                            }
-                        };
+                        // The handler is detached before it is attached, so only one stays
+                        // attached across changes of the property.
+                        element.PreviewKeyDown -= OnPreviewKeyDown;
+                        element.PreviewKeyDown += OnPreviewKeyDown;
                     }));
+
+        private static void OnPreviewKeyDown(object dsender, KeyEventArgs de)
+        {
+            var frameworkElement = (UIElement)dsender;
+            var inputBinding = frameworkElement.InputBindings.OfType<KeyBinding>().FirstOrDefault(inputBinding => inputBinding.Gesture.Matches(dsender, de));
+            // The command comes from the element's CreateCommandBinding, not from
+            // the key binding itself.
+            var command = CreateCommandBinding.GetCommand(frameworkElement).Command;
+            if (inputBinding != null)
+            {
+                if (command is RoutedUICommand && command.CanExecute(inputBinding.CommandParameter))
+                    command.Execute(inputBinding.CommandParameter);
+                // The key is marked handled whenever a gesture matches, even if
+                // the command did not run.
+                de.Handled = true;
+            }
+        }
 
         public static InputBindingCollection GetInputBindings(UIElement element)
         {
