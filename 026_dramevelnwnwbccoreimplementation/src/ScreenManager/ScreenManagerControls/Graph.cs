@@ -167,7 +167,7 @@ namespace dramevel.nw.nwbc.core.implementation.ScreenManager.ScreenManagerContro
                 // The root's offset from the previous arrange is the reference point, so each
                 // child's old position can be shifted by how far the root itself moved before the
                 // slide distance is measured.
-                double prevoffsetx = this._rootNode.Offset.X;
+                double prevoffsetx = this._rootNode != null ? this._rootNode.Offset.X : 0;
 
                 double xOffset = 0;
                 foreach (GraphNode child in _nodes)
