@@ -151,6 +151,10 @@ namespace dramevel.nw.nwbc.core.implementation.ScreenManager.ScreenManagerData
                     {
                         UI.Thread.BeginRun(new Task((TaskState state, object[] args) =>
                         {
+                            if (_correspondingWindow == null)
+                            {
+                                return;
+                            }
                             hwnd = _correspondingWindow.GetHWND();
                             if (hwnd != IntPtr.Zero)
                             {
@@ -449,6 +453,7 @@ namespace dramevel.nw.nwbc.core.implementation.ScreenManager.ScreenManagerData
             if (_correspondingWindow is Window)
             {
                 (_correspondingWindow as Window).SizeChanged -= OnCorrespondingWindowSizeChanged;
+                (_correspondingWindow as Window).SourceInitialized -= OnScreenSourceInitialized;
             }
 
             if (_correspondingWindow is Sidepanel.IContainSidePanel)
