@@ -60,7 +60,11 @@ namespace dramevel.nw.nwbc.core.implementation.ScreenManager.ScreenManagerData
         /// <summary>
         /// Occurred when the property is changed.
         /// </summary>
-        protected override event System.ComponentModel.PropertyChangedEventHandler PropertyChanged;
+        protected override event System.ComponentModel.PropertyChangedEventHandler PropertyChanged
+        {
+            add { base.PropertyChanged += value; }
+            remove { base.PropertyChanged -= value; }
+        }
 
         /// <summary>
         /// Call the method to fire the PropertyChangedEvent.
@@ -68,10 +72,7 @@ namespace dramevel.nw.nwbc.core.implementation.ScreenManager.ScreenManagerData
         /// <param name="args">The arguments of the event that has changed.</param>
         protected virtual void OnPropertyChanged(ChangedPropertyEventArgs args)
         {
-            if (PropertyChanged != null)
-            {
-                PropertyChanged(this,args);
-            }
+            base.OnPropertyChanged(args);
         }
 
         /// <summary>
@@ -80,10 +81,7 @@ namespace dramevel.nw.nwbc.core.implementation.ScreenManager.ScreenManagerData
         /// <param name="propertyName">The arguments of the event that has changed.</param>
         protected virtual void OnPropertyChanged(String propertyName)
         {
-            if (PropertyChanged != null)
-            {
-                PropertyChanged(this, new System.ComponentModel.PropertyChangedEventArgs(propertyName));
-            }
+            base.OnPropertyChanged(new System.ComponentModel.PropertyChangedEventArgs(propertyName));
         }
         #endregion
     }
