@@ -102,7 +102,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
             public override void OnExecute(object sender, ExecutedRoutedEventArgs e)
             {
                 ConnectionsPageViewModel myViewModel = _viewModel as ConnectionsPageViewModel;
-                if (myViewModel != null && myViewModel.SelectedConnection != null)
+                if (myViewModel != null)
                 {
                     myViewModel.DeleteSelectedConnections();
                 }
