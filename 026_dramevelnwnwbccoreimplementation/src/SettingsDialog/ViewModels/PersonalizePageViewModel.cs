@@ -186,6 +186,10 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
                 this.StartTrWithoutCheck.ValueWrapper.IsVisible = false;
                 this.ShowTechnicalNames.ValueWrapper.IsVisible = false;
                 this.OpenSidepanelWithNewTab.ValueWrapper.IsVisible = false;
+            }
+
+            if (!PermittedConnectionTypes.Contains(LandscapeServiceType.WEBCLIENT))
+            {
                 this.EnableWcQuicklinksOnIndexPage.ValueWrapper.IsVisible = false;
             }
 
