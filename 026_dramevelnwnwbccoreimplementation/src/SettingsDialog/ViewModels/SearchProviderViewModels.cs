@@ -127,7 +127,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
                 connection.IsEnabled = new ConfigurationPropertyDataModel(searchProvider.GetPropertyById(CfgEnums.SERVICE_ACTION_IS_ENABLED));
 
                 // Read from property file; if not existing use value of service (config file) as initial value
-                bool isEnabled = Settings.INSTANCE.FetchBoolean("SP_IsEnabled_" + connection.Name.ValueWrapper.Value + "_" + propFileKey, true, connectionName);
+                bool isEnabled = Settings.INSTANCE.FetchBoolean("SP_IsEnabled_" + connection.Name.ValueWrapper.Value + "_" + propFileKey, CfgProperty.ConvertTo<bool?>(connection.IsEnabled.ValueWrapper.Value) ?? true, connectionName);
                 
                 // The built-in providers are recognised by comparing the service name with the
                 // translated text. For them, a missing per-user setting falls back to the matching
@@ -372,9 +372,9 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
             RegisterConfigModel(newConn.Name);
             newConn.AutomationId = newSidePanel.Name;
 
-            // The URL of a new side panel binds to SIDEPANEL_SERVICE_ACTION_ACTION, while loaded
-            // side panels bind to SIDEPANEL_SERVICE_ACTION_SERVICE.
-            newConn.Url = new ConfigurationPropertyDataModel(newSidePanel.GetPropertyById(CfgEnums.SIDEPANEL_SERVICE_ACTION_ACTION), new CommonUrlRule());
+            // The URL of a new side panel binds to SIDEPANEL_SERVICE_ACTION_SERVICE, like loaded
+            // side panels.
+            newConn.Url = new ConfigurationPropertyDataModel(newSidePanel.GetPropertyById(CfgEnums.SIDEPANEL_SERVICE_ACTION_SERVICE), new CommonUrlRule());
             RegisterConfigModel(newConn.Url);
 
             idpCorrectionList.Add(newConn);
