@@ -48,6 +48,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
             {
                 _messageServerUid,
                 _server,
+                _client,
                 _type,
                 _lang,
                 _comment,
@@ -260,9 +261,12 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
                     SendPropertyChanged("HasStatusMessage");
 
                     // Unlike the busy balloon, this runs whether or not a screen reader is
-                    // present. It runs on every change, including a change to null.
-                    NwbcTrayIcon.INSTANCE.ShowBalloon(ToolTipIcon.Warning,
-                        Translation.Get(NwbcTextID.SH_MESSAGE_TYPE_WARNING), value);
+                    // present. It runs on every change to a non-null warning.
+                    if (null != value)
+                    {
+                        NwbcTrayIcon.INSTANCE.ShowBalloon(ToolTipIcon.Warning,
+                            Translation.Get(NwbcTextID.SH_MESSAGE_TYPE_WARNING), value);
+                    }
                 }
             }
         }
