@@ -456,9 +456,9 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
                 // mark for storing!
 
                 Landscape.Instance.GetWorkspaceItemByServiceId(service.GUID, out WorkspaceNode workspace);
-                // The workspace node comes from the lookup by the source GUID. It is used without
-                // a null check.
-                workspace.AddChildItem(connectionService, true);
+                // The workspace node comes from the lookup by the source GUID. It is used only
+                // when the lookup found one.
+                workspace?.AddChildItem(connectionService, true);
 
                 // generate initial name
                 connectionView.LandscapeService = connectionService;
@@ -487,7 +487,9 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
                 RegisterConfigModel(connectionView.ProxyPw);
                 connectionView.SapGuiLogonDescription = new ConfigurationPropertyDataModel(connectionService.GetPropertyById(CfgEnums.CFG_ID_SERVICE_SAPGUI_LOGON_DESCRIPTION), new SAPLogonDescriptionRule(), connection.SapGuiLogonDescription.ValueWrapper.Value);
                 RegisterConfigModel(connectionView.SapGuiLogonDescription);
-                connectionView.UseSecureLoginClient = new ConfigurationPropertyDataModel(connectionService.GetPropertyById(CfgEnums.CFG_ID_USE_SECURE_LOGIN_CLIENT), null, connection.UseSecureLoginClient.ValueWrapper.Value);
+                connectionView.UseSecureLoginClient = connection.UseSecureLoginClient != null
+                    ? new ConfigurationPropertyDataModel(connectionService.GetPropertyById(CfgEnums.CFG_ID_USE_SECURE_LOGIN_CLIENT), null, connection.UseSecureLoginClient.ValueWrapper.Value)
+                    : new ConfigurationPropertyDataModel(connectionService.GetPropertyById(CfgEnums.CFG_ID_USE_SECURE_LOGIN_CLIENT));
                 RegisterConfigModel(connectionView.UseSecureLoginClient);
 
 
