@@ -76,7 +76,11 @@ namespace dramevel.nw.nwbc.core.implementation.Sidepanel
         /// <summary>
         /// PropertyChanged
         /// </summary>
-        protected override event PropertyChangedEventHandler PropertyChanged;
+        protected override event PropertyChangedEventHandler PropertyChanged
+        {
+            add { base.PropertyChanged += value; }
+            remove { base.PropertyChanged -= value; }
+        }
 
         /// <summary>
         /// Notifies if any peroperty has changed
@@ -84,10 +88,7 @@ namespace dramevel.nw.nwbc.core.implementation.Sidepanel
         /// <param name="args"></param>
         protected virtual void OnPropertyChanged(ChangedPropertyEventArgs args)
         {
-            if (PropertyChanged != null)
-            {
-                PropertyChanged(this, args);
-            }
+            base.OnPropertyChanged(args);
         }
 
         /// <summary>
@@ -96,10 +97,7 @@ namespace dramevel.nw.nwbc.core.implementation.Sidepanel
         /// <param name="propertyName"></param>
         protected virtual void OnPropertyChanged(string propertyName)
         {
-            if (PropertyChanged != null)
-            {
-                PropertyChanged(this, new PropertyChangedEventArgs(propertyName));
-            }
+            base.OnPropertyChanged(new PropertyChangedEventArgs(propertyName));
         }
     }
 }
