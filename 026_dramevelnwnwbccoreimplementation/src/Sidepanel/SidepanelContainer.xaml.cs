@@ -215,13 +215,18 @@ namespace dramevel.nw.nwbc.core.implementation.Sidepanel
 	
 
 			// Dispose removes DemandReload, ConnectDisconnect, DemandCloseSidePanel and
-			// CurrentPanelChanged, but not DemandUiContainerInit. A later init adds that handler a
-			// second time.
+			// CurrentPanelChanged, and DemandUiContainerInit once the window is closed. Each
+			// handler is removed before it is added, so it is attached only once.
+			_viewModel.DemandReload -= OnViewModelDemandDatacontextRefresh;
 			_viewModel.DemandReload += OnViewModelDemandDatacontextRefresh;
+			_viewModel.ConnectDisconnect -= OnViewModelPanelConnectDisconnectChanged;
 			_viewModel.ConnectDisconnect += OnViewModelPanelConnectDisconnectChanged;
+			_viewModel.DemandCloseSidePanel -= OnViewModelDemandCloseSidePanel;
 			_viewModel.DemandCloseSidePanel += OnViewModelDemandCloseSidePanel;
+			_viewModel.DemandUiContainerInit -= OnDemandUiContainerInit;
 			_viewModel.DemandUiContainerInit += OnDemandUiContainerInit;
 			_content.Content = _viewModel;
+			_viewModel.Panels.CurrentPanelChanged -= Panels_CurrentPanelChanged;
 			_viewModel.Panels.CurrentPanelChanged += Panels_CurrentPanelChanged;
 
 			if (_configListener == null)
@@ -464,7 +469,7 @@ namespace dramevel.nw.nwbc.core.implementation.Sidepanel
 				if (UI.Thread.IsSameThread())
 				{
 					ShellWindow parent = UiUtil.Ancestor<ShellWindow>(this);
-					ICanvasContainer container = parent.CanvasContainer;
+					ICanvasContainer container = parent != null ? parent.CanvasContainer : null;
 					if (container == null)
 					{
 						return null;
@@ -476,7 +481,7 @@ namespace dramevel.nw.nwbc.core.implementation.Sidepanel
 					Func<ISessionInfo> invokeMethod = delegate()
 					{
 						ShellWindow parent = UiUtil.Ancestor<ShellWindow>(this);
-						ICanvasContainer container = parent.CanvasContainer;
+						ICanvasContainer container = parent != null ? parent.CanvasContainer : null;
 						if (container == null)
 						{
 							return null;
@@ -931,6 +936,10 @@ namespace dramevel.nw.nwbc.core.implementation.Sidepanel
                         _viewModel.DemandReload -= OnViewModelDemandDatacontextRefresh;
                         _viewModel.ConnectDisconnect -= OnViewModelPanelConnectDisconnectChanged;
                         _viewModel.DemandCloseSidePanel -= OnViewModelDemandCloseSidePanel;
+                        if (_parentWindow != null && _parentWindow.IsClosed == true)
+                        {
+                            _viewModel.DemandUiContainerInit -= OnDemandUiContainerInit;
+                        }
 
                         // 4. deactivate commands
                         _viewModel.DeactivateCommands();
