@@ -1024,7 +1024,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
                 {
                     var node = NavigationContext.Node.GetNodeForNavigation();
 
-                    if (node != null && node.Url.IsSet() && Uri.IsWellFormedUriString(node.Url, UriKind.RelativeOrAbsolute))
+                    if (node != null && node.Url.IsSet() && Uri.IsWellFormedUriString(node.Url, UriKind.Absolute))
                     {
                         var uri = new Uri(node.Url);
 
