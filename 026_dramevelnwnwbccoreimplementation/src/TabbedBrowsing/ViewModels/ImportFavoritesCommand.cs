@@ -151,7 +151,8 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
                         if (_viewmodel.SourcesForImport.Count > 1) 
                         {
                             // Create a new folder with YYY_HTML name and import
-                            favoritesManager.WebFavoritesRoot.Items.Add(webFavoritesImportFolder);
+                            if (!favoritesManager.WebFavoritesRoot.Items.Contains(webFavoritesImportFolder))
+                                favoritesManager.WebFavoritesRoot.Items.Add(webFavoritesImportFolder);
 
                             // Each extra web source gets its own subfolder named after the source,
                             // placed under the common import folder.
