@@ -227,9 +227,12 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
                 recentsList = new List<NavigateItemModel>();
                 foreach (var entry in result)
                 {
-                    // Unlike LoadMFUs, a null node is not skipped here. The NavigationContext is
-                    // still built from it.
+                    // As in LoadMFUs, an entry whose node cannot be created is skipped.
                     Node node = await (entry as Recent).CreateNode();
+                    if (node == null)
+                    {
+                        continue;
+                    }
                     var navCtx = new NavigationContext(node);
                     navCtx.NavigationMode = LsapiNavMode.Replace;
                     navCtx.Postbody = new Postbody((entry as Recent).Postbody);
@@ -255,8 +258,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
         }
 
         /// <summary>
-        /// Same as LoadLRUs, except that entries whose node cannot be created are dropped instead
-        /// of added.
+        /// Same as LoadLRUs; entries whose node cannot be created are dropped instead of added.
         /// </summary>
         private async Task LoadMFUs()
         {
