@@ -49,18 +49,20 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
         }
     }
 
-    protected override event PropertyChangedEventHandler PropertyChanged;
+    protected override event PropertyChangedEventHandler PropertyChanged
+    {
+      add { base.PropertyChanged += value; }
+      remove { base.PropertyChanged -= value; }
+    }
 
     protected virtual void OnPropertyChanged(ChangedPropertyEventArgs args)
     {
-      if(PropertyChanged!=null)
-        PropertyChanged(this, args);
+      base.OnPropertyChanged(args);
     }
 
     protected virtual void OnPropertyChanged(string propertyName)
     {
-        if(PropertyChanged!=null)
-            PropertyChanged(this, new PropertyChangedEventArgs(propertyName));
+        base.OnPropertyChanged(new PropertyChangedEventArgs(propertyName));
     }
   }
 }
