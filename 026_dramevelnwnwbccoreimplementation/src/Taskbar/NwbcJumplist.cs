@@ -347,6 +347,10 @@ namespace dramevel.nw.nwbc.core.implementation.Taskbar
         {
             using (new Footprint())
             {
+                if (_jumpList == null)
+                {
+                    return;
+                }
                 if (_frequentCategory != null)
                 {
                     _frequentCategory.ClearJumpListItems();
@@ -383,7 +387,7 @@ namespace dramevel.nw.nwbc.core.implementation.Taskbar
 
             // NwbcTaskbarHandler.exe is expected in the same folder as this assembly. strExePath
             // stays null only when GetDirectoryName returns null.
-            String strCodeBase = Path.GetDirectoryName(Assembly.GetExecutingAssembly().GetName().CodeBase);
+            String strCodeBase = Path.GetDirectoryName(new Uri(Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath);
             if (strCodeBase != null)
             {
                 // the taskbar handler allways resides in the same folder
