@@ -852,7 +852,7 @@ if (_currentControlType == CanvasControlType.WinForms && _winHost is WindowsForm
         /// </summary>
         public void Renavigate()
         {
-            if (LastNavigatedPoint._isInitialized && LastNavigatedPoint._node != null)
+            if (LastNavigatedPoint != null && LastNavigatedPoint._isInitialized && LastNavigatedPoint._node != null)
             {
                 string url = LastNavigatedPoint._node.Url;
                 URLTools.RemoveSessionParams(ref url);
