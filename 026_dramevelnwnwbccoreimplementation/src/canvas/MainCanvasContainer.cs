@@ -448,7 +448,7 @@ namespace dramevel.nw.nwbc.core.implementation.canvas
 		{
 			using (new Footprint<Ambits.Canvas>())
 			{
-				if (_sessionInfo.Session is SapSession)
+				if (_sessionInfo != null && _sessionInfo.Session is SapSession)
 				{
 
 					MainEpcmApi mainEpcmApi = (((_sessionInfo.Session as SapSession).WindowExternal).epcm as MainEpcmApi);
