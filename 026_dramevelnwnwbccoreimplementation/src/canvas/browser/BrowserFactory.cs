@@ -155,8 +155,11 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
                     // instead.
                     Assembly currentAssembly = Assembly.Load(typeAndDll[1]);
                     Type currentType = currentAssembly?.GetType(typeAndDll[0]);
-                    _browsers.Add(browserName, currentType);
-                    return currentType;
+                    if (currentType != null)
+                    {
+                        _browsers.Add(browserName, currentType);
+                        return currentType;
+                    }
                 }
                 catch 
                 {
