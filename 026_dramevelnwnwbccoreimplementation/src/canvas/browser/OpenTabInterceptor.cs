@@ -265,10 +265,10 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
                         if (currentTab != null)
                         {
                             currentTab.NavigationContext = new NavigationContext(node);
-                            // Assumes PrepareCanvasContainer left a session behind; if the opener
+                            // PrepareCanvasContainer may not leave a session behind; if the opener
                             // had no session, the context was disposed and Session may be null
                             // here.
-                            currentTab.SessionId = _container._sessionInfo.Session.Id;
+                            currentTab.SessionId = _container._sessionInfo.Session != null ? _container._sessionInfo.Session.Id : null;
                         }
                         _container.UpdateSidePanelContent(node);
 
