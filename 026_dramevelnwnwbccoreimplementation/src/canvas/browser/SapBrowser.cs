@@ -203,9 +203,18 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
             // anything within XAML.
             dramevel.nw.nwbc.uiutil.api.UI.Thread.BeginRun((state, args) =>
             {
+                if (_controller != null) {
+                    _controller.PipeShutDown -= OnBrowserDestroyed;
+                }
                 _controller = new BrowserController();
                 _browser = _controller.CreateBrowser("", this, BrowserStyle.EXE);
-                InternalCreate();
+                _controller.PipeShutDown += OnBrowserDestroyed;
+                if (_browser.IsReady == true) {
+                    InternalCreate();
+                }
+                else {
+                    _browser.BrowserCreated += OnBrowserCreated;
+                }
             });
         }
 
@@ -339,6 +348,9 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
             }
             this._alreadyDisposed = true;
             ExitComponent();
+            if (_controller != null) {
+                _controller.PipeShutDown -= OnBrowserDestroyed;
+            }
                 // CleanUp runs before Dispose so the control can release its resources while still
                 // alive. A failing Dispose is only logged.
                 if (sapWebBrowserCtrl != null && sapWebBrowserCtrl.Ctrl.IsDisposed == false) {
@@ -2273,9 +2285,12 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
 				{
 					_navQueue.Add(new NavItem(data, NavItem.Category.Optional));
 					Log.Debug("NavigateOrQueue: added to queue: navQueue[" + (_navQueue.Count - 1) + "]= ", data);
-					// Called right away in case nothing blocks any more. CheckWaitingForUserLogoff
-					// may have just cleared an expired logoff.
-					TryProcessNavigationQueue();
+					// Called right away, unless a first request is pending, in case nothing blocks
+					// any more. CheckWaitingForUserLogoff may have just cleared an expired logoff.
+					if (!_state.FirstRequestPending)
+					{
+						TryProcessNavigationQueue();
+					}
 				}
 				else
 				{
