@@ -589,7 +589,7 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
                     try
                     {
                         // deregister from dsm event, we register on new ones...
-                        if (value == null && this._lastSetWindowExternal != null && this._lastSetWindowExternal.epcm != null && this._lastSetWindowExternal.epcm.dsm != null)
+                        if (this._lastSetWindowExternal != null && this._lastSetWindowExternal.epcm != null && this._lastSetWindowExternal.epcm.dsm != null)
                         {
                             this._lastSetWindowExternal.epcm.dsm.AttributeKeyChanged -= new EventHandler<EventArgs>(this.OnDSMAttributeKeyChanged);
                         }
@@ -1974,7 +1974,7 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
                                             shortenedUrl = shortenedUrl.Substring(0, urlParamsPos);
                                         }
                                     }
-                                    var navMsg = Translation.Get(NwbcTextID.SH_SECURITY_WARNING_MSG, "<em>" + shortenedUrl + "</em>");
+                                    var navMsg = Translation.Get(NwbcTextID.SH_SECURITY_WARNING_MSG, "<em>" + System.Net.WebUtility.HtmlEncode(shortenedUrl) + "</em>");
                                     navMsg = navMsg.Replace("\n", "<br/>");
                                     var errorUrl = "about:" +
                                           "<HEAD><title>" + navCaption + "</title></Head>" +
@@ -2803,12 +2803,11 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
                             IWebBrowserCtrl browser = control.WebBrowser;
 
                             EventHandler<documentCompleteEventArgs> documentComplete = null;
+                            // This flag is shared by all calls, so the block below runs only on
+                            // the first DocumentComplete. The popup is shown and wired up once.
+                            bool alreadyVariantManagementCall = false;
                             documentComplete = (sender, e) =>
                             {
-                                // This flag is reset on every call, so the block below runs on
-                                // each DocumentComplete. The popup is shown and wired up again
-                                // each time.
-                                bool alreadyVariantManagementCall = false;
 
                                 //as the complete event may be called several times, we only consider the first call to anything relevant in order to keep the popup focus
                                 if (!alreadyVariantManagementCall)
