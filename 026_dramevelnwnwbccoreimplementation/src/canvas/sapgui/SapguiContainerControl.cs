@@ -47,9 +47,10 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.sapgui
         /// @param cfg NWBC configuration.
         private void RegisterEventHandlers( NwbcConfiguration cfg )
         {
-            // The handler stays attached to the shared configuration instance for as long as that
-            // instance lives.
+            // The handler stays attached to the shared configuration instance until this control
+            // is disposed.
             cfg.PropertyChanged += EvPropertyChanged;
+            Disposed += ( sender, e ) => cfg.PropertyChanged -= EvPropertyChanged;
         }
 
         /// @brief Config property changed.
