@@ -6,11 +6,11 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.smartclient
     /// <summary>
     /// Clipboard format description. Field order and packing must match the native layout.
     /// </summary>
-    [StructLayout(LayoutKind.Sequential, Pack = 4)]
+    [StructLayout(LayoutKind.Sequential)]
     public struct FORMATETC
     {
         public short cfFormat;
-        public int pDVTARGETDEVICE;
+        public System.IntPtr pDVTARGETDEVICE;
         public DVASPECT dwAspect;
         public int lindex;
         public TYMED TYMED;
