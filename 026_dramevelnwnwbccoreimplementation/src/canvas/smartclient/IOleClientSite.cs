@@ -12,9 +12,9 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.smartclient
     {
         void SaveObject();
 
-        void GetMoniker(uint dwAssign, uint dwWhichMoniker, ref object ppmk);
+        void GetMoniker(uint dwAssign, uint dwWhichMoniker, [MarshalAs(UnmanagedType.Interface)] ref object ppmk);
 
-        void GetContainer(ref object ppContainer);
+        void GetContainer([MarshalAs(UnmanagedType.Interface)] ref object ppContainer);
 
         void ShowObject();
 
