@@ -17,7 +17,7 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.smartclient
         /// The caller's struct receives the control's accelerator table and its flags.
         /// </summary>
         [PreserveSig]
-        int GetControlInfo([Out] CONTROLINFO pCI);
+        int GetControlInfo([In, Out] ref CONTROLINFO pCI);
 
         [PreserveSig]
         int OnMnemonic([In] ref MSG pMsg);
