@@ -218,7 +218,7 @@ namespace dramevel.nw.nwbc.core.implementation.desktopagent
             using (new Footprint())
             {
                 PipeAnswer answer = SendPipeMessage("ShellWndGetCookiesForUrl", new ShellWndGetCookiesForUrl(connectionName, url));
-                return _ndaCookieHandler.ParseCookies(connectionName, url, answer);
+                return _ndaCookieHandler.ParseCookies(connectionName, url, (ParamPipeMessage)answer);
             }
         }
     }
