@@ -102,6 +102,7 @@ namespace dramevel.nw.nwbc.uiutil.implementation
         private static StaThread _bitmapSourceCreatorThread;
         private static ResourceDictionary _skinDictionary;
         private static Uri _skinUri;
+        private static ResourceDictionary _jsonColorsDictionary;
         private static ResourceDictionary _stylesDictionary;
         private static Uri _stylesUri;
 
@@ -947,12 +948,18 @@ namespace dramevel.nw.nwbc.uiutil.implementation
             // Json-based built-in themes get their colours from variables.json, mapped to resource
             // keys and merged after the skin so they override it. Backend themes get theirs from
             // ApplyBackendTheme instead.
+            if (!(theme is BackendTheme) && _jsonColorsDictionary != null)
+            {
+                Application.Current.Resources.MergedDictionaries.Remove(_jsonColorsDictionary);
+                _jsonColorsDictionary = null;
+            }
             if(theme.HasJsonResources && !(theme is BackendTheme)) {
                 var jsonUri = new Uri("pack://application:,,,/NwbcThemes;Component/" + theme.ThemeId + "/resources/variables.json");
                 var themeData = ThemeParser.Instance.Parse(jsonUri);
                 var themeDataMapping = ThemeDataMappingFactory.Instance.Create(theme.ThemeId);
                 var dict = themeDataMapping.MapColors(themeData.Colors);
                 Application.Current.Resources.MergedDictionaries.Add(dict);
+                _jsonColorsDictionary = dict;
             }
 
             if (theme is BackendTheme)
@@ -1197,7 +1204,7 @@ namespace dramevel.nw.nwbc.uiutil.implementation
                     themeBaseUri = new Uri(themeBaseUri, brandingImageUri);
                 }
 
-                _brandingImageUrl = themeBaseUri.OriginalString;
+                _brandingImageUrl = themeBaseUri?.OriginalString;
                 _brandingBase64Image = null;
             }
         }
@@ -1720,10 +1727,11 @@ namespace dramevel.nw.nwbc.uiutil.implementation
                         }
                         string resKey = string.Empty;
 
-                        // When the image is cached, the brush still loads from the resolved remote
-                        // address, not from the cached file.
+                        // When the image is cached, the brush loads from the cached file.
                         if (themeBaseUri != null && cachedImage != string.Empty)
                         {
+                            themeBaseUri = new Uri(cachedImage, UriKind.Absolute);
+
                             BitmapImage image1 = new BitmapImage();
 
                             image1.BeginInit();
