@@ -80,6 +80,7 @@ namespace dramevel.nw.nwbc.core.implementation.runtime
 		private static volatile bool __startupNavigationTriggered;
 
 		private PreloadingAnimationWindow _loadingPoup;
+		private int _preloadingGeneration;
 
 		#region implement IUiCallback
 
@@ -149,22 +150,21 @@ namespace dramevel.nw.nwbc.core.implementation.runtime
 
 		public void OnDynamicSearchProviderAdded(Session session, string openSearchUrl)
 		{
-			// The resolution runs on the runtime thread and is then handed to the UI thread. The
-			// try/catch surrounds only the BeginRun call, so exceptions thrown later inside the UI
-			// lambda are not caught there.
+			// The resolution runs on the runtime thread inside the try/catch and the announcement
+			// is then handed to the UI thread.
 			Thread.RunOrBeginRun((a, b) =>
 			{
 				try
 				{
+					OpenSearchProvider provider = DynamicOpenSearchProvider.GetOrCreateOpenSearchProvider(openSearchUrl,
+						session.Node.Connection, session.Node.Id);
+					session.DynamicSearchProvider = provider;
+					Log.Debug("Added dynamic search provider '", provider.DisplayName, "' for current page:",
+						openSearchUrl);
+					_federatedRuntime.ResolveDynamicOpenSearchServicesInBackground(provider);
+
 					UI.Thread.BeginRun((c, d) =>
 					{
-						OpenSearchProvider provider = DynamicOpenSearchProvider.GetOrCreateOpenSearchProvider(openSearchUrl,
-							session.Node.Connection, session.Node.Id);
-						session.DynamicSearchProvider = provider;
-						Log.Debug("Added dynamic search provider '", provider.DisplayName, "' for current page:",
-							openSearchUrl);
-						_federatedRuntime.ResolveDynamicOpenSearchServicesInBackground(provider);
-
 						bool announce = NwbcConfiguration.Instance.GetSinglePropertyValue<bool>(CfgProps.ANNOUNCE_DYNAMIC_SEARCH_PROVIDER);
 						if (!announce)
 						{
@@ -249,9 +249,9 @@ namespace dramevel.nw.nwbc.core.implementation.runtime
 				// Holding the left Ctrl key at startup forces the system selection dialog, even
 				// when a connection is given on the command line or was last used.
 				bool enforceSystemSelectionDialog = Keyboard.IsKeyDown(Key.LeftCtrl);
-                // Despite its name, autologonOff is true when DISABLE_AUTOLOGON is false.
-                // tryToLogonFirst below therefore only becomes true when autologon is disabled.
-                bool autologonOff = !(bool)NwbcConfig.INSTANCE.GetSinglePropertyValue(CfgProps.DISABLE_AUTOLOGON, false);
+                // autologonOff is true when DISABLE_AUTOLOGON is true.
+                // tryToLogonFirst below therefore only becomes true when autologon is allowed.
+                bool autologonOff = (bool)NwbcConfig.INSTANCE.GetSinglePropertyValue(CfgProps.DISABLE_AUTOLOGON, false);
 
 				// The flag is reset to false right here, so the warning below and the
 				// EvContentChanged branch are never reached through this method.
@@ -1935,10 +1935,11 @@ namespace dramevel.nw.nwbc.core.implementation.runtime
 
 		public void ShowPreloadingWindow(string loadingData)
 		{
+			int generation = System.Threading.Interlocked.Increment(ref _preloadingGeneration);
 			UI.Thread.BeginRun((a, b) =>
 			{
 				// Do Not create new PreloadingScreen when we already have a ShellWindow
-				if (ShellWindow.LastUsedShellWindow == null)
+				if (ShellWindow.LastUsedShellWindow == null && generation == _preloadingGeneration)
 				{
 					_loadingPoup = new PreloadingAnimationWindow();
 					_loadingPoup.SetText(loadingData);
@@ -1951,8 +1952,8 @@ namespace dramevel.nw.nwbc.core.implementation.runtime
 		{
 			UI.Thread.Run((a, b) =>
 			{
-				// HidePreloadingWindow does nothing if it runs before the delayed show. The window
-				// created afterwards then stays open.
+				// Invalidates any pending delayed show, so no window is created after this call.
+				System.Threading.Interlocked.Increment(ref _preloadingGeneration);
 				if (_loadingPoup != null)
 				{
 					_loadingPoup.Close();
