@@ -19,6 +19,9 @@ namespace dramevel.nw.nwbc.core.implementation.tag
             // Each key present in the reply overwrites one field; keys absent from the item leave
             // the default value of SapGuiTagData untouched.
             SapGuiTagData result = new SapGuiTagData(); 
+            // A blank IS_SAP_TAG comes as an element without text, so as no key: such a tag is the
+            // customer's, as with any value other than "X" below.
+            result.CustomerTag = true;
 
             foreach (KeyValuePair<string, string> e in data)
             {
@@ -43,9 +46,9 @@ namespace dramevel.nw.nwbc.core.implementation.tag
                         break;
 
                     case "IS_SAP_TAG":
-                        // CustomerTag is set true only when the value is exactly "X"; an empty or
-                        // any other value gives false.
-                        result.CustomerTag = "X".Equals(value);
+                        // CustomerTag is set false only when the value is exactly "X"; an empty or
+                        // any other value gives true.
+                        result.CustomerTag = !"X".Equals(value);
                         break;
 
                     case "LIFETIME":
