@@ -30,8 +30,8 @@ namespace dramevel.nw.nwbc.core.implementation.tag
         /// <summary>
         /// Keyed by program name only; one entry holds the tags of all screens of that program and
         /// is filtered by screen on each call. A null value marks a program for which the backend
-        /// returned nothing. The dictionary has no locking, so callers must not use it from several
-        /// threads at once.
+        /// returned nothing. GetTags locks the dictionary; AddTags and DeleteCacheForTag do not, so
+        /// callers must not use those from several threads at once.
         /// </summary>
         private static readonly Dictionary<string, SAPGUITagServiceEntry> _tagRepository = new Dictionary<string, SAPGUITagServiceEntry>();
 
@@ -124,11 +124,16 @@ namespace dramevel.nw.nwbc.core.implementation.tag
 
                 // ContainsKey is checked rather than the value because a null entry is a valid
                 // cached "nothing found".
-                bool containsKey = _tagRepository.ContainsKey(key);
+                SAPGUITagServiceEntry cachedEntry;
+                bool containsKey;
+                lock (_tagRepository)
+                {
+                    containsKey = _tagRepository.TryGetValue(key, out cachedEntry);
+                }
 
                 if (containsKey)
                 {
-                    SAPGUITagServiceEntry entry = _tagRepository[key];
+                    SAPGUITagServiceEntry entry = cachedEntry;
                     // A cached null entry gives null here, while an uncached miss below gives an
                     // empty list.
                     return entry != null ? entry.Tags(screenNumber) : null;
@@ -146,15 +151,21 @@ namespace dramevel.nw.nwbc.core.implementation.tag
                 {
                     // backend found data
                     SAPGUITagServiceEntry entry = SAPGUITagServiceEntry.Parse(tags);
-                    // Add throws if the key already exists, which cannot happen in single-threaded
-                    // use since the key was just checked.
-                    _tagRepository.Add(key, entry);
+                    // A parallel request may have stored the key meanwhile, so the entry is set
+                    // rather than added.
+                    lock (_tagRepository)
+                    {
+                        _tagRepository[key] = entry;
+                    }
                     return entry.Tags(screenNumber);
                 }
                 else
                 {
                     // cache empty result too => to avoid always go to backend.
-                    _tagRepository.Add(key, null);
+                    lock (_tagRepository)
+                    {
+                        _tagRepository[key] = null;
+                    }
                 }
                 return new List<SapGuiTagData>();
             }
