@@ -45,6 +45,8 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
             }
             else if (patternInterface == PatternInterface.Selection)
                 return this;
+            else if (patternInterface == PatternInterface.Invoke)
+                return this;
             return base.GetPattern(patternInterface);
         }
 
