@@ -58,13 +58,15 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
         {
             // The button is a template part, so it is looked up once the control has loaded. A
             // template without "_fileChooserButton" leaves a plain text box.
+            Button hookedButton = null;
             Loaded += new RoutedEventHandler(
                 delegate(object sender, RoutedEventArgs e)
                 {
                     object button = Template.FindName("_fileChooserButton", this);
                     Button fileChooserButton = button as Button;
-                    if (fileChooserButton != null)
+                    if (fileChooserButton != null && fileChooserButton != hookedButton)
                     {
+                        hookedButton = fileChooserButton;
                         // Preview events are used because the button handles its own mouse events.
                         // The mouse opens the picker on release, and the keyboard on Space key up.
                         fileChooserButton.PreviewMouseLeftButtonUp +=
