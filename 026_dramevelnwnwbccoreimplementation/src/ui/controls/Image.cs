@@ -31,6 +31,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
             App.Current.RtlChanged -= this.OnCurrentRtlChanged;
             this.Unloaded -= this.Image_Unloaded;
             this.Loaded -= this.Image_Loaded;
+            this.Loaded += new RoutedEventHandler(this.Image_Loaded);
         }
     }
 }
