@@ -52,6 +52,11 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
 
         #endregion
 
+        public InfoButton()
+        {
+            SetCurrentValue(InfoMessagesProperty, new ObservableCollection<Message>());
+        }
+
         private static void OnTipChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
             ((InfoButton)d)._tipChanged = true;
