@@ -180,6 +180,8 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
             }
             else
             {
+                // Recorded also here, so a wrapper that loads again after this replays it.
+                _isPlaying = true;
                 internalPlay();
             }
         }
@@ -227,6 +229,8 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
         {
             using (new Footprint())
             {
+                _isPlaying = false;
+
                 // Stops only if the wrapper is loaded and visible, so Stop is a no-op when already
                 // hidden.
                 if (_visualWrapper.IsLoaded && _visualWrapper.Visibility == Visibility.Visible)
