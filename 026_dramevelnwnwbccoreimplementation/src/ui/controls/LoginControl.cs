@@ -385,9 +385,8 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                         var reentTicketFeatureSupported =
                             NwbcConfiguration.Instance.GetSinglePropertyValue<bool?>(CfgEnums
                                 .PROXY_SETTING__NWBC_USAGE_OF_REENTRANCE_TICKET_SUPPORTED);
-                        // If the setting is absent (null), a reentrance ticket leads to no
-                        // navigation at all, and the control stays hidden with the logon left
-                        // pending.
+                        // If the setting is absent (null), the reentrance ticket is not used and
+                        // the logon URL is opened directly.
                         if (reentTicketFeatureSupported != null)
                         {
                             var supportReentranceTicket = reentTicketFeatureSupported.Value;
@@ -402,6 +401,11 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                                 _browserCtrl.Navigate(_loginData.LogonUrl);
                                 Log<Ambits.Browser>.Verbose("Login.Trigger => Navigate to url = " + logUrlPart);
                             }
+                        }
+                        else
+                        {
+                            _browserCtrl.Navigate(_loginData.LogonUrl);
+                            Log<Ambits.Browser>.Verbose("Login.Trigger => Navigate to url = " + logUrlPart);
                         }
                     }
                 }
