@@ -49,9 +49,10 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                             width = totalWidth - (margin.Left + margin.Right);
                         }
                         childElem.SetValue(NewTabPageGroupBox.WidthProperty, width);
+                        childElem.SetValue(NewTabPageGroupBox.MaxHeightProperty, double.PositiveInfinity);
                         childElem.Measure(new Size(width, constraint.Height));
-                        // MaxHeight is pinned to the measured height, so a later layout cannot
-                        // make the child taller.
+                        // MaxHeight is pinned to the measured height, so the child cannot grow
+                        // taller until the next measure pass.
                         childElem.SetValue(NewTabPageGroupBox.MaxHeightProperty, childElem.DesiredSize.Height);
                     }
 
