@@ -32,6 +32,10 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
             // The access key must be registered on the ComboBoxItem using the Tag property!
             // That means only items of an editable combobox support access keys.
             ComboBoxItem comboboxItem = UiUtil.VisualAncestor<ComboBoxItem>(this);
+            if (comboboxItem == null)
+            {
+                return;
+            }
             if (_currentlyRegistered != null)
             {
                 comboboxItem.Tag = null;
