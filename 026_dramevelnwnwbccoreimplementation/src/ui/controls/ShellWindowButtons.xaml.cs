@@ -73,14 +73,16 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls {
 
       Translation.Refilled += TranslateTexts;
 
-      // Unhooking on Closing ties the Refilled subscription to the window's lifetime. This only
-      // happens when a parent CanvasWindow can already be found here, during construction.
-      CanvasWindow parent = CoreUiUtil.GetParentWindow(this);
-      if (parent != null) {
-        parent.Closing += (a, b) => {
-          Translation.Refilled -= TranslateTexts;
-        };
-      }
+      // Unhooking on Closing ties the Refilled subscription to the window's lifetime. The parent
+      // CanvasWindow is looked up once the control has been loaded into the window's tree.
+      Loaded += (s, e) => {
+        CanvasWindow parent = CoreUiUtil.GetParentWindow(this);
+        if (parent != null) {
+          parent.Closing += (a, b) => {
+            Translation.Refilled -= TranslateTexts;
+          };
+        }
+      };
     }
 
     /// <summary>
