@@ -68,7 +68,8 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
           {
             // With nothing selected this is -1: Ctrl+Tab then reaches the first tab, and
             // Ctrl+Shift+Tab wraps to the last.
-            startAt = this.ItemContainerGenerator.IndexFromContainer(this.ItemContainerGenerator.ContainerFromItem(this.SelectedItem));
+            DependencyObject selectedContainer = this.ItemContainerGenerator.ContainerFromItem(this.SelectedItem);
+            startAt = null != selectedContainer ? this.ItemContainerGenerator.IndexFromContainer(selectedContainer) : -1;
 
             // backwards?
             if ((e.KeyboardDevice.Modifiers & ModifierKeys.Shift) == ModifierKeys.Shift)
