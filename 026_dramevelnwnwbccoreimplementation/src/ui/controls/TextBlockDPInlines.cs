@@ -31,6 +31,11 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
             // This runs only when a different collection is assigned. Items added to or removed
             // from the same collection later are not copied.
             textBlock.Inlines.Clear();
+            if (textBlock.BindableInlines == null)
+            {
+                return;
+            }
+
             foreach (Inline inline in textBlock.BindableInlines)
             {
                 textBlock.Inlines.Add(inline);
