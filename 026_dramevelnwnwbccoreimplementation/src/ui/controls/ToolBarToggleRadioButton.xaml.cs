@@ -19,10 +19,10 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
     public class ToolBarToggleRadioButton : RadioButton
     {
         /// <summary>
-        /// Static, so it is shared by every instance. While any instance's IsCheckedRealChanged
-        /// runs, Checked and Unchecked on all instances are ignored.
+        /// Per instance. While this instance's IsCheckedRealChanged runs, its own Checked and
+        /// Unchecked are ignored.
         /// </summary>
-        private static bool _isChanging = false;
+        private bool _isChanging = false;
 
         public ToolBarToggleRadioButton()
         {
@@ -104,9 +104,10 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
         public static void IsCheckedRealChanged(DependencyObject d,
             DependencyPropertyChangedEventArgs e)
         {
-            _isChanging = true;
-            ((ToolBarToggleRadioButton)d).IsChecked = (bool)e.NewValue;
-            _isChanging = false;
+            ToolBarToggleRadioButton button = (ToolBarToggleRadioButton)d;
+            button._isChanging = true;
+            button.IsChecked = (bool)e.NewValue;
+            button._isChanging = false;
         }
 
         public String RelativeIconSource
