@@ -664,7 +664,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
                                 IntPtr hwndWFH_CanvasWindow = this.CanvasContainer.Canvas.GetCanvasHandle();
                                 // Focus counts as inside the host when it goes to the canvas
                                 // handle itself or to any descendant of it.
-                                bool isCurrentWFHCOrAChild = hwndWFH_CanvasWindow.Equals(hwndD_frompWParam) || Native.IsChild(hwndD_frompWParam, hwndWFH_CanvasWindow);
+                                bool isCurrentWFHCOrAChild = hwndWFH_CanvasWindow.Equals(hwndD_frompWParam) || Native.IsChild(hwndWFH_CanvasWindow, hwndD_frompWParam);
                                 if (isCurrentWFHCOrAChild)
                                 {
                                     wfhe.NotifyFocusWithinHost();
