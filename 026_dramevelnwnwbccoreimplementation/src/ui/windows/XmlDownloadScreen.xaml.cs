@@ -104,12 +104,13 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
                 // serialized.
                 return App.CurrentApp.Dispatcher.Invoke<Task<string>>(async () =>
                 {
+                    // This placeholder is stored before awaiting, so each queued call waits on the
+                    // one before it. It is created unstarted, so the next caller waits until Start runs.
+                    var previousDownloadTask = _lastDownloadTask;
+                    var currentDownloadTask = new Task(() => { });
+                    _lastDownloadTask = currentDownloadTask;
                     // Make sure previous downloadscreen work is finished
-                    await _lastDownloadTask;
-                    // Awaiting an already completed task continues synchronously, so this
-                    // placeholder is stored before any other queued call can read the field. It is
-                    // created unstarted, so the next caller waits until Start runs.
-                    _lastDownloadTask = new Task(() => { });
+                    await previousDownloadTask;
 
                     using (new dramevel.nw.nwbc.util.trace.Footprint("XmlDownloadScreen.DownloadXml (on UI Thread)", ", Url=" + url))
                     {
@@ -132,7 +133,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
 
                         // Releases the next waiting download only after this window has closed.
                         // This ensures no two download screens are open at once.
-                        _lastDownloadTask.Start();
+                        currentDownloadTask.Start();
 
                         // return the result
                         return result;
