@@ -69,6 +69,7 @@ namespace dramevel.nw.nwbc.core.implementation.util
         {
             // System messages always use the Information icon, whatever their content.
             MessageDialog.Form dialog = new MessageDialog.Form(title, message, MessageDialogCanvas.Icon.Information, optionalDefaultButton, buttons);
+            dialog.PreventShutDownOnClosing = preventShutDownOnClosing;
             MessageDialog.ShowSystemMessage(dialog);
             // result as string can be ignored, as system messages are not showing a result state
             return;
@@ -84,6 +85,7 @@ namespace dramevel.nw.nwbc.core.implementation.util
             // Same as the single-message overload, but one dialog lists all messages. The list is
             // handed over as is.
             MessageDialog.Form dialog = new MessageDialog.Form(title, messages, MessageDialogCanvas.Icon.Information, optionalDefaultButton, buttons);
+            dialog.PreventShutDownOnClosing = preventShutDownOnClosing;
             MessageDialog.ShowSystemMessage(dialog);
             // result as string can be ignored, as system messages are not showing a result state
             return;
