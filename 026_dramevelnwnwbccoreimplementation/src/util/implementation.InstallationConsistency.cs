@@ -120,9 +120,8 @@ namespace dramevel.nw.nwbc.core.implementation.util
                 foreach (ProcessModule processModule in processModules)
                 {
                     // Only modules whose company name starts with "SAP" are checked. A module
-                    // without a company name would throw here and end the whole loop through the
-                    // catch below.
-                    if (processModule.FileVersionInfo.CompanyName.ToUpper().StartsWith("SAP"))
+                    // without a company name is skipped.
+                    if (processModule.FileVersionInfo.CompanyName != null && processModule.FileVersionInfo.CompanyName.ToUpper().StartsWith("SAP"))
                     {
                         if (Path.GetDirectoryName(processModule.FileName).ToLower() != mainDirectory)
                         {
