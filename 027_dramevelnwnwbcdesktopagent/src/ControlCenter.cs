@@ -412,6 +412,8 @@ namespace dramevel.nw.nwbc.desktopagent
                     ((ParamPipeMessage)cmd).GetParameterValue("wndHandle", out wndHandle);
 
                     var wndData = _wndHandler.GetWndData(wndHandle);
+                    if (wndData == null)
+                        break;
 
                     // The service id is kept before the window is removed, because it is needed
                     // afterwards to check whether any window of that service is still open.
