@@ -506,7 +506,7 @@ namespace dramevel.nw.nwbc.desktopagent.controlcenter
                     // The object returned is SyntheticRuntime.TEMP_CONNECTION itself. Each
                     // successful call overwrites its SystemId and Name.
                     Connection conn = SyntheticRuntime.TEMP_CONNECTION;
-                    conn.SystemId = "";
+                    conn.SystemId = wnd.SystemId;
                     conn.Name = wnd.ConnectionName;
 
                     return conn;
