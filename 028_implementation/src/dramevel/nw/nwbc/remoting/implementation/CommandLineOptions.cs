@@ -70,6 +70,10 @@ namespace dramevel.nw.nwbc.remoting.implementation
 				string arg = args[i];
 				// The match ignores case, so "/PASSWORD=x" is masked as well.
 				masked[i] = (arg != null && arg.ToLowerInvariant().StartsWith("/password=")) ? "/password=***" : arg;
+				if (arg != null && arg.ToLowerInvariant().StartsWith("sap-nwbc://"))
+				{
+					masked[i] = "sap-nwbc://***";
+				}
 			}
 			return masked;
 		}
