@@ -191,9 +191,9 @@ namespace dramevel.nw.nwbc.remoting.implementation
             // ticket goes through SecureCookieString.
             return string.Format(
                 "Url: {0}, ConnectionType: {1}, LoginUrl: {2}, LoginUrlIsMaybeNavigationUrl: {3}, RelativeNavigatePath: {4}, User: {5}, Password: {6}, ReentranceTicket: {7}, OpenAppWindow: {8}, AbapClient: {9}",
-                _url,
+                MaskConnectionOptions(_url),
                 _connectionType,
-                _loginUrl,
+                MaskPassword(_loginUrl),
                 _loginUrlIsMaybeNavigationUrl,
                 _relativeNavigatePath,
                 _user,
@@ -940,6 +940,22 @@ namespace dramevel.nw.nwbc.remoting.implementation
         }
 
         /// <summary>
+        /// Hides the connection options and the password query argument of a link for logging.
+        /// </summary>
+        /// <param name="url">The link.</param>
+        /// <returns>The link with the connection options replaced.</returns>
+        private static string MaskConnectionOptions(string url)
+        {
+            if (!url.IsSet() || !url.StartsWith(NEW_PROTOCOL)) return MaskPassword(url);
+            var wrapped = url.Substring(NEW_PROTOCOL.Length);
+            var separator = wrapped.IndexOf("://");
+            if (separator < 0) separator = wrapped.IndexOf(":/");
+            var at = wrapped.IndexOf("@");
+            if (at < 0 || at >= separator) return MaskPassword(url);
+            return MaskPassword(NEW_PROTOCOL + "***" + wrapped.Substring(at));
+        }
+
+        /// <summary>
         /// Parses the URL.
         /// </summary>
         /// <param name="url">The URL.</param>
@@ -1228,8 +1244,8 @@ namespace dramevel.nw.nwbc.remoting.implementation
             foreach (var option in options)
             {
                 // Keys and the values of the named options are taken from the lower-cased text.
-                // Proxy credentials, hosts, the SSO parameter and the GUI service host arrive
-                // lower-cased. Only the user:password fallback below reads the original casing.
+                // Hosts, the SSO parameter and the GUI service host arrive lower-cased. Proxy
+                // credentials and the user:password fallback below read the original casing.
                 var optionLow = option.ToLowerInvariant();
                 if (optionLow.StartsWith("connection="))
                 {
@@ -1271,7 +1287,7 @@ namespace dramevel.nw.nwbc.remoting.implementation
                 }
                 else if (optionLow.StartsWith("proxy-authentication="))
                 {
-                    var proxyauth = optionLow.Substring("proxy-authentication=".Length);
+                    var proxyauth = option.Substring("proxy-authentication=".Length);
                     var index = proxyauth.IndexOf(":");
                     if (index < 0)
                     {
