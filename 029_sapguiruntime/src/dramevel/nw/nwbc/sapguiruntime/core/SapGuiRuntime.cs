@@ -48,7 +48,7 @@ namespace dramevel.nw.nwbc.sapguiruntime.core
 
             Connection serviceRuntimeConnection = FindConnection(service);
             // Online connections are kept even after their entry is deleted, so an active session
-            // is not dropped. Throws if connections were never loaded.
+            // is not dropped.
             if (serviceRuntimeConnection != null &&
                 serviceRuntimeConnection.Status.State != ConnectionState.Online &&
                 _connections.Contains(serviceRuntimeConnection))
@@ -132,6 +132,7 @@ namespace dramevel.nw.nwbc.sapguiruntime.core
 
         private Connection FindConnection(LandscapeServiceSapGui connection)
         {
+            InitConnectionsFromConfig();
             // Both name and GUID must match; an entry renamed outside the events will not be
             // found.
             return _connections.FirstOrDefault(sapguiConnection =>
