@@ -158,7 +158,7 @@ namespace translation
         
         /// <summary>
         /// Splits on commas with double-quoted fields; for example a,"b, c",d gives a, "b, c" and
-        /// nothing for d, since an unquoted last field is never added.
+        /// d.
         /// </summary>
         public static string[] Split(string line)
         {
@@ -213,6 +213,11 @@ namespace translation
                 {
                     builder.Append(currentChar);
                 }
+            }
+
+            if (!justAddedQuote)
+            {
+                split.Add(builder.ToString().Trim());
             }
 
             return split.ToArray();
