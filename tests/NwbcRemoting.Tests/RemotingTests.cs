@@ -23,6 +23,23 @@ namespace dramevel.nw.nwbc.remoting.implementation.Tests
         }
 
         [Fact]
+        public void ToStringHidesThePasswordOfTheOptions()
+        {
+            var url = new SapNwbcUrl("sap-nwbc://alice:se:cret@https://host:44300/nwbc/~canvas;window=app/transaction/SU01?sap-client=100");
+
+            Assert.DoesNotContain("se:cret", url.ToString());
+            Assert.Contains("https://host:44300/nwbc", url.ToString());
+        }
+
+        [Fact]
+        public void ProxyPasswordKeepsItsCase()
+        {
+            var url = new SapNwbcUrl("sap-nwbc://proxy-authentication=bob:PaSs@https://host:44300/nwbc/");
+
+            Assert.Equal("PaSs", url.ProxyPassword.AsString());
+        }
+
+        [Fact]
         public void RejectsOtherProtocols()
         {
             Assert.Throws<ArgumentException>(() => new SapNwbcUrl("SAP-NWBC://https://host/"));
