@@ -36,6 +36,43 @@ namespace dramevel.nw.nwbc.settings.Tests
         }
 
         [Fact]
+        public void StoreIntoAScopeNotYetReadKeepsTheKeysOfItsFile()
+        {
+            string scope = NewScope();
+            var settings = Settings.Instance;
+            try
+            {
+                settings.Store("First", "1", scope);
+                settings.Persist(scope);
+                settings.DeleteSettingsInCache(scope);
+
+                settings.Store("Second", "2", scope);
+                settings.Persist(scope);
+                settings.DeleteSettingsInCache(scope);
+
+                Assert.Equal("1", settings.Fetch("First", "none", scope));
+                Assert.Equal("2", settings.Fetch("Second", "none", scope));
+            }
+            finally
+            {
+                settings.DeleteSettings(scope);
+            }
+        }
+
+        [Fact]
+        public void DeletedSettingsOfAScopeWithSpacesAreGone()
+        {
+            string scope = NewScope() + " DEV/100";
+            var settings = Settings.Instance;
+            settings.Store("Key", "value", scope);
+            settings.Persist(scope);
+
+            Assert.True(settings.DeleteSettings(scope));
+
+            Assert.Equal("none", settings.Fetch("Key", "none", scope));
+        }
+
+        [Fact]
         public void FileWithOlderMd5KeysIsStillRead()
         {
             string scope = NewScope();
