@@ -5,6 +5,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Threading;
 using dramevel.nw.nwbc.desktopagent.commands;
+using dramevel.nw.nwbc.desktopagent.controlcenter;
 using dramevel.nw.nwbc.desktopagent.pipe;
 using dramevel.nw.nwbc.desktopagent.utils;
 using dramevel.nw.nwbc.httpruntime.login.data;
@@ -109,6 +110,20 @@ namespace dramevel.nw.nwbc.desktopagent.Tests
         }
 
         [Fact]
+        public void AgentKeepsServingAShellAfterACloseForAnUnknownWindow()
+        {
+            using (var shell = new Shell(_agent.ProcessId))
+            {
+                shell.Send(new ShellWndClosedCommand(new IntPtr(4799)));
+                shell.Send(new ShellWndSetLoginDataCommand(new LoginData { ConnectionName = "Closed Test", ConnectionUrl = "https://closed.example/" }));
+
+                LoginData kept = NdaObjectConverter.PipeMessageToLoginData(shell.Send(new ShellWndGetLoginData("Closed Test")));
+
+                Assert.Equal("https://closed.example/", kept.ConnectionUrl);
+            }
+        }
+
+        [Fact]
         public void AgentEndsWhenTheLastNwbcProcessIsGone()
         {
             int pid = ProcessTools.StartProcess();
@@ -130,6 +145,23 @@ namespace dramevel.nw.nwbc.desktopagent.Tests
                     }
                 }
             }
+        }
+
+        [Fact]
+        public void ConnectionFoundByUrlCarriesTheSystemOfTheWindow()
+        {
+            var windows = new ShellWndHandler();
+            windows.AddShellWindow(new IntPtr(4713), 1);
+            WndData wnd = windows.GetWndData(new IntPtr(4713));
+            wnd.SystemId = "host2.example:44300";
+            wnd.ConnectionName = "Host 2";
+            wnd.Client = "100";
+            wnd.User = "TESTER";
+
+            var conn = windows.FindConnectionByUrl("https://host2.example:44300/sap/bc/ui2/flp", "100", "TESTER", "EN");
+
+            Assert.Equal("host2.example:44300", conn.SystemId);
+            Assert.Equal("Host 2", conn.Name);
         }
 
         private NdaCmd RunUrlHandler(string argument)
