@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using dramevel.nw.nwbc.remoting.implementation;
 using dramevel.nw.nwbc.util;
 using dramevel.nw.nwbc.util.trace;
@@ -38,7 +39,7 @@ namespace dramevel.nw.nwbc.urlhandler.Util
         private CommandLine()
         {
             String[] args = Environment.GetCommandLineArgs();
-            using (new Footprint(null, "args=", args))
+            using (new Footprint(null, "args=", args.Select(arg => arg != null && arg.ToLower().StartsWith(SAPNWBC_ARG) ? SAPNWBC_ARG + "***" : arg).ToArray()))
             {
                 Init(args);
             }
