@@ -27,7 +27,7 @@ namespace dramevel.nw.nwbc.urlhandler.Implementation
                 // check if NWBC instance is running
                 int instanceCount = DesktopAgent.GetNwbcInstanceCount();
                 Log.Verbose("Get instance count of running NWBCs => " + instanceCount);
-                Log.Verbose("Connection data for SAP NWBC URL: " + _sapNwbcUrl.LoginUrl + "; " + _sapNwbcUrl.AbapClient +
+                Log.Verbose("Connection data for SAP NWBC URL: " + _sapNwbcUrl + "; " + _sapNwbcUrl.AbapClient +
                             "; " + _sapNwbcUrl.User  + "; " + _sapNwbcUrl.Language);
 
                 /*
