@@ -291,7 +291,7 @@ public class AgentUiListener : IClientListener
 
     public async Task NavigateToExternalUrl(SapNwbcUrl sapNwbcUrl)
     {
-        Log.Verbose("Received Handle Shortcut command with external startup URL = " + sapNwbcUrl.CompleteUrl +
+        Log.Verbose("Received Handle Shortcut command with external startup URL = " + sapNwbcUrl +
                     " from ProcessAgent, therefore add new tab in current active window");
         using (new Footprint("Startup Navigation (with resolution)"))
         {
