@@ -65,7 +65,7 @@ namespace dramevel.nw.nwbc.core.implementation.desktopagent
       cmd.GetParameterValue("type", out typeInt);
       // Types other than SapShortcut and SapNwbcUrl only activate the window.
       var argType = (ArgumentType)typeInt;
-      Log.Verbose("Received Handle Shortcut command (based on a SapNwbcUrl or SapShortcut => " + shortcut + ") from DesktopAgent, therefore add new tab in window " + wndHandle);
+      Log.Verbose("Received Handle Shortcut command (based on a SapNwbcUrl or SapShortcut => " + (shortcut.IsSet() && shortcut.StartsWith(SapNwbcUrl.NEW_PROTOCOL) ? SapNwbcUrl.NEW_PROTOCOL + "***" : shortcut) + ") from DesktopAgent, therefore add new tab in window " + wndHandle);
 
       if (argType == ArgumentType.SapShortcut)
       {
