@@ -314,6 +314,7 @@ namespace AllaTia
                 // enable or disable the shell menu
                 if (!readOnly)
                 {
+                    shellToolStripMenuItem.Enabled = true;
                     this.GetShellItems();
                     this.AddMenuItemsForShell();
                 }
@@ -499,6 +500,10 @@ namespace AllaTia
         /// </summary>
         private void axDHTMLWrapper1_ChangePosition(object sender, EventArgs e)
         {
+            if (this.axDHTMLWrapper1 == null)
+            {
+                return;
+            }
             this.axDHTMLWrapper1.Top = this.menuStrip1.Height + 10;
             this.axDHTMLWrapper1.Left = 0;
             this.axDHTMLWrapper1.Height = this.Height - (3 * this.menuStrip1.Height);
@@ -870,9 +875,12 @@ namespace AllaTia
                     }
                     
                     fileName = this.openFileDialog1.FileName;
+                    bReadonly = false;
+                    language = "DE";
                     lastModified = File.GetLastWriteTime(fileName);
                     // The shell items are built from the new file's extension before the control
                     // opens the file.
+                    shellToolStripMenuItem.Enabled = true;
                     this.GetShellItems();
                     this.AddMenuItemsForShell();
                     try
