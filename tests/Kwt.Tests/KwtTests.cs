@@ -41,6 +41,18 @@ namespace Kwt.Tests
     }
 
     [Fact]
+    public void Form1_EditableDocumentAfterReadOnlyOneGetsShellMenu()
+    {
+      string page = TestFiles.Write("shell.html", TestFiles.Page);
+      using (var editor = new Form1())
+      {
+        Assert.True(editor.OpenDocument(page, true, Form1.SaveMode.SAVEMODE_NOSAVE, "EN"));
+        Assert.True(editor.OpenDocument(page, false, Form1.SaveMode.SAVEMODE_SAVE, "DE"));
+        Assert.True(Field<ToolStripMenuItem>(editor, "shellToolStripMenuItem").Enabled);
+      }
+    }
+
+    [Fact]
     public void AdapterFactory_PicksEditorPerFormat()
     {
       var listener = new RecordingListener();
@@ -183,6 +195,7 @@ namespace Kwt.Tests
       Assert.True(state.IsReadOnly());
       Assert.False(state.ContentEditTransition());
     }
+
   }
 
   public class KwLinksTests
