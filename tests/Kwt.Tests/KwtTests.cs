@@ -196,6 +196,17 @@ namespace Kwt.Tests
       Assert.False(state.ContentEditTransition());
     }
 
+    [Fact]
+    public void State_TitleEditAndOpenKeepContentModification()
+    {
+      var state = new State();
+      state.InternalizeState("MODIFIED_C_UNCHANGED_T");
+      Assert.True(state.TitleEditTransition());
+      Assert.Equal("MODIFIED_C_OPENUNCHANGED_T", state.ExternalizeState());
+      Assert.True(state.OpenTransition());
+      Assert.Equal("MODIFIED_C_UNCHANGED_T", state.ExternalizeState());
+      Assert.True(state.IsChanged());
+    }
   }
 
   public class KwLinksTests
