@@ -20,6 +20,15 @@ namespace NwbcBrowserChromium.Tests
         }
 
         [Fact]
+        public void SecuritySettingWhitelistMatchesTheHostNotTheRestOfTheUrl()
+        {
+            var scripts = new SecuritySettingState(SecuritySettingType.Javascript, CefState.Enabled, new[] { "*.example.com" });
+            Assert.Equal(CefState.Enabled, scripts.GetStateForUrl("https://example.com/"));
+            Assert.Equal(CefState.Disabled, scripts.GetStateForUrl("https://other.org/?back=www.example.com"));
+            Assert.Equal(CefState.Disabled, scripts.GetStateForUrl("https://notexample.com/"));
+        }
+
+        [Fact]
         public void ZoomStepsStopAtTheirEndsAndFollowAZoomSetElsewhere()
         {
             var zoom = new ZoomHandler();
