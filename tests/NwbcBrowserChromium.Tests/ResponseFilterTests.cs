@@ -1,4 +1,5 @@
 using System.IO;
+using System.Linq;
 using System.Text;
 using CefSharp;
 using dramevel.nw.nwbc.browser.chromium.Filters;
@@ -55,6 +56,29 @@ namespace NwbcBrowserChromium.Tests
             IResponseFilter filter = new InjectInlineScriptResponseFilter("a.js", "", null);
             var output = new MemoryStream();
             Assert.Equal(FilterStatus.Done, Run(filter, latin1.GetBytes(page), 4096, output));
+            Assert.Contains("<body>Grüße</body>", latin1.GetString(output.ToArray()));
+        }
+
+        [Fact]
+        public void CharacterSplitBetweenTwoChunksIsKept()
+        {
+            var bytes = Encoding.UTF8.GetBytes("<html><head></head><body>Grüße</body></html>");
+            int split = System.Array.IndexOf(bytes, (byte)0xC3) + 1;
+            IResponseFilter filter = new InjectInlineScriptResponseFilter("a.js", "", "utf-8");
+            var output = new MemoryStream();
+            Assert.Equal(FilterStatus.Done, Run(filter, bytes.Take(split).ToArray(), 4096, output));
+            Assert.Equal(FilterStatus.Done, Run(filter, bytes.Skip(split).ToArray(), 4096, output));
+            Assert.Contains("<body>Grüße</body>", Encoding.UTF8.GetString(output.ToArray()));
+        }
+
+        [Fact]
+        public void EachResponseKeepsItsOwnCharsetWhileAnotherIsFiltered()
+        {
+            var latin1 = Encoding.GetEncoding("iso-8859-1");
+            IResponseFilter first = new InjectInlineScriptResponseFilter("a.js", "", "iso-8859-1");
+            IResponseFilter second = new InjectInlineScriptResponseFilter("a.js", "", "utf-8");
+            var output = new MemoryStream();
+            Assert.Equal(FilterStatus.Done, Run(first, latin1.GetBytes("<html><head></head><body>Grüße</body></html>"), 4096, output));
             Assert.Contains("<body>Grüße</body>", latin1.GetString(output.ToArray()));
         }
 
