@@ -6,6 +6,7 @@ using System.Threading;
 using System.Windows.Forms;
 using dramevel.nw.nwbc.browser;
 using dramevel.nw.nwbc.browser.chromium;
+using dramevel.nw.nwbc.browser.chromium.util;
 using dramevel.nw.nwbc.browser.search;
 using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.util;
@@ -149,6 +150,19 @@ namespace NwbcBrowserChromium.Tests
 
             Load(Page("open.html", "<html><body>open <img src=\"pic.png\"></body></html>"));
             Assert.Contains(new Uri(Path.Combine(_dir, "pic.png")).AbsoluteUri, resources);
+        }
+
+        [Fact]
+        public void OpenerClosedWhilePopupIsOpenIsDisposedWhenThePopupCloses()
+        {
+            const int opener = 900001, popup = 900002;
+            PopupHandler.Instance.AddPopup(opener, _browser, popup);
+            PopupHandler.Instance.MarkOwnerForDisposing(opener);
+
+            _ui.Run(() => PopupHandler.Instance.CleanUp(popup));
+
+            Assert.Null(PopupHandler.Instance.GetPopupOwner(opener));
+            Assert.True(((Control)_browser.Control).IsDisposed);
         }
 
         [Fact]
