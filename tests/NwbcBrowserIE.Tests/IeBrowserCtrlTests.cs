@@ -50,6 +50,21 @@ namespace NwbcBrowserIE.Tests
         }
 
         [Fact]
+        public void PopupNavigatingIntoAFrameNameOfAnotherPopup_IsCancelledWithoutAFailedHandler()
+        {
+            using (var server = new LocalServer("<html></html>"))
+            using (var opener = new IeBrowserCtrl())
+            using (var first = new IeBrowserCtrl { Opener = opener })
+            using (var second = new IeBrowserCtrl { Opener = opener })
+            {
+                first.Navigate(new NavigateData { Url = server.Url + "first", TargetFrameName = "results" });
+                second.Navigate(new NavigateData { Url = server.Url + "second", TargetFrameName = "results" });
+
+                Assert.Null(second.LocationUrl);
+            }
+        }
+
+        [Fact]
         public void Navigate_UrlOver2048Chars_IsSentAsPostOfItsQuery()
         {
             using (var server = new LocalServer("<html></html>"))
