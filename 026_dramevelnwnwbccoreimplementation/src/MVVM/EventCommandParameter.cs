@@ -26,8 +26,14 @@ namespace dramevel.nw.nwbc.core.implementation.MVVM
         /// <returns></returns>
         internal static EventCommandParameter<TCustomParameter, TEventArgs> Cast(object parameter)
         {
-            // Only an object created with object and RoutedEventArgs as its type arguments passes.
-            // An EventCommandParameter<object, MouseButtonEventArgs> fails here.
+            // A container of this type is returned as is. Otherwise only an object created with
+            // object and RoutedEventArgs as its type arguments passes; an
+            // EventCommandParameter<object, MouseButtonEventArgs> fails here.
+            var typedParam = parameter as EventCommandParameter<TCustomParameter, TEventArgs>;
+            if (typedParam != null)
+            {
+                return typedParam;
+            }
             var eventcommandParam = parameter as EventCommandParameter<object, RoutedEventArgs>;
             if (eventcommandParam == null)
             {
