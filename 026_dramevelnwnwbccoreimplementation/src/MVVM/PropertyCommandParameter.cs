@@ -19,8 +19,13 @@ namespace dramevel.nw.nwbc.core.implementation.MVVM
         }
         public static PropertyCommandParameter<TCustomParameter, TValue> Cast(object parameter)
         {
-            // Only an object created as PropertyCommandParameter<object, object> passes this
-            // check.
+            // A container of this type is returned as is. Otherwise only an object created as
+            // PropertyCommandParameter<object, object> passes this check.
+            var typedParam = parameter as PropertyCommandParameter<TCustomParameter, TValue>;
+            if (typedParam != null)
+            {
+                return typedParam;
+            }
             var commandparam = parameter as PropertyCommandParameter<object, object>;
             
             if (commandparam == null)
