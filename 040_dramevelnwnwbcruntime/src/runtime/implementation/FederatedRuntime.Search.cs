@@ -65,7 +65,7 @@ namespace dramevel.nw.nwbc.runtime.implementation
             foreach (LandscapeServiceSearchProvider provider in SearchProviders)
             {
                 string template = provider.GetPropertyById(CfgEnums.SERVICE_ACTION_SERVICE).Value as string;
-                if (template.IsSet() && provider.Name != desktopSearch && IsSearchProviderEnabled(provider.Name, true))
+                if (template.IsSet() && provider.Name != desktopSearch && IsSearchProviderEnabled(provider.Name, CfgProperty.ConvertTo<bool?>(provider.GetPropertyById(CfgEnums.SERVICE_ACTION_IS_ENABLED).Value) ?? true))
                 {
                     services.Add(new KeyValuePair<int, SingleSearchService>(PlaceOf(provider), new ClassicCanvasSearchService(ActivePrimaryConnection, provider.Name, template)));
                 }
