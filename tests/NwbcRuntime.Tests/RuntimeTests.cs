@@ -7,6 +7,7 @@ using dramevel.nw.nwbc.httpruntime.login.data;
 using dramevel.nw.nwbc.model.api.runtime;
 using dramevel.nw.nwbc.nwbcruntime.core;
 using dramevel.nw.nwbc.config;
+using dramevel.nw.nwbc.config.ServiceLandscape;
 using dramevel.nw.nwbc.fioriruntime.windowexternal;
 using dramevel.nw.nwbc.httpruntime.session;
 using dramevel.nw.nwbc.model.runtime;
@@ -309,6 +310,28 @@ namespace NwbcRuntime.Tests
             Assert.Equal(new[] { "Find", desktop }, runtime.GetSearchServices(null).Select(s => s.Name));
             Assert.False(runtime.IsSearchProviderEnabled(NwbcTextID.SH_FAVORITES_AND_RECENTS, CfgEnums.FRONTEND_FAVORITES_RECENTS_SEARCH_ENABLED));
             Assert.True(runtime.IsSearchProviderEnabled(NwbcTextID.SH_STANDARD_NAVIGATION_ITEMS, CfgEnums.STANDARD_NAVIGATION_SEARCH_ENABLED));
+        }
+
+        [Fact]
+        public void ASearchProviderTheLandscapeSwitchesOffIsOfferedOnlyOnceTheUserSwitchesItOn()
+        {
+            var runtime = new FederatedRuntime(new TestShell());
+            runtime.ActivateConnection("g-dev", null);
+            var mail = new LandscapeServiceSearchProvider(true, "g-mail") { Name = "Mail" };
+            mail.GetPropertyById(CfgEnums.SERVICE_ACTION_SERVICE).Value = "http://127.0.0.1/mail?q=";
+            mail.GetPropertyById(CfgEnums.SERVICE_ACTION_IS_ENABLED).Value = "false";
+            Landscape.Instance.AddSearchProviderService(mail);
+            try
+            {
+                Assert.DoesNotContain("Mail", runtime.GetSearchServices(null).Select(s => s.Name));
+                Settings.INSTANCE.Store("SP_IsEnabled_Mail_g-mail", "True", "DEV");
+                runtime.ResetSearchProviders();
+                Assert.Contains("Mail", runtime.GetSearchServices(null).Select(s => s.Name));
+            }
+            finally
+            {
+                Landscape.Instance.DeleteService(mail);
+            }
         }
     }
 }
