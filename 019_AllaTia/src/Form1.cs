@@ -314,6 +314,7 @@ namespace AllaTia
                 // enable or disable the shell menu
                 if (!readOnly)
                 {
+                    shellToolStripMenuItem.Enabled = true;
                     this.GetShellItems();
                     this.AddMenuItemsForShell();
                 }
@@ -499,6 +500,10 @@ namespace AllaTia
         /// </summary>
         private void axDHTMLWrapper1_ChangePosition(object sender, EventArgs e)
         {
+            if (this.axDHTMLWrapper1 == null)
+            {
+                return;
+            }
             this.axDHTMLWrapper1.Top = this.menuStrip1.Height + 10;
             this.axDHTMLWrapper1.Left = 0;
             this.axDHTMLWrapper1.Height = this.Height - (3 * this.menuStrip1.Height);
@@ -625,7 +630,7 @@ namespace AllaTia
                 // so it is resized each time.
                 Array.Clear(data, 0, data.Length);
                 Array.Resize<byte>(ref data, 256);
-                size = 256;
+                size = data.Length / 2;
                 error = RegEnumKeyEx(hKey1, zaehler, data, ref size, 0, null, 0, System.IntPtr.Zero);
 
                 if (error != ERROR_SUCCESS)
@@ -870,9 +875,12 @@ namespace AllaTia
                     }
                     
                     fileName = this.openFileDialog1.FileName;
+                    bReadonly = false;
+                    language = "DE";
                     lastModified = File.GetLastWriteTime(fileName);
                     // The shell items are built from the new file's extension before the control
                     // opens the file.
+                    shellToolStripMenuItem.Enabled = true;
                     this.GetShellItems();
                     this.AddMenuItemsForShell();
                     try
@@ -957,7 +965,7 @@ namespace AllaTia
                     // ShellExecute returns a value of 32 or less on failure. The verb is one of
                     // the subkey names read from the registry, and it is run on the file currently
                     // open.
-                    retVal = (int) ShellExecute(IntPtr.Zero, command, fileName, "", "", ShowCommands.SW_HIDE);
+                    retVal = (int) ShellExecute(IntPtr.Zero, command, fileName, "", "", ShowCommands.SW_SHOWNORMAL);
                     if (retVal < 33)
                     {
                         MessageBox.Show("Shell call impossible, Err = " + Convert.ToString(retVal), "KW HTML Editor", MessageBoxButtons.OK, MessageBoxIcon.Error);

@@ -41,6 +41,18 @@ namespace Kwt.Tests
     }
 
     [Fact]
+    public void Form1_EditableDocumentAfterReadOnlyOneGetsShellMenu()
+    {
+      string page = TestFiles.Write("shell.html", TestFiles.Page);
+      using (var editor = new Form1())
+      {
+        Assert.True(editor.OpenDocument(page, true, Form1.SaveMode.SAVEMODE_NOSAVE, "EN"));
+        Assert.True(editor.OpenDocument(page, false, Form1.SaveMode.SAVEMODE_SAVE, "DE"));
+        Assert.True(Field<ToolStripMenuItem>(editor, "shellToolStripMenuItem").Enabled);
+      }
+    }
+
+    [Fact]
     public void AdapterFactory_PicksEditorPerFormat()
     {
       var listener = new RecordingListener();
@@ -182,6 +194,18 @@ namespace Kwt.Tests
       state.SetStateFromDstCurr("READONLY");
       Assert.True(state.IsReadOnly());
       Assert.False(state.ContentEditTransition());
+    }
+
+    [Fact]
+    public void State_TitleEditAndOpenKeepContentModification()
+    {
+      var state = new State();
+      state.InternalizeState("MODIFIED_C_UNCHANGED_T");
+      Assert.True(state.TitleEditTransition());
+      Assert.Equal("MODIFIED_C_OPENUNCHANGED_T", state.ExternalizeState());
+      Assert.True(state.OpenTransition());
+      Assert.Equal("MODIFIED_C_UNCHANGED_T", state.ExternalizeState());
+      Assert.True(state.IsChanged());
     }
   }
 
