@@ -1,5 +1,5 @@
 // Namespaces the Chromium part imports but takes no type from (left from other versions of the code): each holds one
-// anchor type so the imports resolve. The alias in util/Settings.2.cs names dramevel.nw.nwbc.url.Url.
+// anchor type so the imports resolve. The alias in util/Enums.cs names dramevel.nw.nwbc.url.Url.
 namespace CefControl.Runtime
 {
     internal static class RuntimeNamespace
