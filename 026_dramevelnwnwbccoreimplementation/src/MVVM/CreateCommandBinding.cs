@@ -109,7 +109,6 @@ namespace dramevel.nw.nwbc.core.implementation.MVVM
                                                         newCommand.OnExecute,
                                                         newCommand.OnQueryEnabled);
                 uiElement.CommandBindings.Add(commandBinding);
-                var uiElement1 = uiElement as FrameworkElement;
             }
             // Makes WPF query CanExecute again, so command sources show the new bindings without
             // waiting for the next input.
@@ -209,7 +208,6 @@ namespace dramevel.nw.nwbc.core.implementation.MVVM
                                                                command.OnExecute,
                                                                command.OnQueryEnabled));
                 }
-                var uiElement1 = uiElement as FrameworkElement;
             }
             else if (e.NewValue != null && e.NewValue is CommandModel)
             {
@@ -217,7 +215,6 @@ namespace dramevel.nw.nwbc.core.implementation.MVVM
                 uiElement.CommandBindings.Add(new CommandBinding(command.Command,
                                                            command.OnExecute,
                                                            command.OnQueryEnabled));
-                var uiElement1 = uiElement as FrameworkElement;
             }
 
             CommandManager.InvalidateRequerySuggested();
