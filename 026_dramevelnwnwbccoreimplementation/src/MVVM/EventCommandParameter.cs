@@ -42,10 +42,9 @@ namespace dramevel.nw.nwbc.core.implementation.MVVM
             }
             // The custom value and the event arguments are both cast, and either throws
             // InvalidCastException on a wrong type. The routed event is carried over unchanged.
-            var eventcommandParam1 = new EventCommandParameter<TCustomParameter, TEventArgs>(
+            return new EventCommandParameter<TCustomParameter, TEventArgs>(
                 (TCustomParameter)eventcommandParam.CustomParameter,
                 eventcommandParam.RoutedEvent, (TEventArgs)eventcommandParam.EventArgs);
-            return eventcommandParam1;
         }
     }
 }

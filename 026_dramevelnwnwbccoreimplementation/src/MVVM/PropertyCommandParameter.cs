@@ -35,9 +35,8 @@ namespace dramevel.nw.nwbc.core.implementation.MVVM
             }
             // A null Value casts to any reference type but throws for a non-nullable value-type
             // TValue. Property is carried over unchanged.
-            var commandparam1 = new PropertyCommandParameter<TCustomParameter, TValue>(
+            return new PropertyCommandParameter<TCustomParameter, TValue>(
                 (TCustomParameter)commandparam.CustomParameter, commandparam.Property, (TValue)commandparam.Value);
-            return commandparam1;
         }
     }
 }
