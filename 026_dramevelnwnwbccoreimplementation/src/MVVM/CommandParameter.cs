@@ -42,8 +42,7 @@ namespace dramevel.nw.nwbc.core.implementation.MVVM
             // The custom value is cast, which throws InvalidCastException if it is not a
             // TCustomParameter. The result is a new plain container, so data held by a subclass is
             // not copied.
-            var commandParam1 = new CommandParameter<TCustomParameter>((TCustomParameter) commandParam.CustomParameter);
-            return commandParam1;
+            return new CommandParameter<TCustomParameter>((TCustomParameter) commandParam.CustomParameter);
         }
     }
 }

@@ -1267,8 +1267,7 @@ namespace dramevel.nw.nwbc.core.implementation.runtime
 			else
 			{
 				var shortcut = new SapShortcut(shortCutPath);
-				var session1 = new SapGuiShortcutSession(window) {Shortcut = shortcut};
-				return session1;
+				return new SapGuiShortcutSession(window) {Shortcut = shortcut};
 			}
 			return null;
 		}
