@@ -77,18 +77,17 @@ namespace dramevel.nw.nwbc.translation.implementation
                     
                     var split = TextUtil.Split(line);
                     
-                    // The master resource uses field order code ID, text, max length, translation
-                    // ID; the constructor arguments are passed accordingly so that Text holds the
-                    // text and TranslationlID the translation ID.
-                    var translationID = split[3];
+                    // The master resource uses field order code ID, translation ID, max length,
+                    // text, so Text holds the text and TranslationlID the translation ID.
+                    var text = split[3];
                     var maxLength = split[2];
-                    var text = split[1];
-                    SlimTextElement sElement = new SlimTextElement(translationID, maxLength, text);
+                    var translationID = split[1];
+                    SlimTextElement sElement = new SlimTextElement(text, maxLength, translationID);
                     
                     var key = split[0];
                     _nwbcIDs[key] = sElement;
                     
-                    master[text] = TextUtil.CheckText(sElement.Text);
+                    master[translationID] = TextUtil.CheckText(sElement.Text);
                 }
 
                 if (Managers != null)
