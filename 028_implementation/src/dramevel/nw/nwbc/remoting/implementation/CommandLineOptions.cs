@@ -70,9 +70,9 @@ namespace dramevel.nw.nwbc.remoting.implementation
 				string arg = args[i];
 				// The match ignores case, so "/PASSWORD=x" is masked as well.
 				masked[i] = (arg != null && arg.ToLowerInvariant().StartsWith("/password=")) ? "/password=***" : arg;
-				if (arg != null && arg.ToLowerInvariant().StartsWith("sap-nwbc://"))
+				if (arg != null && arg.ToLowerInvariant().StartsWith(SapNwbcUrl.NEW_PROTOCOL))
 				{
-					masked[i] = "sap-nwbc://***";
+					masked[i] = SapNwbcUrl.NEW_PROTOCOL + "***";
 				}
 			}
 			return masked;
