@@ -108,6 +108,26 @@ namespace NwbcConfig.Tests
         }
 
         [Fact]
+        public void TheSidePanelPageShowsAndSetsTheNameAndUrlTheSidePanelReadsAndTheFileKeeps()
+        {
+            string path = Write("Landscape.xml",
+                "<Landscape><Services><Service type='SIDEPANEL' GUID='p1' Name='Wiki' Url='http://127.0.0.1/wiki' /></Services></Landscape>");
+            var local = new LandscapeLocal(path);
+            LandscapeServiceSidePanel panel = local.GetServices<LandscapeServiceSidePanel>().Single();
+            Assert.Equal("Wiki", panel.GetPropertyById(CfgEnums.SIDEPANEL_SERVICE_ACTION_NAME).Value);
+            Assert.Equal("http://127.0.0.1/wiki", panel.GetPropertyById(CfgEnums.SIDEPANEL_SERVICE_ACTION_SERVICE).Value);
+
+            panel.GetPropertyById(CfgEnums.SIDEPANEL_SERVICE_ACTION_NAME).Value = "News";
+            panel.GetPropertyById(CfgEnums.SIDEPANEL_SERVICE_ACTION_SERVICE).Value = "http://127.0.0.1/news";
+            Assert.Equal(("News", "http://127.0.0.1/news"),
+                (panel.GetPropertyValue(CfgEnums.NameKey), panel.GetPropertyValue(CfgEnums.UrlKey)));
+            local.Save();
+            var service = System.Xml.Linq.XDocument.Load(path).Root.Element("Services").Element("Service");
+            Assert.Equal(new[] { "type", "GUID", "Name", "Url" }, service.Attributes().Select(a => a.Name.LocalName));
+            Assert.Equal(("News", "http://127.0.0.1/news"), ((string)service.Attribute("Name"), (string)service.Attribute("Url")));
+        }
+
+        [Fact]
         public void AddedAndDeletedServicesAreAnnouncedByTheConfiguration()
         {
             var local = new LandscapeLocal(Path.Combine(_dir, "none.xml"));
