@@ -626,8 +626,9 @@ namespace dramevel.nw.nwbc.browser.chromium
         }
 
         /// <summary>
-        /// In CancelNavigation mode the host is not asked and false is returned at once. Otherwise
-        /// the host decides synchronously through CertificateIssue, and its Cancel is returned.
+        /// Returns whether to cancel the request. In CancelNavigation mode the host is not asked and
+        /// true is returned at once. Otherwise the host decides synchronously through CertificateIssue,
+        /// and its Cancel is returned.
         /// </summary>
         private bool CertificateError(string requestUrl, CefErrorCode errorCode, ISslInfo sslInfo)
         {
@@ -636,7 +637,7 @@ namespace dramevel.nw.nwbc.browser.chromium
             Log<Ambits.Chrome>.Verbose($"A certificate error occurs when navigating to url {requestUrl} with cert error code {sslInfo.CertStatus}");
             if (certificateErrorMode == CertificateErrorMode.CancelNavigation)
             {
-                return false;
+                return true;
             }
 
             var mustBlockNavigation = certificateErrorMode != CertificateErrorMode.UseHandler;

@@ -4,6 +4,8 @@ using System.IO;
 using System.Text;
 using System.Threading;
 using System.Windows.Forms;
+using CefSharp;
+using CefSharp.WinForms;
 using dramevel.nw.nwbc.browser;
 using dramevel.nw.nwbc.browser.chromium;
 using dramevel.nw.nwbc.browser.chromium.util;
@@ -175,6 +177,37 @@ namespace NwbcBrowserChromium.Tests
             Assert.Contains("this.sessionId = \"Session7\\u0022\";", script);
             Assert.Contains("this.frameType = \"FIORI\";", script);
             Assert.EndsWith("//# sourceURL=sapbc-external.js", script);
+        }
+
+        private class RequestCallback : IRequestCallback, ISslInfo
+        {
+            public string Answer;
+            public CertStatus CertStatus => CertStatus.AuthorityInvalid;
+            public void Continue(bool allow) => Answer = "Continue " + allow;
+            public void Cancel() => Answer = "Cancel";
+            public void Dispose() { }
+        }
+
+        [Fact]
+        public void CertificateErrorInCancelNavigationModeCancelsTheRequestWithoutAskingTheHost()
+        {
+            object mode = NwbcConfiguration.Instance.GetSinglePropertyValue(CfgEnums.NWBC_CHROMIUM_SECURITY_ON_CERTIFICATE_ERROR);
+            NwbcConfiguration.Instance.SetSinglePropertyValue(CfgEnums.NWBC_CHROMIUM_SECURITY_ON_CERTIFICATE_ERROR, CertificateErrorMode.CancelNavigation);
+            try
+            {
+                bool asked = false;
+                _browser.CertificateIssue += (sender, e) => asked = true;
+                var callback = new RequestCallback();
+
+                ((ChromiumWebBrowser)_browser.Control).RequestHandler.OnCertificateError(null, null, CefErrorCode.CertAuthorityInvalid, "https://127.0.0.1/", callback, callback);
+
+                Assert.Equal("Cancel", callback.Answer);
+                Assert.False(asked);
+            }
+            finally
+            {
+                NwbcConfiguration.Instance.SetSinglePropertyValue(CfgEnums.NWBC_CHROMIUM_SECURITY_ON_CERTIFICATE_ERROR, mode);
+            }
         }
     }
 }
