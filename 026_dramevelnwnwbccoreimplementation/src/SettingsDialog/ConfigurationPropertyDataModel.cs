@@ -136,12 +136,12 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog
             IsValid = _valueWrapper == null || _valueWrapper.IsValid;
         }
 
-        /// <summary>Writes a changed, valid value to the configuration property.</summary>
+        /// <summary>Writes a changed, valid value to the configuration property, which tells the config listeners.</summary>
         internal virtual void Persist()
         {
             if (_setting != null && IsValid && !IsReadOnly)
             {
-                _setting.Value = ValueWrapper.Value;
+                _setting.CorrespondingConfigurationObject.SetPropertyValue(_setting.PropertyId, ValueWrapper.Value);
                 ValueWrapper.ShadowValue = ValueWrapper.Value;
                 _shadowWrapper = ValueWrapper;
                 ValueWrapper.NotifyPossibleChanges();
