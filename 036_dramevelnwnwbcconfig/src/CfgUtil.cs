@@ -18,13 +18,13 @@ namespace dramevel.nw.nwbc.config
         public static string UserFolderPath =>
             Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "SAP", "NWBC");
 
-        /// <summary>The machine-wide folder the administrator puts the global files in.</summary>
+        /// <summary>The global landscape file in the machine-wide folder the administrator puts the global files in.</summary>
         public static string LandscapeGlobalCommonFolderPath =>
-            Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "SAP", "NWBC");
+            Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "SAP", "NWBC", "LandscapeGlobal.xml");
 
         public static string GetUserConfigFilePath() => Path.Combine(UserFolderPath, "NwbcConfiguration.xml");
 
-        public static string GetAdminConfigFilePath() => Path.Combine(LandscapeGlobalCommonFolderPath, "NwbcConfiguration.xml");
+        public static string GetAdminConfigFilePath() => Path.Combine(Path.GetDirectoryName(LandscapeGlobalCommonFolderPath), "NwbcConfiguration.xml");
 
         public static string GetLandscapeLocalFilePath() => Path.Combine(UserFolderPath, "Landscape.xml");
 
@@ -32,7 +32,7 @@ namespace dramevel.nw.nwbc.config
         public static string GetLandscapeGlobalFilePath()
         {
             string path = GetRegistryPathOfGlobalLandscapeFile();
-            return string.IsNullOrEmpty(path) ? Path.Combine(LandscapeGlobalCommonFolderPath, "LandscapeGlobal.xml") : path;
+            return string.IsNullOrEmpty(path) ? LandscapeGlobalCommonFolderPath : path;
         }
 
         /// <summary>The path of the global landscape file set in the user's registry; null when none is set.</summary>

@@ -104,7 +104,15 @@ namespace NwbcConfig.Tests
             Assert.True(landscape.AreServicesReadOnly(LandscapeServiceType.SAPGUI));
             Assert.False(landscape.AreServicesReadOnly(LandscapeServiceType.NWBC));
             Assert.False(global.DeleteService(admin));
-            Assert.Throws<InvalidOperationException>(() => global.Save());
+        }
+
+        [Fact]
+        public void TheMigrationFindsTheCommonFoldersGlobalLandscapeFileAndWritesItAgain()
+        {
+            Assert.Equal(CfgUtil.LandscapeGlobalCommonFolderPath, CfgUtil.GetLandscapeGlobalFilePath());
+            string path = Write("Global.xml", "<Landscape><Services><Service type='SAPGUI' GUID='a1' Name='PRD' /></Services></Landscape>");
+            new LandscapeGlobal(path).Save();
+            Assert.True(new LandscapeGlobal(path).GetServiceById("a1").Final);
         }
 
         [Fact]
@@ -125,6 +133,34 @@ namespace NwbcConfig.Tests
             var service = System.Xml.Linq.XDocument.Load(path).Root.Element("Services").Element("Service");
             Assert.Equal(new[] { "type", "GUID", "Name", "Url" }, service.Attributes().Select(a => a.Name.LocalName));
             Assert.Equal(("News", "http://127.0.0.1/news"), ((string)service.Attribute("Name"), (string)service.Attribute("Url")));
+        }
+
+        [Fact]
+        public void AnEntryDeletedOnItsSettingsPageLeavesTheLandscapeAndTheSavedFile()
+        {
+            string path = Path.Combine(_dir, "Landscape.xml");
+            var local = new LandscapeLocal(path);
+            var landscape = new Landscape(() => local, () => new LandscapeGlobal(null));
+            var old = new LandscapeServiceSidePanel { Name = "Old" };
+            landscape.AddSidePanelService(old);
+            landscape.AddSearchProviderService(new LandscapeServiceSearchProvider { Name = "Mail", Url = "http://127.0.0.1/mail?q=" });
+            object deleted = null;
+            Action<ConfigurationObject> onDeleted = s => deleted = s;
+            NwbcConfiguration.Instance.ServiceDeleted += onDeleted;
+            try
+            {
+                Assert.True(landscape.DeleteWorkspaceItemByServiceId(old.GUID));
+                Assert.Same(old, deleted);
+            }
+            finally
+            {
+                NwbcConfiguration.Instance.ServiceDeleted -= onDeleted;
+            }
+
+            landscape.Save();
+            var reread = new LandscapeLocal(path);
+            Assert.Empty(reread.GetServices<LandscapeServiceSidePanel>());
+            Assert.Equal("http://127.0.0.1/mail?q=", reread.GetServiceByName("Mail").Url);
         }
 
         [Fact]

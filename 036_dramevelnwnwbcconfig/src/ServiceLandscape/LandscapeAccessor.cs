@@ -52,7 +52,7 @@ namespace dramevel.nw.nwbc.config.ServiceLandscape
         }
 
         /// <summary>Removes the folder entry of a service (the service itself stays).</summary>
-        public bool DeleteWorkspaceItemByServiceId(string serviceId)
+        public virtual bool DeleteWorkspaceItemByServiceId(string serviceId)
         {
             WorkspaceItem item = GetWorkspaceItemByServiceId(serviceId, out WorkspaceNode node);
             return item != null && !node.IsReadOnly && node.ItemsInternal.Remove(item);
@@ -125,11 +125,6 @@ namespace dramevel.nw.nwbc.config.ServiceLandscape
 
         public override void Save()
         {
-            if (!IsUserLandscape)
-            {
-                throw new InvalidOperationException("The global landscape is read-only: " + LandscapeFilePath);
-            }
-
             Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(LandscapeFilePath)));
             ToXDocument().Save(LandscapeFilePath);
         }
@@ -279,7 +274,10 @@ namespace dramevel.nw.nwbc.config.ServiceLandscape
         }
     }
 
-    /// <summary>The landscape file the administrator provides; its services, folders and message servers are read-only.</summary>
+    /// <summary>
+    /// The landscape file the administrator provides; its services, folders and message servers are read-only
+    /// to the user (only the program's own migration saves it).
+    /// </summary>
     public class LandscapeGlobal : LandscapeFile
     {
         private static LandscapeGlobal _instance;
@@ -335,5 +333,9 @@ namespace dramevel.nw.nwbc.config.ServiceLandscape
         public void AddSearchProviderService(LandscapeServiceSearchProvider service) => Local.AddService(service);
 
         public bool DeleteService(LandscapeService service) => Local.DeleteService(service);
+
+        /// <summary>Removes a user's service with its folder entries (what the settings pages delete); a global one stays.</summary>
+        public override bool DeleteWorkspaceItemByServiceId(string serviceId) =>
+            Local.GetServiceById(serviceId) is LandscapeService service && Local.DeleteService(service);
     }
 }

@@ -687,6 +687,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
                 }
             }
             base.PersistConfiguration();
+            Landscape.Instance.Save();
             DeletedConnections.Clear();
             NewConnections.Clear();
         }
