@@ -107,6 +107,22 @@ namespace NwbcConfig.Tests
         }
 
         [Fact]
+        public void AnEntryAddedInAnAdminFolderIsListedInAUserFolderAndKept()
+        {
+            var global = new LandscapeGlobal(Write("Global.xml", "<Landscape><Workspaces><Workspace GUID='aw' Name='Admin' /></Workspaces></Landscape>"));
+            string path = Write("Landscape.xml", LocalXml);
+            var local = new LandscapeLocal(path);
+            var copy = new LandscapeServiceNwbc { Name = "QAS", Url = "http://127.0.0.1:8000/sap/bc/ui2/nwbc" };
+            local.AddService(copy, global.Workspaces.Single());
+            Assert.Empty(global.Workspaces.Single().Items);
+            local.Save();
+
+            var reread = new LandscapeLocal(path);
+            Assert.Equal("Local", reread.GetWorkspaceItemByServiceId(copy.GUID, out WorkspaceNode folder) != null ? folder.Name : null);
+            Assert.Equal("http://127.0.0.1:8000/sap/bc/ui2/nwbc", reread.GetServiceByName("QAS").Url);
+        }
+
+        [Fact]
         public void TheMigrationFindsTheCommonFoldersGlobalLandscapeFileAndWritesItAgain()
         {
             Assert.Equal(CfgUtil.LandscapeGlobalCommonFolderPath, CfgUtil.GetLandscapeGlobalFilePath());

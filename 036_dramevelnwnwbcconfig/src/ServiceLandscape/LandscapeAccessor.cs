@@ -129,11 +129,14 @@ namespace dramevel.nw.nwbc.config.ServiceLandscape
             ToXDocument().Save(LandscapeFilePath);
         }
 
-        /// <summary>Adds a service, listed in the given folder (else in the first one, which is created if there is none).</summary>
+        /// <summary>
+        /// Adds a service, listed in the given folder (else, or when that is a read-only admin folder, in the first one,
+        /// which is created if there is none).
+        /// </summary>
         public void AddService(LandscapeService service, WorkspaceNode folder = null)
         {
             _services.Add(service);
-            if (folder == null)
+            if (folder == null || folder.IsReadOnly)
             {
                 if (_workspaces.Count == 0)
                 {

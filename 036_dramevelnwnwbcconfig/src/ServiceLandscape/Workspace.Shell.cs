@@ -6,7 +6,7 @@ namespace dramevel.nw.nwbc.config.ServiceLandscape
     {
         /// <summary>
         /// Lists the service in this folder; with <paramref name="addToLandscape"/> the service (a new one, such as a copy)
-        /// also joins the local landscape, to be stored with it.
+        /// also joins the local landscape, to be stored with it (listed in a user folder when this one is an admin folder).
         /// </summary>
         public WorkspaceItem AddChildItem(LandscapeService service, bool addToLandscape)
         {
@@ -15,7 +15,7 @@ namespace dramevel.nw.nwbc.config.ServiceLandscape
                 return AddChildItem(service.GUID);
             }
             Landscape.Instance.Local.AddService(service, this);
-            return ItemsInternal.Last(i => i.ServiceId == service.GUID);
+            return Landscape.Instance.Local.GetWorkspaceItemByServiceId(service.GUID, out _);
         }
     }
 }

@@ -134,8 +134,8 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
                     return;
 
                 // The cast assumes the Url model was built with a ConnectionUrlRule, as every
-                // builder in this class does. Any other rule would throw an InvalidCastException
-                // here.
+                // builder in this class does for an HTTP entry (a GUI entry gets no such rule and
+                // no validator). Any other rule would throw an InvalidCastException here.
                 ConnectionUrlRule connectionUrlValidation = (ConnectionUrlRule)connection.Url.ValueWrapper.ValidationRule;
                 NwbcConnectionTypeID connectionType = connectionUrlValidation.ValidatedConnectionType;
 
@@ -313,7 +313,8 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
         /// <summary>
         /// SAP GUI services fill the same view slots from their own properties. The shortcut path
         /// goes into Url, the system number into Client, and the SAP GUI connection type into Type.
-        /// So Url and Client mean different things for these entries.
+        /// So Url and Client mean different things for these entries; the shortcut path, which a
+        /// system leaves empty, is not checked as a URL.
         /// </summary>
         private void AddSapGuiConnectionsToList(List<LandscapeServiceSapGui> allServices, ILandscapeItem activeConnectionService, List<ConnectionEntryView> list)
         {
@@ -325,7 +326,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
                 connectionView.Name = new ConfigurationPropertyDataModel(connectionService.GetPropertyById(CfgEnums.CFG_ID_SERVICE_NAME), new ConnectionNameRule(this));
                 RegisterConfigModel(connectionView.Name);
                 connectionView.AutomationId = connectionService.Name;
-                connectionView.Url = new ConfigurationPropertyDataModel(connectionService.GetPropertyById(CfgEnums.CFG_ID_SAPGUI_SHORTCUT_PATH), new ConnectionUrlRule());
+                connectionView.Url = new ConfigurationPropertyDataModel(connectionService.GetPropertyById(CfgEnums.CFG_ID_SAPGUI_SHORTCUT_PATH));
                 RegisterConfigModel(connectionView.Url);
                 connectionView.Client = new ConfigurationPropertyDataModel(connectionService.GetPropertyById(CfgEnums.CFG_ID_SAPGUI_SYSTEM_NUMBER));
                 RegisterConfigModel(connectionView.Client);
@@ -354,14 +355,13 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
                 }
 
                 list.Add(connectionView);
-
-                AddPathToConnectionTypeValidator(connectionView);
             }
         }
 
         /// <summary>
-        /// A new entry is always created as an NWBC service. ToBeSaved marks it for storing, but it
-        /// is only written when the configuration is persisted.
+        /// A new entry is always created as an NWBC service. It joins the user landscape at once, as a
+        /// copy does, so Cancel or OK's drop of an invalid entry takes it out again. ToBeSaved marks
+        /// it for storing, but it is only written when the configuration is persisted.
         /// </summary>
         protected override void AddNewConnection()
         {
@@ -377,6 +377,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
                 Name = initialNameValue,
                 ToBeSaved = true
             };
+            Landscape.Instance.AddService(connectionService);
             connectionView.LandscapeService = connectionService;
             connectionView.Name = new ConfigurationPropertyDataModel(connectionService.GetPropertyById(CfgEnums.CFG_ID_SERVICE_NAME), new ConnectionNameRule(this), initialNameValue);
             RegisterConfigModel(connectionView.Name);
@@ -456,9 +457,9 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
                 // mark for storing!
 
                 Landscape.Instance.GetWorkspaceItemByServiceId(service.GUID, out WorkspaceNode workspace);
-                // The workspace node comes from the lookup by the source GUID. It is used only
-                // when the lookup found one.
-                workspace?.AddChildItem(connectionService, true);
+                // The workspace node comes from the lookup by the source GUID. When the lookup found
+                // none, or an admin folder, the copy is listed in the user's first folder.
+                Landscape.Instance.Local.AddService(connectionService, workspace);
 
                 // generate initial name
                 connectionView.LandscapeService = connectionService;
@@ -467,19 +468,21 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
                 connectionView.Name = new ConfigurationPropertyDataModel(connectionService.GetPropertyById(CfgEnums.CFG_ID_SERVICE_NAME), new ConnectionNameRule(this), ConnectionsPageViewModel.CreateNewServiceName((string)connection.Name.ValueWrapper.Value));
                 RegisterConfigModel(connectionView.Name);
                 connectionView.AutomationId = connectionService.Name;
-                connectionView.Url = new ConfigurationPropertyDataModel(connectionService.GetPropertyById(CfgEnums.CFG_ID_SERVICE_URL), new ConnectionUrlRule(), connection.Url.ValueWrapper.Value);
+                // A GUI system's copy keeps its own ids for Url, Client and Comment, as the list
+                // builds them, and its shortcut path is not checked as a URL.
+                bool gui = connectionService is LandscapeServiceSapGui;
+                connectionView.Url = new ConfigurationPropertyDataModel(connectionService.GetPropertyById(gui ? CfgEnums.CFG_ID_SAPGUI_SHORTCUT_PATH : CfgEnums.CFG_ID_SERVICE_URL), gui ? null : new ConnectionUrlRule(), connection.Url.ValueWrapper.Value);
                 RegisterConfigModel(connectionView.Url);
-                connectionView.Client = new ConfigurationPropertyDataModel(connectionService.GetPropertyById(CfgEnums.CFG_ID_SERVICE_CLIENT), null, connection.Client.ValueWrapper.Value);
+                connectionView.Client = new ConfigurationPropertyDataModel(connectionService.GetPropertyById(gui ? CfgEnums.CFG_ID_SAPGUI_SYSTEM_NUMBER : CfgEnums.CFG_ID_SERVICE_CLIENT), null, connection.Client.ValueWrapper.Value);
                 RegisterConfigModel(connectionView.Client);
-                // For the copy, Client and Type read the NWBC service property ids whatever the
-                // kind of the source entry.
+                // Type, Lang and User read the NWBC service property ids, which the GUI ids share.
                 connectionView.Type = new ConfigurationPropertyDataModel(connectionService.GetPropertyById(CfgEnums.CFG_ID_SERVICE_CONNTYPE), null, connection.Type.ValueWrapper.Value);
                 RegisterConfigModel(connectionView.Type);
                 connectionView.Lang = new ConfigurationPropertyDataModel(connectionService.GetPropertyById(CfgEnums.CFG_ID_SERVICE_LANGUAGE), null, connection.Lang.ValueWrapper.Value);
                 RegisterConfigModel(connectionView.Lang);
                 connectionView.User = new ConfigurationPropertyDataModel(connectionService.GetPropertyById(CfgEnums.CFG_ID_SERVICE_USER), null, connection.User.ValueWrapper.Value);
                 RegisterConfigModel(connectionView.User);
-                connectionView.Comment = new ConfigurationPropertyDataModel(connectionService.GetPropertyById(CfgEnums.CFG_ID_SERVICE_COMMENT), null, connection.Comment.ValueWrapper.Value);
+                connectionView.Comment = new ConfigurationPropertyDataModel(connectionService.GetPropertyById(gui ? CfgEnums.CFG_ID_SAPGUI_COMMENT : CfgEnums.CFG_ID_SERVICE_COMMENT), null, connection.Comment.ValueWrapper.Value);
                 RegisterConfigModel(connectionView.Comment);
                 connectionView.ProxyUser = new ConfigurationPropertyDataModel(connectionService.GetPropertyById(CfgEnums.CFG_ID_SERVICE_USER_RP), null, connection.ProxyUser.ValueWrapper.Value);
                 RegisterConfigModel(connectionView.ProxyUser);
@@ -514,9 +517,10 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
                 // select new connection after update
                 SelectedConnection = connectionView;
 
-                // As with new entries, the copy gets the URL-to-type validator only after it is in
-                // the list and selected.
-                AddPathToConnectionTypeValidator(connectionView);
+                // As with new entries, the copy of an HTTP entry gets the URL-to-type validator only
+                // after it is in the list and selected.
+                if (!gui)
+                    AddPathToConnectionTypeValidator(connectionView);
             }
         }
 
