@@ -89,6 +89,22 @@ namespace NwbcConfig.Tests
         }
 
         [Fact]
+        public void ADeletedTopFolderLeavesTheSavedFileButNotItsServicesAndAnAdminOneStays()
+        {
+            var local = new LandscapeLocal(Write("Landscape.xml", LocalXml));
+            var global = new LandscapeGlobal(Write("Global.xml", "<Landscape><Workspaces><Workspace GUID='a1' Name='Admin' /></Workspaces></Landscape>"));
+
+            Assert.False(global.RemoveWorkspace(global.Workspaces.Single()));
+            Assert.True(local.RemoveWorkspace(local.Workspaces.Single()));
+            local.Save();
+
+            var reread = new LandscapeLocal(local.LandscapeFilePath);
+            Assert.Empty(reread.Workspaces);
+            Assert.Equal(3, reread.Services.Count());
+            Assert.Single(global.Workspaces);
+        }
+
+        [Fact]
         public void GlobalServicesComeFirstAndCannotBeChanged()
         {
             var global = new LandscapeGlobal(Write("Global.xml",

@@ -1071,91 +1071,79 @@ namespace dramevel.nw.nwbc.core.implementation.sapgui
 
         public void OnConnectionEntryCreated(ISapguiEvent msg)
         {
-            if (_uiListener != null)
-            {
-                int returnValue;
-                // The result codes are only read while a listener is registered. Without one the
-                // event is ignored.
-                msg.GetValue("ReturnValue", out returnValue);
-                bool landscapeModified;
-                msg.GetValue("LandscapeModified", out landscapeModified);
-                string itemUuid = null;
-                msg.GetValue("ItemUuid", out itemUuid);
+            int returnValue;
+            // The entry the GUI wrote is taken into the landscape (so a later save keeps it) also
+            // while no listener is registered; only a registered listener is told.
+            msg.GetValue("ReturnValue", out returnValue);
+            bool landscapeModified;
+            msg.GetValue("LandscapeModified", out landscapeModified);
+            string itemUuid = null;
+            msg.GetValue("ItemUuid", out itemUuid);
 
-                string uuid;
-                msg.GetValue("uuid", out uuid);
-                // Without a uuid, or when the new entry is not a SAP GUI service, lsService is
-                // null. The message servers are still updated, but the listener is not told.
-                LandscapeServiceSapGui lsService = uuid.IsSet() ? LandscapeLocal.Instance.GetNewServiceByIdFromXml(uuid, itemUuid) as LandscapeServiceSapGui : null;
-                LandscapeLocal.Instance.UpdateMessageServersByNewlyCreated(lsService);
-                if (lsService != null)
-                {
-                    _uiListener.OnConnectionEntryCreated((GuiDialogResult)returnValue, landscapeModified, lsService);
-                }
+            string uuid;
+            msg.GetValue("uuid", out uuid);
+            // Without a uuid, or when the new entry is not a SAP GUI service, lsService is
+            // null. The message servers are still updated, but the listener is not told.
+            LandscapeServiceSapGui lsService = uuid.IsSet() ? LandscapeLocal.Instance.GetNewServiceByIdFromXml(uuid, itemUuid) as LandscapeServiceSapGui : null;
+            LandscapeLocal.Instance.UpdateMessageServersByNewlyCreated(lsService);
+            if (lsService != null && _uiListener != null)
+            {
+                _uiListener.OnConnectionEntryCreated((GuiDialogResult)returnValue, landscapeModified, lsService);
             }
         }
 
         public void OnConnectionEntryModified(ISapguiEvent msg)
         {
-            if (_uiListener != null)
+            int returnValue;
+            msg.GetValue("ReturnValue", out returnValue);
+            bool landscapeModified;
+            msg.GetValue("LandscapeModified", out landscapeModified);
+            string uuid;
+            msg.GetValue("uuid", out uuid);
+            // The modified entry is reloaded from the landscape XML. Without a uuid the
+            // listener gets nothing.
+            LandscapeServiceSapGui lsService = uuid.IsSet() ? LandscapeLocal.Instance.ModifyExistingServiceByIdFromXml(uuid) as LandscapeServiceSapGui : null;
+            if (lsService != null && _uiListener != null)
             {
-                int returnValue;
-                msg.GetValue("ReturnValue", out returnValue);
-                bool landscapeModified;
-                msg.GetValue("LandscapeModified", out landscapeModified);
-                string uuid;
-                msg.GetValue("uuid", out uuid);
-                // The modified entry is reloaded from the landscape XML. Without a uuid the
-                // listener gets nothing.
-                LandscapeServiceSapGui lsService = uuid.IsSet() ? LandscapeLocal.Instance.ModifyExistingServiceByIdFromXml(uuid) as LandscapeServiceSapGui : null;
-                if (lsService != null)
-                {
-                    _uiListener.OnConnectionEntryModified((GuiDialogResult)returnValue, landscapeModified, uuid, lsService);
-                }
+                _uiListener.OnConnectionEntryModified((GuiDialogResult)returnValue, landscapeModified, uuid, lsService);
             }
         }
 
         public void OnShortcutEntryCreated(ISapguiEvent msg)
         {
-            if (_uiListener != null)
-            {
-                int returnValue;
-                msg.GetValue("ReturnValue", out returnValue);
-                bool landscapeModified;
-                msg.GetValue("LandscapeModified", out landscapeModified);
-                string itemUuid = null;
-                msg.GetValue("ItemUuid", out itemUuid);
+            int returnValue;
+            msg.GetValue("ReturnValue", out returnValue);
+            bool landscapeModified;
+            msg.GetValue("LandscapeModified", out landscapeModified);
+            string itemUuid = null;
+            msg.GetValue("ItemUuid", out itemUuid);
 
-                string uuid;
-                msg.GetValue("uuid", out uuid);
-                // This is the shortcut variant. Only entries that load as shortcut services reach
-                // the listener.
-                LandscapeServiceShortcut lsService = uuid.IsSet() ? LandscapeLocal.Instance.GetNewServiceByIdFromXml(uuid, itemUuid) as LandscapeServiceShortcut : null;
-                LandscapeLocal.Instance.UpdateMessageServersByNewlyCreated(lsService);
-                //Note: There's no longer any need to create a system description for shortcuts because the language, client and user were already exluded from the system description creation and from the shortcut system aliasname
-                if (lsService != null)
-                {
-                    _uiListener.OnShortcutEntryCreated((GuiDialogResult)returnValue, landscapeModified, lsService);
-                }
+            string uuid;
+            msg.GetValue("uuid", out uuid);
+            // This is the shortcut variant. Only entries that load as shortcut services reach
+            // the listener.
+            LandscapeServiceShortcut lsService = uuid.IsSet() ? LandscapeLocal.Instance.GetNewServiceByIdFromXml(uuid, itemUuid) as LandscapeServiceShortcut : null;
+            LandscapeLocal.Instance.UpdateMessageServersByNewlyCreated(lsService);
+            //Note: There's no longer any need to create a system description for shortcuts because the language, client and user were already exluded from the system description creation and from the shortcut system aliasname
+            if (lsService != null && _uiListener != null)
+            {
+                _uiListener.OnShortcutEntryCreated((GuiDialogResult)returnValue, landscapeModified, lsService);
             }
         }
 
         public void OnShortcutEntryModified(ISapguiEvent msg)
         {
-            if (_uiListener != null)
+            int returnValue;
+            msg.GetValue("ReturnValue", out returnValue);
+            bool landscapeModified;
+            msg.GetValue("LandscapeModified", out landscapeModified);
+            string uuid;
+            msg.GetValue("uuid", out uuid);
+            LandscapeServiceShortcut lsService = uuid.IsSet() ? LandscapeLocal.Instance.ModifyExistingServiceByIdFromXml(uuid) as LandscapeServiceShortcut : null;
+            //Note: There's no longer any need to create a system description for shortcuts because the language, client and user were already exluded from the system description creation and from the shortcut system aliasname
+            if (lsService != null && _uiListener != null)
             {
-                int returnValue;
-                msg.GetValue("ReturnValue", out returnValue);
-                bool landscapeModified;
-                msg.GetValue("LandscapeModified", out landscapeModified);
-                string uuid;
-                msg.GetValue("uuid", out uuid);
-                LandscapeServiceShortcut lsService = uuid.IsSet() ? LandscapeLocal.Instance.ModifyExistingServiceByIdFromXml(uuid) as LandscapeServiceShortcut : null;
-                //Note: There's no longer any need to create a system description for shortcuts because the language, client and user were already exluded from the system description creation and from the shortcut system aliasname
-                if (lsService != null)
-                {
-                    _uiListener.OnShortcutEntryModified((GuiDialogResult)returnValue, landscapeModified, uuid, lsService);
-                }
+                _uiListener.OnShortcutEntryModified((GuiDialogResult)returnValue, landscapeModified, uuid, lsService);
             }
         }
 

@@ -251,6 +251,9 @@ namespace dramevel.nw.nwbc.config.ServiceLandscape
             _workspaces.Add(workspace);
             return workspace;
         }
+
+        /// <summary>Removes a top folder (its services stay); an admin one stays.</summary>
+        public bool RemoveWorkspace(Workspace workspace) => !workspace.IsReadOnly && _workspaces.Remove(workspace);
     }
 
     /// <summary>The user's own landscape file.</summary>

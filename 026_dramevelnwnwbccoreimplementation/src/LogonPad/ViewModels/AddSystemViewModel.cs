@@ -489,14 +489,15 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.ViewModels
         public event PropertyChangedEventHandler PropertyChanged;
 
         /// <summary>
-        /// Only Ok saves the service under the context node and asks the dialog to close. The
-        /// listener is unregistered on every result, including cancel.
+        /// Only Ok saves the landscape (the controller has already taken the service into the
+        /// folder the GUI listed it in) and asks the dialog to close. The listener is unregistered
+        /// on every result, including cancel.
         /// </summary>
         public void OnConnectionEntryCreated(GuiDialogResult dialogResult, bool landscapeModified, LandscapeServiceSapGui service)
         {
             if (dialogResult == GuiDialogResult.Ok)
             {
-                SystemselectionScreenViewModel.SaveLandscapeService(service, false, _contextNode);
+                Landscape.Instance.Save();
                 if (DemandCloseDialog != null)
                 {
                     DemandCloseDialog(this, new EventArgs());

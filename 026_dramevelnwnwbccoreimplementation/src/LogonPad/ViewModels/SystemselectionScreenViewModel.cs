@@ -309,6 +309,7 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.ViewModels
 
         internal void RemoveWorkSpace(WorkSpaceTreeViewItemViewModel item)
         {
+            Landscape.Instance.Local.RemoveWorkspace((Workspace)item.WorkspaceNode);
             Workspaces.Remove(item);
             AvailableWorkspaces.RemoveAll(i => i.Content == item.WorkspaceNode);
             IsDirty = true;
@@ -355,9 +356,11 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.ViewModels
             {
                 case LandscapeServiceShortcut _:
                     SapGuiController.ModifyShortcutEntry(owner, language, service.Name, service.GUID);
+                    RefreshAndSelectActiveConnection();
                     break;
                 case LandscapeServiceSapGui _:
                     SapGuiController.ModifyConnectionEntry(owner, language, service.Name, service.GUID);
+                    RefreshAndSelectActiveConnection();
                     break;
                 case LandscapeServiceFiori _:
                     new OptionsDialog(new FioriConnectionViewModel(_currentWorkspaceNode, service.GUID, null, this), 600, 500).ShowDialog();

@@ -494,6 +494,13 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.Views
 
         private void GoToView2()
         {
+            // A GUI connection is made in the GUI's own entry dialog for the chosen message server.
+            if (_connectionType == ConnectionType.Netweaver_SapGui)
+            {
+                _viewModel1.SelectedMessageServer.NewSapLogonConnectionCommand.ExecuteWithoutUiElement(this);
+                return;
+            }
+
             _contentView1.Visibility = Visibility.Hidden;
 
             if (_viewModel2 == null)
