@@ -82,8 +82,6 @@ namespace dramevel.nw.nwbc.config
             { CfgEnums.LANG, NwbcTextID.TXT_NWBC_PROPERTY_RT_CONN_LANGUAGE },
             { CfgEnums.USER, NwbcTextID.TXT_NWBC_PROPERTY_RT_CONN_USER },
             { CfgEnums.CFG_ID_SERVICE_COMMENT, NwbcTextID.TXT_NWBC_PROPERTY_RT_CONN_COMMENT },
-            { CfgEnums.CFG_ID_SERVICE_USER_RP, NwbcTextID.TXT_NWBC_PROPERTY_RT_CONN_PROXY_USER },
-            { CfgEnums.CFG_ID_SERVICE_USER_PW, NwbcTextID.TXT_NWBC_PROPERTY_RT_CONN_PROXY_PASSWORD },
             { CfgEnums.HTTP_PROXY_USER, NwbcTextID.TXT_NWBC_PROPERTY_RT_CONN_PROXY_USER },
             { CfgEnums.HTTP_PROXY_PW, NwbcTextID.TXT_NWBC_PROPERTY_RT_CONN_PROXY_PASSWORD },
             { CfgEnums.SAPGUI_LOGON_DESCRIPTION, NwbcTextID.TXT_NWBC_PROPERTY_RT_CONN_SAPLOGON_DESCR },
@@ -92,7 +90,6 @@ namespace dramevel.nw.nwbc.config
             { CfgEnums.SYSTEM_DESCRIPTION, NwbcTextID.TXT_NWBC_PROPERTY_RT_DESCRIPTION },
             { CfgEnums.PORTAL_FILTER_ID, NwbcTextID.TXT_NWBC_PROPERTY_RT_CONN_PORTAL_FILTER_ID },
             { CfgEnums.USE_DISPLAY_RULES, NwbcTextID.TXT_NWBC_PROPERTY_RT_CONN_PORTAL_USE_DISPLAY_RULES },
-            { CfgEnums.FIORI_HOST, NwbcTextID.TXT_NWBC_PROPERTY_FIORI_URL },
         };
 
         /// <summary>The label of the property in the user's language; its id for one without a text.</summary>

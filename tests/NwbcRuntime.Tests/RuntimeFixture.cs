@@ -118,6 +118,9 @@ namespace NwbcRuntime.Tests
         public string SessionCookie;
         public object LoginDataSent;
 
+        /// <summary>Client/language/user the logon screen was given.</summary>
+        public string LogonAsked;
+
         public void SetRuntime(FederatedRuntime federatedRuntime)
         {
         }
@@ -208,6 +211,7 @@ namespace NwbcRuntime.Tests
             public void Logon(ILoginData loginData)
             {
                 _shell.LogonOnUiThread = dramevel.nw.nwbc.uiutil.api.UI.Thread.IsSameThread();
+                _shell.LogonAsked = loginData.Client + "/" + loginData.LoginLanguage + "/" + loginData.LoginUser;
                 LoginData = loginData;
             }
 

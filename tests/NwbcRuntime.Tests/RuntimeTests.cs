@@ -70,6 +70,47 @@ namespace NwbcRuntime.Tests
         }
 
         [Fact]
+        public void AnEntrysLogonCarriesTheClientLanguageAndUserItsFormSavedAndItsGuiSessionsItsSapLogonDescription()
+        {
+            var shell = new TestShell();
+            new FederatedRuntime(shell);
+            var service = new LandscapeServiceNwbc { Name = "ERP", Url = _fixture.ServerUrl };
+            service.SetPropertyValue(CfgEnums.CLIENT, "100");
+            service.SetPropertyValue(CfgEnums.LANG, "DE");
+            service.SetPropertyValue(CfgEnums.USER, "ANNA");
+            service.SetPropertyValue(CfgEnums.SAPGUI_LOGON_DESCRIPTION, "ERP 100");
+            var connection = NwbcConnection.Create(dramevel.nw.nwbc.httpruntime.core.HttpRuntime.INSTANCE, service);
+
+            connection.Connect(dramevel.nw.nwbc.model.api.SncSsoLogonMode.Automatic, null).Wait();
+
+            Assert.Equal("100/DE/ANNA", shell.LogonAsked);
+            Assert.Equal("ERP 100", connection.SaplogonDescrProperty);
+        }
+
+        [Fact]
+        public void AnEntryRenamedOnTheConnectionsPageRenamesItsConnection()
+        {
+            var service = new LandscapeServiceNwbc { Name = "ERP", Url = _fixture.ServerUrl };
+            var connection = NwbcConnection.Create(dramevel.nw.nwbc.httpruntime.core.HttpRuntime.INSTANCE, service);
+
+            service.SetPropertyValue(CfgEnums.CFG_ID_SERVICE_NAME, "ERP new");
+
+            Assert.Equal("ERP new", connection.Name);
+        }
+
+        [Fact]
+        public void TheLastSystemLoggedOnToIsTheNextStartsLastSystemInTheUserConfigurationFile()
+        {
+            var runtime = new FederatedRuntime(new TestShell());
+            runtime.ActivateConnection("g-dev", null);
+            runtime.ActivateConnection("g-flp", null);
+
+            var nextStart = new NwbcConfiguration(NwbcConfiguration.Instance.UserConfigFilePath, null);
+
+            Assert.Equal("g-flp", nextStart.GetSinglePropertyValue(CfgProps.LAST_SELECTED_SYSTEM_ID));
+        }
+
+        [Fact]
         public void ALogonOfAnotherShellIsTakenOverFromTheDesktopAgent()
         {
             var shell = new TestShell { UserLogsOn = false, OtherShellState = ConnectionState.Online, OtherShellLogin = new LoginData { LoginUser = "OTHER", Client = "200" } };

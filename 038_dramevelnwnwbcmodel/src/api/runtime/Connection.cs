@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
+using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.config.ServiceLandscape;
 using dramevel.nw.nwbc.model.api;
 
@@ -42,6 +43,8 @@ namespace dramevel.nw.nwbc.model.api.runtime
     {
         private string _name;
         private string _url;
+        private string _client;
+        private string _language;
         private readonly Dictionary<string, string> _systemParameters = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 
         protected Connection(string name, Runtime runtime, ILandscapeItem landscapeService)
@@ -74,11 +77,19 @@ namespace dramevel.nw.nwbc.model.api.runtime
 
         public virtual string SystemId { get => GetSysParamValue("SystemId"); set => SetSysParamValue("SystemId", value); }
 
-        public virtual string CurrentUser => GetSysParamValue("User");
+        public virtual string CurrentUser => GetSysParamValue("User") ?? LandscapeService?.GetPropertyValue(CfgEnums.USER) as string;
 
-        public virtual string Client { get; set; }
+        public virtual string Client
+        {
+            get => _client ?? LandscapeService?.GetPropertyValue(CfgEnums.CLIENT) as string;
+            set => _client = value;
+        }
 
-        public virtual string Language { get; set; }
+        public virtual string Language
+        {
+            get => _language ?? LandscapeService?.GetPropertyValue(CfgEnums.LANG) as string;
+            set => _language = value;
+        }
 
         public virtual string ServerName => null;
 

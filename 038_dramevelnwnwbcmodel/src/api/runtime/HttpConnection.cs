@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using dramevel.nw.nwbc.runtime.implementation;
+using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.config.ServiceLandscape;
 using dramevel.nw.nwbc.model.api;
 using dramevel.nw.nwbc.model.api.runtime;
@@ -30,7 +31,7 @@ namespace dramevel.nw.nwbc.httpruntime.core
         public bool ReconnectNeeded { get; set; }
 
         /// <summary>The description of the system entry of the GUI logon that belongs to this connection, if any.</summary>
-        public string SaplogonDescrProperty { get; set; }
+        public string SaplogonDescrProperty => LandscapeService?.GetPropertyValue(CfgEnums.SAPGUI_LOGON_DESCRIPTION) as string;
 
         /// <summary>Completes a navigation context from the back end (target URL, application type); true when it did.</summary>
         public abstract bool Resolve(ref NavigationContext context);

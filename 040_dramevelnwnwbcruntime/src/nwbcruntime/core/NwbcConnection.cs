@@ -29,7 +29,7 @@ namespace dramevel.nw.nwbc.nwbcruntime.core
         public static NwbcConnection Create(HttpRuntime runtime, LandscapeService service) =>
             service is LandscapeServiceFiori ? new FioriConnection(runtime, service) : new NwbcConnection(runtime, service);
 
-        public NwbcConnection(HttpRuntime runtime, LandscapeService service) : base(service.Name, runtime, service)
+        public NwbcConnection(HttpRuntime runtime, LandscapeService service) : base(null, runtime, service)
         {
         }
 

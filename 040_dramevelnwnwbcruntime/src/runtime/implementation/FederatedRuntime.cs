@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Reflection;
 using System.Threading.Tasks;
+using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.config.ServiceLandscape;
 using dramevel.nw.nwbc.httpruntime.core;
 using dramevel.nw.nwbc.httpruntime.login.api;
@@ -292,8 +293,9 @@ namespace dramevel.nw.nwbc.runtime.implementation
         public Connection FindConnectionByUrl(string url) => Connections.FirstOrDefault(c => SecurityUtil.SameServer(url, c.Url));
 
         /// <summary>
-        /// Logs on to the connection of the landscape service and makes it the active one. A logon that does not
-        /// end connected throws <see cref="LogonUnsuccessfulException"/>.
+        /// Logs on to the connection of the landscape service and makes it the active one; unless it is temporary, its
+        /// service also becomes the last system of the user configuration file, which the next start logs on to. A logon
+        /// that does not end connected throws <see cref="LogonUnsuccessfulException"/>.
         /// </summary>
         public Connection ActivateConnection(string serviceGuid, CanvasWindowId windowId, bool ignoreSso = false)
         {
@@ -335,6 +337,12 @@ namespace dramevel.nw.nwbc.runtime.implementation
                 ActivePrimaryConnection = connection;
                 IsStarted = true;
                 RecentSystemsManager.AddRecentSystem(connection);
+                if (!connection.IsTemporaryConnection)
+                {
+                    NwbcConfiguration.Instance.SetSinglePropertyValue(CfgEnums.LAST_SELECTED_SYSTEM_ID, connection.LandscapeService.GUID);
+                    NwbcConfiguration.Instance.Save();
+                }
+
                 if (_uiCallback is IShellUiCallback shell)
                 {
                     if (connection is NwbcConnection nwbcConnection && nwbcConnection.LoginData != null)
