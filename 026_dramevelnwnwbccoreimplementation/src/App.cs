@@ -156,7 +156,7 @@ namespace dramevel.nw.nwbc.core.implementation
 
         public bool IsTabAnimationAllowed
         {
-            get { return IsAnimationAllowed && (bool)NwbcConfig.INSTANCE.GetSinglePropertyValue(CfgEnums.TAB_ANIMATION); }
+            get { return IsAnimationAllowed && (bool)NwbcConfig.INSTANCE.GetSinglePropertyValue(CfgEnums.ENABLE_TAB_ANIMATION); }
         }
 
         /// <summary>Suppresses animations (e.g. while many tabs are opened) until ResetAnimationLock.</summary>
@@ -207,6 +207,7 @@ namespace dramevel.nw.nwbc.core.implementation
             using (new Footprint())
             {
                 base.OnStartup(e);
+                SetTraceLevelFromConfig();
                 UiStatus.Handler = new CanvasWindow.UiStatusHandler();
                 SystemUtil.ErrorDialog = new util.ConfigurationMessageDialog();
                 LogInfrastructure.LoggedException += new util.LoggedExceptionViewer().OnLoggedException;
@@ -298,6 +299,15 @@ namespace dramevel.nw.nwbc.core.implementation
         /// <summary>Closes the start screen once the first window shows (the shell has no splash image: nothing to close).</summary>
         public static void CloseSplash()
         {
+        }
+
+        /// <summary>Sets the trace level to the one chosen on the Support page (TRACE_LEVEL: a level's name or number), where one is.</summary>
+        internal static void SetTraceLevelFromConfig()
+        {
+            if (Enum.TryParse(NwbcConfig.INSTANCE.GetSinglePropertyValue<string>(CfgEnums.TRACE_LEVEL), true, out TraceLevel level))
+            {
+                LogInfrastructure.TraceLevel = level;
+            }
         }
 
         /// <summary>Tells the user (tray balloon) that the trace runs at a detailed level, which slows the program.</summary>

@@ -13,6 +13,8 @@ namespace dramevel.nw.nwbc.config
         private const string MigrationStateValueName = "MigrationState";
         private const string DontUseMigrationValueName = "DontUseSapGuiMigration";
         private const string LandscapeFormatValueName = "LandscapeFormatEnabled";
+        private const string UserConfigFolderValueName = "NwbcUserConfigFolder";
+        private const string AdminConfigFileValueName = "NwbcAdminConfigFile";
 
         /// <summary>The user's folder of the program's files (the one the settings use too).</summary>
         public static string UserFolderPath =>
@@ -22,9 +24,20 @@ namespace dramevel.nw.nwbc.config
         public static string LandscapeGlobalCommonFolderPath =>
             Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "SAP", "NWBC", "LandscapeGlobal.xml");
 
-        public static string GetUserConfigFilePath() => Path.Combine(UserFolderPath, "NwbcConfiguration.xml");
+        /// <summary>The user configuration file in the folder the settings page recorded in the registry, else in the user folder.</summary>
+        public static string GetUserConfigFilePath() =>
+            Path.Combine(GetRegistryPathByKeyName(UserConfigFolderValueName) as string ?? UserFolderPath, "NwbcConfiguration.xml");
 
-        public static string GetAdminConfigFilePath() => Path.Combine(Path.GetDirectoryName(LandscapeGlobalCommonFolderPath), "NwbcConfiguration.xml");
+        /// <summary>The admin configuration file the settings page recorded in the registry, else the one in the common folder.</summary>
+        public static string GetAdminConfigFilePath() =>
+            GetRegistryPathByKeyName(AdminConfigFileValueName) as string ?? Path.Combine(Path.GetDirectoryName(LandscapeGlobalCommonFolderPath), "NwbcConfiguration.xml");
+
+        /// <summary>Records the user configuration folder and admin configuration file the next start opens (null: the default one).</summary>
+        public static void SetConfigFilePaths(string userFolder, string adminFile)
+        {
+            SetRegistryValue(UserConfigFolderValueName, userFolder);
+            SetRegistryValue(AdminConfigFileValueName, adminFile);
+        }
 
         public static string GetLandscapeLocalFilePath() => Path.Combine(UserFolderPath, "Landscape.xml");
 

@@ -39,7 +39,14 @@ namespace dramevel.nw.nwbc.config
             GUID = "NwbcConfiguration";
             Load(_adminFile, true);
             Load(_userFile, false);
+            // The settings page shows the files in use (an admin file only where there is one).
+            SetPropertyValue(CfgEnums.USER_CONFIG_FILE_PATH, UserConfigFolderInUse, false);
+            SetPropertyValue(CfgEnums.ADMIN_CONFIG_FILE_PATH, AdminConfigFileInUse, false);
         }
+
+        private string UserConfigFolderInUse => Path.GetDirectoryName(_userFile);
+
+        private string AdminConfigFileInUse => File.Exists(_adminFile) ? _adminFile : null;
 
         public string UserConfigFilePath => _userFile;
 
@@ -140,10 +147,15 @@ namespace dramevel.nw.nwbc.config
             }
         }
 
-        /// <summary>Writes the values the user set to the user configuration file (InvalidFileAccessException when it cannot be written).</summary>
+        /// <summary>
+        /// Writes the values the user set to the user configuration file (InvalidFileAccessException when it cannot be written);
+        /// a user folder or admin file changed on the settings page is the one the next start opens (<see cref="CfgUtil"/>).
+        /// </summary>
         public void Save()
         {
             if (!IsConfigFileAccessible(out string error)) throw new InvalidFileAccessException(error);
+            string userFolder = GetString(CfgEnums.USER_CONFIG_FILE_PATH), adminFile = GetString(CfgEnums.ADMIN_CONFIG_FILE_PATH);
+            if (userFolder != UserConfigFolderInUse || adminFile != AdminConfigFileInUse) CfgUtil.SetConfigFilePaths(userFolder, adminFile);
             List<XElement> properties = Properties
                 .Where(p => p.IsSet && !p.IsReadOnly && p.Value != null)
                 .Select(p => new XElement("Property", new XAttribute("id", CfgProperty.NameOf(p.PropertyId)), p.ValueAsString))

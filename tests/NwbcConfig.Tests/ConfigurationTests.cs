@@ -51,6 +51,29 @@ namespace NwbcConfig.Tests
         }
 
         [Fact]
+        public void TheSettingsPageShowsTheFilesInUseAndAChangedUserFolderIsOpenedAtTheNextStart()
+        {
+            string admin = Path.Combine(_dir, "admin.xml");
+            File.WriteAllText(admin, "<Configuration />");
+            var config = new NwbcConfiguration(Path.Combine(_dir, "NwbcConfiguration.xml"), admin);
+            Assert.Equal(_dir, config.GetSinglePropertyValue(CfgEnums.USER_CONFIG_FILE_PATH));
+            Assert.Equal(admin, config.GetSinglePropertyValue(CfgEnums.ADMIN_CONFIG_FILE_PATH));
+
+            string folder = Path.Combine(_dir, "other");
+            config.SetSinglePropertyValue(CfgEnums.USER_CONFIG_FILE_PATH, folder);
+            try
+            {
+                config.Save();
+                Assert.Equal(Path.Combine(folder, "NwbcConfiguration.xml"), CfgUtil.GetUserConfigFilePath());
+                Assert.Equal(admin, CfgUtil.GetAdminConfigFilePath());
+            }
+            finally
+            {
+                CfgUtil.SetConfigFilePaths(null, null);
+            }
+        }
+
+        [Fact]
         public void ChangesAreReportedOnlyWhenAsked()
         {
             var config = new NwbcConfiguration(Path.Combine(_dir, "none.xml"), null);

@@ -168,5 +168,18 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog
 
         protected override System.Collections.IEnumerable GetSelectableValues() =>
             uiutil.implementation.ThemeManager.CurrentInstance.Themes.Select(theme => (object)theme.Name);
+
+        /// <summary>Saves the theme and switches the shell to it; the start restores it as the last selected standard theme.</summary>
+        internal override void Persist()
+        {
+            base.Persist();
+            NwbcThemes.Theme theme = uiutil.implementation.ThemeManager.CurrentInstance.Themes.FirstOrDefault(t => Equals(t.Name, ValueWrapper.Value));
+            if (theme != null)
+            {
+                ui.theme.ThemeSwitch.SwitchTheme(theme);
+                App.SETTINGS.Store("LastSelectedStandardTheme", theme.Name);
+                App.SETTINGS.Persist();
+            }
+        }
     }
 }

@@ -673,8 +673,8 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
             {
                 if (_permittedConnectionTypes == null)
                 {
-                    // If the property is not a LandscapeServiceType array, the cast throws. If it
-                    // is null, the List constructor throws ArgumentNullException.
+                    // If the property is not a LandscapeServiceType array, the cast throws. Without
+                    // an admin setting it holds every type (its default).
                     LandscapeServiceType[] serviceConnections =
                         (LandscapeServiceType[]) NwbcConfig.INSTANCE.GetSinglePropertyValue(
                             CfgEnums.PERMITTED_CONNECTION_TYPES);

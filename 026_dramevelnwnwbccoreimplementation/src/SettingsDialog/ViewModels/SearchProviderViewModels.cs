@@ -52,6 +52,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
         /// </summary>
         internal int SortPriority = Int32.MaxValue;
 
+        internal override IList<ConfigurationPropertyDataModel> GetMyModels() => base.GetMyModels().Concat(new[] { _mnemonic, _isEnabled }).ToList();
 
     }
 
@@ -466,6 +467,13 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
         {
             get { return _scriptWarning; }
             set { _scriptWarning = value; }
+        }
+
+        /// <summary>The trace level saved here is the shell's trace level at once (and at the next start).</summary>
+        internal override void PersistConfiguration()
+        {
+            base.PersistConfiguration();
+            App.SetTraceLevelFromConfig();
         }
 
         /// <summary>

@@ -2285,7 +2285,7 @@ namespace dramevel.nw.nwbc.uiutil.implementation
         {
             foreach (var theme in Themes)
             {
-                if (theme.ThemeId.Equals(themeId) && !(theme is BackendTheme))
+                if (theme.Name.Equals(themeId) && !(theme is BackendTheme))
                 {
                     SwitchTheme(theme);
                     return;
