@@ -1,5 +1,3 @@
-using System.Linq;
-
 namespace dramevel.nw.nwbc.config.ServiceLandscape
 {
     public partial class WorkspaceNode
