@@ -21,7 +21,7 @@ namespace dramevel.nw.nwbc.config
         ANIM_FOCUS,
         [DefaultValue(true)] ANNOUNCE_DYNAMIC_SEARCH_PROVIDER,
         APPLICATION_SERVER,
-        AUTO_LOGON,
+        [DefaultValue(true)] AUTO_LOGON,
         [DefaultValue(BrowserType.Default)] BROWSER_TYPE,
         CFG_ID_SAPGUI_SHORTCUT_PATH,
         CFG_ID_USE_SECURE_LOGIN_CLIENT,
@@ -236,6 +236,7 @@ namespace dramevel.nw.nwbc.config
     public static class CfgProps
     {
         public const CfgEnums ACTIVATE_HTTP_SECURTIY_CHECK = CfgEnums.ACTIVATE_HTTP_SECURTIY_CHECK;
+        public const CfgEnums AUTO_LOGON = CfgEnums.AUTO_LOGON;
         public const CfgEnums ANNOUNCE_DYNAMIC_SEARCH_PROVIDER = CfgEnums.ANNOUNCE_DYNAMIC_SEARCH_PROVIDER;
         public const CfgEnums BROWSER_TYPE = CfgEnums.BROWSER_TYPE;
         public const CfgEnums DISABLE_AUTOLOGON = CfgEnums.DISABLE_AUTOLOGON;

@@ -249,9 +249,10 @@ namespace dramevel.nw.nwbc.core.implementation.runtime
 				// Holding the left Ctrl key at startup forces the system selection dialog, even
 				// when a connection is given on the command line or was last used.
 				bool enforceSystemSelectionDialog = Keyboard.IsKeyDown(Key.LeftCtrl);
-                // autologonOff is true when DISABLE_AUTOLOGON is true.
+                // autologonOff is true when DISABLE_AUTOLOGON is true or the user turned AUTO_LOGON off.
                 // tryToLogonFirst below therefore only becomes true when autologon is allowed.
-                bool autologonOff = (bool)NwbcConfig.INSTANCE.GetSinglePropertyValue(CfgProps.DISABLE_AUTOLOGON, false);
+                bool autologonOff = (bool)NwbcConfig.INSTANCE.GetSinglePropertyValue(CfgProps.DISABLE_AUTOLOGON, false)
+                    || !(bool)NwbcConfig.INSTANCE.GetSinglePropertyValue(CfgProps.AUTO_LOGON, false);
 
 				// The flag is reset to false right here, so the warning below and the
 				// EvContentChanged branch are never reached through this method.
