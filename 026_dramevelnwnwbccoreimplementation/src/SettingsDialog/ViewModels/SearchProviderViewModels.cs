@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using dramevel.nw.nwbc.browser.external;
 using dramevel.nw.nwbc.config;
 using dramevel.nw.nwbc.config.ServiceLandscape;
 using dramevel.nw.nwbc.core.implementation.MVVM;
@@ -13,6 +14,7 @@ using dramevel.nw.nwbc.settings;
 using dramevel.nw.nwbc.translation.api;
 using dramevel.nw.nwbc.uiutil.api;
 using dramevel.nw.nwbc.uiutil.implementation;
+using dramevel.nw.nwbc.util.trace;
 using System.Windows;
 using System.Windows.Input;
 
@@ -469,11 +471,16 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
             set { _scriptWarning = value; }
         }
 
-        /// <summary>The trace level saved here is the shell's trace level at once (and at the next start).</summary>
+        /// <summary>
+        /// The trace level saved here is the trace level of the shell, the running process agent and the open
+        /// external browsers at once (and the shell's at the next start).
+        /// </summary>
         internal override void PersistConfiguration()
         {
             base.PersistConfiguration();
             App.SetTraceLevelFromConfig();
+            processagent.ProcAgentWrapper.Instance.SetTraceLevel(LogInfrastructure.TraceLevel);
+            ExternalWebBrowserCtrl.UpdateTraceLevelForRunningInstances();
         }
 
         /// <summary>
