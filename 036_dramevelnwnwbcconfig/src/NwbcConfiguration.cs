@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Net;
 using System.Xml.Linq;
 using dramevel.nw.nwbc.config.ServiceLandscape;
 
@@ -10,8 +11,8 @@ namespace dramevel.nw.nwbc.config
     /// <summary>
     /// The configuration values of the program. They come from two plain XML files,
     /// <c>&lt;Configuration&gt;&lt;Property id="THEME"&gt;value&lt;/Property&gt;...&lt;/Configuration&gt;</c>:
-    /// the admin file (its values are final and read-only) and the user file, which <see cref="Save"/>
-    /// writes. A property set in neither has the default of its <see cref="CfgEnums"/> id.
+    /// the admin file (a local file or an http(s) URL; its values are final and read-only) and the user file,
+    /// which <see cref="Save"/> writes. A property set in neither has the default of its <see cref="CfgEnums"/> id.
     /// </summary>
     public class NwbcConfiguration : ConfigurationObject
     {
@@ -39,14 +40,17 @@ namespace dramevel.nw.nwbc.config
             GUID = "NwbcConfiguration";
             Load(_adminFile, true);
             Load(_userFile, false);
-            // The settings page shows the files in use (an admin file only where there is one).
+            // The settings page shows the files in use (an admin file only where there is one, or its URL).
             SetPropertyValue(CfgEnums.USER_CONFIG_FILE_PATH, UserConfigFolderInUse, false);
             SetPropertyValue(CfgEnums.ADMIN_CONFIG_FILE_PATH, AdminConfigFileInUse, false);
         }
 
         private string UserConfigFolderInUse => Path.GetDirectoryName(_userFile);
 
-        private string AdminConfigFileInUse => File.Exists(_adminFile) ? _adminFile : null;
+        private string AdminConfigFileInUse => File.Exists(_adminFile) || IsUrl(_adminFile) ? _adminFile : null;
+
+        /// <summary>An http(s) URL, as the settings page accepts for the admin file.</summary>
+        private static bool IsUrl(string file) => file != null && (file.StartsWith("http:") || file.StartsWith("https:"));
 
         public string UserConfigFilePath => _userFile;
 
@@ -72,12 +76,23 @@ namespace dramevel.nw.nwbc.config
 
         private void Load(string file, bool isAdmin)
         {
-            if (string.IsNullOrEmpty(file) || !File.Exists(file))
+            if (string.IsNullOrEmpty(file) || !File.Exists(file) && !IsUrl(file))
             {
                 return;
             }
 
-            foreach (XElement element in XDocument.Load(file).Root.Elements("Property"))
+            XDocument document;
+            try
+            {
+                document = XDocument.Load(file);
+            }
+            catch (WebException)
+            {
+                // A URL that cannot be read (server down, no such file) is left like a missing file.
+                return;
+            }
+
+            foreach (XElement element in document.Root.Elements("Property"))
             {
                 if (!Enum.TryParse((string)element.Attribute("id"), out CfgEnums id))
                 {

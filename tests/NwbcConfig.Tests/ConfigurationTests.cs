@@ -1,5 +1,9 @@
 using System;
 using System.IO;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading.Tasks;
 using System.Xml.Linq;
 using dramevel.nw.nwbc.config;
 using Xunit;
@@ -70,6 +74,45 @@ namespace NwbcConfig.Tests
             finally
             {
                 CfgUtil.SetConfigFilePaths(null, null);
+            }
+        }
+
+        [Fact]
+        public void AnAdminFileEnteredAsAUrlIsReadAtTheNextStartAndOneThatCannotBeReadIsLeftOut()
+        {
+            var probe = new TcpListener(IPAddress.Loopback, 0);
+            probe.Start();
+            string root = "http://127.0.0.1:" + ((IPEndPoint)probe.LocalEndpoint).Port + "/";
+            probe.Stop();
+            var server = new HttpListener();
+            server.Prefixes.Add(root);
+            server.Start();
+            Task.Run(() =>
+            {
+                while (server.IsListening)
+                {
+                    HttpListenerContext context = server.GetContext();
+                    byte[] body = Encoding.UTF8.GetBytes("<Configuration><Property id='THEME'>Quartz</Property></Configuration>");
+                    if (context.Request.Url.AbsolutePath == "/admin.xml") context.Response.OutputStream.Write(body, 0, body.Length);
+                    else context.Response.StatusCode = 404;
+                    context.Response.Close();
+                }
+            });
+            try
+            {
+                var config = new NwbcConfiguration(Path.Combine(_dir, "NwbcConfiguration.xml"), null);
+                config.SetSinglePropertyValue(CfgEnums.ADMIN_CONFIG_FILE_PATH, root + "admin.xml");
+                config.Save();
+
+                var next = new NwbcConfiguration(CfgUtil.GetUserConfigFilePath(), CfgUtil.GetAdminConfigFilePath());
+                Assert.Equal("Quartz", next.GetSinglePropertyValue(CfgProps.THEME, true));
+                Assert.Equal(root + "admin.xml", next.GetSinglePropertyValue(CfgEnums.ADMIN_CONFIG_FILE_PATH));
+                Assert.Null(new NwbcConfiguration(CfgUtil.GetUserConfigFilePath(), root + "gone.xml").GetSinglePropertyValue(CfgProps.THEME));
+            }
+            finally
+            {
+                CfgUtil.SetConfigFilePaths(null, null);
+                server.Close();
             }
         }
 
