@@ -89,6 +89,21 @@ namespace NwbcConfig.Tests
         }
 
         [Fact]
+        public void AValueTheGuiToolClearsInTheFileIsClearedOnTheEntryAndStaysOutOfTheFile()
+        {
+            string path = Write("Landscape.xml", LocalXml.Replace("CLIENT='100'", "USER='ANNA' CLIENT='100'"));
+            var local = new LandscapeLocal(path);
+            var gui = (LandscapeServiceSapGui)local.GetServiceById("g1");
+            File.WriteAllText(path, LocalXml.Replace("CLIENT='100'", "CLIENT='200'"));
+
+            Assert.Same(gui, local.ModifyExistingServiceByIdFromXml("g1"));
+            local.Save();
+
+            var reread = (LandscapeServiceSapGui)new LandscapeLocal(path).GetServiceById("g1");
+            Assert.Equal((null, "200", null, "200"), (gui.User, gui.Client, reread.User, reread.Client));
+        }
+
+        [Fact]
         public void ADeletedTopFolderLeavesTheSavedFileButNotItsServicesAndAnAdminOneStays()
         {
             var local = new LandscapeLocal(Write("Landscape.xml", LocalXml));

@@ -210,7 +210,7 @@ namespace dramevel.nw.nwbc.config.ServiceLandscape
             return service;
         }
 
-        /// <summary>Reads the properties of a service another program changed in the landscape file again.</summary>
+        /// <summary>Reads the properties of a service another program changed in the landscape file again, cleared ones included.</summary>
         public LandscapeService ModifyExistingServiceByIdFromXml(string uuid)
         {
             LandscapeService known = GetServiceById(uuid);
@@ -226,9 +226,9 @@ namespace dramevel.nw.nwbc.config.ServiceLandscape
                 return null;
             }
 
-            foreach (CfgProperty property in changed.Properties.Where(p => p.IsSet))
+            foreach (CfgEnums id in known.Properties.Concat(changed.Properties).Where(p => p.IsSet).Select(p => p.PropertyId).Distinct().ToList())
             {
-                known.SetPropertyValue(property.PropertyId, property.Value);
+                known.SetPropertyValue(id, changed.GetPropertyValue(id, true));
             }
 
             return known;
