@@ -558,7 +558,7 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.Models
 
         /// <summary>
         /// CommandModel with a <see cref="ConnectionRecord"/> for a use case where the view model is not available at creation time.
-        /// That is e.g. from the LogonPadContextMenu.xaml
+        /// That is e.g. from the row's context menu in SystemSelectionScreen.xaml
         /// </summary>
         /// 
         private class DeleteCommandModel : ViewCommandModel

@@ -54,6 +54,7 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.Views
 
         private string _txtWindowClose;
         private MVVM.ViewModel _currentView;
+        private readonly CloseWindowCommandModel _closeCommand;
 
         internal AddSystemScreen(WorkspaceNode conetxtNode, SystemselectionScreenViewModel sssvm, ConnectionType connectionType)
         {
@@ -91,6 +92,13 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.Views
             };
             WinCloseClicked += AddSystemScreen_WinCloseClicked;
             TxtWindowClose = Translation.Get(NwbcTextID.SH_WINDOW_CLOSE);
+
+            // The X button closes the window through its close command, joined as the options dialog joins its own.
+            _closeCommand = new CloseWindowCommandModel(this, TxtWindowClose);
+            CreateCommandBinding.SetCommand(this, _closeCommand);
+            _closeCommand.Activate();
+            _closeButton.Command = _closeCommand.Command;
+            Closed += (sender, e) => _closeCommand.Deactivate();
             Translation.Refilled += TranslateTexts;
             // TranslateTexts uses _viewModel1, which OnClosing sets to null before base.OnClosing
             // raises Closing. So the handler must leave Translation.Refilled here, or a later

@@ -1016,6 +1016,21 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.Views
 	    }
 
 	    /// <summary>
+	    /// Choosing a folder, by mouse or keys, runs its LoadConnectionsCommand on its tree item,
+	    /// which holds the command's binding. A subfolder's Selected also bubbles through its
+	    /// parent items; they skip it.
+	    /// </summary>
+	    private void WorkspaceTreeViewItem_OnSelected(object sender, RoutedEventArgs e)
+	    {
+	        var item = sender as TreeViewItem;
+	        var folder = item.DataContext as WorkSpaceTreeViewItemViewModel;
+	        if (e.OriginalSource == item && folder != null)
+	        {
+	            ((RoutedCommand)folder.LoadConnectionsCommand.Command).Execute(null, item);
+	        }
+	    }
+
+	    /// <summary>
 	    /// Hides the tree and lets the list span all three layout columns. This requires the button
 	    /// rows and the layout root to be loaded. Focus goes back to the toggle button after a
 	    /// delay.
