@@ -1308,6 +1308,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
           return;
         case 10:
           this._fullscreenHeaderEnabler = ((dramevel.nw.nwbc.core.implementation.ui.controls.FullScreenEnabler)(target));
+          this._fullscreenHeaderEnabler.IsMouseDirectlyOverChanged += new System.Windows.DependencyPropertyChangedEventHandler(this.OnFullscreenHeaderEnablerMouseOverChanged);
           return;
         case 11:
           this._winSizing = ((System.Windows.Controls.Grid)(target));
