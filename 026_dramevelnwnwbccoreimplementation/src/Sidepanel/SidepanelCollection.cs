@@ -39,7 +39,7 @@ namespace dramevel.nw.nwbc.core.implementation.Sidepanel
         /// <summary>
         /// Property to Set or Get the Current Panel 
         /// </summary>
-        internal SidePanelModel CurrentPanel
+        public SidePanelModel CurrentPanel
         {
             get
             {
