@@ -103,6 +103,11 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
         /// The refresh command.
         /// </summary>
         private RefreshCommand        _refreshCommand;
+
+        /// <summary>
+        /// The tabbed view model whose tab changes are observed.
+        /// </summary>
+        private TabbedViewModel       _tabbedViewModel;
         private ComboBoxItem          _activeApiFunctionItem;
         private ListBoxItem           _selectedApplicationItem;
         private ObservableCollection<ComboBoxItem>    _apiFunctions      = new ObservableCollection<ComboBoxItem>();
@@ -205,6 +210,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
             if(ShellWindow.LastUsedShellWindow?.TabbedContainer?.ViewModel is TabbedViewModel tabbedViewModel
                 && tabbedViewModel.Tabs != null)
             {
+                _tabbedViewModel = tabbedViewModel;
                 tabbedViewModel.Tabs.CurrentTabChanged += OnCurrentTabChanged;
 
             }
@@ -1016,6 +1022,12 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
             // sees the page as active.
             IsActive = true;
 
+            if (_tabbedViewModel?.Tabs != null)
+            {
+                _tabbedViewModel.Tabs.CurrentTabChanged -= OnCurrentTabChanged;
+                _tabbedViewModel.Tabs.CurrentTabChanged += OnCurrentTabChanged;
+            }
+
             ExecuteScriptCommand.Activate();
             ClearScriptCommand.Activate();
             ApplyParamCommand.Activate();
@@ -1031,6 +1043,11 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
         internal override void DeactivateCommands()
         {
             IsActive = false;
+
+            if (_tabbedViewModel?.Tabs != null)
+            {
+                _tabbedViewModel.Tabs.CurrentTabChanged -= OnCurrentTabChanged;
+            }
 
             ExecuteScriptCommand.Deactivate();
             ClearScriptCommand.Deactivate();
