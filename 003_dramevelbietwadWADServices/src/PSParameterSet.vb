@@ -381,6 +381,8 @@ Public Class PSParameterSet
 					Return ESCAPED
 				Case cANY
 					Return ANY
+				Case cFUNCTIONNAME
+					Return FUNCTIONNAME
 				Case Else
 					Log.Debug.Fail("Unknown PARAMTYPE[" & iStr & "]", "")
 			End Select
