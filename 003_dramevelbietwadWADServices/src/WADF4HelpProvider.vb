@@ -105,6 +105,7 @@ Public Class WADF4HelpProvider
           lxdocA.LoadXml(lz.Data)
         Catch ex As Exception
           Log.Trace.Fail("The meta data for item " + lMDItemName + " are probably wrong for DATTYPE F4D!", "")
+          Continue For
         End Try
         'Improve the F4TYPE by a paramspecific f4d  (in case of param f4d)
         Dim Paramtocompare As String = iNode.ParamName
@@ -172,6 +173,7 @@ Public Class WADF4HelpProvider
     End If
     If F4DNodeName IsNot Nothing AndAlso Not F4DNodeName.Equals(String.Empty) AndAlso MdNodeName IsNot Nothing AndAlso Not MdNodeName.Equals(String.Empty) Then
       If Not F4DNodeName.Equals(MdNodeName) Then
+        Return False
       End If
     Else
       Return False
@@ -211,7 +213,7 @@ Public Class WADF4HelpProvider
     End If
 
     lresDTV = CType(smSets(lF4Key), WADKeyValueSet)
-    Dim lValueRow As WADKeyValue = lresDTV.GetFirstEntry
+    Dim lValueRow As WADKeyValue = lresDTV.GetValueKey(iNode.Value)
 
     If lValueRow Is Nothing Then
       Log.Push("illegal value: " + iNode.DEBUGSTRING + ":" + iNode.Value + ": " + lF4Key)
@@ -760,7 +762,6 @@ Public Class WADF4HelpProvider
         lF1Help = ""
         CollectAllDPs(lxdocAUX, iNode)
         lxdocOBJ = CollectContextNodeDocument(iNode)
-        AddDPToCTParams(iNode.Node, lTParams, lKey)
         If EnforceStructureCall Then
           ' The literal passed as cKey is a temporary under ByRef, so ENFORCE_STRUCTURE goes into
           ' the server table but not into lKey. The cache key is the same with or without it.
@@ -775,7 +776,9 @@ Public Class WADF4HelpProvider
         ElseIf lF1Help.IndexOf("DP;") >= 0 Then
           CollectDP(lxdocAUX, iNode)
         End If
-        CollectAllDPs(lxdocAUX, iNode)
+        If lF1Help.IndexOf("A-DP;") < 0 Then
+          CollectAllDPs(lxdocAUX, iNode)
+        End If
         lxdocOBJ = CollectContextNodeDocument(iNode)
         If lF1Help.IndexOf("CON;") >= 0 Then
           lxdocOBJ = CollectContextNodeDocument(iNode)
@@ -788,7 +791,9 @@ Public Class WADF4HelpProvider
         End If
       End If
 
-      CollectAllDPs(lxdocAUX, iNode)
+      If lxdocAUX.DocumentElement Is Nothing Then
+        CollectAllDPs(lxdocAUX, iNode)
+      End If
       ' The key grows by ";PARAM=VALUE" for each call. Parameter X gives "F4:X;ATR_NAME=X".
       AddParamToItParams(lTParams, "ATR_NAME", iPS.ParamName, lKey)
       AddDPToCTParams(iNode.Node, lTParams, lKey)
@@ -867,6 +872,10 @@ Public Class WADF4HelpProvider
           If lBindingTypeParam IsNot Nothing AndAlso lBindingTypeParam.HasAttribute("value") Then
             lBindingTypeParam.RemoveAttribute("value")
           End If
+        End If
+
+        If aResDTV Is Nothing Then
+          Return Nothing
         End If
 
         ' The cache entry for this key is replaced by the rows the server put into lTAtrF4.
@@ -1020,7 +1029,7 @@ Public Class WADF4HelpProvider
         aResDTV.SetReturn(loSUBRC, loMESSAGES)
       End If
     Else
-      Message.MsgBox(loResultString, MsgBoxStyle.OkOnly, Nothing)
+      Log.Push(Log.Level.Verbose, "VHPF Result=" + loResultString, Nothing)
       ResultToDTV(loResultString, aResDTV, loSUBRC, loMESSAGES)
     End If
     ' Messages are published whether or not the call succeeded.
@@ -1128,7 +1137,7 @@ Public Class WADF4HelpProvider
   Private Shared Sub AddDPToCTParams(ByVal iNode As Xml.XmlElement, ByVal ctParams As RSWEBPUB_T_PARAMETER, ByRef cKey As String)
     Dim lDPElement As Xml.XmlElement = Nothing
     Dim lDPName As String = String.Empty
-    Dim lParentNode As Xml.XmlNode = Nothing
+    Dim lParentNode As Xml.XmlNode = iNode.ParentNode
 
     If lParentNode IsNot Nothing Then
       lParentNode = iNode.ParentNode
@@ -1146,9 +1155,10 @@ Public Class WADF4HelpProvider
       Else
         lDPElement = CType(iNode.OwnerDocument.SelectSingleNode("//bi:data_provider[@name='" + lDPName + "']", BINamespaceManager.xmlnsmgr), Xml.XmlElement)
       End If
-      ' The shared delegate must be assigned before this point; Invoke on a Nothing delegate
-      ' throws NullReferenceException.
-      AddDPToItParams.Invoke(lDPElement, ctParams, cKey)
+      ' The host assigns the shared delegate. Without one, no data provider parameters are added.
+      If AddDPToItParams IsNot Nothing Then
+        AddDPToItParams.Invoke(lDPElement, ctParams, cKey)
+      End If
     End If
   End Sub
 
