@@ -425,6 +425,8 @@ Public Class WADKeyValue
 		' fixed text.
 		Text = CAPTION
 		mArtificial = ARTIFICIAL
+		mTMSTMP = TMSTMP
+		mF4Type = F4TYPE
 		isKeyValue = iIsKeyValue
 	End Sub
 	Public Sub New()
