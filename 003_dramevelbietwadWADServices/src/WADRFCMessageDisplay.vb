@@ -238,7 +238,7 @@ Public Class WADRFCMessageDisplay
             Return fatal_messages
         End If
 
-        Return result_list
+        Return fatal_messages
 
     End Function
 
@@ -458,8 +458,12 @@ Public Class WADRFCMessageDisplay
             l_e_text = l_e_text & dramevel.bi.et.wad.wadconst.WADR3Text.WADText("675", "There seems to be an error in the portal communication that may at least partly cause this issue.") & " " & _
                                   dramevel.bi.et.wad.wadconst.WADR3Text.WADText("676", "This is likely to be caused by portal unavailability or a configuration issue.") & " " & _
                                   dramevel.bi.et.wad.wadconst.WADR3Text.WADText("674", "Please contact an administrator.")
+        End If
+
+        If i_special = C_SPECIAL_PORTAL_ERROR Then
+            'the general text above is all
         ElseIf i_special = C_SPECIAL_PORTAL_ERROR_BTMP_SAVE Then
-            l_e_text = l_e_text & dramevel.bi.et.wad.wadconst.WADR3Text.WADText("677", "The template source has probably been saved to the server.") & " " & _
+            l_e_text = l_e_text & " " & dramevel.bi.et.wad.wadconst.WADR3Text.WADText("677", "The template source has probably been saved to the server.") & " " & _
                                   dramevel.bi.et.wad.wadconst.WADR3Text.WADText("678", "However, it has neither been validated nor deployed to the portal server.") & " " & _
                                   dramevel.bi.et.wad.wadconst.WADR3Text.WADText("679", "Consequently, when executed, it will not present the changes until it has been successfully deployed.")
         ElseIf i_special = C_SPECIAL_PORTAL_ERROR_WEBPUB_CALL_SERVICE Then
@@ -467,7 +471,7 @@ Public Class WADRFCMessageDisplay
         ElseIf i_special = C_SPECIAL_PORTAL_ERROR_BTMP_LOAD Then
             l_e_text = l_e_text & dramevel.bi.et.wad.wadconst.WADR3Text.WADText("681", "The template can still be loaded, modified and saved, but not validated or deployed to the portal server.")
         ElseIf i_special = C_SPECIAL_PORTAL_ERROR_WEBPUB_CALL_SERVICE_F4 Then
-            l_e_text = l_e_text & dramevel.bi.et.wad.wadconst.WADR3Text.WADText("682", "No value help can be provided without a working portal connection. Please enter the values manually.")
+            l_e_text = l_e_text & " " & dramevel.bi.et.wad.wadconst.WADR3Text.WADText("682", "No value help can be provided without a working portal connection. Please enter the values manually.")
         ElseIf i_special = C_SPECIAL_NO_SPECIAL Then
             Return ""
         Else
