@@ -61,8 +61,8 @@ Public Class WADSelectorIntegration
           selectoriparamSplit = WADSelectorIntegration.SplitPathIntoPartsSeparatedBySlashIgnoringBrackets(selectoriparam)
         End If
         Dim mdGroup As WADcMDParam = WADcMDParam.ConstructParameterTree(iItemType, WADsPrepareParameterSet.EnumParameterSortOrder.GroupedFull)
-        ' Split always yields at least one part, so this block is always entered, and every branch
-        ' in it returns. The first trigger element alone decides the result.
+        ' Split always yields at least one part, so this block is always entered. A trigger that
+        ' does not match leaves the decision to the later trigger elements.
         If selectoriparamSplit.Length > 0 Then
           Dim i As Integer = 0
           Dim selectoriparampart As String
@@ -74,7 +74,7 @@ Public Class WADSelectorIntegration
             ' when the tree holds the name more than once.
             newtempmd = WADSelectorIntegration.MDParamHasChildMDParamWithNameRecursive(tempmd, selectoriparampart)
             If newtempmd Is Nothing Then
-              Return False
+              'no match, try the next trigger
             Else
               ' Identity is checked first. A different metadata object with the same ParamName
               ' also counts as a match.
@@ -86,26 +86,28 @@ Public Class WADSelectorIntegration
                 If iParamInstance.MDParam.ParamName.Equals(newtempmd.ParamName) Then
                   Return True
                 Else
-                  Return False
+                  'no match, try the next trigger
                 End If
               End If
             End If
           Else
             For Each selectoriparampart In selectoriparamSplit
               ' Each part must be a child of the previous level, with groups looked through. A
-              ' missing part ends the check with False.
+              ' missing part ends the check of this trigger.
               newtempmd = WADSelectorIntegration.MDParamHasChildMDParamWithName(tempmd, selectoriparampart)
               If newtempmd Is Nothing Then
                 Log.Trace.Fail("Metadata for item/command " & tempmd.ParamName & " seem to be flawed.", "")
-                Return False
+                Exit For
               End If
               tempmd = newtempmd
               i += 1
               ' Only the last part is checked against the instance, and only by name. For "A/B"
-              ' the result is whether iParamInstance.ParamName equals "B".
+              ' the trigger matches when iParamInstance.ParamName equals "B".
               If i = selectoriparamSplit.Length Then
                 'the last actual element is now compared by string
-                Return iParamInstance.ParamName = CStr(selectoriparamSplit.GetValue(selectoriparamSplit.Length - 1))
+                If iParamInstance.ParamName = CStr(selectoriparamSplit.GetValue(selectoriparamSplit.Length - 1)) Then
+                  Return True
+                End If
               End If
             Next selectoriparampart
           End If
@@ -166,6 +168,7 @@ Public Class WADSelectorIntegration
         Dim triggerlsplit() As String
         Dim equal As Boolean = True
         For Each onetrigger In triggernodes
+          equal = True
           triggerlsplit = WADSelectorIntegration.SplitPathIntoPartsSeparatedBySlashIgnoringBrackets(onetrigger.GetAttribute("parameter"))
           ' Only triggers with as many path parts as the instance path are compared part by part.
           If selfullnamesplit.Length = triggerlsplit.Length Then
