@@ -130,7 +130,7 @@ Public Class WADVersionServices
       '
       Dim sysversion As String = CommunicationFactory.SAPConnection.ServerVersion
       ' Only the first part of the "xxxxx/yyyy" server version is used; the second part is checked
-      ' for length only. From a first part "70012", release is parsed from "700" and backend patch
+      ' for length only. From a first part "70012", release is parsed from "70" and backend patch
       ' from "12".
       Dim sysversions() As String = sysversion.Split(New Char() {"/"c})
       Log.Trace.Assert(sysversion.Length = 10, "No information provided")
@@ -156,7 +156,7 @@ Public Class WADVersionServices
       Log.Trace.Assert(clientversions.Length = 4, "No information provided")
       '
       '
-      Dim masbe As String = sysversions(0).Substring(0, 3)
+      Dim masbe As String = sysversions(0).Substring(0, 2)
       Dim berefe As String = sysversions(0).Substring(3, 2)
       Dim mas As String = clientversions(2)
       'the objversion of our newly created sheet is not in the server version.
