@@ -114,7 +114,7 @@ Public Class WADcMDParam
         ' Fetched with iIgnoreCash so that setting DefaultValue below changes a fresh object,
         ' not the shared cached instance that getMDParam hands to other callers.
         Dim lMDParam As WADcMDParam = getMDParam(lName, lTypeName, True)
-        If Not lValue Is Nothing Then
+        If Not lValue Is Nothing AndAlso Not lMDParam Is Nothing Then
             lMDParam.DefaultValue = lValue
             lMDParam.fParamEntry.Value = lValue
         End If
@@ -433,7 +433,7 @@ Public Class WADcMDParam
             For Each lParent In ChildParameters()
                 If Not lParent.ChildParameters Is Nothing AndAlso lParent.ChildParameters.Length > 0 Then
                     llevel1 = True
-                    If iNumberOfChecckedLevels = 2 Then
+                    If iNumberOfChecckedLevels >= 2 Then
                         Dim lDummy As WADcMDParamContext
                         For Each lDummy In lParent.ChildParameters
                             If Not lDummy.ChildParameters Is Nothing AndAlso lDummy.ChildParameters.Length > 0 Then
@@ -452,7 +452,7 @@ Public Class WADcMDParam
                                 If llevel2 And iNumberOfChecckedLevels = 2 Then Exit For
                             End If
                         Next
-                        If llevel2 Then Exit For
+                        If (llevel2 And iNumberOfChecckedLevels = 2) OrElse llevel3 Then Exit For
                     End If
                     If llevel1 And iNumberOfChecckedLevels = 1 Then Exit For
                 End If
@@ -562,7 +562,7 @@ Public Class WADcMDParam
     Public ReadOnly Property SampleXML() As String
         ' XML Sample of custom type
         Get
-            If Me.ParamType Is "OPAQUEXML" AndAlso Me.oF4TYPE = C_PARAM_F4TYPE_CD Then
+            If Me.oF4TYPE = C_PARAM_F4TYPE_CD AndAlso Me.ParamType().ToString() = C_PARAMTYPE_OPAQUEXML Then
                 Return WADcMetadata.getItemDataString(C_ITYP_CM, C_IDXT_XMP, -1)
             End If
             Return ""
@@ -572,7 +572,7 @@ Public Class WADcMDParam
     Public ReadOnly Property XSDSource() As String
         ' XSD of custom type
         Get
-            If Me.ParamType Is "OPAQUEXML" AndAlso Me.oF4TYPE = C_PARAM_F4TYPE_CD Then
+            If Me.oF4TYPE = C_PARAM_F4TYPE_CD AndAlso Me.ParamType().ToString() = C_PARAMTYPE_OPAQUEXML Then
                 Return WADcMetadata.getItemDataString(C_ITYP_CM, C_IDXT_XSD, -1)
             End If
             Return ""
@@ -695,9 +695,10 @@ Public Class WADcMDParam
     Protected Shared Sub ConstructDisplayType(ByVal iRow As WADcMDParam)
         If iRow.ParamCat Is PSParameterSet.PARAMCAT.DUMMY Then
             iRow.DisplayType = WADcMDParam.ENUMTypeName.TECHMASK
+            Exit Sub
         End If
-        ' Order of decisions: the value-help F4 types LI, F4, IN, DP, DQ and DS win over
-        ' everything, even category CHOICE or ORDEREDLIST. Then comes CHOICE, then the
+        ' Order of decisions: after category DUMMY, the value-help F4 types LI, F4, IN, DP, DQ
+        ' and DS win over the rest, even category CHOICE or ORDEREDLIST. Then comes CHOICE, then the
         ' remaining F4 types, then ParamType.
         If iRow.oF4TYPE <> String.Empty Then
             Select Case iRow.oF4TYPE
