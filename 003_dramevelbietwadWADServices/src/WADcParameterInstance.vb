@@ -382,7 +382,7 @@ Public Class WADcParameterInstance
 
     Public ReadOnly Property isHidden() As Boolean
         Get
-            Return PARAMTYPE Is "HIDDEN"
+            Return PARAMTYPE Is PSParameterSet.PARAMTYPE.scHIDDEN
         End Get
     End Property
 
@@ -596,6 +596,7 @@ Public Class WADcParameterInstance
             lDoc.LoadXml(iValueXML)
         Catch ex As Exception
             Log.Debug.Exception("Not XML in SetValueXML", ex)
+            Return
         End Try
 
         ' Existing content is replaced, never merged.
