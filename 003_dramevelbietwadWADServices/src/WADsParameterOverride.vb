@@ -60,7 +60,7 @@ Public Class WADsParameterOverride
   '
   Private Shared Sub overrideNode(ByVal cTarget As XmlElement, ByVal iShadow As XmlElement)
     Dim paramName As String
-    Dim shadowChild As XmlElement
+    Dim shadowChild As XmlNode
     If iShadow IsNot Nothing Then
       paramName = cTarget.GetAttribute("name")
       If iShadow.LocalName = "param" Then
@@ -97,7 +97,7 @@ Public Class WADsParameterOverride
               If iShadow.ChildNodes.Count > 0 Then
                 For Each shadowChild In iShadow.ChildNodes
                   Dim importedNode As XmlNode = cTarget.OwnerDocument.ImportNode(shadowChild, True)
-                  cTarget.InsertAfter(importedNode, Nothing)
+                  cTarget.AppendChild(importedNode)
                 Next shadowChild
               End If
             End If
