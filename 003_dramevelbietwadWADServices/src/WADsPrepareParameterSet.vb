@@ -506,6 +506,7 @@ Public Class WADsPrepareParameterSet
                 Exit While
             End If
             ReprepareChildNodes = False
+            analyzeNode = iMDItemNode.FirstChild
             While Not analyzeNode Is Nothing
                 ' Taken before processing because RepositionNode may detach the current node and
                 ' append it elsewhere.
@@ -787,7 +788,7 @@ Public Class WADsPrepareParameterSet
                             Else
                                 ' Record order of present template PS 
                                 iPointer = behindrefernceList.Count - 1
-                                If iPointer > 0 Then
+                                If iPointer >= 0 Then
                                     behindrefernceList.Add(behindrefernceList(iPointer))
                                 Else
                                     behindrefernceList.Add(Nothing)
