@@ -81,7 +81,7 @@ Public Class WADcMDParamContext
         ' or the next lines fail.
         Dim _par As WADcMDParam = WADcMDParamContext.constructMDParam(iParamname, iParentName, iItemTypeName, iAlreadycalledBySelectorCheck)
         Dim _def As String = iReferenceNode.GetAttribute("value")
-        If _def IsNot Nothing Then
+        If iReferenceNode.HasAttribute("value") Then
             ' The value attribute overrides both the default value and the value held on the
             ' parameter entry.
             _par.DefaultValue = _def
