@@ -594,6 +594,7 @@ Public Class WADcCommand
         If (lMItemCommandNode.GetAttribute(iParameterName) <> iParameterValue) Then
             lMItemCommandNode.SetAttribute(iParameterName, iParameterValue)
         End If
+        llret = lMItemCommandNode
 
         Return llret
     End Function
@@ -628,6 +629,7 @@ Public Class WADcCommand
                 Case Else
                     Log.Trace.Fail("Strange command!", "")
             End Select
+            llret = lMItemCommandNode
         End If
 
         Return llret
