@@ -74,6 +74,7 @@ Namespace ui.Forms
 		Public Sub New(ByVal itextId As String)
 			' Applies the same style as the parameterless constructor; Text is not set here.
 			MyBase.New()
+			mID = itextId
 
 			'Set the style
 			FlatStyle = System.Windows.Forms.FlatStyle.Standard
@@ -162,6 +163,7 @@ Namespace ui.Forms
 		Public Sub New(ByVal itextId As String)
 			' Same settings as the parameterless constructor; Text is left unset.
 			MyBase.New()
+			mID = itextId
 
 			'Set the FlatStyle
 			FlatStyle = System.Windows.Forms.FlatStyle.Standard
