@@ -37,12 +37,14 @@ Namespace ui.Forms
 		''' <remarks>Method used to show the ObjectInformation</remarks>
         Private Overloads Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvent As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
             'only Ctrl+Tab has to be handled here
-            If (Control.ModifierKeys And Keys.Control) = Keys.Control AndAlso iKeyEvent.KeyCode = Keys.Tab Then
+            If (Control.ModifierKeys And Keys.Control) = Keys.Control AndAlso iKeyEvent.KeyCode = Keys.Tab AndAlso Not iKeyEvent.Shift AndAlso Not iKeyEvent.Handled AndAlso Me.Controls.Count > 0 Then
                 ' Moves to the next page and wraps, e.g. 3 pages at index 2 gives (2 + 1) Mod 3 =
-                ' 0. Controls.Count is the page count; with no pages it is 0 and Integer Mod
-                ' throws DivideByZeroException. Control.ModifierKeys reads the live keyboard
-                ' state, not iKeyEvent.
+                ' 0. Controls.Count is the page count; with no pages it is 0 and the move is
+                ' skipped. A key the base control has already handled, and Ctrl+Shift+Tab, are
+                ' left to it; Handled keeps the base from moving again. Control.ModifierKeys
+                ' reads the live keyboard state, not iKeyEvent.
                 Me.SelectedIndex = (Me.SelectedIndex + 1) Mod Me.Controls.Count
+                iKeyEvent.Handled = True
             End If
 
             ' The info call still runs for every key, Ctrl+Tab included, after any page change.
