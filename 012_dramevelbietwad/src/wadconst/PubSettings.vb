@@ -184,7 +184,7 @@ Public Class PubSettings
         ShowHiddenTagsMsg = BExRegistryServices.RegistryGetBool("WAD", "ShowHiddenTagsMsg", False)
         ShortNameProposals = BExRegistryServices.RegistryGetBool("WAD", "SHORTNAMEPROPOSALS", False)
         ShowInitialLayoutSelection = BExRegistryServices.RegistryGetBool("WAD", "SHOWINITIALLAYOUTSELECTION", TRUE)
-        DefaultSystem = BExRegistryServices.RegistryGet("WAD", "DefaultDisconnectedSysID", "BR8")
+        DefaultSystem = BExRegistryServices.RegistryGet("WAD", "DefaultDisconnectedSysID", DefaultSystem)
         DefaultIsoLang = BExRegistryServices.RegistryGet("WAD", "DefaultDisconnectedISOLANG", "EN")
         MimeSyncSettings.LoadFromRegistry()
 
