@@ -507,6 +507,7 @@ Namespace wadconst
                     If lArrListTitlesNoContent.Count <= 1 Then
                         Return iStr
                     End If
+                    lNeuHTML = iStr
                     Dim j As Integer = 1
                     While j <= lArrListTitlesNoContent.Count
 
@@ -593,10 +594,10 @@ Namespace wadconst
                     Dim lImgXmlElement As XmlElement = CType(lImgXmlNode, XmlElement)
 
                     ' GetAttribute returns an empty string, not Nothing, when the attribute is
-                    ' missing. Every img therefore passes the check below, and one without src
-                    ' gets src set to an empty string.
+                    ' missing. The check below therefore tests HasAttribute, so an img without
+                    ' src is left as it is.
                     Dim llSrcattr As String = lImgXmlElement.GetAttribute(cSrcAttrName)
-                    If llSrcattr IsNot Nothing Then
+                    If lImgXmlElement.HasAttribute(cSrcAttrName) Then
                         'quick fix for escaped spaces which in case of a ref does not appear
                         lImgXmlElement.SetAttribute(cSrcAttrName, llSrcattr.Replace("%20", " "))
                     End If
