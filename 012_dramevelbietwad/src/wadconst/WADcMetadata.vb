@@ -226,8 +226,8 @@ Namespace wadconst
         End Function
 
         ''' <summary>
-        ''' Built on the first call and kept in sDPArr; a later LoadMDFile or Init does not rebuild
-        ''' it, so callers keep getting the list from the first load.
+        ''' Built on the first call and kept in sDPArr; LoadMDFile and Init clear it, so the next
+        ''' call builds it again from the newly loaded metadata.
         ''' </summary>
         Public Shared Function getAllDPs() As IList
             If sDPArr IsNot Nothing Then
@@ -265,6 +265,9 @@ Namespace wadconst
             Dim al As New ArrayList
             ' Entry numbers come back in file order, and duplicates are kept. For example,
             ' (X,XSD,2) and (X,XSD,0) give {2, 0}.
+            If sMD.Itemdata Is Nothing Then
+                Return Nothing
+            End If
             For Each lEntry As MItemDataEntry In sMD.Itemdata
                 If (lEntry.MItemName = iTypeName AndAlso lEntry.DataType = iDataType) Then
                     al.Add(lEntry.EntryNumber)
@@ -288,6 +291,9 @@ Namespace wadconst
 
         'when successful, the entry found is returned immediately, else nothing at all
         Public Shared Function getItemData(iTypeNAme As String, iDataType As String, Optional iEntryNo As Integer = -1) As MItemDataEntry
+            If sMD.Itemdata Is Nothing Then
+                Return Nothing
+            End If
             For Each lEntry As MItemDataEntry In sMD.Itemdata
                 If (lEntry.MItemName = iTypeNAme AndAlso lEntry.DataType = iDataType) Then
                     ' The default of -1 returns the first match in file order. Because of this, an
@@ -319,20 +325,24 @@ Namespace wadconst
             sHshAllMItems = New Hashtable
             sHshNonMItems = New Hashtable
             sHshParameters = New Hashtable
-            ' The tables are only filled when the file has at least one nonmitems entry; otherwise
-            ' all four stay empty but not Nothing. In that case mitems and params must also be
-            ' present.
-            If sMD.NonMItemEntries IsNot Nothing AndAlso sMD.NonMItemEntries.Length <> 0 Then
+            sDPArr = Nothing
+            ' The tables are filled from whichever of mitems, nonmitems and params the file holds;
+            ' a list that is absent leaves its tables empty but not Nothing.
+            If sMD.MItemEntries IsNot Nothing Then
                 For Each l As MItemEntry In sMD.MItemEntries
                     ' Hashtable.Add throws on a duplicate or Nothing key. A name listed twice, or
                     ' listed in both mitems and nonmitems, stops the build at the combined table.
                     sHshMItems.Add(l.MItemName, l)
                     sHshAllMItems.Add(l.MItemName, l)
                 Next l
+            End If
+            If sMD.NonMItemEntries IsNot Nothing Then
                 For Each l As MItemEntry In sMD.NonMItemEntries
                     sHshNonMItems.Add(l.MItemName, l)
                     sHshAllMItems.Add(l.MItemName, l)
                 Next l
+            End If
+            If sMD.ParamEntries IsNot Nothing Then
                 For Each l As ParamEntry In sMD.ParamEntries
                     sHshParameters.Add(l.ParamName, l)
                 Next
