@@ -69,7 +69,7 @@ Public Class WADChartUtilities
             key = values(2)
             btext = values(3)
             'add new localkey or bextextkey or program to <bi:text> node and remove others
-            If Not program.Equals("") Or Not key.Equals("") Then
+            If program <> "" OrElse key <> "" Then
                 CType(itemTextNode, XmlElement).SetAttribute("program", program)
                 CType(itemTextNode, XmlElement).SetAttribute("key", key)
                 CType(itemTextNode, XmlElement).RemoveAttribute("localkey")
@@ -78,7 +78,7 @@ Public Class WADChartUtilities
             Else
                 ' Reached only when both program and key are empty; the whole <bi:text> element is
                 ' then dropped, not just its attributes.
-                If program.Equals("") And key.Equals("") Then
+                If program = "" AndAlso key = "" Then
                     itemNode.RemoveChild(itemTextNode)
                 End If
             End If
@@ -177,11 +177,11 @@ Public Class WADChartUtilities
         Dim values(4) As String
 
         For counter As Integer = 1 To token.Length - 1
-            ' A token without '=' leaves vv with one element, and vv(1) then throws. Anything
-            ' after a second '=' is dropped, so "text=a=b" yields "a".
-            vv = token(counter).Split("="c)
+            ' A token without '=' gives Nothing as its value. Only the first '=' splits, so
+            ' "text=a=b" yields "a=b".
+            vv = token(counter).Split(New Char() {"="c}, 2)
             t = vv(0)
-            v = vv(1)
+            If vv.Length > 1 Then v = vv(1) Else v = Nothing
             If t.Equals("program") Then
                 program = v
             Else
@@ -217,9 +217,9 @@ Public Class WADChartUtilities
         Dim values(3) As String
 
         For counter As Integer = 1 To token.Length - 1
-            vv = token(counter).Split("="c)
+            vv = token(counter).Split(New Char() {"="c}, 2)
             t = vv(0)
-            v = vv(1)
+            If vv.Length > 1 Then v = vv(1) Else v = Nothing
             If t.Equals("localkey") Then
                 localkey = v
             Else
@@ -250,9 +250,9 @@ Public Class WADChartUtilities
         Dim values(3) As String
 
         For counter As Integer = 1 To token.Length - 1
-            vv = token(counter).Split("="c)
+            vv = token(counter).Split(New Char() {"="c}, 2)
             t = vv(0)
-            v = vv(1)
+            If vv.Length > 1 Then v = vv(1) Else v = Nothing
             If t.Equals("bextextkey") Then
                 bextextkey = v
             Else
