@@ -21,6 +21,8 @@ Public MustInherit Class CConfigCollectionElement(Of TElement As {ConfigurationE
       ' Child element names for removing one entry or clearing the list in the config file.
       Me.RemoveElementName = "remove"
       Me.ClearElementName = "clear"
+      ' Entries keep the element name of the derived collection, e.g. <backend>.
+      Me.AddElementName = Me.ElementName
    End Sub
 
 
@@ -32,7 +34,12 @@ Public MustInherit Class CConfigCollectionElement(Of TElement As {ConfigurationE
 
    Public Overrides ReadOnly Property CollectionType() As ConfigurationElementCollectionType
       Get
-         Return ConfigurationElementCollectionType.BasicMap
+         Return ConfigurationElementCollectionType.AddRemoveClearMap
+      End Get
+   End Property
+   Protected Overrides ReadOnly Property ThrowOnDuplicate() As Boolean
+      Get
+         Return False
       End Get
    End Property
    Protected Overrides Function CreateNewElement() As ConfigurationElement
