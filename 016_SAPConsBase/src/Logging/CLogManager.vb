@@ -72,7 +72,12 @@ Namespace Logging
             Core.CLoggerManager.Instance.ResetConfiguration()
             ' Drops the cached wrappers, so later GetLogger calls build new wrappers for the reset
             ' loggers.
-            m_LoggerWrappers.Clear()
+            m_RwLock.EnterWriteLock()
+            Try
+                m_LoggerWrappers.Clear()
+            Finally
+                m_RwLock.ExitWriteLock()
+            End Try
         End Sub
 
         Public Shared Sub AddRootAppender(ByVal aAppender As Core.IAppender)
