@@ -133,7 +133,7 @@ Namespace Logging.Core
                 If m_Data.Identity Is Nothing Then
                     Try
                         ' current thread principal not thread identity
-                        If Not (Thread.CurrentPrincipal Is Nothing) And Not (Thread.CurrentPrincipal.Identity Is Nothing) And Not (Thread.CurrentPrincipal.Identity.Name Is Nothing) Then
+                        If Not (Thread.CurrentPrincipal Is Nothing) AndAlso Not (Thread.CurrentPrincipal.Identity Is Nothing) AndAlso Not (Thread.CurrentPrincipal.Identity.Name Is Nothing) Then
                             m_Data.Identity = Thread.CurrentPrincipal.Identity.Name
                         Else
                             m_Data.Identity = String.Empty
