@@ -82,7 +82,9 @@ Friend Class CAspectDefinition
 						Try
 							' The digit character becomes its number. For example, "2" is code 50,
 							' minus "0" (code 48), giving 2.
-							charRecord.TextTypes = CType(Convert.ToInt32(charStruct.GetChar("TEXT_TYPES")) - Convert.ToInt32("0"c), TextTypes)
+							Dim textTypesChar As Char = charStruct.GetChar("TEXT_TYPES")
+							If textTypesChar < "0"c OrElse textTypesChar > "9"c Then Throw New FormatException("TEXT_TYPES is not a digit.")
+							charRecord.TextTypes = CType(Convert.ToInt32(textTypesChar) - Convert.ToInt32("0"c), TextTypes)
 						Catch exp As Exception
 							If m_IsErrorEnabled Then m_Log.Error("Could not convert value of attribute TEXT_TYPES passed from backend.", exp)
 							charRecord.TextTypes = TextTypes.MasterData
