@@ -181,9 +181,12 @@ Public Class CSapLogonIni
             End Try
         Else
             Dim lDoc As New XmlDocument
-            ' When lPathLandscape is empty, this is just the file name, resolved against the
-            ' current directory.
-            lPathSapMsg = Path.Combine(lPathLandscape, "SAPUILandscape.xml")
+            ' SAPLOGON_LSXML_FILE names the landscape file itself. Otherwise, when lPathLandscape
+            ' is empty, this is just the file name, resolved against the current directory.
+            lPathSapMsg = Environment.GetEnvironmentVariable("SAPLOGON_LSXML_FILE")
+            If String.IsNullOrEmpty(lPathSapMsg) OrElse Not File.Exists(lPathSapMsg) Then
+                lPathSapMsg = Path.Combine(lPathLandscape, "SAPUILandscape.xml")
+            End If
             If File.Exists(lPathSapMsg) Then
                 m_Log.Debug("List of message servers from landscape.")
                 Dim lServerName As String, lHostName As String
