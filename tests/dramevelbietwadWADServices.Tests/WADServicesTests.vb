@@ -194,4 +194,133 @@ Public Class WADServicesTests
       WADDirectories.SetMetadataURN(sMD)
     End Try
   End Sub
+
+  ''' <summary>A page with two data providers and a chart bound to the first.</summary>
+  Private Shared Function ChartPage() As BExXMLDoc
+    Dim lDoc As New BExXMLDoc()
+    lDoc.LoadXml("<bi:bisp xmlns:bi='" & cBI & "'><bi:data_provider type='QUERY_VIEW_DATA_PROVIDER' name='DP_1'/>" &
+                 "<bi:data_provider type='QUERY_VIEW_DATA_PROVIDER' name='DP_2'/><bi:item type='CHART_ITEM' name='C1'>" &
+                 "<bi:param name='DATA_PROVIDER_REF' value='DP_1'/><bi:param name='HEIGHT' value='200'/><bi:param name='TITLE' value='t'/>" &
+                 "<bi:param name='LEGEND_TYPE' value='LEGEND_POSITION'><bi:param name='LEGEND_POSITION' value='E'/></bi:param></bi:item></bi:bisp>")
+    Return lDoc
+  End Function
+
+  Private Shared Function Param(ByVal iDoc As XmlDocument, ByVal iName As String) As WADcParameterInstance
+    Return WADcParameterInstance.createParameterInstance(CType(iDoc.SelectSingleNode("//bi:param[@name='" & iName & "']", BINamespaceManager.xmlnsmgr), XmlElement), New Template())
+  End Function
+
+  ''' <summary>Runs iAction with the chart item's metadata snippets of one data type (F4D, SEL).</summary>
+  Private Shared Sub WithChartItemData(ByVal iDataType As String, ByVal iData As String(), ByVal iAction As Action)
+    Dim lOld As WADcMetadata.MItemDataEntry() = WADcMetadata.sMD.Itemdata
+    Dim lEntries As New List(Of WADcMetadata.MItemDataEntry)
+    For i As Integer = 0 To iData.Length - 1
+      lEntries.Add(New WADcMetadata.MItemDataEntry With {.MItemName = "CHART_ITEM", .DataType = iDataType, .EntryNumber = i, .Data = iData(i)})
+    Next
+    WADcMetadata.sMD.Itemdata = lEntries.ToArray()
+    Try
+      iAction()
+    Finally
+      WADcMetadata.sMD.Itemdata = lOld
+    End Try
+  End Sub
+
+  ''' <summary>Runs iAction, closes the first dialog it opens and returns that dialog's title (Nothing if none opened).</summary>
+  Private Shared Function DialogShownBy(ByVal iAction As Action) As String
+    Dim lShown As String = Nothing
+    Dim lIdle As EventHandler = Sub(s, e)
+                                  For Each lForm As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms
+                                    If lShown Is Nothing AndAlso lForm.Visible Then
+                                      lShown = lForm.Text
+                                      lForm.BeginInvoke(New System.Windows.Forms.MethodInvoker(Sub() lForm.Close()))
+                                    End If
+                                  Next
+                                End Sub
+    AddHandler System.Windows.Forms.Application.Idle, lIdle
+    Try
+      iAction()
+    Finally
+      RemoveHandler System.Windows.Forms.Application.Idle, lIdle
+    End Try
+    Return lShown
+  End Function
+
+  <Fact>
+  Public Sub ServerValueHelpSendsEachDataProviderOnceAndEndsQuietlyOnAnError()
+    Dim lDoc As BExXMLDoc = ChartPage()
+    Dim lNode As WADcParameterInstance = Param(lDoc, "DATA_PROVIDER_REF")
+    Dim lAux As String = Nothing
+    Dim lSent As New List(Of String)
+    Dim lSubrc As Integer = 0
+    CommunicationFactory.RRXWS.WEBPUBGETVH =
+      Sub(aux, obj, itemParam, xpath, ByRef mode, ByRef messages, ByRef result, ByRef subrc, ByRef tParams, ByRef tF4, ByRef tHtml, ByRef tMessages, ByRef status)
+        lAux = aux
+        lSent.Clear()
+        For Each lRow As RRXWS.RSWEBPUB_S_PARAMETER In tParams
+          lSent.Add(lRow.PARAMETER & "=" & lRow.VALUE)
+        Next
+        result = If(lSubrc = 0, "<result><valuehelp key='DP_2' text='Costs'/></result>", "")
+        messages = ""
+        subrc = lSubrc
+      End Sub
+    WADF4HelpProvider.AddDPToItParams =
+      Sub(dp As XmlElement, tParams As RRXWS.RSWEBPUB_T_PARAMETER, ByRef key As String)
+        tParams.Add(New RRXWS.RSWEBPUB_S_PARAMETER With {.PARAMETER = "DATA_PROVIDER", .VALUE = dp.GetAttribute("name")})
+        key &= ";DATA_PROVIDER=" & dp.GetAttribute("name")
+      End Sub
+    CommunicationFactory.Connect(New BExSAPConnection)
+    Try
+      Dim lSet As WADKeyValueSet = WADF4HelpProvider.ConstructF4SetServerNew(lNode, lNode.MDParam, New WADKeyValueSet("F4:DP"))
+      Assert.Equal("Costs", WADKeyValueSet.GetValueKey(lSet, "DP_2").getText())
+      Assert.Equal(2, lAux.Split(New String() {"<bi:data_provider "}, StringSplitOptions.None).Length - 1)
+      Assert.Equal("ATR_NAME=DATA_PROVIDER_REF,DATA_PROVIDER=DP_1", String.Join(",", lSent.ToArray()))
+      lSubrc = 4
+      Assert.Null(WADF4HelpProvider.ConstructF4SetServerNew(lNode, lNode.MDParam, New WADKeyValueSet("F4:DP")))
+    Finally
+      CommunicationFactory.Disconnect()
+      WADF4HelpProvider.AddDPToItParams = Nothing
+      CommunicationFactory.RRXWS.WEBPUBGETVH = Nothing
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub ValueHelpTypeComesFromTheF4DParameterAtTheSamePlace()
+    Dim lDoc As BExXMLDoc = ChartPage()
+    Dim lNode As WADcParameterInstance = Param(lDoc, "LEGEND_POSITION")
+    WithChartItemData("F4D", New String() {
+        "<bi:item type='CHART_ITEM'",
+        "<bi:item xmlns:bi='" & cBI & "' type='CHART_ITEM'><bi:param name='LEGEND_VISIBLE'><bi:param name='LEGEND_POSITION' f4type='IN'/></bi:param>" &
+        "<bi:param name='LEGEND_TYPE'><bi:param name='LEGEND_POSITION' f4type='DP'/></bi:param></bi:item>"},
+      Sub()
+        Assert.Equal("DP", WADF4HelpProvider.GetF4TypeOverwriteIfProvided(lNode))
+        Dim lSet As WADKeyValueSet = WADF4HelpProvider.getDtv(lNode)
+        Assert.NotNull(WADKeyValueSet.GetValueKey(lSet, "DP_2"))
+        Assert.Null(WADKeyValueSet.GetValueKey(lSet, "C1"))
+      End Sub)
+  End Sub
+
+  <Fact>
+  Public Sub EverySelectorTriggerOfTheItemIsChecked()
+    Dim lDoc As BExXMLDoc = ChartPage()
+    WithChartItemData("SEL", New String() {
+        "<bi:selector xmlns:bi='" & cBI & "'><bi:trigger parameter='DATA_BINDING_TYPE' forallinstances='X'/><bi:trigger parameter='WIDTH' forallinstances='X'/>" &
+        "<bi:trigger parameter='HEIGHT' forallinstances='X'/><bi:trigger parameter='SUBTITLE'/><bi:trigger parameter='TITLE'/></bi:selector>"},
+      Sub()
+        Assert.True(WADSelectorIntegration.IsSelectorTriggerParameter("CHART_ITEM", Param(lDoc, "HEIGHT")))
+        Assert.True(WADSelectorIntegration.IsSelectorTriggerParameter("CHART_ITEM", Param(lDoc, "TITLE")))
+        Assert.False(WADSelectorIntegration.IsSelectorTriggerParameter("CHART_ITEM", Param(lDoc, "DATA_PROVIDER_REF")))
+        Assert.Equal("TITLE", WADSelectorIntegration.GetTriggerXmlElementForParam(Param(lDoc, "TITLE")).GetAttribute("parameter"))
+      End Sub)
+  End Sub
+
+  <Fact>
+  Public Sub ServerMessagesWithoutMaximumTypeAreShown()
+    Dim lMessages As New RZX2.BICS_PROV_T_MESSAGE
+    lMessages.Add(New RZX2.BICS_PROV_MESSAGE With {.MSGTY = "W", .MSGID = "BRAIN", .MSGNO = "007", .TEXT = "Query changed"})
+    Assert.NotNull(DialogShownBy(Sub() WADRFCMessageDisplay.processRFCResult(lMessages, 0, "", "RRXWS_WEBPUBGETVH")))
+  End Sub
+
+  <Fact>
+  Public Sub FunctionNameParameterTypeIsKnown()
+    Assert.Same(PSParameterSet.PARAMTYPE.FUNCTIONNAME, PSParameterSet.PARAMTYPE.fromString("FUNCTIONNAME"))
+  End Sub
 End Class
