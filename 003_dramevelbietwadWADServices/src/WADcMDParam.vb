@@ -109,12 +109,12 @@ Public Class WADcMDParam
             End Select
         End If
         ' GetAttribute returns an empty string, not Nothing, when the attribute is absent, so
-        ' a node without a value attribute still overwrites the default, with "".
+        ' HasAttribute decides whether the node overwrites the default.
         Dim lValue As String = iNode.GetAttribute(C_IXML_ATTR_X_VALUE)
         ' Fetched with iIgnoreCash so that setting DefaultValue below changes a fresh object,
         ' not the shared cached instance that getMDParam hands to other callers.
         Dim lMDParam As WADcMDParam = getMDParam(lName, lTypeName, True)
-        If Not lValue Is Nothing AndAlso Not lMDParam Is Nothing Then
+        If iNode.HasAttribute(C_IXML_ATTR_X_VALUE) AndAlso Not lMDParam Is Nothing Then
             lMDParam.DefaultValue = lValue
             lMDParam.fParamEntry.Value = lValue
         End If
