@@ -77,11 +77,10 @@ Public Class WADcMDParamContext
     ''' <returns></returns>
     ''' <remarks>the iItemTypeName derives from the corresponding item</remarks>
     Public Shared Overloads Function constructMDParamOverwrite(iParamname As String, iParentName As String, ByVal iReferenceNode As System.Xml.XmlElement, Optional ByVal iItemTypeName As String = Nothing, Optional ByVal iAlreadycalledBySelectorCheck As Boolean = False) As WADcMDParam
-        ' The result is used without a null check, so iParamname must exist in the catalogue
-        ' or the next lines fail.
+        ' A name missing from the catalogue gives Nothing, which is returned as it is.
         Dim _par As WADcMDParam = WADcMDParamContext.constructMDParam(iParamname, iParentName, iItemTypeName, iAlreadycalledBySelectorCheck)
         Dim _def As String = iReferenceNode.GetAttribute("value")
-        If iReferenceNode.HasAttribute("value") Then
+        If iReferenceNode.HasAttribute("value") AndAlso _par IsNot Nothing Then
             ' The value attribute overrides both the default value and the value held on the
             ' parameter entry.
             _par.DefaultValue = _def
