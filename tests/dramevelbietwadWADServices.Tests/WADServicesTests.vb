@@ -49,6 +49,14 @@ Public Class WADServicesTests
   End Sub
 
   <Fact>
+  Public Sub OverlayCopiesTheEarlierContentOfAnUnsetParameterInItsOrder()
+    Dim lTarget As XmlElement = Item("<bi:param name='CHART_CUSTOMIZING' value='%NV%'/>")
+    Dim lEarlier As XmlElement = Item("<bi:param name='CHART_CUSTOMIZING'><Types/><!-- axes --><Axes/></bi:param>")
+    WADsParameterOverride.OverlayParameterSet(lTarget, lEarlier)
+    Assert.Equal("<Types /><!-- axes --><Axes />", lTarget.FirstChild.InnerXml)
+  End Sub
+
+  <Fact>
   Public Sub CleanseRemovesOverlayHelpers()
     Dim lSet As XmlElement = Item("<bi:param name='WIDTH' value='%NV%' prevvalue='300'/>" &
       "<bi:param name='TITLE' value='x' prevvalue='y' prevvaluedescription='d' sampleline='true'><bi:prevvalue/></bi:param>")
@@ -64,6 +72,23 @@ Public Class WADServicesTests
     Dim lReference As XmlElement = Item("<bi:param name='WIDTH'/><bi:param name='HEIGHT'/><bi:param name='TITLE'/>")
     WADsPrepareParameterSet.ArrangeParameterSet(lSet, WADsPrepareParameterSet.EnumParameterSortOrder.SortedFull, lReference)
     Assert.Equal("WIDTH=1,HEIGHT=2,TITLE=c", Names(lSet))
+  End Sub
+
+  <Fact>
+  Public Sub ArrangePlacesLateAndMovedOutParametersByTheReference()
+    Dim lSet As XmlElement = Item("<bi:param name='WIDTH' value='1'/><bi:param name='TITLE' value='c'/><bi:param name='HEIGHT' value='2'/>")
+    Dim lReference As XmlElement = Item("<bi:param name='WIDTH'/><bi:param name='HEIGHT'/><bi:param name='TITLE'/>")
+    WADsPrepareParameterSet.ArrangeParameterSet(lSet, WADsPrepareParameterSet.EnumParameterSortOrder.SortedFull, lReference)
+    Assert.Equal("WIDTH=1,HEIGHT=2,TITLE=c", Names(lSet))
+
+    lSet = Item("<bi:param name='LAYOUT'><bi:param name='AXIS'><bi:param name='LABEL'>" &
+      "<bi:param name='FONT' value='Arial'/></bi:param></bi:param></bi:param><bi:param name='COLORS'/>")
+    lReference = Item("<bi:param name='LAYOUT'><bi:param name='FONT'/></bi:param><bi:param name='COLORS'/>" &
+      "<bi:param name='AXIS'/><bi:param name='LABEL'/>")
+    WADsPrepareParameterSet.ArrangeParameterSet(lSet, WADsPrepareParameterSet.EnumParameterSortOrder.SortedFull, lReference)
+    Assert.Equal("LAYOUT=,COLORS=,AXIS=,LABEL=", Names(lSet))
+    Assert.Equal("FONT=Arial", Names(CType(lSet.FirstChild, XmlElement)))
+    Assert.Equal("", Names(CType(lSet.LastChild, XmlElement)))
   End Sub
 
   <Fact>
@@ -99,6 +124,34 @@ Public Class WADServicesTests
     Assert.False(WADsMDItemMetaDataParameter.IsDataproviderBoundItem("QUERY_VIEW_DATA_PROVIDER"))
     Assert.True(WADsMDItemMetaDataParameter.GetMDItem("CHART_ITEM").hasWidth)
     Assert.Equal("Chart", WADsMDItemMetaDataParameter.MDItemText("CHART_ITEM"))
+  End Sub
+
+  <Fact>
+  Public Sub ParameterNodeValueOverridesTheDefaultOnlyWhereItHasOne()
+    Dim lItem As XmlElement = Item("<bi:param name='WIDTH'/><bi:param name='UNKNOWN' value='1'/>")
+    Dim lWidth As XmlElement = CType(lItem.FirstChild, XmlElement)
+    Dim lUnknown As XmlElement = CType(lItem.LastChild, XmlElement)
+    Assert.Equal("300", WADcMDParam.getMDParamOverwrite(lWidth).DefaultValue)
+    Assert.Equal("300", WADcMDParamContext.constructMDParamOverwrite("WIDTH", "CHART_ITEM", lWidth).DefaultValue)
+    Assert.Null(WADcMDParam.getMDParamOverwrite(lUnknown))
+    Assert.Null(WADcMDParamContext.constructMDParamOverwrite("UNKNOWN", "CHART_ITEM", lUnknown))
+  End Sub
+
+  <Fact>
+  Public Sub ValueXmlThatIsNoXmlKeepsTheParameterContent()
+    Dim lItem As XmlElement = Item("<bi:param name='CHART_CUSTOMIZING'><Types/></bi:param>")
+    Dim lInstance As WADcParameterInstance = WADcParameterInstance.createParameterInstance(CType(lItem.FirstChild, XmlElement), New Template())
+    lInstance.SetValueXML("<Types>")
+    Assert.Equal("<Types />", lInstance.ValueXML)
+  End Sub
+
+  <Fact>
+  Public Sub CommandParameterNodeIsReturnedWhetherCreatedOrFound()
+    Dim lDoc As New BExXMLDoc()
+    lDoc.LoadXml("<bi:command xmlns:bi='" & cBI & "' type='SET_ITEM_PARAMETERS'/>")
+    Dim lCreated As XmlElement = WADcCommand.AlignMItemParameterNodeCreating(lDoc.DocumentElement, "CHART_ITEM")
+    Assert.Same(lDoc.DocumentElement.FirstChild, lCreated)
+    Assert.Same(lCreated, WADcCommand.AlignMItemParameterNodeCreating(lDoc.DocumentElement, "CHART_ITEM"))
   End Sub
 
   <Fact>
@@ -167,6 +220,18 @@ Public Class WADServicesTests
     Assert.Equal(1, lConverted.Count)
     Assert.Equal("W 007 BRAIN Q1 4", lConverted(0).MSGTY & " " & lConverted(0).MSGNO & " " & lConverted(0).MSGID & " " & lConverted(0).MSGV1 & " " & lConverted(0).CONTEXT_ID)
     Assert.Equal(0, WADRFCMessageDisplay.processRFCResult(New RZX2.BICS_PROV_T_MESSAGE, 0, "", "X"))
+  End Sub
+
+  <Fact>
+  Public Sub TemplateReleaseIsComparedWithTheServerRelease()
+    CommunicationFactory.Connect(New BExSAPConnection With {.ServerVersion = "70012/0000"})
+    Try
+      Dim lResult() As String = New WADVersionServices.Version(701203001).CompareVersions()
+      Assert.DoesNotContain(WADVersionServices.cReleaseVersionLower, lResult)
+      Assert.DoesNotContain(WADVersionServices.cReleaseVersionHigher, lResult)
+    Finally
+      CommunicationFactory.Disconnect()
+    End Try
   End Sub
 
   <Fact>
