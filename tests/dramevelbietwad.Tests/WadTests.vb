@@ -79,6 +79,27 @@ Public Class WadTests
   End Sub
 
   <Fact>
+  Public Sub MetadataReloadFillsEachListTheFileHolds()
+    Dim lFile As String = Path.Combine(Path.GetTempPath(), "wadtest_md_reload.xml")
+    File.WriteAllText(lFile,
+      "<biwadmd xmlns='http://xml.sap.com/2005/01/bi/wad/metadata/internal1'>" &
+      "<mitems><it in='QUERY_VIEW_DATA_PROVIDER' ic='DP'/></mitems><nonmitems><it in='TEXT' ic='NTA'/></nonmitems></biwadmd>")
+    WADcMetadata.Init(lFile)
+    Assert.Equal(1, WADcMetadata.getAllDPs().Count)
+    ' a file without nonmitems and without mitemdata
+    File.WriteAllText(lFile,
+      "<biwadmd xmlns='http://xml.sap.com/2005/01/bi/wad/metadata/internal1'>" &
+      "<params><pa pn='WIDTH' pt='INT' pc='AT'/></params>" &
+      "<mitems><it in='QUERY_VIEW_DATA_PROVIDER' ic='DP'/><it in='DP_B' ic='DP'/></mitems></biwadmd>")
+    WADcMetadata.Init(lFile)
+    Assert.True(WADcMetadata.hasMItem("DP_B"))
+    Assert.Equal("INT", WADcMetadata.getParameter("WIDTH").ParamType)
+    Assert.Equal(2, WADcMetadata.getAllDPs().Count)
+    Assert.Null(WADcMetadata.GetItemDataIndexes("DP_B", "SEL"))
+    Assert.Null(WADcMetadata.getItemDataString("DP_B", "DEF"))
+  End Sub
+
+  <Fact>
   Public Sub HtmlAndUnicodeEntitiesConvert()
     Assert.Equal("a&#8364;&amp;b&#160;", WADHTMLEntities.HTMLEntities2UnicodeEntities("a&euro;&amp;b&nbsp;"))
     Dim lText As String = "<p a=""&#60;"">Gr" & ChrW(&HFC) & "n " & ChrW(&H20AC) & "</p>"
