@@ -36,4 +36,19 @@ Public Class ConfigurationTests
         Assert.Equal("ALICE", section.AccessElement.User)
     End Sub
 
+    <Fact>
+    Public Sub BackendListTakesClearAndRemoveAndKeepsItsElementName()
+        Dim config As System.Configuration.Configuration = OpenTempConfig(
+            "<configuration><configSections><section name='r3Settings' type='SAPConsBase.Configuration.CR3ConfigSection, SAPConsBase'/></configSections>" &
+            "<r3Settings><backends><backend name='OLD'/><clear/><backend name='SEM-BW'/><backend name='SAP_APPL'/><remove name='SEM-BW'/></backends></r3Settings></configuration>")
+
+        Dim backends As CR3BackendConfigCollectionElement = CR3ConfigSection.GetSection(config, "r3Settings").R3BackendCollection
+        Assert.Equal(1, backends.Count)
+        Assert.Equal("SAP_APPL", backends(0).Name)
+
+        backends.Add(New CR3BackendConfigElement With {.Name = "NEW"})
+        config.Save(ConfigurationSaveMode.Modified)
+        Assert.Contains("<backend name=""NEW""", IO.File.ReadAllText(config.FilePath))
+    End Sub
+
 End Class
