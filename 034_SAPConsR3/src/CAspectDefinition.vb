@@ -91,7 +91,9 @@ Friend Class CAspectDefinition
 						End Try
 						charRecord.IsNewGroup = (charStruct.GetChar("START_GROUP") = "X")
 						Try
-							charRecord.LazyCompound = CType(Convert.ToInt32(charStruct.GetChar("LAZY_COMPOUND")) - Convert.ToInt32("0"c), LazyCompoundType)
+							Dim lazyCompoundChar As Char = charStruct.GetChar("LAZY_COMPOUND")
+							If lazyCompoundChar < "0"c OrElse lazyCompoundChar > "9"c Then Throw New FormatException("LAZY_COMPOUND is not a digit.")
+							charRecord.LazyCompound = CType(Convert.ToInt32(lazyCompoundChar) - Convert.ToInt32("0"c), LazyCompoundType)
 						Catch exp As Exception
 							If m_IsErrorEnabled Then m_Log.Error("Could not convert value of attribute LAZY_COMPOUND passed from backend.", exp)
 							charRecord.LazyCompound = LazyCompoundType.NoCompounding
