@@ -9,9 +9,9 @@ Imports Xunit
 Public Class LogonLandscapeTests
 
     ' CSapLogonIni reads the landscape once per process: the file named by SAPLOGON_LSXML_FILE for the
-    ' connections, SAPUILandscape.xml of the current folder for the message servers.
+    ' connections and the message servers, here in a folder of its own apart from the current one.
     Shared Sub New()
-        Dim file As String = Path.GetFullPath("SAPUILandscape.xml")
+        Dim file As String = Path.Combine(Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName, "SAPUILandscape.xml")
         IO.File.WriteAllText(file,
             "<Landscape><Services>" &
             "<Service name='ERP Quality' SYSID='EQA' MSHOST='ms2.local' ASHOST='eqa.local' SYSNR='01' SNC_MODE='0' SNC_PARTNERNAME='p:CN=EQA' CODEPAGE='4103'/>" &
