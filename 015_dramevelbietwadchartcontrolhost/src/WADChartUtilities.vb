@@ -88,14 +88,14 @@ Public Class WADChartUtilities
             btext = values(2)
             ' An empty localkey removes the element. Otherwise the program and bextextkey
             ' references are cleared.
-            If Not localkey.Equals("") Then
+            If localkey <> "" Then
                 CType(itemTextNode, XmlElement).SetAttribute("localkey", localkey)
                 CType(itemTextNode, XmlElement).RemoveAttribute("program")
                 CType(itemTextNode, XmlElement).RemoveAttribute("key")
                 CType(itemTextNode, XmlElement).RemoveAttribute("bextextkey")
                 editTextNode(itemTextNode, btext)
             Else
-                If localkey.Equals("") Then
+                If localkey = "" Then
                     itemNode.RemoveChild(itemTextNode)
                 End If
             End If
@@ -105,14 +105,14 @@ Public Class WADChartUtilities
             btext = values(2)
             ' An empty bextextkey removes the element. Otherwise the program and localkey
             ' references are cleared.
-            If Not bextextkey.Equals("") Then
+            If bextextkey <> "" Then
                 CType(itemTextNode, XmlElement).SetAttribute("bextextkey", bextextkey)
                 CType(itemTextNode, XmlElement).RemoveAttribute("program")
                 CType(itemTextNode, XmlElement).RemoveAttribute("key")
                 CType(itemTextNode, XmlElement).RemoveAttribute("localkey")
                 editTextNode(itemTextNode, btext)
             Else
-                If bextextkey.Equals("") Then
+                If bextextkey = "" Then
                     itemNode.RemoveChild(itemTextNode)
                 End If
             End If
