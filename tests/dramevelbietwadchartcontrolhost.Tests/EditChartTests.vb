@@ -122,4 +122,22 @@ Public Class EditChartTests
     Assert.Equal("Pie", lMerger.getResultParameter("CHART_TYPE"))
     Assert.Null(lMerger.getResultParameter("TITLE_LEGEND"))
   End Sub
+
+  <Fact>
+  Public Sub TextReferencesKeepEqualsSignsAndTakeNamesWithoutValue()
+    Dim lItems As XmlElement() = LoadItems("<bi:param name='CHART_TYPE' value='PIE'/><bi:param name='TITLE'><bi:text localkey='L1' text='Old'/></bi:param>")
+    Maintain(lItems,
+      Sub(d)
+        d.ocxChartControl.SetProperty("Title", "Caption", "@program=ZPROG@key=K1@text=Margin = Revenue - Cost")
+        d.cmdFinish.PerformClick()
+      End Sub)
+    Dim lText As XmlElement = CType(Param(lItems(0), "TITLE").FirstChild, XmlElement)
+    Assert.Equal({"ZPROG", "K1", "Margin = Revenue - Cost", ""}, {lText.GetAttribute("program"), lText.GetAttribute("key"), lText.GetAttribute("text"), lText.GetAttribute("localkey")})
+
+    Dim lParam As XmlNode = Param(lItems(0), "TITLE")
+    WADChartUtilities.update(lParam, WADChartUtilities.getTokens("@program@key=K2@text=Margin"))
+    Assert.Equal({"", "K2", "Margin"}, {lText.GetAttribute("program"), lText.GetAttribute("key"), lText.GetAttribute("text")})
+    WADChartUtilities.update(lParam, WADChartUtilities.getTokens("@localkey@text=Margin"))
+    Assert.False(lParam.HasChildNodes)
+  End Sub
 End Class
