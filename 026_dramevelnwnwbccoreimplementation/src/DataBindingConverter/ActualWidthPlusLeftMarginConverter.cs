@@ -35,8 +35,7 @@ namespace dramevel.nw.nwbc.core.implementation.DataBindingConverter
             }
             double actualWidth = (double)values[0];
             Thickness margin = (Thickness)values[1];
-            Thickness result = new Thickness(margin.Left + margin.Right + actualWidth, 0, _marginRight, 0);
-            return result;
+            return new Thickness(margin.Left + margin.Right + actualWidth, 0, _marginRight, 0);
         }
 
         public object[] ConvertBack(object value, Type[] targetTypes, object parameter, System.Globalization.CultureInfo culture)

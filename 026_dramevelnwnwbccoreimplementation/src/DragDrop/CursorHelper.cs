@@ -295,8 +295,7 @@ namespace dramevel.nw.nwbc.core.implementation.DragDrop
 
 
                         var icon = Icon.FromHandle(hicon);
-                        var bitmap = icon.ToBitmap();
-                        return bitmap;
+                        return icon.ToBitmap();
                     }
                 }
             }

@@ -192,14 +192,12 @@ namespace dramevel.nw.nwbc.core.implementation.DragDrop.DragDropManager
       public virtual System.Windows.FrameworkElement ExtractElement(System.Windows.IDataObject obj)
       {
          // Returns null when the entry is missing or is not a FrameworkElement.
-         System.Windows.FrameworkElement fe = obj.GetData(_format) as System.Windows.FrameworkElement;
-         return fe;
+         return obj.GetData(_format) as System.Windows.FrameworkElement;
       }
 
       public virtual System.Windows.FrameworkElement ExtractElement(System.Windows.IDataObject obj, string format)
       {
-         System.Windows.FrameworkElement fe = obj.GetData(format) as System.Windows.FrameworkElement;
-         return fe;
+         return obj.GetData(format) as System.Windows.FrameworkElement;
       }
 
 

@@ -99,8 +99,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
             // data item before the index lookup.
             object item = parent.ItemContainerGenerator.ItemFromContainer(Owner);
             // The result is one-based, so index 0 becomes position 1.
-            int pos = itemCol.IndexOf(item) + 1;
-            return pos;
+            return itemCol.IndexOf(item) + 1;
         }
 
         /// <summary>
@@ -114,8 +113,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
             ItemsControl parent = ItemsControl.ItemsControlFromItemContainer(item);
             // This counts all items of the parent list, the same collection the position is taken
             // from.
-            int count = parent.Items.Count;
-            return count;
+            return parent.Items.Count;
         }
     }
 }

@@ -121,8 +121,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                 // IndexOf is zero-based and the position in the set is one-based, so the third
                 // entry has index 2 and position 3. An item that is not in the collection gives
                 // -1, which yields position 0.
-                int pos = itemCol.IndexOf(_item) + 1;
-                return pos;
+                return itemCol.IndexOf(_item) + 1;
             }
 
             // fallback for non existing owner
@@ -137,8 +136,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
             {
                 // This counts every item in the owning list, whether or not it has children, so it
                 // is the same set that the position is taken from.
-                int count = parent.Items.Count;
-                return count;
+                return parent.Items.Count;
             }
 
             // fallback for non existing owner

@@ -43,8 +43,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                 // A negative top pulls the children up by the item's offset, and a negative bottom
                 // trims the leftover space. Example: offset 40, item 20, children 100 gives
                 // (0,-40,0,-40).
-                Thickness marginLeft = new Thickness(0, v.Y * -1, 0, msgBottom * -1);
-                return marginLeft;
+                return new Thickness(0, v.Y * -1, 0, msgBottom * -1);
             }
             // A missing or collapsed item gets a zero margin.
             return new Thickness();

@@ -16,15 +16,12 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
             // Height is left unbounded so the children report their full height, which can exceed
             // the height this presenter is offered.
             Size sizeConstraint = new Size(constraint.Width, double.PositiveInfinity);
-            Size result = base.MeasureOverride(sizeConstraint);
-
-            return result;
+            return base.MeasureOverride(sizeConstraint);
         }
 
         protected override Size ArrangeOverride(Size arrangeSize)
         {
-            Size size = base.ArrangeOverride(arrangeSize);
-            return size;
+            return base.ArrangeOverride(arrangeSize);
         }
     }
 }

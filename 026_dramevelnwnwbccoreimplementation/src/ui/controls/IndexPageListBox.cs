@@ -61,20 +61,17 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
        /// </summary>
        protected override System.Collections.Generic.List<System.Windows.Automation.Peers.AutomationPeer> GetChildrenCore()
        {
-          System.Collections.Generic.List<System.Windows.Automation.Peers.AutomationPeer> list = base.GetChildrenCore();
-          return list;
+          return base.GetChildrenCore();
        }
 
        protected override System.Collections.Generic.List<System.Windows.Automation.Peers.AutomationPeer> GetControlledPeersCore()
        {
-          System.Collections.Generic.List<System.Windows.Automation.Peers.AutomationPeer> list = base.GetControlledPeersCore();
-          return list;
+          return base.GetControlledPeersCore();
        }
 
        protected override int GetSizeOfSetCore()
        {
-          int size = base.GetSizeOfSetCore();
-          return size;
+          return base.GetSizeOfSetCore();
        }
 
        protected override string GetClassNameCore()

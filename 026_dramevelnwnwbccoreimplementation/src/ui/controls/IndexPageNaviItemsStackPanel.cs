@@ -48,8 +48,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                     childElem.Measure(new Size(validWidth, constraint.Height));
                 }
 
-                Size size = base.MeasureOverride(new Size(constraint.Width, constraint.Height));
-                return size;
+                return base.MeasureOverride(new Size(constraint.Width, constraint.Height));
             }
             return base.MeasureOverride(constraint);
         }

@@ -20,8 +20,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
     {
         protected override Size ArrangeOverride(Size arrangeSize)
         {
-            Size size = base.ArrangeOverride(arrangeSize);
-            return size;
+            return base.ArrangeOverride(arrangeSize);
         }
 
         protected override System.Windows.Size MeasureOverride(System.Windows.Size constraint)

@@ -750,8 +750,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
             // throw. The value is upper-cased, so a lowercase 'x' also counts as accessibility
             // mode.
             var value = doc.Substring(openIndex, closeIndex - openIndex).ToUpper();
-            var accMode = "X" == value;
-            return accMode;
+            return "X" == value;
         }
 
         internal static bool IsLogonComplete(string document)

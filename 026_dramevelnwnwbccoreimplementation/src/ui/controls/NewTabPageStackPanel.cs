@@ -24,8 +24,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                         childElem.Measure(constraint);
                     }
 
-                    Size size = base.MeasureOverride(constraint);
-                    return size;
+                    return base.MeasureOverride(constraint);
                 }
 
                 if (Orientation == Orientation.Horizontal)
@@ -56,8 +55,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                         childElem.SetValue(NewTabPageGroupBox.MaxHeightProperty, childElem.DesiredSize.Height);
                     }
 
-                    Size size = base.MeasureOverride(constraint);
-                    return size;
+                    return base.MeasureOverride(constraint);
                 }
             }
 
@@ -66,8 +64,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
 
         protected override Size ArrangeOverride(Size arrangeBounds)
         {
-            Size size = base.ArrangeOverride(arrangeBounds);
-            return size;
+            return base.ArrangeOverride(arrangeBounds);
         }
     }
 }

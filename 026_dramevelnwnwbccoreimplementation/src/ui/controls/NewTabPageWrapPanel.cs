@@ -96,8 +96,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
 
                 double totalHeight = Math.Max(heightFirstCol, heightSecondCol);
                 // The base measure gets the taller column's height plus 5.
-                Size size = base.MeasureOverride(new Size(constraint.Width, totalHeight + 5));
-                return size;
+                return base.MeasureOverride(new Size(constraint.Width, totalHeight + 5));
             }
 
             return base.MeasureOverride(constraint);
@@ -105,8 +104,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
 
         protected override Size ArrangeOverride(Size arrangeBounds)
         {
-            Size size = base.ArrangeOverride(arrangeBounds);
-            return size;
+            return base.ArrangeOverride(arrangeBounds);
         }
     }
 }

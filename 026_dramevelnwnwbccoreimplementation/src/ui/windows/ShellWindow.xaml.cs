@@ -646,9 +646,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
       roundRect.RadiusY = UiUtil.ToDevicePixels(2);
       RectangleGeometry rect = new RectangleGeometry();
       rect.Rect = new System.Windows.Rect(0, UiUtil.ToDevicePixels(5), r.Width, r.Height - UiUtil.ToDevicePixels(5));
-      CombinedGeometry combined = new CombinedGeometry(GeometryCombineMode.Union, roundRect, rect);
-
-      return combined;
+      return new CombinedGeometry(GeometryCombineMode.Union, roundRect, rect);
     }
 
     internal override void SetWindowRegions(HwndSource hwndSource, int width, int height, bool maximized)

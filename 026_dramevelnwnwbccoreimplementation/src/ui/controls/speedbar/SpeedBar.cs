@@ -392,8 +392,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls.speedbar
             if (_speedMenuItem.Items.Count > 0)
             {
                 var mi = _speedMenuItem.Items[0] as MenuItem;
-                var result = (mi != null && mi.IsKeyboardFocused);
-                return result;
+                return (mi != null && mi.IsKeyboardFocused);
             }
             return false;
         }
