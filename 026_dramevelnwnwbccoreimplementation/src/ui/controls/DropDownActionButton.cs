@@ -213,7 +213,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
 
         public object DropDownContent
         {
-            get { return (object)GetValue(DropDownContentProperty); }
+            get { return GetValue(DropDownContentProperty); }
             set { SetValue(DropDownContentProperty, value); }
         }
 
@@ -594,7 +594,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
 
         public object CommandParameter
         {
-            get { return (object)GetValue(CommandParameterProperty); }
+            get { return GetValue(CommandParameterProperty); }
             set { SetValue(CommandParameterProperty, value); }
         }
 
