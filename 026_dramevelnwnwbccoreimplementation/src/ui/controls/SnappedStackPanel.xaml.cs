@@ -12,8 +12,8 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
   /// </summary>
   internal class SnappedStackPanel : StackPanel {
 
-    private bool _isVcLipless;
-    private bool _isHcLipless;
+    private bool _isVerticalClipless;
+    private bool _isHorizontalClipless;
 
     protected override Size ArrangeOverride(Size arrangeSize) {
       double x = 0;
@@ -45,7 +45,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
 
     protected override Geometry GetLayoutClip(Size layoutSlotSize) {
       // With both axes clipless there is no clip at all, even when ClipToBounds is set.
-      if (this._isHcLipless && this._isVcLipless) {
+      if (this._isHorizontalClipless && this._isVerticalClipless) {
         return null;
       }
       if (!ClipToBounds) {
@@ -56,18 +56,18 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
       var source = base.GetLayoutClip(layoutSlotSize);
       if (source != null && source is RectangleGeometry) {
         rect = (source as RectangleGeometry).Rect;
-        if (this._isHcLipless) {
+        if (this._isHorizontalClipless) {
           // The huge rectangle centred on zero, from -999999 to 999999, removes clipping along
           // this axis while the other axis keeps the base clip.
           rect.Width = 1999998;
           rect.X = -999999;
         }
-        if (this._isVcLipless) {
+        if (this._isVerticalClipless) {
           rect.Height = 1999998;
           rect.Y = -999999;
         }
 
-        if (!this._isHcLipless && !this._isVcLipless) {
+        if (!this._isHorizontalClipless && !this._isVerticalClipless) {
           return source;
         }
 
@@ -79,19 +79,19 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
 
     internal bool IsVerticalClipless {
       get {
-        return this._isVcLipless;
+        return this._isVerticalClipless;
       }
       set {
-        this._isVcLipless = value;
+        this._isVerticalClipless = value;
       }
     }
 
     internal bool IsHorizontalClipless {
       get {
-        return this._isHcLipless;
+        return this._isHorizontalClipless;
       }
       set {
-        this._isHcLipless = value;
+        this._isHorizontalClipless = value;
       }
     }
 
