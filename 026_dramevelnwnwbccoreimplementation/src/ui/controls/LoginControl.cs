@@ -1,5 +1,4 @@
 using dramevel.nw.nwbc.browser;
-using dramevel.nw.nwbc.core.implementation.canvas.browser;
 using dramevel.nw.nwbc.core.implementation.canvas;
 using dramevel.nw.nwbc.core.implementation.canvas.browser;
 using dramevel.nw.nwbc.core.implementation.ui.dialogs;
