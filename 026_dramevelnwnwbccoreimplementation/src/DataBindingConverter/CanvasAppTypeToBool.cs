@@ -33,8 +33,8 @@ namespace dramevel.nw.nwbc.core.implementation.DataBindingConverter
                     return false;
                 }
 
-                var streamingpara = (CanvasAppType)value;
-                var type = nwbc.model.api.Enums.ToCanvasType(streamingpara);
+                var canvasAppType = (CanvasAppType)value;
+                var type = nwbc.model.api.Enums.ToCanvasType(canvasAppType);
                 if (type == _canvasType)
                 {
                     return true;

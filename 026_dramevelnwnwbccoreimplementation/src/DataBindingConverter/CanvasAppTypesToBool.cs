@@ -36,8 +36,8 @@ namespace dramevel.nw.nwbc.core.implementation.DataBindingConverter
                 }
 
                 // Unlike the single-value converter, a value of the wrong type throws here.
-                var streamingpara = (CanvasAppType)values[i];
-                var type = nwbc.model.api.Enums.ToCanvasType(streamingpara);
+                var canvasAppType = (CanvasAppType)values[i];
+                var type = nwbc.model.api.Enums.ToCanvasType(canvasAppType);
                 if (type == _canvasType)
                 {
                     return true;
