@@ -24,7 +24,7 @@ namespace dramevel.nw.nwbc.core.implementation.DataBindingConverter
 
             if (value != DependencyProperty.UnsetValue)
             {
-                CustomChromeWindow mainWindow = (CustomChromeWindow)UiUtil.Ancestor<CustomChromeWindow>(value);
+                CustomChromeWindow mainWindow = UiUtil.Ancestor<CustomChromeWindow>(value);
                 // Example: a parameter of 10 with a scale factor of 1.5 gives an offset of 15.
                 retValue = System.Convert.ToDouble(parameter) * mainWindow.DpiScaleFactor;
             }

@@ -482,7 +482,7 @@ namespace dramevel.nw.nwbc.core.implementation.FocusHandling
                         int temp = ((Selector)__currentFocusedGroup as ListBox).SelectedIndex;
                         if (temp == -1)
                             temp = 0;
-                        FrameworkElement al = ((ListBox)__currentFocusedGroup as ListBox).ItemContainerGenerator.ContainerFromIndex(temp) as FrameworkElement;
+                        FrameworkElement al = ((ListBox)__currentFocusedGroup).ItemContainerGenerator.ContainerFromIndex(temp) as FrameworkElement;
                         // Throws when no container exists for the index.
                         if (al.Focusable)
                         {

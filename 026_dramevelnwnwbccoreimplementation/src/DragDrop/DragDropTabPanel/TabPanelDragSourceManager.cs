@@ -44,7 +44,7 @@ namespace dramevel.nw.nwbc.core.implementation.DragDrop.DragDropTabPanel
             data.SetData("DraggedUi", GetVisualFeedback(data));
             data.SetData("DraggedTabModel", ((FrameworkElement)draggedUi).DataContext);
             SidePanelModel currentPanel = SourceWindow?.TabbedContainer == null ? null
-                : ((IContainSidePanel)SourceWindow.TabbedContainer).GetSidePanelViewModel()?.CurrentPanel as SidePanelModel;
+                : ((IContainSidePanel)SourceWindow.TabbedContainer).GetSidePanelViewModel()?.CurrentPanel;
             if (currentPanel != null)
             {
                 data.SetData("CurrentSp", currentPanel);

@@ -75,7 +75,7 @@ namespace dramevel.nw.nwbc.core.implementation.DragDrop.DragDropTabPanel
             TabbedViewModel viewModel = ((FrameworkElement)TargetUIObject).DataContext as TabbedViewModel;
             if (viewModel != null)
             {
-                var tabModel = ((FrameworkElement)ui).DataContext as TabModel;
+                var tabModel = ui.DataContext as TabModel;
                 if (tabModel == null)
                 {
                     // Falls back to the model stored on the data object when the dragged element's

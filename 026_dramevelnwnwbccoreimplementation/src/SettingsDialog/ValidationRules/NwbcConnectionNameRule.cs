@@ -31,7 +31,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ValidationRules
                 return new ValidationResult(false, valInfo);
             }
 
-            var foundService = Landscape.Instance.GetServiceByName(name) as LandscapeService;
+            var foundService = Landscape.Instance.GetServiceByName(name);
             if(foundService != null && foundService.GUID != _viewModel.Connection.LandscapeService.GUID)
             {
                 ValidationInfo valInfo = new ValidationInfo();

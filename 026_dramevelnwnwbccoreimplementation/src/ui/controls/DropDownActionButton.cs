@@ -590,7 +590,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
 
         #endregion
 
-        public static readonly DependencyProperty CommandParameterProperty = DependencyProperty.Register("CommandParameter", typeof(object), typeof(DropDownActionButton), new PropertyMetadata((PropertyChangedCallback)null));
+        public static readonly DependencyProperty CommandParameterProperty = DependencyProperty.Register("CommandParameter", typeof(object), typeof(DropDownActionButton), new PropertyMetadata(null));
 
         public object CommandParameter
         {
@@ -604,7 +604,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
             set { SetValue(CommandTargetProperty, value); }
         }
 
-        public static readonly DependencyProperty CommandTargetProperty = DependencyProperty.Register("CommandTarget", typeof(IInputElement), typeof(DropDownActionButton), new PropertyMetadata((PropertyChangedCallback)null));
+        public static readonly DependencyProperty CommandTargetProperty = DependencyProperty.Register("CommandTarget", typeof(IInputElement), typeof(DropDownActionButton), new PropertyMetadata(null));
 
         #endregion
 

@@ -1947,8 +1947,8 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                         CfgUtil.SetDontUseSapGuiMigrationValue(false);
 
                         // create file landscape file
-                        ((LandscapeAccessor)LandscapeLocal.Instance).Save();
-                        ((LandscapeAccessor)LandscapeGlobal.Instance).Save();
+                        LandscapeLocal.Instance.Save();
+                        LandscapeGlobal.Instance.Save();
                     }
                     catch (Exception ex)
                     {
@@ -2520,7 +2520,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                             browserCanvas.BrowserZoom = (int)zoomPercentage;
                         }
 
-                        IContainSidePanel sidePanelSupporter = (IContainSidePanel)(parent as ShellWindow).TabbedContainer;
+                        IContainSidePanel sidePanelSupporter = (parent as ShellWindow).TabbedContainer;
                         SidePanelViewModel sPViewModel = sidePanelSupporter.GetSidePanelViewModel();
                         if (sPViewModel != null)
                         {
@@ -2620,7 +2620,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                     browserCanvas.BrowserZoom = (int)e.NewValue;
                 }
 
-                IContainSidePanel sidePanelSupporter = (IContainSidePanel)(parent as ShellWindow).TabbedContainer;
+                IContainSidePanel sidePanelSupporter = (parent as ShellWindow).TabbedContainer;
                 SidePanelViewModel sPViewModel = sidePanelSupporter.GetSidePanelViewModel();
                 if (sPViewModel != null)
                 {
@@ -2659,7 +2659,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                     // The slider position is not updated after a reset.
                     _zoom.Header = GetZoomHeaderValue(browserCanvas.BrowserZoom);
                 }
-                IContainSidePanel sidePanelSupporter = (IContainSidePanel)(parent as ShellWindow).TabbedContainer;
+                IContainSidePanel sidePanelSupporter = (parent as ShellWindow).TabbedContainer;
                 SidePanelViewModel sPViewModel = sidePanelSupporter.GetSidePanelViewModel();
                 IList<SidePanelModel> sidePanelCanvases = sPViewModel != null ? sPViewModel.GetSidePanelsForCanvas(container, true) : null;
                 if (sPViewModel != null && sidePanelCanvases != null && sidePanelCanvases.Count > 0)

@@ -99,7 +99,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
 
             this.Activated += (a, b) =>
             {
-                LastUsedCanvasWindow = (CanvasWindow)this;
+                LastUsedCanvasWindow = this;
             };
 
         }
@@ -141,7 +141,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
             // may itself be null or not a canvas window.
             get
             {
-                CanvasWindow window = __lastUsedCanvasWindow as CanvasWindow;
+                CanvasWindow window = __lastUsedCanvasWindow;
                 if (window == null || window.IsClosed)
                 {
                     Log.Verbose("===> LastUsedCanvasWindow already closed. Using: ", App.Current.MainWindow);
@@ -1693,7 +1693,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
                 }
                 // The active window is recorded before base handlers run, so activation
                 // subscribers already see it.
-                __activeWindow = (CanvasWindow)this;
+                __activeWindow = this;
                 base.OnActivated(e);
                 OnRefreshShadow("Activated");
             }
@@ -1707,7 +1707,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
                 _mouseActivate = false;
                 // Only this window's own entry is cleared, so a window activated earlier is never
                 // reset here.
-                if (__activeWindow == (CanvasWindow)this)
+                if (__activeWindow == this)
                 {
                     __activeWindow = null;
                 }

@@ -398,7 +398,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
         // and a child window is moved to the foreground.
         else if (App.Current.MainWindow == this)
         {
-          App.Current.MainWindow = (Window)__openShellWindows[0];
+          App.Current.MainWindow = __openShellWindows[0];
         }
         ft.SetResult(__openShellWindows.Count + " ShellWindows still open");
       }

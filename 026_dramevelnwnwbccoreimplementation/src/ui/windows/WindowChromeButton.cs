@@ -73,7 +73,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.windows
                "IconShapeGeometry",
                typeof(Geometry),
                typeof(WindowChromeButton),
-               new UIPropertyMetadata((PropertyChangedCallback)null));
+               new UIPropertyMetadata(null));
 
         /// <summary>
         /// Defaults to Transparent, so an unset hover brush hides the icon fill instead of falling

@@ -43,7 +43,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls.attachedbehaviors
             // another pair.
             if ((bool)(e.NewValue))
             {
-                item.ContextMenuOpening += (ContextMenuEventHandler)((sender, eargs) =>
+                item.ContextMenuOpening += (sender, eargs) =>
                 {
                     if (sender == item)
                     {
@@ -71,9 +71,9 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls.attachedbehaviors
                             _lastEvArgs = eargs;
                         }
                     }
-                });
+                };
 
-                item.ContextMenuClosing += (ContextMenuEventHandler)((sender, eargs) =>
+                item.ContextMenuClosing += (sender, eargs) =>
                 {
                     if (sender == item)
                     {
@@ -86,7 +86,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls.attachedbehaviors
                         _lastTreeItemWithMenu = null;
                         _lastEvArgs = null;
                     }
-                });
+                };
             }
         }
     }
