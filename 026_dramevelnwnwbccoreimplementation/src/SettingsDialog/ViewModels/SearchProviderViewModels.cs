@@ -217,10 +217,10 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
             }
 
             //Sort for order change
-            List<ConnectionEntryView> newPorts = Connections.ToList();
-            newPorts.Sort(new SearchProviderViewComparer());
+            List<ConnectionEntryView> sortedConnections = Connections.ToList();
+            sortedConnections.Sort(new SearchProviderViewComparer());
             Connections.Clear();
-            foreach (ConnectionEntryView conn in newPorts)
+            foreach (ConnectionEntryView conn in sortedConnections)
             {
                 Connections.Add(conn);
             }
@@ -230,21 +230,21 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
         {
             // The search page does not re-sort after adding, so the new provider ends up last. It
             // keeps the default SortPriority of Int32.MaxValue.
-            List<ConnectionEntryView> idpCorrectionList = Connections.ToList();
+            List<ConnectionEntryView> updatedConnections = Connections.ToList();
 
             SearchConnectionView newConn = new SearchConnectionView();
             
             newConn.IsNew = true;
-            string newPortName = CreateNewServiceName();
+            string newServiceName = CreateNewServiceName();
             // ToBeSaved marks the service for writing on persist. The service is added to the
             // landscape immediately, before any validation of name or URL.
-            LandscapeServiceSearchProvider newSearchProvider = new LandscapeServiceSearchProvider() { ToBeSaved = true, Name = newPortName };
+            LandscapeServiceSearchProvider newSearchProvider = new LandscapeServiceSearchProvider() { ToBeSaved = true, Name = newServiceName };
             Landscape.Instance.AddSearchProviderService(newSearchProvider);
             newConn.LandscapeService = newSearchProvider;
 
             // The generated name is passed as the initial value, and the same name becomes the
             // automation id for UI tests.
-            newConn.Name = new ConfigurationPropertyDataModel(newSearchProvider.GetPropertyById(CfgEnums.SERVICE_ACTION_NAME), new ConnectionNameRule(this), newPortName);
+            newConn.Name = new ConfigurationPropertyDataModel(newSearchProvider.GetPropertyById(CfgEnums.SERVICE_ACTION_NAME), new ConnectionNameRule(this), newServiceName);
             RegisterConfigModel(newConn.Name);
             newConn.AutomationId = newSearchProvider.Name;
 
@@ -257,7 +257,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
             newConn.IsEnabled = new ConfigurationPropertyDataModel(newSearchProvider.GetPropertyById(CfgEnums.SERVICE_ACTION_IS_ENABLED));
             RegisterConfigModel(newConn.IsEnabled);
 
-            idpCorrectionList.Add(newConn);
+            updatedConnections.Add(newConn);
 
             // Deselecting before the list is rebuilt clears the IsSelected flag on the old entry,
             // so it does not stay highlighted after Connections is cleared.
@@ -268,7 +268,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
             }
 
             Connections.Clear();
-            foreach (ConnectionEntryView conn in idpCorrectionList)
+            foreach (ConnectionEntryView conn in updatedConnections)
             {
                 Connections.Add(conn);
             }
@@ -361,17 +361,17 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
         {
             // Unlike the search page, the side panel list is sorted with ConnectionViewComparer
             // after adding, so the new entry takes its sorted place rather than going last.
-            List<ConnectionEntryView> idpCorrectionList = Connections.ToList().Cast<ConnectionEntryView>().ToList();
+            List<ConnectionEntryView> updatedConnections = Connections.ToList().Cast<ConnectionEntryView>().ToList();
 
             SidePanelConnectionView newConn = new SidePanelConnectionView();
             
             newConn.IsNew = true;
-            string newPortName = CreateNewServiceName();
-            LandscapeServiceSidePanel newSidePanel = new LandscapeServiceSidePanel() { ToBeSaved = true, Name = newPortName };
+            string newServiceName = CreateNewServiceName();
+            LandscapeServiceSidePanel newSidePanel = new LandscapeServiceSidePanel() { ToBeSaved = true, Name = newServiceName };
             Landscape.Instance.AddSidePanelService(newSidePanel);
             newConn.LandscapeService = newSidePanel;
 
-            newConn.Name = new ConfigurationPropertyDataModel(newSidePanel.GetPropertyById(CfgEnums.SIDEPANEL_SERVICE_ACTION_NAME), new ConnectionNameRule(this), newPortName);
+            newConn.Name = new ConfigurationPropertyDataModel(newSidePanel.GetPropertyById(CfgEnums.SIDEPANEL_SERVICE_ACTION_NAME), new ConnectionNameRule(this), newServiceName);
             RegisterConfigModel(newConn.Name);
             newConn.AutomationId = newSidePanel.Name;
 
@@ -380,9 +380,9 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
             newConn.Url = new ConfigurationPropertyDataModel(newSidePanel.GetPropertyById(CfgEnums.SIDEPANEL_SERVICE_ACTION_SERVICE), new CommonUrlRule());
             RegisterConfigModel(newConn.Url);
 
-            idpCorrectionList.Add(newConn);
+            updatedConnections.Add(newConn);
 
-            idpCorrectionList.Sort(new ConnectionViewComparer());
+            updatedConnections.Sort(new ConnectionViewComparer());
 
             if (SelectedConnection != null)
             {
@@ -391,7 +391,7 @@ namespace dramevel.nw.nwbc.core.implementation.SettingsDialog.ViewModels
             }
 
             Connections.Clear();
-            foreach (ConnectionEntryView connection in idpCorrectionList)
+            foreach (ConnectionEntryView connection in updatedConnections)
             {
                 Connections.Add(connection);
             }
