@@ -2858,10 +2858,10 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                 string filteredLogPath = ofd.FileName.Contains("_FilteredLog.log") ? ofd.FileName : ofd.FileName.Replace(".log", "_FilteredLog.log");
                 FilteringCompleteDelegate callWhenFiltered = new FilteringCompleteDelegate(() => ShowFilteredLog(filteredLogPath));
 
-                LogParser identifiedEntries = new LogParser();
+                LogParser logParser = new LogParser();
                 // Parsing runs on a background thread, so it does not block the UI and does not
                 // keep the process alive on exit.
-                var thread = new Thread(() => identifiedEntries.Parse(ofd.FileName, pathTempFile, filteredLogPath, callWhenFiltered)) { IsBackground = true, Name = "LogParseThread" };
+                var thread = new Thread(() => logParser.Parse(ofd.FileName, pathTempFile, filteredLogPath, callWhenFiltered)) { IsBackground = true, Name = "LogParseThread" };
                 thread.Start();
             }
         }
