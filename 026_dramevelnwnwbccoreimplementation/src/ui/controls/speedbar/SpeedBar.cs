@@ -86,16 +86,16 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls.speedbar
             _enterDelayTimer.Tick += _enterDelayTimer_Tick;
         }
 
-        private void OnSpeedMenuItemOnPreviewKeyDown(object sender7, KeyEventArgs e7)
+        private void OnSpeedMenuItemOnPreviewKeyDown(object sender, KeyEventArgs e)
         {
             if (Keyboard.Modifiers == ModifierKeys.None)
             {
-                switch (e7.Key)
+                switch (e.Key)
                 {
                     case Key.Left:
                         break;
                     case Key.Escape:
-                        SetHandled("smi.PreviewKeyDown(Escape)", e7);
+                        SetHandled("smi.PreviewKeyDown(Escape)", e);
                         NWBCFocusManager.Focus(_speedText);
                         break;
                     case Key.Up:
@@ -107,7 +107,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls.speedbar
                         }
                         break;
                     case Key.Next:
-                        SetHandled("smi.PreviewKeyDown(PageDown)", e7);
+                        SetHandled("smi.PreviewKeyDown(PageDown)", e);
                         var menuItem = GetNextIndexForSpeedMenuPagination(true);
                         if(menuItem != null)
                         {
@@ -115,7 +115,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls.speedbar
                         }
                         break;
                     case Key.Home:
-                        SetHandled("smi.PreviewKeyDown(Home)", e7);
+                        SetHandled("smi.PreviewKeyDown(Home)", e);
                         if (_speedMenuItem.Items.Count > 0)
                         {
                             var item = (UIElement)_speedMenuItem.Items[0];
@@ -123,7 +123,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls.speedbar
                         }
                         break;
                     case Key.End:
-                        SetHandled("smi.PreviewKeyDown(End)", e7);
+                        SetHandled("smi.PreviewKeyDown(End)", e);
                         // End skips a disabled last entry by stepping back one; it does not search
                         // further back.
                         if (_speedMenuItem.Items.Count > 0)
@@ -137,7 +137,7 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls.speedbar
                         }
                         break;
                     case Key.Prior:
-                        SetHandled("smi.PreviewKeyDown(PageUp)", e7);
+                        SetHandled("smi.PreviewKeyDown(PageUp)", e);
 
                         if(IsFirstMenuItemSelected())
                         {
@@ -153,9 +153,9 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls.speedbar
                         break;
                 }
             }
-            else if (e7.Key == Key.Tab && (Keyboard.Modifiers & ModifierKeys.Control) == ModifierKeys.Control)
+            else if (e.Key == Key.Tab && (Keyboard.Modifiers & ModifierKeys.Control) == ModifierKeys.Control)
             {
-                SetHandled("smi.PreviewKeyDown(Tab)", e7);
+                SetHandled("smi.PreviewKeyDown(Tab)", e);
                 if ((Keyboard.Modifiers & ModifierKeys.Shift) == ModifierKeys.Shift)
                 {
                     if (IsFirstMenuItemSelected())
