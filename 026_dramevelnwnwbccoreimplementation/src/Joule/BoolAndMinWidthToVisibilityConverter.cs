@@ -19,8 +19,7 @@ namespace dramevel.nw.nwbc.core.implementation.Joule
                     values[1] != DependencyProperty.UnsetValue &&
                     values[0] is bool && values[1] is double)
       {
-        var result = (bool)values[0] && (double)values[1] >= MinWidth ? Visibility.Visible : Visibility.Collapsed;
-        return result;
+        return (bool)values[0] && (double)values[1] >= MinWidth ? Visibility.Visible : Visibility.Collapsed;
       }
       return Visibility.Collapsed;
     }

@@ -142,8 +142,7 @@ namespace dramevel.nw.nwbc.core.implementation.Joule
         {
             if (_containersForJouleModels.ContainsKey(jouleModel))
             {
-                JouleCanvasContainer jouleCanvasContainer = _containersForJouleModels[jouleModel];
-                return jouleCanvasContainer;
+                return _containersForJouleModels[jouleModel];
             }
             return null;
         }

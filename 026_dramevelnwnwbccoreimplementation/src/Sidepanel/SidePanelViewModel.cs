@@ -1059,8 +1059,7 @@ namespace dramevel.nw.nwbc.core.implementation.Sidepanel
         {
             // Disconnected panels come from the whole collection, whatever container they belong
             // to.
-            List<SidePanelModel> spModels = (from panel in Panels where panel is SidePanelModel && (panel as SidePanelModel).IsDisconnected select panel as SidePanelModel).ToList();
-            return spModels;
+            return (from panel in Panels where panel is SidePanelModel && (panel as SidePanelModel).IsDisconnected select panel as SidePanelModel).ToList();
         }
         /// <summary>
         /// return reference to all sidepanels and local panels

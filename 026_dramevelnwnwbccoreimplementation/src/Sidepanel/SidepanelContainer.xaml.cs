@@ -668,8 +668,7 @@ namespace dramevel.nw.nwbc.core.implementation.Sidepanel
 				{
 					// One entry per item. An entry is null when no container has been generated
 					// for that item yet.
-					List<Object> controls =_canvasItemsContainer.Items.Cast<Object>().Select(item => _canvasItemsContainer.ItemContainerGenerator.ContainerFromItem(item)).Cast<Object>().ToList();
-					return controls;
+					return _canvasItemsContainer.Items.Cast<Object>().Select(item => _canvasItemsContainer.ItemContainerGenerator.ContainerFromItem(item)).Cast<Object>().ToList();
 				}
 				return null;
 			}

@@ -50,8 +50,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
         {
             if (TabModel._containersForTabs.ContainsKey(tabModel))
             {
-                MainCanvasContainer result = TabModel._containersForTabs[tabModel];
-                return result;
+                return TabModel._containersForTabs[tabModel];
             }
             return null;
         }
@@ -811,8 +810,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing
                     throw new TaskInterruptedException();
                 }
 
-                System.Collections.Generic.List<Node> readLinks = AssociatedWebservice.GetAssociated(query);
-                return readLinks;
+                return AssociatedWebservice.GetAssociated(query);
 
             }), 10, "Delay WS to prevent DDOS");
 

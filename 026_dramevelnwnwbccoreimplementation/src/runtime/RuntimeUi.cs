@@ -1881,8 +1881,7 @@ namespace dramevel.nw.nwbc.core.implementation.runtime
 		///
 		public ConnectionState NdaGetConnectionState(string name)
 		{
-			ConnectionState connectionState = NdaHandler.Instance.GetConnectionStatus(name);
-			return connectionState;
+			return NdaHandler.Instance.GetConnectionStatus(name);
 		}
 
 		public void NdaSetLoginData(object loginData)
@@ -1892,8 +1891,7 @@ namespace dramevel.nw.nwbc.core.implementation.runtime
 
 		public object NdaGetLoginData(string connectionName)
 		{
-			object loginData = NdaHandler.Instance.GetLoginData(connectionName);
-			return loginData;
+			return NdaHandler.Instance.GetLoginData(connectionName);
 		}
 
 		public bool NdaGetCookiesForUrl(string connectionName, string url)

@@ -1010,8 +1010,7 @@ namespace dramevel.nw.nwbc.core.implementation.sapgui
             // to the last used shell window.
             CanvasWindow callingWindow = ShellWindow.LastUsedShellWindow;
             SessionId sessionId = null;
-            SapGuiSessionEx sapGuiSessionEx = new SapGuiSessionEx(sessionId, callingWindow, parentalControl: null, listener: null);
-            return sapGuiSessionEx;
+            return new SapGuiSessionEx(sessionId, callingWindow, parentalControl: null, listener: null);
         }
 
         public SapguiSession GetNewWaitingSession()
@@ -1019,8 +1018,7 @@ namespace dramevel.nw.nwbc.core.implementation.sapgui
             Log.Debug("GetNewWaitingSession");
             CanvasWindow callingWindow = ShellWindow.LastUsedShellWindow;
             SessionId sessionId = null;
-            SapGuiWaitingSession sapGuiWaitingSession = new SapGuiWaitingSession(sessionId, callingWindow, parentalControl: null, listener: null);
-            return sapGuiWaitingSession;
+            return new SapGuiWaitingSession(sessionId, callingWindow, parentalControl: null, listener: null);
         }
 
         public SapguiWrapper CreateWrapper(winformsUI.Control parent)

@@ -26,8 +26,7 @@ namespace dramevel.nw.nwbc.core.implementation.util
             dialog.PreventShutDownOnClosing = preventShutDownOnClosing;                                  
             // The string returned is whatever MessageDialog.Show reports for the pressed button,
             // passed through unchanged.
-            string result = MessageDialog.Show(dialog);
-            return result;
+            return MessageDialog.Show(dialog);
         }
 
         /// <see cref="IMessageBox.Show"/>
@@ -56,8 +55,7 @@ namespace dramevel.nw.nwbc.core.implementation.util
             // given.
             dialog.CanChoiseExpire = canChoiseExpire;
             dialog.WillExpireInTimeSpan = willExpireIn;            
-            string result = MessageDialog.Show(dialog);
-            return result;
+            return MessageDialog.Show(dialog);
         }
 
         /// <see cref="IMessageBox.ShowSystemMessage(string, SystemMessage, bool, string, string[])"/>

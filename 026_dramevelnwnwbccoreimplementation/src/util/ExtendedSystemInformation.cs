@@ -201,8 +201,7 @@ namespace dramevel.nw.nwbc.core.implementation.util
                         }
                         // The whole resource is decoded as UTF-8. A byte order mark at the start
                         // stays in the string as a U+FEFF character.
-                        var result = new UTF8Encoding().GetString(bytes);
-                        return result;
+                        return new UTF8Encoding().GetString(bytes);
                     }
                     else
                     {

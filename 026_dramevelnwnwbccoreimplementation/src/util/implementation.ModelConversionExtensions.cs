@@ -271,8 +271,7 @@ namespace dramevel.nw.nwbc.core.implementation.util
             {
                 return null;
             }
-            ShellWindow window = canvasContainer.Ancestor<ShellWindow>();
-            return window;
+            return canvasContainer.Ancestor<ShellWindow>();
         }
         #endregion
 

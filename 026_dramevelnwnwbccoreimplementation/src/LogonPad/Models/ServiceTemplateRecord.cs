@@ -43,8 +43,7 @@ internal class ServiceTemplateRecord : ViewModel, IServiceRecord
         if (Description != null)
             wholeText += " " + Description;
 
-        var result = wholeText.ToLowerInvariant().Contains(text.ToLowerInvariant());
-        return result;
+        return wholeText.ToLowerInvariant().Contains(text.ToLowerInvariant());
     }
 
     internal override void ActivateCommands()

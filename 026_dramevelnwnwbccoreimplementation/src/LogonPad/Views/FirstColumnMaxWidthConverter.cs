@@ -29,9 +29,8 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.Views
 
                     // The width of the first column should stretch to the remaining width in the Grid.
                     // Calculate it by subtracting the search columns widths and the columns spacing.
-                    double widthOffset = parentWidth - (parentGrid.ColumnDefinitions[1].ActualWidth +
+                    return parentWidth - (parentGrid.ColumnDefinitions[1].ActualWidth +
                         (parentGrid.ColumnDefinitions[2].MinWidth + 5));
-                    return widthOffset;
                 }
             }
             return 0;
@@ -60,9 +59,8 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.Views
 
                 // The width of the first column should stretch to the remaining width in the Grid.
                 // Calculate it by subtracting the search columns widths and the columns spacing.
-                double widthOffset = parentWidth - (parentGrid.ColumnDefinitions[1].ActualWidth +
+                return parentWidth - (parentGrid.ColumnDefinitions[1].ActualWidth +
                     (parentGrid.ColumnDefinitions[2].MinWidth + 5));
-                return widthOffset;
             }
             return double.NaN;
         }

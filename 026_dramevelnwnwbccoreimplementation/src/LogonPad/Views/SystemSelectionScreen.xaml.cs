@@ -897,9 +897,8 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.Views
 
 			RectangleGeometry rectAdjustment = new RectangleGeometry();
             rectAdjustment.Rect = new Rect(0, UiUtil.ToDevicePixels(5), size.Width, (size.Height - UiUtil.ToDevicePixels(5)));
-			CombinedGeometry geo = new CombinedGeometry(System.Windows.Media.GeometryCombineMode.Union,
+			return new CombinedGeometry(System.Windows.Media.GeometryCombineMode.Union,
                 shellRect, rectAdjustment);
-			return geo;
 		}
 
 		internal override void SetWindowRegions(HwndSource hwndSource, int width, int height, bool maximized)

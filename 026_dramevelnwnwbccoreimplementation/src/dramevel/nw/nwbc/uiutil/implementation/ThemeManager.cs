@@ -696,8 +696,7 @@ namespace dramevel.nw.nwbc.uiutil.implementation
         {
             get
             {
-                ObservableCollection<TabIcon> collection = new ObservableCollection<TabIcon>(_tabIcons.Where(x => x.IconName.Contains("48x48")));
-                return collection;
+                return new ObservableCollection<TabIcon>(_tabIcons.Where(x => x.IconName.Contains("48x48")));
             }
         }
 
@@ -729,8 +728,7 @@ namespace dramevel.nw.nwbc.uiutil.implementation
                 parent.ApplyTemplate();
                 parent.UpdateLayout();
 
-                var image = UiUtil.GetBitmapForVisual(parent, 96d, 96d);
-                return image;
+                return UiUtil.GetBitmapForVisual(parent, 96d, 96d);
             }
             return null;
         }
@@ -798,8 +796,7 @@ namespace dramevel.nw.nwbc.uiutil.implementation
         {
             if (Application.Current.Resources.Contains(resourceKey))
             {
-                Brush brush = Application.Current.Resources[resourceKey] as Brush;
-                return brush;
+                return Application.Current.Resources[resourceKey] as Brush;
             }
             return null;
         }
@@ -850,8 +847,7 @@ namespace dramevel.nw.nwbc.uiutil.implementation
 
             // Shaped Icons:
             Brush brush = GetIconBrush(resourceKey);
-            var image = GetBitmapSourceForIcon(brush, iconWidth, iconHeight,false,false);
-            return image;
+            return GetBitmapSourceForIcon(brush, iconWidth, iconHeight,false,false);
         }
 
         public Theme CurrentTheme
@@ -2531,8 +2527,7 @@ _themes.InsertRange(0, themesToAdd);
                 theme.JsnUrl = ExtractJsnUrl(theme.ThemeRootUrl, out themeId2);
             }
 
-            string file = await LoadThemeFile(theme, false);
-            return file;
+            return await LoadThemeFile(theme, false);
         }
 
         internal static string GetThemeFilePath(string themeUrl)
