@@ -1988,7 +1988,7 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
                                     object o_postdata = null;
                                     object o_flags = null;
 
-                                    IE2.Navigate((string)errorUrl, ref o_flags, ref o_frame, ref o_postdata, ref o_headers);
+                                    IE2.Navigate(errorUrl, ref o_flags, ref o_frame, ref o_postdata, ref o_headers);
                                 }
                             }
                             catch (Exception)
@@ -2105,7 +2105,7 @@ namespace dramevel.nw.nwbc.core.implementation.canvas.browser
                                 jsString += "}\n";
                                 jsString += "window.close=nwbc_windowclose_function;\n";
 
-                                _webBrowserControl.ExecScript((string)jsString);
+                                _webBrowserControl.ExecScript(jsString);
                             }
                         }
 
