@@ -256,12 +256,12 @@ namespace dramevel.nw.nwbc.core.implementation.Joule
 
         private void DataCtxScriptExecutor(object callbackObj, string callbackMethod, Author expectedRecipient)
         {
-            ISessionInfo ySes = CurrentCanvasDescriptor.SessionInfo;
+            ISessionInfo sessionInfo = CurrentCanvasDescriptor.SessionInfo;
 
-            if (ySes.Session is{} && ySes.Session.Node != null)
+            if (sessionInfo.Session is{} && sessionInfo.Session.Node != null)
             {
                 // call apply only if joule node is still active
-                Author currentAuthor = Author.ForJoule(ySes.Session.Node);
+                Author currentAuthor = Author.ForJoule(sessionInfo.Session.Node);
                 // A callback meant for an earlier assistant node is skipped, so data is not
                 // applied to a node that has since changed.
                 if (currentAuthor == expectedRecipient)

@@ -804,12 +804,12 @@ namespace dramevel.nw.nwbc.core.implementation.LogonPad.ViewModels
             {
                 // Unlike the other handlers, this one tolerates a sender that is not a
                 // FrameworkElement.
-                var foo = sender as FrameworkElement;
+                var frameworkElement = sender as FrameworkElement;
                 WorkSpaceTreeViewItemViewModel viewTreeItemModel = null;
 
-                if (foo != null)
+                if (frameworkElement != null)
                 {
-                    viewTreeItemModel = foo.DataContext as WorkSpaceTreeViewItemViewModel;
+                    viewTreeItemModel = frameworkElement.DataContext as WorkSpaceTreeViewItemViewModel;
                 }
 
                 if (viewTreeItemModel != null)
