@@ -1076,24 +1076,24 @@ namespace dramevel.nw.nwbc.remoting.implementation
             // Entries are added to whatever the options already put into URLParams, and a key seen
             // again overwrites the earlier value.
             URLParams.ParseUrlQuery(url);
-            foreach (var uked in URLParams)
+            foreach (var queryArg in URLParams)
             {
                 // The fields are written directly, bypassing the setters. A user from the query is
                 // not upper-cased and is not written back into URLParams.
-                var key = uked.Key;
+                var key = queryArg.Key;
                 switch (key)
                 {
                     case SAP_CLIENT_QUERY_ARG:
-                        _abapClient = uked.Value;
+                        _abapClient = queryArg.Value;
                         break;
                     case SAP_USER_QUERY_ARG:
-                        _user = uked.Value;
+                        _user = queryArg.Value;
                         break;
                     case SAP_PASSWORD_QUERY_ARG:
-                        _password = uked.Value.AsSecureString();
+                        _password = queryArg.Value.AsSecureString();
                         break;
                     case SAP_LANGUAGE_QUERY_ARG:
-                        _language = uked.Value;
+                        _language = queryArg.Value;
                         break;
                 }
             }
