@@ -135,11 +135,11 @@ namespace dramevel.nw.nwbc.browser.chromium.Filters
                         htmlIdx = dataInString.IndexOf(Doctype, StringComparison.InvariantCultureIgnoreCase);
                         closingTagIdx = dataInString.IndexOf(">", htmlIdx, StringComparison.InvariantCultureIgnoreCase);
                     }
-                    string leheadscriptheade;
-                    leheadscriptheade = Head + _scriptToInject + "</head>";
+                    string headWithScript;
+                    headWithScript = Head + _scriptToInject + "</head>";
                     // With no head tag, a complete head block holding the script is inserted just
                     // after the html or doctype tag.
-                    dataInString = dataInString.Insert(closingTagIdx + 1, leheadscriptheade);
+                    dataInString = dataInString.Insert(closingTagIdx + 1, headWithScript);
                 }
 
                 _injectionDone = true;
