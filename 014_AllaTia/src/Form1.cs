@@ -433,13 +433,13 @@ namespace AllaTia
                 return (Err);
             }
             string theValue = Encoding.Unicode.GetString(lpData);
-            int num0 = theValue.IndexOf("\0");
-            if (num0 > 255)
+            int indexOfTerminator = theValue.IndexOf("\0");
+            if (indexOfTerminator > 255)
             {
                 MessageBox.Show("Shell call impossible: requested registry value is too long", "KW HTML Editor", MessageBoxButtons.OK, MessageBoxIcon.Error);
                 return (Err);
             }
-            theValue = theValue.Remove(num0);
+            theValue = theValue.Remove(indexOfTerminator);
             // For example, a ProgID of "htmlfile" gives the verb root "htmlfile\shell".
             theValue = theValue + "\\shell";
             Err = RegOpenKeyEx(HKEY_CLASSES_ROOT, theValue, 0, KEY_READ, out hKey);
@@ -476,12 +476,12 @@ namespace AllaTia
                     continue;
                 }
                 sValueName = Encoding.Unicode.GetString(lpData);
-                num0 = sValueName.IndexOf("\0");
-                if (num0 > 256)
+                indexOfTerminator = sValueName.IndexOf("\0");
+                if (indexOfTerminator > 256)
                 {
                     continue;
                 }
-                sValueName = sValueName.Remove(num0);
+                sValueName = sValueName.Remove(indexOfTerminator);
                 // For any verb other than OPEN, EDIT or PRINT (case-insensitive), the menu text
                 // comes from the verb key's default value. A verb whose default value is empty is
                 // dropped by the check below.
@@ -507,13 +507,13 @@ namespace AllaTia
                         continue;
                     }
                     entry = Encoding.Unicode.GetString(lpData);
-                    num0 = entry.IndexOf("\0");
-                    if (num0 > 255)
+                    indexOfTerminator = entry.IndexOf("\0");
+                    if (indexOfTerminator > 255)
                     {
                         
                         continue;
                     }
-                    entry = entry.Remove(num0);
+                    entry = entry.Remove(indexOfTerminator);
                 }
                 else
                 {
