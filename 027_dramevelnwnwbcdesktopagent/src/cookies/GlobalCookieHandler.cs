@@ -101,7 +101,7 @@ namespace dramevel.nw.nwbc.desktopagent.cookies
         /// <param name="id">The unique ID of the store to be removed</param>
         public void RemoveCookieStore(string id)
         {
-            ICookieStoreInternal s = (ICookieStoreInternal)(object)_cookieStoreCollection.GetCookieStore(id);
+            ICookieStoreInternal s = (ICookieStoreInternal)_cookieStoreCollection.GetCookieStore(id);
             CookieStore store = (CookieStore)s.GetCookieStore(id);
             // The handler is detached before the store leaves the collection, so a removed store
             // no longer raises CookieStoreChanged through this handler.
