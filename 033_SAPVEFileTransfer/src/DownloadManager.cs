@@ -55,8 +55,7 @@ namespace SAP.VE.FileTransfer
       var protocolName = u.Scheme;
       // Scheme comparison is ordinal; Uri.Scheme is already lower case, so handler metadata must
       // use lower-case names.
-      var isSupported = _protocolHandlers.Any(h => h.Metadata.ProtocolName == protocolName);
-      return isSupported;
+      return _protocolHandlers.Any(h => h.Metadata.ProtocolName == protocolName);
     }
 
     /// <summary>

@@ -433,8 +433,7 @@ namespace dramevel.nw.nwbc.browser.chromium.util
                     NwbcClientLanguage NwbcLanguage = (NwbcClientLanguage) clientLanguageProperty.ValueId;
                     // ADAPTIVE follows the calling thread's culture, e.g. German gives "de"; every
                     // other value is the enum name.
-                    string retVal = NwbcLanguage == NwbcClientLanguage.ADAPTIVE ? System.Threading.Thread.CurrentThread.CurrentCulture.TwoLetterISOLanguageName : NwbcLanguage.ToString();
-                    return retVal;
+                    return NwbcLanguage == NwbcClientLanguage.ADAPTIVE ? System.Threading.Thread.CurrentThread.CurrentCulture.TwoLetterISOLanguageName : NwbcLanguage.ToString();
                 }
 
                 return null;

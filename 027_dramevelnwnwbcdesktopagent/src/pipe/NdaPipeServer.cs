@@ -335,8 +335,7 @@ namespace dramevel.nw.nwbc.desktopagent.pipe
 
 		private PipeAnswer GetDefaultAnswer(ShellCmd cmd)
 		{
-			ShellCmdAnswer ans = new ShellCmdAnswer(cmd.GetCmdName(), HResult.S_OK, "shell command arrived");
-			return ans;
+			return new ShellCmdAnswer(cmd.GetCmdName(), HResult.S_OK, "shell command arrived");
 		}
 
 		public void TraceMsgParams(PipeMessage msgParam, String prefix)

@@ -180,8 +180,7 @@ namespace dramevel.nw.nwbc.settings
                 // Parsing uses the current culture, as does defaultValue.ToString(), so text
                 // written under one culture may fail to parse under another and then yields the
                 // default.
-                int converted = Convert.ToInt32(value);
-                return converted;
+                return Convert.ToInt32(value);
             }
             catch
             {
@@ -208,8 +207,7 @@ namespace dramevel.nw.nwbc.settings
 
             try
             {
-                double converted = Convert.ToDouble(value);
-                return converted;
+                return Convert.ToDouble(value);
             }
             catch
             {
@@ -233,8 +231,7 @@ namespace dramevel.nw.nwbc.settings
 
                 // Enum.Parse accepts both member names and numeric text. Unknown names throw and
                 // fall back to the default.
-                T converted = (T)Enum.Parse(typeof(T), value);
-                return converted;
+                return (T)Enum.Parse(typeof(T), value);
             }
             catch
             {
@@ -263,8 +260,7 @@ namespace dramevel.nw.nwbc.settings
             {
                 // bool.Parse accepts only "True" or "False" in any casing, which matches what
                 // bool.ToString writes.
-                bool converted = bool.Parse(value);
-                return converted;
+                return bool.Parse(value);
             }
             catch
             {

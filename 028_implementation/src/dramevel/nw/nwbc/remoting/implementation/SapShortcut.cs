@@ -251,8 +251,7 @@ namespace dramevel.nw.nwbc.remoting.implementation
                 var categoryData = _shortcutData[category];
                 if (categoryData.ContainsKey(name))
                 {
-                    var value = categoryData[name];
-                    return value;
+                    return categoryData[name];
                 }
             }
             return null;
