@@ -653,7 +653,7 @@ namespace BrowserUtil
             // A failing HRESULT here comes back as an exception. In that case neither field is
             // assigned, and the next add tries again.
             this.m_ConnectionPointContainer.FindConnectionPoint(ref riid, out ppCP);
-            this.m_ConnectionPoint = (IConnectionPoint) ppCP;
+            this.m_ConnectionPoint = ppCP;
             this.m_aEventSinkHelpers = new ArrayList();
         }
 

@@ -55,7 +55,7 @@ namespace ZALTARIX {
             // m_ConnectionPoint stays null and the list is not created, so the next add_ call
             // tries Init again.
             m_ConnectionPointContainer.FindConnectionPoint(ref connectionPointGuid, out tempConnectionPoint);
-            m_ConnectionPoint = ((System.Runtime.InteropServices.ComTypes.IConnectionPoint)(tempConnectionPoint));
+            m_ConnectionPoint = tempConnectionPoint;
             // The list is created only after the lookup succeeds, so a failed lookup never leaves
             // a list without a connection point.
             m_aEventSinkHelpers = new System.Collections.ArrayList();

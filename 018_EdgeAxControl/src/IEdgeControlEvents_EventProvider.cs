@@ -41,7 +41,7 @@ namespace EdgeAxControl
             // The ComTypes signature returns void, so a failed lookup surfaces as an exception.
             // That leaves both fields unchanged.
             m_ConnectionPointContainer.FindConnectionPoint(ref tmp, out pCP);
-            m_ConnectionPoint = ((System.Runtime.InteropServices.ComTypes.IConnectionPoint)(pCP));
+            m_ConnectionPoint = pCP;
             m_aEventSinkHelpers = new System.Collections.ArrayList();
         }
         
