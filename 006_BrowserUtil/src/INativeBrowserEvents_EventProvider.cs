@@ -27,12 +27,12 @@ namespace BrowserUtil {
         /// the first add after the last sink was removed.
         /// </summary>
         private void Init() {
-            IConnectionPoint tmp = null;
+            IConnectionPoint tempConnectionPoint = null;
             // The sink interface id is given as a 16-byte array in the byte order that
             // Guid(byte[]) expects. The same id has to identify the interface that
             // INativeBrowserEvents_SinkHelper implements, or the connection point will refuse
             // Advise.
-            Guid tmp2 = new Guid(new byte[] {
+            Guid connectionPointGuid = new Guid(new byte[] {
                         0x5a,
                         0xe5,
                         0x9c,
@@ -52,10 +52,10 @@ namespace BrowserUtil {
             // The ComTypes signature returns nothing, so if the container does not support this
             // interface id, the failing result comes back as an exception. That exception leaves
             // both fields null, and the next add tries again.
-            m_ConnectionPointContainer.FindConnectionPoint(ref tmp2, out tmp);
+            m_ConnectionPointContainer.FindConnectionPoint(ref connectionPointGuid, out tempConnectionPoint);
             // The connection point is stored only after the lookup succeeds, so a failed lookup
             // never leaves a half-initialised state behind.
-            m_ConnectionPoint = tmp;
+            m_ConnectionPoint = tempConnectionPoint;
             // A new list replaces any earlier one. This is sound only because Init runs when the
             // previous list has already been cleared or was never created.
             m_aEventSinkHelpers = new ArrayList();

@@ -37,10 +37,10 @@ namespace EdgeAxControl
             System.Runtime.InteropServices.ComTypes.IConnectionPoint pCP = null;
             // This is the IID of the outgoing interface. Under COM connection-point rules, Advise
             // asks each sink for this interface, so it must match what the sink helper implements.
-            System.Guid tmp = new System.Guid("DCE322D7-DD84-4E0F-B23B-ED269AE6B5B4");
+            System.Guid connectionPointGuid = new System.Guid("DCE322D7-DD84-4E0F-B23B-ED269AE6B5B4");
             // The ComTypes signature returns void, so a failed lookup surfaces as an exception.
             // That leaves both fields unchanged.
-            m_ConnectionPointContainer.FindConnectionPoint(ref tmp, out pCP);
+            m_ConnectionPointContainer.FindConnectionPoint(ref connectionPointGuid, out pCP);
             m_ConnectionPoint = pCP;
             m_aEventSinkHelpers = new System.Collections.ArrayList();
         }
