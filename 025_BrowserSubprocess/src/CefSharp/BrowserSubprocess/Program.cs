@@ -183,7 +183,7 @@ namespace CefSharp.BrowserSubprocess
         /// </summary>
         public static string ByteCalc(long value, SizeUnits unit)
         {
-            return (value / (double)Math.Pow(1024, (int)unit)).ToString("0.00");
+            return (value / Math.Pow(1024, (int)unit)).ToString("0.00");
         }
 
         /// <summary>
