@@ -609,8 +609,8 @@ try{
 
             try
             {
-                KeyGesture gesture1 = new KeyGesture(KeyInterop.KeyFromVirtualKey((int)virtualKey), modifierKeys);
-                InputGestureEventArgs igea = new InputGestureEventArgs() { InputGesture = gesture1 };
+                KeyGesture gesture = new KeyGesture(KeyInterop.KeyFromVirtualKey((int)virtualKey), modifierKeys);
+                InputGestureEventArgs igea = new InputGestureEventArgs() { InputGesture = gesture };
                 this.RemoteInputGesture?.Invoke(this, igea);
             }
             catch (NotSupportedException)
