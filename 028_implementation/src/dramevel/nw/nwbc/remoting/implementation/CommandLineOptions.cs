@@ -87,9 +87,9 @@ namespace dramevel.nw.nwbc.remoting.implementation
 				try
 				{
 					// Matching ignores case, but values keep their original case because they are
-					// cut from str, not str2.
-					string str2 = str.ToLowerInvariant();
-					if (str2.StartsWith("sap-nwbc://"))
+					// cut from str, not lowerCaseArg.
+					string lowerCaseArg = str.ToLowerInvariant();
+					if (lowerCaseArg.StartsWith("sap-nwbc://"))
 					{
 						this._sapNwbcUrl = new SapNwbcUrl(str);
 					}
@@ -115,15 +115,15 @@ namespace dramevel.nw.nwbc.remoting.implementation
 						break;
 					}
 					ParseArgument(str, "/sncssomode=", ref this._sncssoMode);
-					if (str2 == "/restartsystemselector")
+					if (lowerCaseArg == "/restartsystemselector")
 					{
 						this._restartSystemSelector = true;
 					}
-					if (str2 == "/attach")
+					if (lowerCaseArg == "/attach")
 					{
 						this._attachDebuggerRequested = true;
 					}
-					if (str2 == "/unittest")
+					if (lowerCaseArg == "/unittest")
 					{
 						this._test = true;
 					}
@@ -267,14 +267,14 @@ namespace dramevel.nw.nwbc.remoting.implementation
 				string type = INSTANCE._type;
 				if (type != null)
 				{
-					string str2 = type.ToLowerInvariant();
+					string lowerCaseType = type.ToLowerInvariant();
 					// "r3"/"abap" and "portal"/"portal_suite" are accepted in any case. Any other
 					// type value falls back to the launch link's type.
-					if ((str2 == "r3") || (str2 == "abap"))
+					if ((lowerCaseType == "r3") || (lowerCaseType == "abap"))
 					{
 						return ConnectionType.Abap;
 					}
-					if ((str2 == "portal") || (str2 == "portal_suite"))
+					if ((lowerCaseType == "portal") || (lowerCaseType == "portal_suite"))
 					{
 						return ConnectionType.Portal;
 					}
