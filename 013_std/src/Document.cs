@@ -32,13 +32,11 @@ internal class Document
 	/// </summary>
 	public static Document getInstance()
 	{
-		Document d;
 		if (Document.instance == null)
 		{
 			Document.instance = new Document();
 		}
-		d = Document.instance;
-		return d;
+		return Document.instance;
 	}
 
 	[SpecialName]
@@ -66,16 +64,12 @@ internal class Document
 
 	public string GetFileName()
 	{
-		string d;
-		d = this.fileName;
-		return d;
+		return this.fileName;
 	}
 
 	public string GetLanguage()
 	{
-		string d;
-		d = this.language;
-		return d;
+		return this.language;
 	}
 
 	public void SetComponents(string val)
@@ -85,9 +79,7 @@ internal class Document
 
 	public string GetComponents()
 	{
-		string d;
-		d = this.components;
-		return d;
+		return this.components;
 	}
 
 	public void SetLastModified(DateTime val)
@@ -97,17 +89,13 @@ internal class Document
 
 	public DateTime GetLastModified()
 	{
-		DateTime d;
-		d = this.lastModified;
-		return d;
+		return this.lastModified;
 	}
 
 	[return: MarshalAs(UnmanagedType.U1)]
 	public bool IsChanged()
 	{
-		bool d;
-		d = this.wasChanged;
-		return d;
+		return this.wasChanged;
 	}
 
 	/// <summary>

@@ -24,9 +24,7 @@ internal class ShellEntry
 	/// </summary>
 	public unsafe void SetMenuCommand(char* mCommand)
 	{
-		string str = null;
-		str = new string(mCommand);
-		this.MenuCommand = str;
+		this.MenuCommand = new string(mCommand);
 	}
 
 	/// <summary>
@@ -49,15 +47,11 @@ internal class ShellEntry
 
 	public string GetMenuEntry()
 	{
-		string d;
-		d = this.MenuEntry;
-		return d;
+		return this.MenuEntry;
 	}
 
 	public string GetMenuCommand()
 	{
-		string d;
-		d = this.MenuCommand;
-		return d;
+		return this.MenuCommand;
 	}
 }
