@@ -5,7 +5,7 @@ namespace dramevel.nw.nwbc.model.api.runtime
     public partial class MutableNode
     {
         /// <summary>A node of a connection that is not known by id (its texts and URL are set later).</summary>
-        public MutableNode(Connection connection) : this(connection, (string)null)
+        public MutableNode(Connection connection) : this(connection, null)
         {
         }
 
