@@ -140,46 +140,46 @@ internal class Document
 	/// </summary>
 	private string ParseLine(string strString)
 	{
-		int num;
+		int charsetPos;
 		string charset;
-		int next;
-		Exception s;
-		string empty;
-		s = null;
-		num = 0;
-		next = 0;
-		num = strString.IndexOf("charset=");
-		if (num >= 0)
+		int quotePos;
+		Exception error;
+		string result;
+		error = null;
+		charsetPos = 0;
+		quotePos = 0;
+		charsetPos = strString.IndexOf("charset=");
+		if (charsetPos >= 0)
 		{
 			// 8 is the length of "charset=". The search starts just past it, so a hit is always at
 			// least 8, and only a missing quote (-1) takes the error branch.
-			next = strString.IndexOf('"', num + 8);
-			if (next <= 0)
+			quotePos = strString.IndexOf('"', charsetPos + 8);
+			if (quotePos <= 0)
 			{
 				MessageBox.Show("Wrong charset information in the document!", "KW HTML Editor", MessageBoxButtons.OK, MessageBoxIcon.Hand);
-				empty = "";
+				result = "";
 			}
 			else
 			{
 				try
 				{
-					charset = strString.Substring(num + 8, next - num - 8);
-					empty = charset;
+					charset = strString.Substring(charsetPos + 8, quotePos - charsetPos - 8);
+					result = charset;
 				}
 				catch (Exception exception)
 				{
-					s = exception;
-					MessageBox.Show(string.Concat("Can not save charset. ", s.Message), "KW HTML Editor", MessageBoxButtons.OK, MessageBoxIcon.Hand);
-					empty = "";
+					error = exception;
+					MessageBox.Show(string.Concat("Can not save charset. ", error.Message), "KW HTML Editor", MessageBoxButtons.OK, MessageBoxIcon.Hand);
+					result = "";
 				}
 			}
 		}
 		else
 		{
 			MessageBox.Show("Can't find information about charset in the document", "KW HTML Editor", MessageBoxButtons.OK, MessageBoxIcon.Hand);
-			empty = "";
+			result = "";
 		}
-		return empty;
+		return result;
 	}
 
 	private static Document instance;
