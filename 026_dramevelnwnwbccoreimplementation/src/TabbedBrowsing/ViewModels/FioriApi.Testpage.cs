@@ -978,8 +978,7 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.ViewModels
                 {
                     // Only the first canvas is used; a tab with several canvases receives scripts
                     // in that one alone.
-                    var fCanvas = tabModel.FetchCanvasContainer().Canvas;
-                    return fCanvas;
+                    return tabModel.FetchCanvasContainer().Canvas;
                 }
                 return null;
             }
