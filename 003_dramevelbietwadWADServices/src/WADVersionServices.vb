@@ -156,9 +156,9 @@ Public Class WADVersionServices
       Log.Trace.Assert(clientversions.Length = 4, "No information provided")
       '
       '
-      Dim masbe As String = sysversions(0).Substring(0, 2)
-      Dim berefe As String = sysversions(0).Substring(3, 2)
-      Dim mas As String = clientversions(2)
+      Dim masterBERel As String = sysversions(0).Substring(0, 2)
+      Dim masterBEPatch As String = sysversions(0).Substring(3, 2)
+      Dim masterFEPatch As String = clientversions(2)
       'the objversion of our newly created sheet is not in the server version.
       'We always have to assume that our client is more recent than its server. Eg build test as last build...
       Dim objversion As Integer = -1
@@ -182,9 +182,9 @@ Public Class WADVersionServices
       Log.Trace.Assert(objversion <> -1, "No information provided")
       ' The master number comes from the server property, not from the client build.
       Me.MasterVersionMaster = objversion
-      Me.MasterVersionFrontendPatch = Integer.Parse(mas)
-      Me.MasterVersionBackendRelease = Integer.Parse(masbe)
-      Me.MasterVersionBackendPatch = Integer.Parse(berefe)
+      Me.MasterVersionFrontendPatch = Integer.Parse(masterFEPatch)
+      Me.MasterVersionBackendRelease = Integer.Parse(masterBERel)
+      Me.MasterVersionBackendPatch = Integer.Parse(masterBEPatch)
       '
     End Sub
     '
