@@ -434,15 +434,15 @@ Public Class WADcMDParam
                 If Not lParent.ChildParameters Is Nothing AndAlso lParent.ChildParameters.Length > 0 Then
                     llevel1 = True
                     If iNumberOfChecckedLevels >= 2 Then
-                        Dim lDummy As WADcMDParamContext
-                        For Each lDummy In lParent.ChildParameters
-                            If Not lDummy.ChildParameters Is Nothing AndAlso lDummy.ChildParameters.Length > 0 Then
+                        Dim lChild As WADcMDParamContext
+                        For Each lChild In lParent.ChildParameters
+                            If Not lChild.ChildParameters Is Nothing AndAlso lChild.ChildParameters.Length > 0 Then
                                 'there is a second level, so no chance to change to push
                                 llevel2 = True
                                 If iNumberOfChecckedLevels = 3 Then
-                                    Dim lDummy2 As WADcMDParamContext
-                                    For Each lDummy2 In lDummy.ChildParameters
-                                        If Not lDummy2.ChildParameters Is Nothing AndAlso lDummy2.ChildParameters.Length > 0 Then
+                                    Dim lGrandChild As WADcMDParamContext
+                                    For Each lGrandChild In lChild.ChildParameters
+                                        If Not lGrandChild.ChildParameters Is Nothing AndAlso lGrandChild.ChildParameters.Length > 0 Then
                                             llevel3 = True
                                             Exit For
                                         End If
