@@ -238,10 +238,10 @@ Public Class WADcMDParamContext
         ''' order is left to the sort.
         ''' </summary>
         Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
-            Dim mOther As DO_Node = CType(obj, DO_Node)
-            If mOther.Displayorder = Displayorder Then
+            Dim lOther As DO_Node = CType(obj, DO_Node)
+            If lOther.Displayorder = Displayorder Then
                 Return 0
-            ElseIf mOther.Displayorder < Displayorder Then
+            ElseIf lOther.Displayorder < Displayorder Then
                 Return 1
             Else
                 Return -1
@@ -255,17 +255,17 @@ Public Class WADcMDParamContext
         ' Every node in the list must be an element, because the loop variable is typed
         ' XmlElement and any other node kind fails the cast. A missing DISPLAYORDER uses the
         ' passed default of 0.
-        For Each mSurveyXPath As System.Xml.XmlElement In iNodeSet
-            hsh.Add(New DO_Node(BExXMLShared.ABAPXML.GetChildValueInt(mSurveyXPath, "DISPLAYORDER", 0), mSurveyXPath))
+        For Each lElement As System.Xml.XmlElement In iNodeSet
+            hsh.Add(New DO_Node(BExXMLShared.ABAPXML.GetChildValueInt(lElement, "DISPLAYORDER", 0), lElement))
         Next
         ' ArrayList.Sort is not stable, so nodes with equal DISPLAYORDER may not keep their
         ' document order. For example, orders 3, 1, 2 come back as 1, 2, 3.
         hsh.Sort()
         Dim res As New ArrayList(hsh.Count)
-        Dim mNode As DO_Node
+        Dim lNode As DO_Node
         For Each nx In hsh
-            mNode = CType(nx, DO_Node)
-            res.Add(mNode.Node)
+            lNode = CType(nx, DO_Node)
+            res.Add(lNode.Node)
         Next
         Return res
     End Function
