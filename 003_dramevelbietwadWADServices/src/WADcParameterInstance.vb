@@ -1982,11 +1982,11 @@ COLLECTIONCASE:
         End If
 
         'create 
-        Dim lFindk As WADcParameterInstance = createDeep(ChildParams(0))
+        Dim lNewWPI As WADcParameterInstance = createDeep(ChildParams(0))
         ' Slot assignment bypasses renumbering, so forceIndex follows.
-        ChildParams(iIndex) = lFindk
-        lFindk.forceIndex(iIndex)
-        Return lFindk
+        ChildParams(iIndex) = lNewWPI
+        lNewWPI.forceIndex(iIndex)
+        Return lNewWPI
     End Function
 
     '
