@@ -311,13 +311,13 @@ Public Class WADF4HelpProvider
               ' The walk stops below the document element. An item is shown only if an ancestor is
               ' the context node, or carries a title equal to the context node's name, and the
               ' item is not the context node itself.
-              While lParentElement.ParentNode IsNot Nothing AndAlso Not (CType(lParentElement.ParentNode, Object) Is CType(lElem.OwnerDocument.DocumentElement, Object))
+              While lParentElement.ParentNode IsNot Nothing AndAlso Not (lParentElement.ParentNode Is lElem.OwnerDocument.DocumentElement)
                 Dim lParentNode As System.Xml.XmlNode = lParentElement.ParentNode
                 If TypeOf lParentNode Is System.Xml.XmlElement Then
                   lParentElement = CType(lParentNode, System.Xml.XmlElement)
-                  If CType(lParentElement, Object) Is CType(iNode.ContextNode, Object) OrElse lParentElement.GetAttribute("title").Equals(iNode.ContextNode.GetAttribute("name")) Then
+                  If lParentElement Is iNode.ContextNode OrElse lParentElement.GetAttribute("title").Equals(iNode.ContextNode.GetAttribute("name")) Then
                     'Don´t cut off group members of self, only members of other containers
-                    If Not (CType(iNode.ContextNode, Object) Is CType(lElem, Object)) Then
+                    If Not (iNode.ContextNode Is lElem) Then
                       lShowItem = True
                     End If
                   End If
