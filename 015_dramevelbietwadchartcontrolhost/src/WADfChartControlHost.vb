@@ -511,10 +511,10 @@ Partial Public Class WADfChartControlHost
 		' A chart without customizing always starts in the wizard on page 1, whatever the registry
 		' says.
 		If mChartBlob Is Nothing Then
-			lWizardActive = CBool(CStr(True))
+			lWizardActive = True
 			mWizardPage = 1
 		ElseIf mChartBlob.pNode Is Nothing Then
-			lWizardActive = CBool(CStr(True))
+			lWizardActive = True
 			mWizardPage = 1
 		End If
 		Log.Push("ChartFormN ActivationWizard" & lWizardActive)
