@@ -746,8 +746,7 @@ Public Class WADF4HelpProvider
 
     If Not CommunicationFactory.Connected Then
       BExSBMgr.SetSBMessage(New BExSBMsg(BExSBMsg.EnumBEXSBState.WARNING, WADR3Text.WADText("758", "Valuehelp for Parameter &1 not available ( not connected )", iNode.ParamName)))
-      aResDTV = cDTVNotConnected
-      Return aResDTV
+      Return cDTVNotConnected
     ElseIf NeverValueHelp.isNeverValueHelp(iNode) Then
       BExSBMgr.SetSBMessage(New BExSBMsg(BExSBMsg.EnumBEXSBState.WARNING, WADR3Text.WADText("758", "Valuehelp for Parameter &1 not available ( not connected )", iNode.ParamName)))
       Return cDTVNotConnected
@@ -809,11 +808,9 @@ Public Class WADF4HelpProvider
         Log.Push(Log.Level.Verbose, "Found Result" + lF4Key, Nothing)
         Return aResDTV
       ElseIf Not CommunicationFactory.Connected Then
-        aResDTV = cDTVNotConnected
-        Return aResDTV
+        Return cDTVNotConnected
       ElseIf lMDItemName = "EXECUTE_PLANNING_FUNCTION" Then
-        aResDTV = VHPF(iNode, iPS, aResDTV)
-        Return aResDTV
+        Return VHPF(iNode, iPS, aResDTV)
       Else
         Dim lTAtrF4 As New RSWEBPUB_T_ATR_F4
         Dim lItemParam As New RSZWMD_X_ITEMPARAM

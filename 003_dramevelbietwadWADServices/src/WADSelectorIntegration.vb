@@ -361,8 +361,7 @@ Public Class WADSelectorIntegration
     End If
     Dim xmlDoc As XmlDocument = New XmlDocument()
     If phCachedSELSnippets.ContainsKey(iType) Then
-      xmlDoc = CType(phCachedSELSnippets.Item(iType), XmlDocument)
-      Return xmlDoc
+      Return CType(phCachedSELSnippets.Item(iType), XmlDocument)
     Else
       Dim selindexes() As Integer = WADcMetadata.GetItemDataIndexes(iType, "SEL")
       ' A type without SEL data is not cached, so the metadata lookup repeats on every call.

@@ -670,8 +670,7 @@ Public Class WADsPrepareParameterSet
         If refToLocation Is Nothing Then
             Return Nothing
         Else
-            eForeignLeaf = GenerateCompletedParentTree(refToLocation, CType(refToForeignLocation.ParentNode, XmlElement))
-            Return eForeignLeaf
+            Return GenerateCompletedParentTree(refToLocation, CType(refToForeignLocation.ParentNode, XmlElement))
         End If
     End Function
 
