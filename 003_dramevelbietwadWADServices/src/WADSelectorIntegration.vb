@@ -335,7 +335,6 @@ Public Class WADSelectorIntegration
       ' Groups are transparent: their children are searched as if they belonged to the parent.
       ' Only WADcMDParamContext nodes match by name; other types are traced and skipped.
       If TypeOf (child) Is WADcMDParamGroup Then
-        Dim owchild As WADcMDParamGroup = CType(child, WADcMDParamGroup)
         Dim temp As WADcMDParam = WADSelectorIntegration.MDParamHasChildMDParamWithName(child, iName)
         If temp Is Nothing Then
           'try next one
