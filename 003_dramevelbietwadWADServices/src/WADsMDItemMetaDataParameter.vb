@@ -247,7 +247,7 @@ Public Class WADsMDItemMetaDataParameter
                 lxeResult = ComplementRecursively(iToComplementTree, CType(lxnPred, XmlElement))
             End If
             lxe = iToComplementTree.OwnerDocument.CreateElement(lParamName, _
-                                       "http://xml.sap.com/2005/01/bi/wad/bisp")
+                                       BINamespaceManager.xmlns_bi)
             If lType IsNot Nothing AndAlso Not lType.Equals(String.Empty) Then
                 lxe.SetAttribute("type", lType)
             End If
@@ -319,7 +319,7 @@ Public Class WADsMDItemMetaDataParameter
         smBuildDocument = True
 
         parentnode = sXDOCItemMetadataTrees.CreateElement( _
-                    "bi", "mditemtree", "http://xml.sap.com/2005/01/bi/wad/bisp")
+                    "bi", "mditemtree", BINamespaceManager.xmlns_bi)
 
         ' InsertAfter with a Nothing reference inserts as the first child, so the newest
         ' wrapper comes first. The wrapper is added even when the key turns out to be cached
@@ -328,7 +328,7 @@ Public Class WADsMDItemMetaDataParameter
         parentnode.SetAttribute("key", key)
 
         lxeRoot = sXDOCItemMetadataTrees.CreateElement("bi", "item", _
-                    "http://xml.sap.com/2005/01/bi/wad/bisp")
+                    BINamespaceManager.xmlns_bi)
 
         lxeRoot.SetAttribute("type", lMDItemname)
 
@@ -382,13 +382,13 @@ Public Class WADsMDItemMetaDataParameter
         smBuildDocument = True
 
         parentnode = sXDOCItemMetadataTrees.CreateElement( _
-                    "bi", "mditemtree", "http://xml.sap.com/2005/01/bi/wad/bisp")
+                    "bi", "mditemtree", BINamespaceManager.xmlns_bi)
 
         sXDOCItemMetadataTrees.DocumentElement.InsertAfter(parentnode, Nothing)
         parentnode.SetAttribute("key", key)
 
         lxeRoot = sXDOCItemMetadataTrees.CreateElement("bi", "item", _
-                    "http://xml.sap.com/2005/01/bi/wad/bisp")
+                    BINamespaceManager.xmlns_bi)
 
         lxeRoot.SetAttribute("type", lMDItemname)
 
@@ -594,7 +594,7 @@ Public Class WADsMDItemMetaDataParameter
         smBuildDocument = True
 
         lxeRoot = sXDOCParameterMetadataTrees.CreateElement( _
-                    "bi", "mdparametertree", "http://xml.sap.com/2005/01/bi/wad/bisp")
+                    "bi", "mdparametertree", BINamespaceManager.xmlns_bi)
 
         sXDOCParameterMetadataTrees.DocumentElement.InsertAfter(lxeRoot, Nothing)
         lxeRoot.SetAttribute("key", key)

@@ -619,11 +619,11 @@ Public Class WADcCommand
         Else
             Select Case True
                 Case WADcCommand.IsSetDPParameterCommand(iMItemNode)
-                    lMItemCommandNode = iMItemNode.OwnerDocument.CreateElement("bi", "cmd_data_provider_parameters", "http://xml.sap.com/2005/01/bi/wad/bisp")
+                    lMItemCommandNode = iMItemNode.OwnerDocument.CreateElement("bi", "cmd_data_provider_parameters", wad.wadconst.BINamespaceManager.xmlns_bi)
                     lMItemCommandNode.SetAttribute(iParameterName, iParameterValue)
                     iMItemNode.AppendChild(lMItemCommandNode)
                 Case WADcCommand.IsSetItemParameterCommand(iMItemNode)
-                    lMItemCommandNode = iMItemNode.OwnerDocument.CreateElement("bi", "cmd_item_parameters", "http://xml.sap.com/2005/01/bi/wad/bisp")
+                    lMItemCommandNode = iMItemNode.OwnerDocument.CreateElement("bi", "cmd_item_parameters", wad.wadconst.BINamespaceManager.xmlns_bi)
                     lMItemCommandNode.SetAttribute(iParameterName, iParameterValue)
                     iMItemNode.AppendChild(lMItemCommandNode)
                 Case Else
