@@ -765,14 +765,14 @@ protectedAccess:
 		End If
 	End Function
 	
-	Private Function StringToUTF8(ByRef str_Renamed As String) As Byte()
+	Private Function StringToUTF8(ByRef iStr As String) As Byte()
 		Dim unicodeData() As Byte
-		unicodeData = System.Text.Encoding.Unicode.GetBytes(str_Renamed)
+		unicodeData = System.Text.Encoding.Unicode.GetBytes(iStr)
 		Dim srcLen As Integer
 		srcLen = UBound(unicodeData) + 1
 		Dim dstLen As Integer
 		' The UTF-16 (UCS-2) bytes are converted to UTF-8 with System.Text.Encoding.
-		dstLen = Len(str_Renamed) * 3
+		dstLen = Len(iStr) * 3
         Dim dst(dstLen - 1) As Byte
         Dim utf8Data() As Byte
         Dim r As Integer
@@ -845,17 +845,17 @@ openError:
 	End Function
 	
 	Private Function LoadFileAsString(ByRef filename As String) As String
-		Dim str_Renamed As String
+		Dim lContent As String
 		On Error GoTo openError
 		FileOpen(1, filename, OpenMode.Binary)
 		Dim tLenght As Integer
         tLenght = LOF(1)
 		' The string is sized to the file length first, so FileGet reads the whole file into it.
-		str_Renamed = New String(" "c, tLenght)
-		FileGet(1, str_Renamed)
+		lContent = New String(" "c, tLenght)
+		FileGet(1, lContent)
 		FileClose(1)
 openError: 
-		LoadFileAsString = str_Renamed
+		LoadFileAsString = lContent
 	End Function
 	
 	Private Sub ocxChartControl_Enter(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles ocxChartControl.Enter
