@@ -264,12 +264,12 @@ Public Class WADcParameterInstance
             ' A choice exposes at most its active branch; other types expose the live child
             ' list, not a copy.
             If MDParam.isChoice Then
-                Dim ttArrayList As New ArrayList(1)
+                Dim lVisibleChildren As New ArrayList(1)
                 If getActiveChoiceChild() Is Nothing Then
-                    Return ttArrayList
+                    Return lVisibleChildren
                 Else
-                    ttArrayList.Add(getActiveChoiceChild())
-                    Return ttArrayList
+                    lVisibleChildren.Add(getActiveChoiceChild())
+                    Return lVisibleChildren
                 End If
             Else
                 Return mChildParams
