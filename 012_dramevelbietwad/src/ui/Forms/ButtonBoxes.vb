@@ -39,8 +39,7 @@ Namespace ui.Forms
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' CheckBox has no KeyDown handler, unlike most controls here, so only a mouse press
             ' opens the info window. Any button is forwarded.
-            Dim mConst As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mConst, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
 		''' <summary>
@@ -94,8 +93,7 @@ Namespace ui.Forms
         ''' <remarks>Method used to show objectInformation. Ignore iSender.</remarks>
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' Any mouse button is forwarded with no filtering.
-            Dim mConst As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mConst, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
         ''' <summary>
@@ -106,8 +104,7 @@ Namespace ui.Forms
         ''' <remarks>Method used to show the ObjectInformation</remarks>
         Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
             ' Handled stays False, so arrow keys still move through the items after the info call.
-            Dim mConst As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mConst, iKeyEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
         End Sub
 
         ''' <summary>

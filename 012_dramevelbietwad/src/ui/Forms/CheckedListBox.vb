@@ -24,8 +24,7 @@ Namespace ui.Forms
 		''' <remarks>Method used to show objectInformation. Ignore iSender.</remarks>
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' Any mouse button is forwarded; nothing here stops the base checking logic.
-            Dim cbl As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(cbl, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
 		''' <summary>
@@ -36,8 +35,7 @@ Namespace ui.Forms
 		''' <remarks>Method used to show the ObjectInformation</remarks>
         Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
             ' Handled stays False, so Space still toggles the focused item's check state.
-            Dim cbl As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(cbl, iKeyEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
         End Sub
 
 		''' <summary>

@@ -56,8 +56,7 @@ Namespace ui.Forms
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' Any mouse button is forwarded; nothing here stops the TextBox from placing the
             ' caret.
-            Dim tSend As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(tSend, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
         ''' <summary>
@@ -69,8 +68,7 @@ Namespace ui.Forms
         Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
             ' Every key, including typed characters, is forwarded; Handled stays False so the
             ' keystroke still edits the text.
-            Dim tSend As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(tSend, iKeyEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
         End Sub
 
         ''' <summary>
@@ -104,8 +102,7 @@ Namespace ui.Forms
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' Any mouse button is forwarded, including clicks that start cell editing or row
             ' selection in the grid.
-            Dim mGrid As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mGrid, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
         ''' <summary>
@@ -117,8 +114,7 @@ Namespace ui.Forms
         Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
             ' Grid navigation keys are forwarded too; Handled stays False, so the grid still moves
             ' between cells.
-            Dim mGrid As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mGrid, iKeyEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
         End Sub
 
         ''' <summary>

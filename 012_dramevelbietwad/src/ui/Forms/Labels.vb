@@ -44,8 +44,7 @@ Namespace ui.Forms
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' Any mouse button is forwarded. A Label cannot take focus, so the KeyDown handler
             ' below is rarely reached.
-            Dim lbl As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(lbl, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
 		''' <summary>
@@ -55,8 +54,7 @@ Namespace ui.Forms
 		''' <param name="iKeyEvents">KeyEventArgs</param>
 		''' <remarks>Method used to show the ObjectInformation</remarks>
         Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
-            Dim lbl As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(lbl, iKeyEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
         End Sub
 
 		''' <summary>
@@ -123,8 +121,7 @@ Namespace ui.Forms
 		''' <remarks>Method used to show objectInformation. Ignore iSender.</remarks>
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' Any mouse button is forwarded with this label's own mID.
-            Dim lbl As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(lbl, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
 		''' <summary>
@@ -135,8 +132,7 @@ Namespace ui.Forms
 		''' <remarks>Method used to show the ObjectInformation</remarks>
         Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
             ' Key presses reach here only when the label holds focus; Handled stays False.
-            Dim lbl As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(lbl, iKeyEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
         End Sub
 
 		''' <summary>
@@ -196,8 +192,7 @@ Namespace ui.Forms
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' Any mouse button on the group frame is forwarded; clicks on child controls inside
             ' raise their own events instead.
-            Dim mGrpBox As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mGrpBox, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
 		''' <summary>
@@ -209,8 +204,7 @@ Namespace ui.Forms
         Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
             ' A GroupBox does not take focus itself, so keys usually go to its children and seldom
             ' reach this handler.
-            Dim mGrpBox As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mGrpBox, iKeyEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
         End Sub
 
 		''' <summary>

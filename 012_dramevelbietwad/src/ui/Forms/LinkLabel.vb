@@ -42,8 +42,7 @@ Public Class LinkLabel
     Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
         ' Any mouse button is forwarded; a left click on a link still raises LinkClicked in the
         ' base.
-        Dim lnkLbl As Windows.Forms.Control = Me
-        ObjectInformator.ShowObjectInfo(lnkLbl, iMouseEvents, mID)
+        ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
     End Sub
 
     ''' <summary>
@@ -54,8 +53,7 @@ Public Class LinkLabel
     ''' <remarks>Method used to show the ObjectInformation</remarks>
     Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
         ' Handled stays False, so the base can still activate the focused link by keyboard.
-        Dim lnkLbl As Windows.Forms.Control = Me
-        ObjectInformator.ShowObjectInfo(lnkLbl, iKeyEvents, mID)
+        ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
     End Sub
 
     ''' <summary>
@@ -97,8 +95,7 @@ End Class
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' Any mouse button is forwarded; PictureBox is not selectable, so KeyDown rarely
             ' reaches the handler below.
-            Dim mCtrl As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mCtrl, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
 		''' <summary>
@@ -108,8 +105,7 @@ End Class
 		''' <param name="iKeyEvents">KeyEventArgs</param>
 		''' <remarks>Method used to show the ObjectInformation</remarks>
         Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
-            Dim mCtrl As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mCtrl, iKeyEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
         End Sub
 
 		''' <summary>

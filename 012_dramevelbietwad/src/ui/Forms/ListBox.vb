@@ -42,8 +42,7 @@ Namespace ui.Forms
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' Every MouseDown is forwarded, whatever the button; no filtering by button happens in
             ' this class.
-            Dim mListBox As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mListBox, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
 		''' <summary>
@@ -55,8 +54,7 @@ Namespace ui.Forms
         Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
             ' Every key press is forwarded and iKeyEvents.Handled stays False, so the list still
             ' handles its own navigation keys.
-            Dim mListBox As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mListBox, iKeyEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
         End Sub
 
 		''' <summary>

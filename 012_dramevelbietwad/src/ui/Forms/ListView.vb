@@ -25,8 +25,7 @@ Namespace ui.Forms
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' Any mouse button is forwarded, with a single mID for the whole list rather than one
             ' per item.
-            Dim mListView As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mListView, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
         ''' <summary>
@@ -37,8 +36,7 @@ Namespace ui.Forms
         ''' <remarks>Method used to show the ObjectInformation</remarks>
         Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
             ' Handled stays False, so arrow keys still move the selection between items.
-            Dim mListView As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mListView, iKeyEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
         End Sub
 
 

@@ -40,8 +40,7 @@ Namespace ui.Forms
 		''' <remarks>Method used to show objectInformation. Ignore iSender.</remarks>
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' Any mouse button is forwarded; no filtering by button here.
-            Dim mConst As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mConst, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
 		''' <summary>
@@ -53,8 +52,7 @@ Namespace ui.Forms
         Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
             ' Every key is forwarded and Handled stays False, so the base control still handles
             ' it.
-            Dim mConst As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mConst, iKeyEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
         End Sub
 
 		''' <summary>

@@ -40,8 +40,7 @@ Namespace ui.Forms
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' PropertyGrid is made of child controls; MouseDown here fires only for clicks on the
             ' grid's own surface, not inside those children.
-            Dim mCtrl As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mCtrl, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
         ''' <summary>
@@ -53,8 +52,7 @@ Namespace ui.Forms
         Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
             ' Raised only while the PropertyGrid itself has focus; when an inner editor has focus
             ' the key goes to that child.
-            Dim mCtrl As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mCtrl, iKeyEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
         End Sub
 
         ''' <summary>

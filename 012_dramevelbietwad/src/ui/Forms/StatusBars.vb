@@ -23,8 +23,7 @@ Namespace ui.Forms
 		''' <remarks>Method used to show objectInformation. Ignore iSender.</remarks>
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' Any mouse button is forwarded, together with the single mID of the whole bar.
-            Dim statusBar As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(statusBar, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
 		''' <summary>
@@ -35,8 +34,7 @@ Namespace ui.Forms
 		''' <remarks>Method used to show the ObjectInformation</remarks>
         Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
             ' Key presses reach here only while the bar has focus; Handled is left unchanged.
-            Dim statusBar As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(statusBar, iKeyEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
         End Sub
 
 		''' <summary>

@@ -24,8 +24,7 @@ Namespace ui.Forms
 		''' <param name="iMouseEvents">MouseEventArgs</param>
 		''' <remarks>Method used to show objectInformation. Ignore iSender.</remarks>
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
-            Dim mTabCtrl As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mTabCtrl, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
 
@@ -48,8 +47,7 @@ Namespace ui.Forms
             End If
 
             ' The info call still runs for every key, Ctrl+Tab included, after any page change.
-            Dim mTabCtrl As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mTabCtrl, iKeyEvent, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvent, mID)
         End Sub
 
 		''' <summary>

@@ -24,8 +24,7 @@ Namespace ui.Forms
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' TabPage has no KeyDown handler, so only a mouse press opens its info; clicks on
             ' controls placed on the page raise their own events.
-            Dim mTp As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mTp, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
 		''' <summary>

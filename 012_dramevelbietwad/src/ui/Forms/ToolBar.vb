@@ -40,8 +40,7 @@ Namespace ui.Forms
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' Any mouse button is forwarded; MouseEventArgs has no Handled flag, so the ToolBar's
             ' own button clicks still happen.
-            Dim toolBar As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(toolBar, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
         ''' <summary>
@@ -53,8 +52,7 @@ Namespace ui.Forms
         Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
             ' Key presses are forwarded without setting Handled, so the bar's own key processing
             ' is unaffected.
-            Dim toolBar As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(toolBar, iKeyEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
         End Sub
 
 		''' <summary>

@@ -23,8 +23,7 @@ Namespace ui.Forms
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' Any mouse button is forwarded; a left press still moves the thumb in the base
             ' control.
-            Dim mTrack As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mTrack, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
 		''' <summary>
@@ -35,8 +34,7 @@ Namespace ui.Forms
 		''' <remarks>Method used to show the ObjectInformation</remarks>
         Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
             ' Handled stays False, so arrow and page keys still change Value.
-            Dim mTrack As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mTrack, iKeyEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
         End Sub
 
 		''' <summary>

@@ -22,8 +22,7 @@ Namespace ui.Forms
 		''' <remarks>Method used to show objectInformation. Ignore iSender.</remarks>
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' Any mouse button is forwarded; nothing here changes the base node selection.
-            Dim mTreeView As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mTreeView, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
 		''' <summary>
@@ -34,8 +33,7 @@ Namespace ui.Forms
 		''' <remarks>Method used to show the ObjectInformation</remarks>
         Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
             ' Handled stays False, so arrow keys still move between nodes.
-            Dim mTreeView As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mTreeView, iKeyEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
         End Sub
 
 

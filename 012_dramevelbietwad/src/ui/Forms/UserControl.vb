@@ -25,8 +25,7 @@ Namespace ui.Forms
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' MouseDown fires only for clicks on the UserControl's own surface; clicks on child
             ' controls raise their own events, not this one. Any button is forwarded.
-            Dim mUC As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mUC, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
 		''' <summary>
@@ -38,8 +37,7 @@ Namespace ui.Forms
         Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
             ' Raised only while the UserControl itself has focus, not when a child control does;
             ' Handled is left unchanged.
-            Dim mUC As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mUC, iKeyEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
         End Sub
 
 		''' <summary>

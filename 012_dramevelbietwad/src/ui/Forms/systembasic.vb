@@ -61,8 +61,7 @@ Namespace ui.Forms
         Private Sub NavigateMouseDown(ByVal iSender As Object, ByVal iMouseEvents As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
             ' Any mouse button is forwarded; a left-button press also begins the split drag in the
             ' base Splitter.
-            Dim mSplitter As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mSplitter, iMouseEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iMouseEvents, mID)
         End Sub
 
 		''' <summary>
@@ -73,8 +72,7 @@ Namespace ui.Forms
 		''' <remarks>Method used to show the ObjectInformation</remarks>
         Private Sub NavigateKeyDown(ByVal sender As Object, ByVal iKeyEvents As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
             ' Key presses are forwarded and Handled is left unchanged.
-            Dim mSplitter As Windows.Forms.Control = Me
-            ObjectInformator.ShowObjectInfo(mSplitter, iKeyEvents, mID)
+            ObjectInformator.ShowObjectInfo(Me, iKeyEvents, mID)
         End Sub
 
 		''' <summary>
