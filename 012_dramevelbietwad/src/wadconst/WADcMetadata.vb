@@ -364,18 +364,18 @@ Namespace wadconst
                     Return sMD
                 End If
                 Try
-                    Dim xwr As New Xml.XmlTextReader(lFilename)
+                    Dim lReader As New Xml.XmlTextReader(lFilename)
                     ' A deserialization failure is only logged. sMD keeps its earlier content, and
                     ' the hashes below are rebuilt from it.
                     Try
-                        If xwr IsNot Nothing Then
-                            sMD = mXml.Deserialize(xwr)
+                        If lReader IsNot Nothing Then
+                            sMD = mXml.Deserialize(lReader)
                         End If
                     Catch ex As Exception
                         Log.Debug.Exception(" Reading WADcMetadata Failed : " & lFilename, ex)
                     End Try
-                    If xwr IsNot Nothing Then
-                        xwr.Close()
+                    If lReader IsNot Nothing Then
+                        lReader.Close()
                     End If
                 Catch ex As Exception
                     Log.Debug.Exception(" Reading WADcMetadata Failed", ex)
