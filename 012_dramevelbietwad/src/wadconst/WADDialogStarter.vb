@@ -176,11 +176,11 @@ Namespace wadconst
             ' Saved after the dialog closes, whatever its result, so Cancel also updates the
             ' stored position and size.
             If restoreposition Then
-                Dim mystring As String = "X=" & iDialog.DesktopLocation.X & ";" & _
+                Dim posstring As String = "X=" & iDialog.DesktopLocation.X & ";" & _
                                                 "Y=" & iDialog.DesktopLocation.Y & ";" & _
                                                 "W=" & iDialog.Width & ";" & _
                                                 "H=" & iDialog.Height & ";"
-                BExRegistryServices.RegistrySet("WAD", keyname, mystring)
+                BExRegistryServices.RegistrySet("WAD", keyname, posstring)
             End If
             Return dr
         End Function
