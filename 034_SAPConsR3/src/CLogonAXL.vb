@@ -26,7 +26,6 @@ Friend NotInheritable Class CLogonAXL
 	Public Function GetFunctionName(ByVal aAspect As String, ByVal aAction As ComponentAction) As String
 
 		Dim myCompValue As String = aAspect
-		Dim myFunctionName As String
 		Dim objectValue As String
 		If (aAspect Is Nothing) Then
 			Throw New ArgumentNullException("aAspect", "Parameter aAspect is nothing")
@@ -61,47 +60,33 @@ Friend NotInheritable Class CLogonAXL
 				End If
 				Select Case aAction
 					Case ComponentAction.AspectDefinition
-						myFunctionName = myConfig.AspectDefinitionFunction
-						Return myFunctionName
+						Return myConfig.AspectDefinitionFunction
 					Case ComponentAction.AttributeValue
-						myFunctionName = myConfig.AttributeValueFunction
-						Return myFunctionName
+						Return myConfig.AttributeValueFunction
 					Case ComponentAction.CharAttribute
-						myFunctionName = myConfig.CharAttributeFunction
-						Return myFunctionName
+						Return myConfig.CharAttributeFunction
 					Case ComponentAction.CharHierarchies
-						myFunctionName = myConfig.CharHierarchiesFunction
-						Return myFunctionName
+						Return myConfig.CharHierarchiesFunction
 					Case ComponentAction.CharSets
-						myFunctionName = myConfig.CharSetsFunction
-						Return myFunctionName
+						Return myConfig.CharSetsFunction
 					Case ComponentAction.CharValues
-						myFunctionName = myConfig.CharValuesFunction
-						Return myFunctionName
+						Return myConfig.CharValuesFunction
 					Case ComponentAction.ConsolidationAspects
-						myFunctionName = myConfig.ConsolidationAspectsFunction
-						Return myFunctionName
+						Return myConfig.ConsolidationAspectsFunction
 					Case ComponentAction.GetData
-						myFunctionName = myConfig.GetDataFunction
-						Return myFunctionName
+						Return myConfig.GetDataFunction
 					Case ComponentAction.HierarchyValues
-						myFunctionName = myConfig.HierarchyValuesFunction
-						Return myFunctionName
+						Return myConfig.HierarchyValuesFunction
 					Case ComponentAction.GetMassData
-						myFunctionName = myConfig.GetMassDataFunction
-						Return myFunctionName
+						Return myConfig.GetMassDataFunction
 					Case ComponentAction.ProgramTexts
-						myFunctionName = myConfig.ProgramTextsFunction
-						Return myFunctionName
+						Return myConfig.ProgramTextsFunction
 					Case ComponentAction.GetSetValues
-						myFunctionName = myConfig.GetSetValuesFunction
-						Return myFunctionName
+						Return myConfig.GetSetValuesFunction
 					Case ComponentAction.GetUpdateable
-						myFunctionName = myConfig.GetUpdateableFunction
-						Return myFunctionName
+						Return myConfig.GetUpdateableFunction
 					Case ComponentAction.SetData
-						myFunctionName = myConfig.SetDataFunction
-						Return myFunctionName
+						Return myConfig.SetDataFunction
 				End Select
 			End If
 		Next
