@@ -122,31 +122,27 @@ Friend NotInheritable Class CLogonAXL
 					m_RfcDestination.Repository.CreateFunction(myBackendConfig.ProgramTextsFunction)
 				Catch ex As NullReferenceException
 
-					Dim myException As NullReferenceException = ex
 					' On a null reference the destination is fetched again by name and the
 					' call retried once. A failure of the retry reaches the handlers below.
 					m_RfcDestination = RfcDestinationManager.GetDestination(m_RfcDestination.Name)
 					m_RfcDestination.Repository.CreateFunction(myBackendConfig.ProgramTextsFunction)
 				End Try
 			Catch ex As RfcCommunicationException
-				Dim myException As RfcCommunicationException = ex
 				Throw
 
 			Catch e As RfcLogonException
-				Dim myException As RfcLogonException = e
 				Throw
 
 			Catch exRFC As RfcBaseException
-				Dim myRfcBaseException As RfcBaseException = exRFC
 				If (m_Log.IsDebugEnabled) Then
-					m_Log.Debug(String.Concat("Removed component ", myBackendConfig.Name, ", due to following exception: "), myRfcBaseException)
+					m_Log.Debug(String.Concat("Removed component ", myBackendConfig.Name, ", due to following exception: "), exRFC)
 				End If
 				' Any other RFC error removes this configuration and records its message.
 				m_AXLConfig.R3BackendCollection.RemoveAt(i)
 				If (myExceptionMessage.Length = 0) Then
-					myExceptionMessage.Append(String.Concat("Configuration '", myBackendConfig.Name, "': ", myRfcBaseException.Message))
+					myExceptionMessage.Append(String.Concat("Configuration '", myBackendConfig.Name, "': ", exRFC.Message))
 				Else
-					myExceptionMessage.Append(String.Concat(Environment.NewLine, "Configuration '", myBackendConfig.Name, "': ", myRfcBaseException.Message))
+					myExceptionMessage.Append(String.Concat(Environment.NewLine, "Configuration '", myBackendConfig.Name, "': ", exRFC.Message))
 				End If
 			End Try
 		Next
