@@ -243,7 +243,7 @@ Public Class CSapLogonIni
             Initialize()
         End If
         Dim lConnection As New RfcConfigParameters
-        Dim lDestination As String
+        Dim lParam As String
         ' The loop bound is inclusive: Count = 2 reads indices 0, 1 and 2. The default of -1
         ' reads nothing. A non-numeric Count throws to the caller, because this is outside the
         ' per-entry Try.
@@ -289,32 +289,32 @@ Public Class CSapLogonIni
                     ' a SYSID, the Id becomes the system ID and the title is rebuilt,
                     ' replacing any stored title.
                     If mConnectionParameters.TryGetValue(lLogonElement.Id, lConnection) Then
-                        If lConnection.TryGetValue("SYSID", lDestination) Then
-                            lLogonElement.Id = lDestination
-                            lLogonElement.Title = lLogonElement.User & " @ " & lDestination
+                        If lConnection.TryGetValue("SYSID", lParam) Then
+                            lLogonElement.Id = lParam
+                            lLogonElement.Title = lLogonElement.User & " @ " & lParam
                         End If
                         ' Stored values win. The connection only fills fields that are still
                         ' empty.
-                        If String.IsNullOrEmpty(lLogonElement.Codepage) AndAlso lConnection.TryGetValue("CODEPAGE", lDestination) Then
-                            lLogonElement.Codepage = lDestination
+                        If String.IsNullOrEmpty(lLogonElement.Codepage) AndAlso lConnection.TryGetValue("CODEPAGE", lParam) Then
+                            lLogonElement.Codepage = lParam
                         End If
-                        If String.IsNullOrEmpty(lLogonElement.Number) AndAlso lConnection.TryGetValue("SYSNR", lDestination) Then
-                            lLogonElement.Number = lDestination
+                        If String.IsNullOrEmpty(lLogonElement.Number) AndAlso lConnection.TryGetValue("SYSNR", lParam) Then
+                            lLogonElement.Number = lParam
                         End If
-                        If String.IsNullOrEmpty(lLogonElement.SNCName) AndAlso lConnection.TryGetValue("SNC_PARTNERNAME", lDestination) Then
-                            lLogonElement.SNCName = lDestination
+                        If String.IsNullOrEmpty(lLogonElement.SNCName) AndAlso lConnection.TryGetValue("SNC_PARTNERNAME", lParam) Then
+                            lLogonElement.SNCName = lParam
                         End If
                         ' ASHOST is preferred over MSHOST, and the subtype follows whichever
                         ' is used. The group is taken over only for message servers.
                         If String.IsNullOrEmpty(lLogonElement.Server) Then
-                            If lConnection.TryGetValue("ASHOST", lDestination) Then
-                                lLogonElement.Server = lDestination
+                            If lConnection.TryGetValue("ASHOST", lParam) Then
+                                lLogonElement.Server = lParam
                                 lLogonElement.LogonSubtype = LogonSubtype.ApplicationServer
-                            ElseIf lConnection.TryGetValue("MSHOST", lDestination) Then
-                                lLogonElement.Server = lDestination
+                            ElseIf lConnection.TryGetValue("MSHOST", lParam) Then
+                                lLogonElement.Server = lParam
                                 lLogonElement.LogonSubtype = LogonSubtype.MessageServer
-                                If String.IsNullOrEmpty(lLogonElement.Group) AndAlso lConnection.TryGetValue("GROUP", lDestination) Then
-                                    lLogonElement.Group = lDestination
+                                If String.IsNullOrEmpty(lLogonElement.Group) AndAlso lConnection.TryGetValue("GROUP", lParam) Then
+                                    lLogonElement.Group = lParam
                                 End If
                             End If
                         End If
