@@ -30,9 +30,9 @@ Public Class CSapLogonIni
         Dim lLogonIni As SapLogonIniConfiguration = Nothing
         Dim lPathLandscape As String = String.Empty
         Dim lPathSapMsg As String
-        Dim lLandscapeKey As String
+        Dim lLandscapeFile As String
         Dim lKey As RegistryKey
-        Dim lNodeRfc As RegistryKey
+        Dim lNodeOptions As RegistryKey
         Dim lSubKeyNames() As String
         Dim lDestination As String
         'Trick to read the connections from {SAPLOGON_LSXML}
@@ -40,8 +40,8 @@ Public Class CSapLogonIni
             m_Log.Info("NCo version: " & SAPConnectorInfo.Version)
             ' A preset SAPLOGON_LSXML_FILE is used as is, and the registry is not read. In
             ' that case lPathLandscape stays empty.
-            lLandscapeKey = Environment.GetEnvironmentVariable("SAPLOGON_LSXML_FILE")
-            If String.IsNullOrEmpty(lLandscapeKey) Then
+            lLandscapeFile = Environment.GetEnvironmentVariable("SAPLOGON_LSXML_FILE")
+            If String.IsNullOrEmpty(lLandscapeFile) Then
                 'Key needs to be set 
 
                 m_Log.Debug("System variable '" & "SAPLOGON_LSXML_FILE" & _
@@ -54,21 +54,21 @@ Public Class CSapLogonIni
                         ' Array.Find returns Nothing when there is no subkey named exactly
                         ' "Options". OpenSubKey then throws, and the catch treats that as a
                         ' missing node.
-                        lNodeRfc = lKey.OpenSubKey(Array.Find(Of String)(lSubKeyNames, _
+                        lNodeOptions = lKey.OpenSubKey(Array.Find(Of String)(lSubKeyNames, _
                                                                    Function(p As String) (String.Compare(p, "Options", StringComparison.InvariantCulture) = 0)))
                         m_Log.Debug(" - Registry node 'Options' was read.")
                     Catch
-                        lNodeRfc = Nothing
+                        lNodeOptions = Nothing
                         m_Log.Debug(" - Registry node 'Options' does not exist.")
                     End Try
 
-                    If Not lNodeRfc Is Nothing Then
+                    If Not lNodeOptions Is Nothing Then
                         'Normally we have a centra landscape file => LandscapeFileOnServer contains the path
                         'for a multi user nt workstation there would be not centra landscape file => PathConfigFilesLocal contains the path
                         Try
                             ' GetValue returns Nothing for a missing value, so ToString
                             ' throws, and the catch maps that to an empty path.
-                            lPathLandscape = lNodeRfc.GetValue("LandscapeFileOnServer").ToString
+                            lPathLandscape = lNodeOptions.GetValue("LandscapeFileOnServer").ToString
                             m_Log.Debug("Property 'LandscapeFileOnServer' was read.")
                         Catch
                             lPathLandscape = String.Empty
@@ -79,7 +79,7 @@ Public Class CSapLogonIni
                         If String.IsNullOrEmpty(lPathLandscape) Then
                             'Try to read Workstation settings
                             Try
-                                lPathLandscape = lNodeRfc.GetValue("PathConfigFilesLocal").ToString
+                                lPathLandscape = lNodeOptions.GetValue("PathConfigFilesLocal").ToString
                                 m_Log.Debug("Property 'PathConfigFilesLocal' was read.")
                             Catch
                                 lPathLandscape = String.Empty
@@ -87,7 +87,7 @@ Public Class CSapLogonIni
                             End Try
                         End If
 
-                        lNodeRfc.Close()
+                        lNodeOptions.Close()
                     End If
 
                     lKey.Close()
@@ -106,7 +106,7 @@ Public Class CSapLogonIni
                     m_Log.Debug("System variable '" & "SAPLOGON_LSXML_FILE" & " is kept initial.")
                 End If
             Else
-                m_Log.Debug("System variable '" & "SAPLOGON_LSXML_FILE" & "' is set to: " & lLandscapeKey)
+                m_Log.Debug("System variable '" & "SAPLOGON_LSXML_FILE" & "' is set to: " & lLandscapeFile)
             End If
             m_Log.Debug("Reading SAPLogon connections now...")
             lLogonIni = SapLogonIniConfiguration.Create()
