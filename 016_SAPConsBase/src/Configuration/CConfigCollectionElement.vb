@@ -64,11 +64,11 @@ Public MustInherit Class CConfigCollectionElement(Of TElement As {ConfigurationE
          Return DirectCast(BaseGet(aId), TElement)
       End Get
    End Property
-   Public Function IndexOf(ByVal url As TElement) As Integer
-      Return BaseIndexOf(url)
+   Public Function IndexOf(ByVal aElement As TElement) As Integer
+      Return BaseIndexOf(aElement)
    End Function
-   Public Sub Add(ByVal aLoggerMappingElement As TElement)
-      BaseAdd(aLoggerMappingElement)
+   Public Sub Add(ByVal aElement As TElement)
+      BaseAdd(aElement)
    End Sub
    Protected Overrides Sub BaseAdd(ByVal aElement As ConfigurationElement)
       ' Passes False for throwIfExists, so adding an element whose key is already present does not
