@@ -44,7 +44,7 @@ Friend Class CAspectDefinition
 		Try
 			' The column layout is detected from the first row only. All later rows are read with
 			' that layout.
-			Dim charZeroColumn As Boolean = True, charOneColumn As Boolean = False, ol70Columns As Boolean = False
+			Dim isFirstRow As Boolean = True, isShortLayout As Boolean = False, ol70Columns As Boolean = False
 			Dim charStruct As IRfcStructure
 			For Each charStruct In m_ValueTable
 				Dim charRecord As New CCharDefinition()
@@ -52,18 +52,18 @@ Friend Class CAspectDefinition
 				charRecord.Description = charStruct.GetString("DESCR")
 				charRecord.IsSummable = (charStruct.GetChar("SUMMABLE") = "X")
 				charRecord.IsKeyfig = (charStruct.GetChar("KEYFIG") = "X")
-				If charZeroColumn Then
-					charZeroColumn = False
+				If isFirstRow Then
+					isFirstRow = False
 					' Under 5 columns: only ids and flags, and every selection type is allowed. 5
 					' to 8 columns: selection flags but no TEXT_TYPES or LAZY_COMPOUND. 9 or more:
 					' full layout.
 					If charStruct.Count < 5 Then
-						charOneColumn = True
+						isShortLayout = True
 					ElseIf charStruct.Count < 9 Then
 						ol70Columns = True
 					End If
 				End If
-				If charOneColumn Then
+				If isShortLayout Then
 					charRecord.HasSingle = True
 					charRecord.HasSet = True
 					charRecord.HasHierarchy = True
