@@ -98,14 +98,12 @@ Namespace Logging.Core
 #Region "IComparable Members"
 
         Public Function CompareTo(ByVal aOtherLevel As CLevel) As Integer Implements IComparable(Of CLevel).CompareTo
-            Dim r As CLevel = aOtherLevel
-
             ' Nothing throws here, whereas the shared Compare sorts Nothing first.
-            If r Is Nothing Then
+            If aOtherLevel Is Nothing Then
                 Throw New ArgumentException(String.Concat("Parameter: aOtherLevel, Value: [", aOtherLevel, "] is not an instance of Level"))
             End If
 
-            Return CLevel.Compare(Me, r)
+            Return CLevel.Compare(Me, aOtherLevel)
         End Function
 
 #Region "Operators"
