@@ -69,17 +69,12 @@ Public Class ReaderTests
         c = Assert.Single(reader.Result)
         Assert.Equal({True, True, True, True, True, True}, {c.IsSummable, c.IsKeyfig, c.HasSingle, c.HasSet, c.HasHierarchy, c.HasAttribute})
         Assert.Equal(TextTypes.MasterData, c.TextTypes)
-    End Sub
 
-    <Fact>
-    Public Sub AspectDefinitionTakesTheDefaultsForBlankTextTypesAndLazyCompound()
-        Dim logon As CLogonAXL = NewLogon()
         logon.Destination.Repository.AddFunction("Z_BCS_ASPECT",
             New RfcTable("E_ASPECT_DEFINITION", "CHAR_ID", "DESCR", "SUMMABLE", "KEYFIG", "HAS_SINGLE_VALUES", "HAS_SETS", "HAS_HIERARCHIES", "HAS_ATTRIBUTES", "TEXT_TYPES", "START_GROUP", "LAZY_COMPOUND") _
                 .AddRow("0COMPANY", "Company", "", "", "X", "", "X", "", "", "", ""))
-        Dim reader As New CAspectDefinition
         reader.GetLogonObject(logon, "BCS01")
-        Dim c As CCharDefinition = Assert.Single(reader.Result)
+        c = Assert.Single(reader.Result)
         Assert.Equal(TextTypes.MasterData, c.TextTypes)
         Assert.Equal(LazyCompoundType.NoCompounding, c.LazyCompound)
     End Sub

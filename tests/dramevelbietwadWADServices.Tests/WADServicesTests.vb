@@ -189,27 +189,12 @@ Public Class WADServicesTests
 
   <Fact>
   Public Sub ValueHelpWithoutConnectionShowsTheErrorAndReturnsTheSetPassedIn()
-    Dim lShown As String = Nothing
-    Dim lIdle As EventHandler = Sub(s, e)
-                                  For Each lForm As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms
-                                    If lShown Is Nothing AndAlso lForm.Visible Then
-                                      lShown = lForm.Text
-                                      lForm.BeginInvoke(New System.Windows.Forms.MethodInvoker(Sub() lForm.Close()))
-                                    End If
-                                  Next
-                                End Sub
-    AddHandler System.Windows.Forms.Application.Idle, lIdle
-    Try
-      Dim lAux As New BExXMLDoc()
-      lAux.LoadXml("<bi:bisp xmlns:bi='" & cBI & "'/>")
-      Dim lObj As New BExXMLDoc()
-      lObj.LoadXml("<bi:item xmlns:bi='" & cBI & "' type='CHART_ITEM'/>")
-      Dim lSet As New WADKeyValueSet("F4:DP")
-      Assert.Same(lSet, WADF4HelpProvider.GetValueHelps(New RRXWS.RSWEBPUB_T_PARAMETER, New RRXWS.RSZWMD_X_ITEMPARAM, lAux, lObj, "", New RRXWS.RSWEBPUB_T_ATR_F4, lSet))
-    Finally
-      RemoveHandler System.Windows.Forms.Application.Idle, lIdle
-    End Try
-    Assert.NotNull(lShown)
+    Dim lAux As New BExXMLDoc()
+    lAux.LoadXml("<bi:bisp xmlns:bi='" & cBI & "'/>")
+    Dim lObj As New BExXMLDoc()
+    lObj.LoadXml("<bi:item xmlns:bi='" & cBI & "' type='CHART_ITEM'/>")
+    Dim lSet As New WADKeyValueSet("F4:DP")
+    Assert.NotNull(DialogShownBy(Sub() Assert.Same(lSet, WADF4HelpProvider.GetValueHelps(New RRXWS.RSWEBPUB_T_PARAMETER, New RRXWS.RSZWMD_X_ITEMPARAM, lAux, lObj, "", New RRXWS.RSWEBPUB_T_ATR_F4, lSet))))
   End Sub
 
   <Fact>
