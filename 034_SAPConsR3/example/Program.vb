@@ -14,8 +14,6 @@ Module Program
         End If
         Dim file As String = IO.Path.GetFullPath(args(0))
         Environment.SetEnvironmentVariable("SAPLOGON_LSXML_FILE", file)
-        ' The message servers are read from SAPUILandscape.xml in the current folder.
-        Environment.CurrentDirectory = IO.Path.GetDirectoryName(file)
 
         Dim connections As List(Of String) = CSapLogonIni.GetSAPLogonConnections()
         Console.WriteLine("{0} connection(s) in {1}", connections.Count, file)
