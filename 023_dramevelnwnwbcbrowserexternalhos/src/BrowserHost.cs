@@ -87,141 +87,141 @@ namespace dramevel.nw.nwbc.browser.externalhost
 
                 KeyboardNavigation.SetTabNavigation(wpfHost, KeyboardNavigationMode.Continue);
                 KeyboardNavigation.SetControlTabNavigation(wpfHost, KeyboardNavigationMode.Continue);
+            }
 
-                RemoteBrowser remoteBrowser = ( browserCtrl != null && webBrowser != null ? new RemoteBrowser(browserCtrl, hwndSource) : null );
-                wpfHost.RemoteBrowser = remoteBrowser;
+            RemoteBrowser remoteBrowser = ( browserCtrl != null && webBrowser != null ? new RemoteBrowser(browserCtrl, hwndSource) : null );
+            wpfHost.RemoteBrowser = remoteBrowser;
 
-                if (browserCtrl is IRemotableWebBrowserCtrl)
+            if (browserCtrl is IRemotableWebBrowserCtrl)
+            {
+                ((IRemotableWebBrowserCtrl)browserCtrl).IsRunningInRemoteContext = true;
+            }
+            
+            // The parent gets one line: a moniker display name, or a message starting with
+            // "Exception:". Disposing the writer closes the pipe.
+            using (StreamWriter writer = new StreamWriter(new AnonymousPipeClientStream(PipeDirection.Out, pipeHandle)))
+            {
+                string result;
+
+                if (browserCtrl == null)
                 {
-                    ((IRemotableWebBrowserCtrl)browserCtrl).IsRunningInRemoteContext = true;
+                    result = "Exception: Could not create IWebBrowserCtrl";
                 }
+                else if (webBrowser == null)
+                {
+                    result = "Exception: IWebBrowserCtrl.Control not created.";
+                }
+                else if (remoteBrowser == null)
+                {
+                    result = "Exception: Could not create RemoteBrowser";
+                }
+                else
+                {
+                    result = Native.GetMonikerNameForRemotableObject(remoteBrowser);
+                    if (result == null)
+                    {
+                        result = "Exception: Could not get Moniker DisplayName for RemoteBrowser.";
+                    }
+                }
+
+                writer.WriteLine(result);
+                writer.Flush();
+            }
+
+            if (remoteBrowser != null)
+            {
+                // Updated by the timer on the UI thread and read by the watchdog thread. A gap
+                // of more than 10 seconds counts as a hung UI thread.
+                DateTime lastDispatcherResponse = DateTime.Now;
                 
-                // The parent gets one line: a moniker display name, or a message starting with
-                // "Exception:". Disposing the writer closes the pipe.
-                using (StreamWriter writer = new StreamWriter(new AnonymousPipeClientStream(PipeDirection.Out, pipeHandle)))
-                {
-                    string result;
-
-                    if (browserCtrl == null)
-                    {
-                        result = "Exception: Could not create IWebBrowserCtrl";
-                    }
-                    else if (webBrowser == null)
-                    {
-                        result = "Exception: IWebBrowserCtrl.Control not created.";
-                    }
-                    else if (browserCtrl == null)
-                    {
-                        result = "Exception: Could not create RemoteBrowser";
-                    }
-                    else
-                    {
-                        result = Native.GetMonikerNameForRemotableObject(remoteBrowser);
-                        if (result == null)
+                bool containsFocus = false;
+                // Ticks about 30 times a second. SetFocus is retried until the browser has
+                // focus, and focus changes are reported only when they happen.
+                DispatcherTimer timer = new DispatcherTimer( TimeSpan.FromMilliseconds(33), DispatcherPriority.Normal, 
+                        delegate ( object sender, EventArgs evArgs )
                         {
-                            result = "Exception: Could not get Moniker DisplayName for RemoteBrowser.";
-                        }
-                    }
+                            lastDispatcherResponse = DateTime.Now;
 
-                    writer.WriteLine(result);
-                    writer.Flush();
-                }
-
-                if (remoteBrowser != null)
-                {
-                    // Updated by the timer on the UI thread and read by the watchdog thread. A gap
-                    // of more than 10 seconds counts as a hung UI thread.
-                    DateTime lastDispatcherResponse = DateTime.Now;
-                    
-                    bool containsFocus = false;
-                    // Ticks about 30 times a second. SetFocus is retried until the browser has
-                    // focus, and focus changes are reported only when they happen.
-                    DispatcherTimer timer = new DispatcherTimer( TimeSpan.FromMilliseconds(33), DispatcherPriority.Normal, 
-                            delegate ( object sender, EventArgs evArgs )
+                            if ( remoteBrowser.FocusRequested )
                             {
-                                lastDispatcherResponse = DateTime.Now;
-
-                                if ( remoteBrowser.FocusRequested )
+                                if ( webBrowser.HasFocus() )
                                 {
-                                    if ( webBrowser.HasFocus() )
-                                    {
-                                        remoteBrowser.FocusRequested = false;
-                                    }
-                                    else
-                                    {
-                                        Native.SetFocus(webBrowser.Handle);
-                                    }
+                                    remoteBrowser.FocusRequested = false;
                                 }
-
-                                // containsFocus holds the last reported state, so each change
-                                // fires exactly one event.
-                                if ( containsFocus != webBrowser.HasFocus() )
+                                else
                                 {
-                                    containsFocus = !containsFocus;
-                                    if ( containsFocus )
-                                    {
-                                        remoteBrowser.FireFocusReceived();
-                                    }
-                                    else
-                                    {
-                                        // Losing focus drops any pending request, so the timer
-                                        // does not pull focus back.
-                                        remoteBrowser.FocusRequested = false;
-                                        remoteBrowser.FireFocusLost( Native.GetFocus() );
-                                    }
-                                }
-                            }, Dispatcher.CurrentDispatcher );
-                    timer.Start();
-
-                    bool normalExit    = false;
-                    bool uiBlockedNotified = false;
-                    
-                    // Watchdog that polls every 500 ms. Blocked and unblocked are each reported
-                    // once per change. When the parent exits, this process exits with code 2
-                    // unless the dispatcher loop has already ended.
-                    new Thread(delegate()
-                    {
-                        Process parentProcess = Process.GetProcessById(parentProcessId);
-                        while (!parentProcess.HasExited)
-                        {
-                            DateTime now = DateTime.Now;
-                            if (now - lastDispatcherResponse > TimeSpan.FromSeconds(10))
-                            {
-                                if (!uiBlockedNotified)
-                                {
-                                    Log<Ambits.Browser>.Warn( "Hanging UI thread detected!" );
-                                    remoteBrowser.FireUiBlocked();
-                                    uiBlockedNotified = true;
+                                    Native.SetFocus(webBrowser.Handle);
                                 }
                             }
-                            else
-                            {
-                                if (uiBlockedNotified)
-                                {
-                                    Log<Ambits.Browser>.Verbose( "UI thread is responsive again." );
-                                    remoteBrowser.FireUiUnblocked();
-                                }
-                                uiBlockedNotified = false;
-                            }
 
-                            Thread.Sleep(500);
+                            // containsFocus holds the last reported state, so each change
+                            // fires exactly one event.
+                            if ( containsFocus != webBrowser.HasFocus() )
+                            {
+                                containsFocus = !containsFocus;
+                                if ( containsFocus )
+                                {
+                                    remoteBrowser.FireFocusReceived();
+                                }
+                                else
+                                {
+                                    // Losing focus drops any pending request, so the timer
+                                    // does not pull focus back.
+                                    remoteBrowser.FocusRequested = false;
+                                    remoteBrowser.FireFocusLost( Native.GetFocus() );
+                                }
+                            }
+                        }, Dispatcher.CurrentDispatcher );
+                timer.Start();
+
+                bool normalExit    = false;
+                bool uiBlockedNotified = false;
+                
+                // Watchdog that polls every 500 ms. Blocked and unblocked are each reported
+                // once per change. When the parent exits, this process exits with code 2
+                // unless the dispatcher loop has already ended.
+                new Thread(delegate()
+                {
+                    Process parentProcess = Process.GetProcessById(parentProcessId);
+                    while (!parentProcess.HasExited)
+                    {
+                        DateTime now = DateTime.Now;
+                        if (now - lastDispatcherResponse > TimeSpan.FromSeconds(10))
+                        {
+                            if (!uiBlockedNotified)
+                            {
+                                Log<Ambits.Browser>.Warn( "Hanging UI thread detected!" );
+                                remoteBrowser.FireUiBlocked();
+                                uiBlockedNotified = true;
+                            }
+                        }
+                        else
+                        {
+                            if (uiBlockedNotified)
+                            {
+                                Log<Ambits.Browser>.Verbose( "UI thread is responsive again." );
+                                remoteBrowser.FireUiUnblocked();
+                            }
+                            uiBlockedNotified = false;
                         }
 
-                        if (!normalExit)
-                            Environment.Exit(2);
+                        Thread.Sleep(500);
                     }
-                    ) { IsBackground = true }.Start();
-                    
-                    // UI-thread exceptions are logged and marked handled, so the dispatcher loop
-                    // keeps running.
-                    Dispatcher.CurrentDispatcher.UnhandledException += Dispatcher_UnhandledException;
-                    Dispatcher.Run();
 
-                    timer.Stop();
-                    
-                    // Stops the watchdog from forcing exit code 2.
-                    normalExit = true;
+                    if (!normalExit)
+                        Environment.Exit(2);
                 }
+                ) { IsBackground = true }.Start();
+                
+                // UI-thread exceptions are logged and marked handled, so the dispatcher loop
+                // keeps running.
+                Dispatcher.CurrentDispatcher.UnhandledException += Dispatcher_UnhandledException;
+                Dispatcher.Run();
+
+                timer.Stop();
+                
+                // Stops the watchdog from forcing exit code 2.
+                normalExit = true;
             }
         }
         
