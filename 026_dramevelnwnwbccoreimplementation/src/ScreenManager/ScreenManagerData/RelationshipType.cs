@@ -13,6 +13,7 @@ namespace dramevel.nw.nwbc.core.implementation.ScreenManager.ScreenManagerData
         /// <summary>
         /// Represents relationship between a screen and its child screen;
         /// when a window is opened by another window.
+        /// Child is explicitly zero, so it is the default value of this type.
         /// </summary>
         Child = 0
     }
