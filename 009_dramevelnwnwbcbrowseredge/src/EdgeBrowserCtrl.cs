@@ -1938,7 +1938,7 @@ try{
                         }
                         if (p is string)
                         {
-                            source += "\"" + p.ToString() + "\"";
+                            source += JsonString(p.ToString());
                         }
                         else
                         {
