@@ -2575,14 +2575,11 @@ try{
                 else if (pos == 0 && source.EndsWith("\""))
                 {
                     source = source.Substring(1, source.Length - 2);
-                    int offset = source.IndexOf("\\\"");
-                    while (offset > 0 && offset < source.Length)
+                    int offset = source.IndexOf('\\');
+                    while (offset >= 0 && offset < source.Length)
                     {
-                        if (source[offset - 1] != '\\')
-                        {
-                            source = source.Substring(0, offset) + source.Substring(offset + 1);
-                        }
-                        offset = source.IndexOf("\\\"", offset);
+                        source = source.Substring(0, offset) + source.Substring(offset + 1);
+                        offset = source.IndexOf('\\', offset + 1);
                     }
                 }
                 pos = 0;
