@@ -103,7 +103,7 @@ if(typeof window.openInternal == 'undefined') {
       this.addEventListenerInternal(type, listener, useCapture);
     }
     dispatchMessage = function(message, origin, targetOrigin, sourceWindowId) {
-      if(targetOrigin == ""*"" || window.location.href.search(targetOrigin) == 0)  {
+      if(targetOrigin == ""*"" || new URL(targetOrigin).origin == window.location.origin)  {
         try {
           for(i = 0; i < nwbcWindowMessageListeners.length; i++) { nwbcWindowMessageListeners[i]({data: message, origin: origin, source: nwbc_pending_windowProxies[sourceWindowId]});}
         } catch(e){}
