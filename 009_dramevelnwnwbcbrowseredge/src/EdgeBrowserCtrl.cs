@@ -1346,13 +1346,13 @@ try{
                 {
                     newEdgeControl.WindowName = windowName;
                     newEdgeControl._startUrl = url;
-                    _openingWindowNames.Add(windowName, null);
                     if (unloading)
                     {
                         newEdgeControl.Navigate(url);
                     }
                     else
                     {
+                        _openingWindowNames.Add(windowName, null);
                         newEdgeControl.WebViewCreated += async (object edgeControl, EventArgs ev) =>
                         {
                             if (_crashed || _disposed)
