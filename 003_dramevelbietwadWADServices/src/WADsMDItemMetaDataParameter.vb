@@ -248,6 +248,7 @@ Public Class WADsMDItemMetaDataParameter
             End If
             lxe = iToComplementTree.OwnerDocument.CreateElement(lParamName, _
                                        BINamespaceManager.xmlns_bi)
+            lxe.SetAttribute("name", lName)
             If lType IsNot Nothing AndAlso Not lType.Equals(String.Empty) Then
                 lxe.SetAttribute("type", lType)
             End If

@@ -113,6 +113,12 @@ Public Class WADServicesTests
   End Sub
 
   <Fact>
+  Public Sub CompletedItemTreesTakeTheValuesOfTheirOwnItem()
+    Dim lNote As XmlElement = WADsMDItemMetaDataParameter.GetItemTreeCompleted("CHART_ITEM", WADsPrepareParameterSet.EnumParameterSortOrder.SortedFull, Item("<bi:param name='NOTE' value='n'/>"))
+    Assert.EndsWith(",NOTE=n", Names(lNote))
+  End Sub
+
+  <Fact>
   Public Sub MetadataParametersAndItemsAreDescribed()
     Assert.True(WADcMDParam.isAtomicParameter("WIDTH"))
     Assert.True(WADcMDParam.isChoiceParameter("LEGEND_TYPE"))
