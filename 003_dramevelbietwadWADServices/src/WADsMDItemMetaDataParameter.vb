@@ -225,14 +225,14 @@ Public Class WADsMDItemMetaDataParameter
 
         ' With an empty type, the match is on the name alone.
         If lType IsNot Nothing AndAlso Not lType.Equals(String.Empty) Then
-            lxp = "//" & lParamName & "[@type='" _
+            lxp = "descendant-or-self::" & lParamName & "[@type='" _
                            & lType & "' and @name='" _
                            & lName & "']"
-            ' A path starting with "//" is absolute, so the search covers the whole owner
-            ' document, which holds every cached item tree, not only the subtree passed in.
+            ' The search covers the tree passed in, its root included, and not the other cached
+            ' item trees in the same owner document.
             lxn = iToComplementTree.SelectSingleNode(lxp, BINamespaceManager.xmlnsmgr)
         Else
-            lxp = "//" & lParamName & "[@name='" _
+            lxp = "descendant-or-self::" & lParamName & "[@name='" _
                           & lName & "']"
             lxn = iToComplementTree.SelectSingleNode(lxp, BINamespaceManager.xmlnsmgr)
         End If

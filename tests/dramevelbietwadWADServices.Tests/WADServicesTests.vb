@@ -116,6 +116,17 @@ Public Class WADServicesTests
   Public Sub CompletedItemTreesTakeTheValuesOfTheirOwnItem()
     Dim lNote As XmlElement = WADsMDItemMetaDataParameter.GetItemTreeCompleted("CHART_ITEM", WADsPrepareParameterSet.EnumParameterSortOrder.SortedFull, Item("<bi:param name='NOTE' value='n'/>"))
     Assert.EndsWith(",NOTE=n", Names(lNote))
+    Dim lOrders As Array = [Enum].GetValues(GetType(WADsPrepareParameterSet.EnumParameterSortOrder))
+    ' Every order's tree is cached first, so trees holding WIDTH stand beside the one completed.
+    For Each lOrder As WADsPrepareParameterSet.EnumParameterSortOrder In lOrders
+      WADsMDItemMetaDataParameter.GetMDItemTree("CHART_ITEM", lOrder)
+    Next
+    For Each lOrder As WADsPrepareParameterSet.EnumParameterSortOrder In lOrders
+      Dim lTree As XmlElement = WADsMDItemMetaDataParameter.GetItemTreeCompleted("CHART_ITEM", lOrder, Item("<bi:param name='WIDTH' value='500'/>"))
+      Dim lWidth As XmlElement = CType(lTree.SelectSingleNode(".//*[@name='WIDTH']"), XmlElement)
+      Assert.NotNull(lWidth)
+      Assert.Equal("500", lWidth.GetAttribute("value"))
+    Next
   End Sub
 
   <Fact>
