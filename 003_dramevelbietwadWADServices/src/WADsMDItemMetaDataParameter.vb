@@ -160,10 +160,10 @@ Public Class WADsMDItemMetaDataParameter
                                                   WADsPrepareParameterSet.EnumParameterSortOrder, _
                                                   ByVal iPrevailParametersXmlElement As XmlElement) As XmlElement
 
-        ' This returns the cached tree itself and complements it in place, so the added
-        ' parameters and values stay in the cache for every later caller with the same item
-        ' and sort order.
-        GetItemTreeCompleted = GetMDItemTree(iMDItemName, iSortOrder)
+        ' A copy of the cached tree is complemented, so the added parameters and values stay
+        ' out of the cache and out of the results of later callers with the same item and sort
+        ' order.
+        GetItemTreeCompleted = CType(GetMDItemTree(iMDItemName, iSortOrder).CloneNode(True), XmlElement)
         ComplementParameterFromTemplate(GetItemTreeCompleted, iPrevailParametersXmlElement)
     End Function
     Private Shared Sub ComplementParameterFromTemplate(ByRef iToComplement As XmlElement, _

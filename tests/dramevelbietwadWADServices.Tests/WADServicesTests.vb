@@ -127,6 +127,11 @@ Public Class WADServicesTests
       Assert.NotNull(lWidth)
       Assert.Equal("500", lWidth.GetAttribute("value"))
     Next
+    ' The values and parameters of earlier completions stay out of the cache and of later results.
+    Dim lNext As XmlElement = WADsMDItemMetaDataParameter.GetItemTreeCompleted("CHART_ITEM", WADsPrepareParameterSet.EnumParameterSortOrder.SortedFull, Item("<bi:param name='TITLE' value='t'/>"))
+    Assert.Equal("DATA_PROVIDER_REF=,WIDTH=300,HEIGHT=200,CHART_TYPE=COLUMNS,TITLE=t,SUBTITLE=,LEGEND_TYPE=LEGEND_POSITION,CHART_CUSTOMIZING=", Names(lNext))
+    Assert.Equal("DATA_PROVIDER_REF=,WIDTH=300,HEIGHT=200,CHART_TYPE=COLUMNS,TITLE=,SUBTITLE=,LEGEND_TYPE=LEGEND_POSITION,CHART_CUSTOMIZING=",
+                 Names(WADsMDItemMetaDataParameter.GetMDItemTree("CHART_ITEM", WADsPrepareParameterSet.EnumParameterSortOrder.SortedFull)))
   End Sub
 
   <Fact>
