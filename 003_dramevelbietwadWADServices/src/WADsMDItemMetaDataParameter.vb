@@ -668,7 +668,7 @@ Public Class WADsMDItemMetaDataParameter
         ''' </summary>
         Default Public ReadOnly Property hasChildParam(ByVal iParamName As String) As Boolean
             Get
-                If mItemEntry.ItemParam Is Nothing Then
+                If mItemEntry Is Nothing OrElse mItemEntry.ItemParam Is Nothing Then
                     Return False
                 Else
                     For Each lParamChildEntry As WADcMetadata.ParamChildEntry In mItemEntry.ItemParam

@@ -145,6 +145,7 @@ Public Class WADServicesTests
     Assert.True(WADsMDItemMetaDataParameter.IsDataproviderBoundItem("CHART_ITEM"))
     Assert.False(WADsMDItemMetaDataParameter.IsDataproviderBoundItem("QUERY_VIEW_DATA_PROVIDER"))
     Assert.True(WADsMDItemMetaDataParameter.GetMDItem("CHART_ITEM").hasWidth)
+    Assert.False(WADsMDItemMetaDataParameter.GetMDItem("UNKNOWN_ITEM").hasWidth)
     Assert.Equal("Chart", WADsMDItemMetaDataParameter.MDItemText("CHART_ITEM"))
   End Sub
 
