@@ -190,11 +190,20 @@ namespace dramevel.nw.nwbc.core.implementation.canvas
                     mods |= System.Windows.Input.ModifierKeys.Shift;
                 }
 
-                System.Windows.Input.KeyGesture k = new System.Windows.Input.KeyGesture(System.Windows.Input.KeyInterop.KeyFromVirtualKey(virtualKey), mods);
+                System.Windows.Input.KeyGesture k = null;
+                try
+                {
+                    k = new System.Windows.Input.KeyGesture(System.Windows.Input.KeyInterop.KeyFromVirtualKey(virtualKey), mods);
+                }
+                catch (NotSupportedException)
+                {
+                    // A letter or digit without Control is typing, not a gesture; the key stays
+                    // with the control.
+                }
 
                 // A matching client command takes the key; S_OK tells the control it was handled,
                 // so Tab and the arrows below are never reached for it.
-                if (NWBCCommands.FindAndExecuteCommand(k))
+                if (k != null && NWBCCommands.FindAndExecuteCommand(k))
                 {
                     return NativeMethods.S_OK;
                 }
