@@ -292,11 +292,17 @@ namespace dramevel.nw.nwbc.core.implementation.DragDrop
                     {
                         x = iconinfo.xHotspot;
                         y = iconinfo.yHotspot;
-
+                        // GetIconInfo hands back its own copies of the mask and color bitmaps, and
+                        // the pointer was copied above: this method releases all three.
+                        Native.DeleteObject(iconinfo.hbmMask);
+                        Native.DeleteObject(iconinfo.hbmColor);
 
                         var icon = Icon.FromHandle(hicon);
-                        return icon.ToBitmap();
+                        Bitmap bitmap = icon.ToBitmap();
+                        Native.DestroyIcon(hicon);
+                        return bitmap;
                     }
+                    Native.DestroyIcon(hicon);
                 }
             }
             return null;
