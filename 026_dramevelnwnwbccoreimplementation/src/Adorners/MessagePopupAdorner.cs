@@ -68,19 +68,19 @@ namespace dramevel.nw.nwbc.core.implementation.Adorners
                     }
                 case PlacementMode.TopLeft:
                     {
-                        // Top placements subtract both the element height and the tip height: with
-                        // an element 20 high and a tip 30 high, y = -50.
-                        _messagePopUp.Arrange(new Rect(0, -AdornedElement.DesiredSize.Height - _messagePopUp.DesiredSize.Height, _messagePopUp.DesiredSize.Width, _messagePopUp.DesiredSize.Height));
+                        // Top placements end flush with the element's top edge: a tip 30 high
+                        // starts at y = -30.
+                        _messagePopUp.Arrange(new Rect(0, -_messagePopUp.DesiredSize.Height, _messagePopUp.DesiredSize.Width, _messagePopUp.DesiredSize.Height));
                         break;
                     }
                 case PlacementMode.TopRight:
                     {
-                        _messagePopUp.Arrange(new Rect(AdornedElement.DesiredSize.Width - _messagePopUp.DesiredSize.Width, -AdornedElement.DesiredSize.Height - _messagePopUp.DesiredSize.Height, _messagePopUp.DesiredSize.Width, _messagePopUp.DesiredSize.Height));
+                        _messagePopUp.Arrange(new Rect(AdornedElement.DesiredSize.Width - _messagePopUp.DesiredSize.Width, -_messagePopUp.DesiredSize.Height, _messagePopUp.DesiredSize.Width, _messagePopUp.DesiredSize.Height));
                         break;
                     }
                 case PlacementMode.TopCenter:
                     {
-                        _messagePopUp.Arrange(new Rect((AdornedElement.DesiredSize.Width - _messagePopUp.DesiredSize.Width) / 2, -AdornedElement.DesiredSize.Height - _messagePopUp.DesiredSize.Height, _messagePopUp.DesiredSize.Width, _messagePopUp.DesiredSize.Height));
+                        _messagePopUp.Arrange(new Rect((AdornedElement.DesiredSize.Width - _messagePopUp.DesiredSize.Width) / 2, -_messagePopUp.DesiredSize.Height, _messagePopUp.DesiredSize.Width, _messagePopUp.DesiredSize.Height));
                         break;
                     }
                 // Any other value leaves the tip unarranged.
