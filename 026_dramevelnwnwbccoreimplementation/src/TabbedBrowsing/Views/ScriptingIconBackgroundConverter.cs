@@ -37,8 +37,8 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.Views
                 switch (state)
                 {
                     case SapGuiScriptingState.SCRIPTING_RECORDING: 
-                        // Uses the same positive and negative brushes as the icon color converter,
-                        // so for these states the button background and the icon share a color.
+                        // The icon color converter paints the icon in the pressed button text
+                        // color for these states, so the icon stands out on this background.
                         result = App.Current.TryFindResource("sapPositive") as SolidColorBrush;
                         break;
                     case SapGuiScriptingState.SCRIPTING_ABORTED: 

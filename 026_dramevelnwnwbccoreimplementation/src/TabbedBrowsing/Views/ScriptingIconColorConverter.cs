@@ -38,12 +38,14 @@ namespace dramevel.nw.nwbc.core.implementation.TabbedBrowsing.Views
                 switch (state)
                 {
                     case SapGuiScriptingState.SCRIPTING_ABORTED:
-                        // TryFindResource with "as" yields null if the key is missing, while the
-                        // Resources indexer on the two lines below throws instead.
-                        result = App.Current.TryFindResource("sapNegative") as SolidColorBrush;
+                        // The button background is the negative or positive brush in these states,
+                        // so the icon takes the pressed button text color. TryFindResource with
+                        // "as" yields null if the key is missing, while the Resources indexer on
+                        // the two lines below throws instead.
+                        result = App.Current.TryFindResource("sapButtonTextColorPressed") as SolidColorBrush;
                         break;
                     case SapGuiScriptingState.SCRIPTING_RECORDING: 
-                        result = App.Current.TryFindResource("sapPositive") as SolidColorBrush;
+                        result = App.Current.TryFindResource("sapButtonTextColorPressed") as SolidColorBrush;
                         break;
                     case SapGuiScriptingState.SCRIPTING_NONE:
                          result = (SolidColorBrush)App.Current.Resources["sapIconButtonTextColor"];
