@@ -20,12 +20,12 @@ namespace dramevel.nw.nwbc.core.implementation.Sidepanel
             // The base raises CollectionChanged before the selection is cleared, so handlers still
             // see the removed panel as current.
             base.OnCollectionChanged(e);
-            // Only Remove is handled here. Clear raises Reset and Replace raises Replace, so
-            // neither clears the selection.
-            if (e.Action == NotifyCollectionChangedAction.Remove)
+            // Remove, Replace and Clear can take the selected panel away. Clear raises Reset, which
+            // names no old items and leaves the collection empty.
+            if (e.Action == NotifyCollectionChangedAction.Remove || e.Action == NotifyCollectionChangedAction.Replace || e.Action == NotifyCollectionChangedAction.Reset)
             {
                 //If the selected panel is deleted, the selection will be set to null
-                if (_currentPanel != null && e.OldItems.Contains(_currentPanel))
+                if (_currentPanel != null && (e.OldItems == null || e.OldItems.Contains(_currentPanel)))
                 {
                     // This goes through the property setter so that both PropertyChanged and
                     // CurrentPanelChanged are raised for the cleared selection.
