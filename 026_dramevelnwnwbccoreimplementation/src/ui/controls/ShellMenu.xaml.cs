@@ -348,10 +348,9 @@ namespace dramevel.nw.nwbc.core.implementation.ui.controls
                         if (tabVM.CurrentTab != null)
                         {
                             container = tabVM.CurrentTab.FetchCanvasContainer();
-                            // GetSidePanelsForCanvas is called before sPViewModel is null-checked
-                            // on the next line, so a null view model with a current tab would
-                            // throw here.
-                            sidePanelCanvases = sPViewModel.GetSidePanelsForCanvas(container, false);
+                            // A side panel that was never loaded has no view model yet; then no
+                            // canvas panels are listed.
+                            sidePanelCanvases = sPViewModel?.GetSidePanelsForCanvas(container, false);
                         }
 
                         // Both groups are inserted at index 0, so the group built last ends up on
