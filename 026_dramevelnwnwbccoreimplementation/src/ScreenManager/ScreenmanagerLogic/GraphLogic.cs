@@ -243,6 +243,15 @@ namespace dramevel.nw.nwbc.core.implementation.ScreenManager.ScreenmanagerLogic
                     zoomButton.Tag = node;
                 }
             }
+            if (zoomOutClickHandler != null)
+            {
+                Button zoomOutButton = node.Template.FindName("zoomOutButton", node) as Button;
+                if (zoomOutButton != null)
+                {
+                    zoomOutButton.Click += zoomOutClickHandler;
+                    zoomOutButton.Tag = node;
+                }
+            }
             if (historyClickHandler != null)
             {
                 Button historyButton = node.Template.FindName("historyButton", node) as Button;
@@ -279,6 +288,14 @@ namespace dramevel.nw.nwbc.core.implementation.ScreenManager.ScreenmanagerLogic
                 if (zoomButton != null)
                 {
                     zoomButton.Click -= zoomInClickHandler;
+                }
+            }
+            if (zoomOutClickHandler != null)
+            {
+                Button zoomOutButton = node.Template.FindName("zoomOutButton", node) as Button;
+                if (zoomOutButton != null)
+                {
+                    zoomOutButton.Click -= zoomOutClickHandler;
                 }
             }
             if (historyClickHandler != null)
