@@ -135,8 +135,10 @@ namespace dramevel.nw.nwbc.core.implementation.ScreenManager.ScreenmanagerLogic
                         {
                             GraphNode node = _screenNodeInfoMap[screen].Node;
                             Screen parent = screen.Parent;
-                            GraphNode parentNode = _screenNodeInfoMap[parent].Node;
-                            if (parentNode.TreeChildren.Contains(node))
+                            // Another shell window's screen is a root of its own and hangs under
+                            // no node.
+                            GraphNode parentNode = parent != null ? _screenNodeInfoMap[parent].Node : null;
+                            if (parentNode != null && parentNode.TreeChildren.Contains(node))
                             {
                                 parentNode.TreeChildren.Remove(node);
                             }
@@ -436,9 +438,14 @@ namespace dramevel.nw.nwbc.core.implementation.ScreenManager.ScreenmanagerLogic
                         node = CreateGraphNode(screen);
                     }
                     Screen parent = screen.Parent;
-                    GraphNode parentNode = _screenNodeInfoMap[parent].Node;
-                    parentNode.TreeChildren.Add(node);
-                    AddConnectionToParent(screen);
+                    // Another shell window's screen is a root of its own: it gets a node but
+                    // hangs under none.
+                    if (parent != null)
+                    {
+                        GraphNode parentNode = _screenNodeInfoMap[parent].Node;
+                        parentNode.TreeChildren.Add(node);
+                        AddConnectionToParent(screen);
+                    }
                 }
             }
         }
